@@ -1,0 +1,7 @@
+Option Strict On
+Option Explicit On
+
+
+Partial Public Class handles_and_knobs
+
+End Class

@@ -1,0 +1,155 @@
+Partial Public Class admin_news_fader_image_form
+
+    '''<summary>
+    '''updatePanel_edit control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents updatePanel_edit As Global.System.Web.UI.UpdatePanel
+
+    '''<summary>
+    '''pnl_edit control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_edit As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''hf_native_lock_timestamp control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents hf_native_lock_timestamp As Global.System.Web.UI.WebControls.HiddenField
+
+    '''<summary>
+    '''lbl_test control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbl_test As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''lst_news_new_image_folder control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lst_news_new_image_folder As Global.System.Web.UI.WebControls.ListBox
+
+    '''<summary>
+    '''val_news_new_image_folder control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents val_news_new_image_folder As Global.System.Web.UI.WebControls.RequiredFieldValidator
+
+    '''<summary>
+    '''btn_apply_news_image_folder control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents btn_apply_news_image_folder As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''pnl_add_images control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_add_images As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''lst_images control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lst_images As Global.System.Web.UI.WebControls.ListBox
+
+    '''<summary>
+    '''val_image control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents val_image As Global.System.Web.UI.WebControls.RequiredFieldValidator
+
+    '''<summary>
+    '''lst_image_positions control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lst_image_positions As Global.System.Web.UI.WebControls.ListBox
+
+    '''<summary>
+    '''btn_edit_news_image_add control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents btn_edit_news_image_add As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''rpt_images control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rpt_images As Global.System.Web.UI.WebControls.Repeater
+
+    '''<summary>
+    '''btn_edit_news_image_close control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents btn_edit_news_image_close As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''pnl_form_feedback control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_form_feedback As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''validation_summary_popup control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents validation_summary_popup As Global.System.Web.UI.WebControls.ValidationSummary
+
+    '''<summary>
+    '''lb_form_feedback_continue control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lb_form_feedback_continue As Global.System.Web.UI.WebControls.LinkButton
+End Class

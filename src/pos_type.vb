@@ -1,0 +1,6 @@
+''' <summary>
+''' Has no members. The type options are built in pos_type_collection.
+''' </summary>
+Public Class pos_type
+
+End Class

@@ -1,0 +1,2 @@
+Partial Public Class product_care
+End Class

@@ -1,0 +1,14 @@
+Public Class project_of_the_season1
+    Inherits System.Web.UI.Page
+
+    ''' <summary>
+    ''' Sets the project_of_the_season nav selection on first load; postbacks skip it.
+    ''' </summary>
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        If Not IsPostBack Then
+            Dim sessionEvents As New events_controller
+            sessionEvents.set_nav_selection("project_of_the_season", e)
+        End If
+    End Sub
+
+End Class

@@ -1,0 +1,240 @@
+Option Strict On
+Option Explicit On
+
+
+Partial Public Class rangeBACKUP
+
+    '''<summary>
+    '''up_retailer_info control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents up_retailer_info As Global.System.Web.UI.UpdatePanel
+
+    '''<summary>
+    '''lbl_collection_name control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbl_collection_name As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''img_simply_sydavia_logo control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents img_simply_sydavia_logo As Global.System.Web.UI.WebControls.Image
+
+    '''<summary>
+    '''lbl_range_name control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbl_range_name As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''bl_info_tabs control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_info_tabs As Global.System.Web.UI.WebControls.BulletedList
+
+    '''<summary>
+    '''pnl_range_info_description control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_range_info_description As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''lit_range_description control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lit_range_description As Global.System.Web.UI.WebControls.Literal
+
+    '''<summary>
+    '''bl_features control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_features As Global.System.Web.UI.WebControls.BulletedList
+
+    '''<summary>
+    '''img_bespoke_painted control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents img_bespoke_painted As Global.System.Web.UI.WebControls.Image
+
+    '''<summary>
+    '''img_tailored_fit control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents img_tailored_fit As Global.System.Web.UI.WebControls.Image
+
+    '''<summary>
+    '''pnl_range_info_finish_type control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_range_info_finish_type As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''lit_finish_type_description control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lit_finish_type_description As Global.System.Web.UI.WebControls.Literal
+
+    '''<summary>
+    '''rpt_finish_type_products control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rpt_finish_type_products As Global.System.Web.UI.WebControls.Repeater
+
+    '''<summary>
+    '''pnl_range_info_doors control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_range_info_doors As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''rpt_doors control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rpt_doors As Global.System.Web.UI.WebControls.Repeater
+
+    '''<summary>
+    '''pnl_range_info_handles control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnl_range_info_handles As Global.System.Web.UI.WebControls.Panel
+
+    '''<summary>
+    '''rpt_handles control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rpt_handles As Global.System.Web.UI.WebControls.Repeater
+
+    '''<summary>
+    '''lb_display_search control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lb_display_search As Global.System.Web.UI.WebControls.LinkButton
+
+    '''<summary>
+    '''lbl_display_search_text control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbl_display_search_text As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''ph_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ph_literature As Global.System.Web.UI.WebControls.PlaceHolder
+
+    '''<summary>
+    '''bl_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_literature As Global.System.Web.UI.WebControls.BulletedList
+
+    '''<summary>
+    '''ph_technical_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ph_technical_literature As Global.System.Web.UI.WebControls.PlaceHolder
+
+    '''<summary>
+    '''bl_technical_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_technical_literature As Global.System.Web.UI.WebControls.BulletedList
+
+    '''<summary>
+    '''rpt_slider_slides control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rpt_slider_slides As Global.System.Web.UI.WebControls.Repeater
+
+    '''<summary>
+    '''hyp_back control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents hyp_back As Global.System.Web.UI.WebControls.HyperLink
+
+    '''<summary>
+    '''lbl_back_link_text control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbl_back_link_text As Global.System.Web.UI.WebControls.Label
+End Class

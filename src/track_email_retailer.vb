@@ -1,0 +1,379 @@
+Imports System.Web
+Imports System.Web.HttpContext
+Imports System.Xml.XPath
+Imports Newtonsoft.Json
+
+''' <summary>
+''' One shopper click on a retailer's email address, loaded, saved and audited through databutler.
+''' Staff edits are guarded by a lock held in lock_user_id and lock_timestamp. A lock_user_id of 0
+''' means no one holds it.
+''' </summary>
+Public Class track_email_retailer
+    Protected _ID As Integer
+    Protected _active As Integer
+    Protected _retailer_id As Integer
+    Protected _tracked_timestamp As String
+    Protected _audit_dataset As DataSet
+    Protected _readable_track_email_retailer_active As String
+    Private _list_title As String = "Track Email Retailer"
+    Private _lock_timestamp As String
+    Private _lock_user_id As Integer
+    Property ID() As Integer
+        Get
+            Return _ID
+        End Get
+        Set(ByVal value As Integer)
+            _ID = value
+        End Set
+    End Property
+    Property active() As Integer
+        Get
+            Return _active
+        End Get
+        Set(ByVal value As Integer)
+            _active = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The property is typed String over an Integer field, so any value set here is converted to
+    ''' Integer and must be numeric.
+    ''' </summary>
+    Property retailer_id() As String
+        Get
+            Return _retailer_id
+        End Get
+        Set(ByVal value As String)
+            _retailer_id = value
+        End Set
+    End Property
+    Property tracked_timestamp() As String
+        Get
+            Return _tracked_timestamp
+        End Get
+        Set(ByVal value As String)
+            _tracked_timestamp = value
+        End Set
+    End Property
+    Property readable_track_email_retailer_active() As String
+        Get
+            Return _readable_track_email_retailer_active
+        End Get
+        Set(ByVal value As String)
+            _readable_track_email_retailer_active = value
+        End Set
+    End Property
+    Property audit_dataset() As DataSet
+        Get
+            Return _audit_dataset
+        End Get
+        Set(ByVal value As DataSet)
+            _audit_dataset = value
+        End Set
+    End Property
+    ReadOnly Property edit_control() As String
+        Get
+            Return ".ascx"
+        End Get
+    End Property
+    ''' <summary>
+    ''' The setter ignores the value given, so the title always stays "Track Email Retailer".
+    ''' </summary>
+    Property list_title() As String
+        Get
+            Return _list_title
+        End Get
+        Set(ByVal value As String)
+            _list_title = "Track Email Retailer"
+        End Set
+    End Property
+    Property lock_timestamp() As String
+        Get
+            Return _lock_timestamp
+        End Get
+        Set(value As String)
+            _lock_timestamp = value
+        End Set
+    End Property
+    Property lock_user_id() As Integer
+        Get
+            Return _lock_user_id
+        End Get
+        Set(value As Integer)
+            _lock_user_id = value
+        End Set
+    End Property
+    Public Sub New()
+    End Sub
+    ''' <summary>
+    ''' Loads the record with this ID. The audit snapshot is built only when audit_mode is True.
+    ''' </summary>
+    Public Sub New(ByVal track_email_retailer_id As Integer, Optional ByVal audit_mode As Boolean = False)
+        Dim dt_single_record As DataTable
+        dt_single_record = databutler.get_track_email_retailer_by_id(track_email_retailer_id)
+        populate_object(dt_single_record)
+        If (audit_mode) Then
+            refresh_audit_dataset()
+        End If
+    End Sub
+    ''' <summary>
+    ''' Rebuilds a one-row DataSet snapshot of the current field values. The timestamp columns are
+    ''' DateTime, so values that do not parse as dates go in as DBNull. This includes the empty
+    ''' string used for a missing time.
+    ''' </summary>
+    Public Sub refresh_audit_dataset()
+        audit_dataset = New DataSet("TrackEmailRetailer")
+        Dim track_email_retailer As New DataTable("track_email_retailer")
+        track_email_retailer.Columns.Add("id", GetType(Integer))
+        track_email_retailer.Columns.Add("active", GetType(Integer))
+        track_email_retailer.Columns.Add("retailer_id", GetType(Integer))
+        track_email_retailer.Columns.Add("tracked_timestamp", GetType(DateTime))
+        track_email_retailer.Columns.Add("lock_timestamp", GetType(DateTime))
+        track_email_retailer.Columns.Add("lock_user_id", GetType(Integer))
+        Dim data_row As DataRow
+        data_row = track_email_retailer.NewRow()
+        ' Column lookup by name is case-insensitive, so "ID" finds the "id" column.
+        data_row("ID") = ID
+        data_row("active") = active
+        data_row("retailer_id") = retailer_id
+        If IsDate(tracked_timestamp) Then
+            data_row("tracked_timestamp") = tracked_timestamp
+        Else
+            data_row("tracked_timestamp") = DBNull.Value
+        End If
+        If IsDate(lock_timestamp) Then
+            data_row("lock_timestamp") = lock_timestamp
+        Else
+            data_row("lock_timestamp") = DBNull.Value
+        End If
+        data_row("lock_user_id") = lock_user_id
+        track_email_retailer.Rows.Add(data_row)
+        audit_dataset.Tables.Add(track_email_retailer)
+    End Sub
+    ''' <summary>
+    ''' Fills the fields only when the table has exactly one row. With zero or several rows the
+    ''' object keeps its existing values, so a new instance keeps ID 0.
+    ''' </summary>
+    Public Sub populate_object(ByVal dt_single_record As DataTable)
+        Dim dr As DataRow
+        If dt_single_record.Rows.Count = 1 Then
+            dr = dt_single_record.Rows(0)
+            ID = dr("ID")
+            active = dr("active")
+            retailer_id = dr("retailer_id")
+            ' A null time becomes the empty string, which refresh_audit_dataset then writes back
+            ' as DBNull.
+            If IsDBNull(dr("tracked_timestamp")) Then
+                tracked_timestamp = String.Empty
+            Else
+                tracked_timestamp = dr("tracked_timestamp")
+            End If
+            If IsDBNull(dr("lock_timestamp")) Then
+                lock_timestamp = String.Empty
+            Else
+                lock_timestamp = dr("lock_timestamp")
+            End If
+            lock_user_id = dr("lock_user_id")
+        End If
+    End Sub
+    Public Function Save() As Integer
+        Return (databutler.save_track_email_retailer(Me))
+    End Function
+    ''' <summary>
+    ''' Hands an editor a record ID to work on. An expired, unused record is reused if one exists,
+    ''' otherwise a placeholder is inserted. Either way the record comes back locked to
+    ''' edit_user_id.
+    ''' </summary>
+    Public Function get_temp_record_id(edit_user_id As Integer) As Integer
+        Dim return_value As Integer = 0
+        Dim dt_single_record As DataTable
+
+        dt_single_record = databutler.get_expired_unused_track_email_retailer_record
+        populate_object(dt_single_record)
+
+        ' ID is an Integer, so Nothing compares as 0, and 0 means no reusable record was found.
+        If ID <> Nothing Then
+            ' Local time, which the expiry check in request_edit_record_lock later measures
+            ' against Now.
+            lock_timestamp = Now().ToString("yyyy-MM-dd HH:mm:ss")
+            lock_user_id = edit_user_id
+
+            Save()
+            return_value = ID
+        Else
+            'create new record
+            active = -1
+            ' Blank placeholder. Together with active = -1 it is listed as "Inactive", since only
+            ' 1 reads as "Active".
+            retailer_id = 0
+            tracked_timestamp = String.Empty
+
+            lock_timestamp = Now().ToString("yyyy-MM-dd HH:mm:ss")
+            lock_user_id = edit_user_id
+            ' The new record's ID comes back from the save call, because the ID property is still
+            ' 0 at this point.
+            return_value = databutler.save_track_email_retailer(Me)
+        End If
+        Return return_value
+    End Function
+    Public Function request_edit_record_lock(edit_user_id As Integer, target_record_id As Integer, my_lock_timestamp As String) As String()
+        'returns status of lock request. possible return values are 0 = record not available, 1 = edit authorised, 2 = edit not authorised
+        Dim dt_single_record As DataTable
+        ' These locals shadow the lock properties, so Me. is needed below to reach the record's
+        ' own values.
+        Dim lock_user_id As Integer = 0
+        Dim lock_timestamp As String = String.Empty
+        Dim access_granted As Integer = 0
+
+        dt_single_record = databutler.get_track_email_retailer_by_id(target_record_id)
+        populate_object(dt_single_record)
+
+        If ID <> Nothing Then
+            ' Reads the stored holder. 0 means the record is unlocked.
+            If Me.lock_user_id = Nothing Then
+                'no user has the record locked so grant access lock to requesting user
+                Me.lock_timestamp = my_lock_timestamp
+                Me.lock_user_id = edit_user_id
+                Save()
+                access_granted = 1
+                lock_timestamp = ""
+                lock_user_id = 0
+            Else
+                'another user appears to have the record locked but check if they have done so within their auto logout period
+                If Me.lock_user_id <> edit_user_id Then
+                    ' auto_logout_interval is held in minutes in Application state, and reading it
+                    ' needs a live HttpContext. Example: 20 minutes gives 1200 seconds.
+                    Dim auto_logout_time_in_seconds As Integer = (CInt(HttpContext.Current.Application("auto_logout_interval")) * 60)
+                    ' The test is strictly greater than. With 1200 seconds, a lock 1201 seconds
+                    ' old is taken over and one exactly 1200 seconds old is not. CDate needs the
+                    ' holder's lock_timestamp to be a parseable date.
+                    If CInt(DateAndTime.DateDiff(DateInterval.Second, CDate(Me.lock_timestamp), Now)) > auto_logout_time_in_seconds Then
+                        'other user has exceeded lock period by AUTO_LOGOUT_INTERVAL so lock is inactive, grant lock to requesting user and inform them
+                        Me.lock_timestamp = my_lock_timestamp
+                        Me.lock_user_id = edit_user_id
+                        Save()
+                        access_granted = 1
+                        lock_timestamp = ""
+                        lock_user_id = 0
+                    Else
+                        'other user has not exceeded lock period by AUTO_LOGOUT_INTERVAL, deny lock to requesting user and inform them
+                        access_granted = 2
+                    End If
+                Else
+                    'requesting user already has the record locked, renew the lock for the requesting user
+                    Me.lock_timestamp = my_lock_timestamp
+                    Me.lock_user_id = edit_user_id
+                    Save()
+                    access_granted = 1
+                    lock_timestamp = ""
+                    lock_user_id = 0
+                End If
+                ' Replaces the blanks set above, so every outcome in this branch returns the
+                ' record's current lock. After a denial that is the holder's lock, so the caller
+                ' can show who has it. After a takeover or renewal it is the requester's new lock.
+                ' A fresh grant or a missing record returns "" and 0.
+                lock_timestamp = Me.lock_timestamp
+                lock_user_id = Me.lock_user_id
+            End If
+        Else
+            'no record exists
+            access_granted = 0
+            lock_timestamp = ""
+            lock_user_id = 0
+        End If
+
+        ' A bound of 2 declares three elements: status, lock timestamp and lock user ID.
+        Dim return_array(2) As String
+        return_array(0) = access_granted.ToString
+        return_array(1) = lock_timestamp
+        return_array(2) = lock_user_id.ToString
+
+        request_edit_record_lock = return_array
+    End Function
+    ''' <summary>
+    ''' target_lock_timestamp is passed on as Nothing when only the user is given.
+    ''' </summary>
+    Public Sub unlock_all_session_records(ByVal target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
+        databutler.track_email_retailer_unlock_all_session_records(target_user_id, target_lock_timestamp)
+    End Sub
+End Class
+
+''' <summary>
+''' Typed list of track_email_retailer objects built from query results.
+''' </summary>
+Public Class track_email_retailer_collection
+    Inherits CollectionBase
+    Public Sub Add(ByVal NewObj As track_email_retailer)
+        List.Add(NewObj)
+    End Sub
+    Default Public Overloads ReadOnly Property track_email_retailer(ByVal Index As Integer) As track_email_retailer
+        Get
+            Return CType(List(Index), track_email_retailer)
+        End Get
+    End Property
+    Sub New()
+    End Sub
+    ''' <summary>
+    ''' Creates one object per row. Unlike the single-record populate_object, it also sets the
+    ''' readable active label.
+    ''' </summary>
+    Public Sub populate_object(ByVal dt_all_records As DataTable)
+        Dim dr As DataRow
+        Dim new_track_email_retailer As track_email_retailer
+        For Each dr In dt_all_records.Rows
+            new_track_email_retailer = New track_email_retailer
+            With new_track_email_retailer
+                .ID = dr("ID")
+                .active = dr("active")
+                .retailer_id = dr("retailer_id")
+                If IsDBNull(dr("tracked_timestamp")) Then
+                    .tracked_timestamp = String.Empty
+                Else
+                    .tracked_timestamp = dr("tracked_timestamp")
+                End If
+
+                If IsDBNull(dr("lock_timestamp")) Then
+                    .lock_timestamp = String.Empty
+                Else
+                    .lock_timestamp = dr("lock_timestamp")
+                End If
+                .lock_user_id = dr("lock_user_id")
+
+                ' Only exactly 1 reads "Active". Both 0 and the placeholder value -1 read
+                ' "Inactive".
+                If dr("active") = 1 Then
+                    .readable_track_email_retailer_active = "Active"
+                Else
+                    .readable_track_email_retailer_active = "Inactive"
+                End If
+            End With
+            Add(new_track_email_retailer)
+        Next
+    End Sub
+    Public Sub get_all_index_items()
+        Dim dt_all_records As New DataTable
+        dt_all_records = databutler.get_all_index_items_track_email_retailer_collection
+        populate_object(dt_all_records)
+    End Sub
+    Public Sub get_active_track_email_retailer_collections()
+        Dim dt_all_records As New DataTable
+        dt_all_records = databutler.get_active_track_email_retailer_collections
+        populate_object(dt_all_records)
+    End Sub
+    Public Function get_all_index_items_dt(ByVal order_string As String, ByVal dt_list_filters As DataTable, ByVal target_class As Object) As DataTable
+        get_all_index_items_dt = databutler.get_all_index_items_track_email_retailer_collection_dt(order_string, dt_list_filters)
+        ' The label column is added after the query, so it exists only in this table and not in
+        ' the stored record.
+        get_all_index_items_dt.Columns.Add(New DataColumn("readable_track_email_retailer_active", GetType(String)))
+        Dim dr As DataRow
+        For Each dr In get_all_index_items_dt.Rows
+            If dr("active") = 1 Then
+                dr("readable_track_email_retailer_active") = "Active"
+            Else
+                dr("readable_track_email_retailer_active") = "Inactive"
+            End If
+        Next
+        Dim ct As New class_tools
+        Dim column_names() As String = {"ID", "readable_track_email_retailer_active", "active", "title"}
+        get_all_index_items_dt = ct.set_columns_order(get_all_index_items_dt, column_names)
+    End Function
+End Class
