@@ -469,7 +469,7 @@ Public Class project_of_the_season
                     Dim s_auto_logout_time As Integer = CInt(HttpContext.Current.Application("auto_logout_interval")) * 60
                     ' lock_timestamp must parse as a date here. A lock exactly as old as the
                     ' interval still counts as held; one second more and it passes to this user.
-                    If CInt(DateDiff(DateInterval.Second, lock_timestamp, Now)) > s_auto_logout_time Then  'expired
+                    If CInt(DateDiff(DateInterval.Second, CType(lock_timestamp, Date), Now)) > s_auto_logout_time Then  'expired
                         'the lock timestamp has expired
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id

@@ -43,7 +43,7 @@ Partial Public Class admin_master
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ucHeader As Global.admin_header_v1
+    Protected WithEvents ucHeader As Global.Sydavia.admin_header_v1
 
     '''<summary>
     '''ucFooter control.
@@ -52,5 +52,5 @@ Partial Public Class admin_master
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ucFooter As Global.admin_footer
+    Protected WithEvents ucFooter As Global.Sydavia.admin_footer
 End Class

@@ -477,7 +477,7 @@ Public Class admin_retailer_form
             If IsDate(obj_retailer_database.lock_timestamp) And IsDate(hf_native_lock_timestamp.Value) Then
                 ' DateDiff counts whole seconds, so any difference of one second or more denies
                 ' the save.
-                If DateDiff(DateInterval.Second, obj_retailer_database.lock_timestamp, CType(hf_native_lock_timestamp.Value, Date)) = 0 And obj_retailer_database.lock_user_id = Session(Application("user_session_id")) Then
+                If DateDiff(DateInterval.Second, CType(obj_retailer_database.lock_timestamp, Date), CType(hf_native_lock_timestamp.Value, Date)) = 0 And obj_retailer_database.lock_user_id = Session(Application("user_session_id")) Then
                     can_save = True
                     Dim current_time As Date = Now
                     ' Renews the lock in both the hidden field and the database with the same
@@ -878,7 +878,7 @@ Public Class admin_retailer_form
                     ' Uses the same lock test as the save click. The stored lock must match the
                     ' hidden field to the second and belong to this session's user; the lock is
                     ' then renewed to now in both places.
-                    If DateDiff(DateInterval.Second, obj_retailer_database_live.lock_timestamp, CType(hf_native_lock_timestamp.Value, Date)) = 0 And obj_retailer_database_live.lock_user_id = Session(Application("user_session_id")) Then
+                    If DateDiff(DateInterval.Second, CType(obj_retailer_database_live.lock_timestamp, Date), CType(hf_native_lock_timestamp.Value, Date)) = 0 And obj_retailer_database_live.lock_user_id = Session(Application("user_session_id")) Then
                         can_save = True
                         Dim current_time As Date = Now
                         hf_native_lock_timestamp.Value = current_time.ToString("yyyy-MM-dd HH:mm:ss")

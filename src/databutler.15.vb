@@ -760,7 +760,7 @@ Partial Public Class databutler
 
 			End With
 
-			out_pf_id_csv = dt_output(0).Item("product_family_id_csv").ToString.Trim
+			out_pf_id_csv = dt_output.Rows(0).Item("product_family_id_csv").ToString.Trim
 
 		Else
 			out_pf_id_csv = dummy_string

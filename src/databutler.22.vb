@@ -100,7 +100,7 @@ Partial Public Class databutler
         da.SelectCommand = command
         da.Fill(returned_dataset)
 
-        If returned_dataset.Tables(0)(0).Item("duplicate_count") = 0 Then
+        If returned_dataset.Tables(0).Rows(0).Item("duplicate_count") = 0 Then
             command.CommandText = "INSERT INTO redundant_collections (id, active, public_item, live, redundant_status, redundant_timestamp, collection_name, collection_full_name, description, image_filename, display_order, display_on_sydavia_site, display_on_oblavik_site, display_in_caption, lock_timestamp, lock_user_id) " &
                                                    "values (@id, @active, @public_item, @live, @redundant_status, @redundant_timestamp, @collection_name, @collection_full_name, @description, @image_filename, @display_order, @display_on_sydavia_site, @display_on_oblavik_site, @display_in_caption, @lock_timestamp, @lock_user_id)"
             command.ExecuteNonQuery()
@@ -450,7 +450,7 @@ Partial Public Class databutler
         da.SelectCommand = command
         da.Fill(returned_dataset)
 
-        If returned_dataset.Tables(0)(0).Item("duplicate_count") = 0 Then
+        If returned_dataset.Tables(0).Rows(0).Item("duplicate_count") = 0 Then
             command.CommandText = "INSERT INTO redundant_finishes (id, redundant_status, redundant_timestamp, active, public_item, live, finish_name, finish_code, finish_type_id, SEO_phrase, image_filename, r_value, g_value, b_value, c_value, m_value, y_value, k_value, display_on_tab, lock_timestamp, lock_user_id) " &
                                                      "values (@id, @redundant_status, @redundant_timestamp, @active, @public_item, @live, @finish_name, @finish_code, @finish_type_id, @SEO_phrase, @image_filename, @r_value, @g_value, @b_value, @c_value, @m_value, @y_value, @k_value, @display_on_tab, @lock_timestamp, @lock_user_id)"
             command.ExecuteNonQuery()

@@ -493,7 +493,7 @@ Partial Public Class databutler
         'Check for a potential duplicate
         DupCount_Adaptor.SelectCommand = this_DbCommand
         DupCount_Adaptor.Fill(DupCount_DataSet)
-        If DupCount_DataSet.Tables(0)(0)("duplicate_count") = 0 Then
+        If DupCount_DataSet.Tables(0).Rows(0)("duplicate_count") = 0 Then
             'This is a unique entry, add the record
             With this_DbCommand
                 .CommandText = "INSERT INTO redundant_finish_types (id, active, public_item, live, redundant_status, redundant_timestamp, name, description, SEO_phrase, include_in_name, display_on_site, lock_timestamp, lock_user_id) values (@id, @active, @public_item, @live, @redundant_status, @redundant_timestamp, @name, @description, @SEO_phrase, @include_in_name, @display_on_site, @lock_timestamp, @lock_user_id)"

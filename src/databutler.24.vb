@@ -326,19 +326,6 @@ Partial Public Class databutler
     End Function
 
     ''' <summary>
-    ''' Wraps each dot-separated part in backticks so a filter column is read as a name and not as
-    ''' SQL. "redundant_finish_types.name" becomes `redundant_finish_types`.`name`. Outer backticks
-    ''' are trimmed first and inner ones doubled, so "a`b" becomes `a``b`.
-    ''' </summary>
-    Private Shared Function quote_column_identifier(ByVal column_name As String) As String
-        Dim name_parts() As String = column_name.Trim.Split("."c)
-        For part_index As Integer = 0 To name_parts.Length - 1
-            name_parts(part_index) = "`" & name_parts(part_index).Trim.Trim("`"c).Replace("`", "``") & "`"
-        Next
-        Return String.Join(".", name_parts)
-    End Function
-
-    ''' <summary>
     ''' Returns the clause unchanged only if it has one of these forms: empty, an ORDER BY list of
     ''' plain or table-qualified columns each with optional ASC/DESC, an optional LIMIT n or LIMIT
     ''' n, m, or both. "ORDER BY name ASC, id DESC LIMIT 10, 20" passes. Anything with parentheses,

@@ -53,7 +53,7 @@ Partial Public Class databutler
         object_data_adapter.Fill(object_data_set)
         ' The count covers this ID only. Zero means the ID is new and the row is inserted with
         ' that exact ID; any other count updates the existing row in place.
-        If object_data_set.Tables(0)(0)("duplicate_count") = 0 Then
+        If object_data_set.Tables(0).Rows(0)("duplicate_count") = 0 Then
             object_command.CommandText = "INSERT INTO redundant_products (id, redundant_status, redundant_timestamp, live, active, public_item, range_id, finish_id, stock, seasonal_finish, new_finish, sample_door, sample_door_image_filename, lock_timestamp, lock_user_id) values (@id, @redundant_status, @redundant_timestamp, @live, @active, @public_item, @range_id, @finish_id, @stock, @seasonal_finish, @new_finish, @sample_door, @sample_door_image_filename, @lock_timestamp, @lock_user_id)"
             object_command.ExecuteNonQuery()
         Else

@@ -385,7 +385,7 @@ Partial Public Class databutler
         ' No row with this ID means insert with the caller's ID, and any other count means update.
         ' The ID must therefore be set before saving, and the return value is always that same ID,
         ' never a generated one.
-        If thisDataSet.Tables(0)(0)("duplicate_count") = 0 Then
+        If thisDataSet.Tables(0).Rows(0)("duplicate_count") = 0 Then
             dbcomm.CommandText = "INSERT INTO redundant_product_family_collections (id, active, live, redundant_status, redundant_timestamp, product_family_id, collection_id, lock_timestamp, lock_user_id) values (@id, @active, @live, @redundant_status, @redundant_timestamp, @product_family_id, @collection_id, @lock_timestamp, @lock_user_id)"
             dbcomm.ExecuteNonQuery()
         Else

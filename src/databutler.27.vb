@@ -42,7 +42,7 @@ Partial Public Class databutler
         da.SelectCommand = cmd
         da.Fill(ds)
         ' count(*) always returns exactly one row, so row 0 exists even when no record matches.
-        If ds.Tables(0)(0)("duplicate_count") = 0 Then
+        If ds.Tables(0).Rows(0)("duplicate_count") = 0 Then
             With cmd
                 ' With ID 0 the id column is left out and the database supplies it. That generated
                 ' id is not read back, so the caller's object keeps ID 0.
@@ -204,7 +204,7 @@ Partial Public Class databutler
         da.SelectCommand = cmd
         da.Fill(ds)
         ' count(*) always yields one row, so this lookup cannot fail for lack of rows.
-        If ds.Tables(0)(0)("duplicate_count") = 0 Then
+        If ds.Tables(0).Rows(0)("duplicate_count") = 0 Then
             With cmd
                 .CommandText = "INSERT INTO redundant_ranges (id, active, public_item, live, redundant_status, redundant_timestamp, range_name, range_code, collection_id, range_description, SEO_phrase, page_title, page_description, lock_timestamp, lock_user_id, bespoke_painted, tailored_fit, simply_sydavia) values (@id, @active, @public_item, @live, @redundant_status, @redundant_timestamp, @range_name, @range_code, @collection_id, @range_description, @SEO_phrase, @page_title, @page_description, @lock_timestamp, @lock_user_id, @bespoke_painted, @tailored_fit, @simply_sydavia)"
                 .ExecuteNonQuery()

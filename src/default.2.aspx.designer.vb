@@ -25,5 +25,5 @@ Partial Public Class _default1
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents login_control As Global.login_v3
+    Protected WithEvents login_control As Global.Sydavia.login_v3
 End Class

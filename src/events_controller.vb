@@ -31,6 +31,8 @@ Public Class events_controller
         Public Delegate Sub on_save_controller_response_event(save_silent_mode As Integer, sender As Object, e As EventArgs)
         Public Delegate Sub on_session_terminated_event(sender As String, e As EventArgs)
         Public Delegate Sub on_set_nav_selection_event(sender As String, e As EventArgs)
+        Public Delegate Sub on_set_active_admin_nav_item_event(sender As String, e As EventArgs)
+        Public Delegate Sub on_set_active_master_page_class_event(sender As String, e As EventArgs)
         Public Delegate Sub on_start_export_data_event(sender As List(Of String), e As EventArgs)
 
         ''' <summary>
@@ -163,6 +165,16 @@ Public Class events_controller
         Public Shared Event set_nav_selection_event As on_set_nav_selection_event
         Public Overridable Sub set_nav_selection(sender As String, e As EventArgs)
             RaiseEvent set_nav_selection_event(sender, e)
+        End Sub
+
+        Public Shared Event set_active_admin_nav_item_event As on_set_active_admin_nav_item_event
+        Public Overridable Sub set_active_admin_nav_item(sender As String, e As EventArgs)
+            RaiseEvent set_active_admin_nav_item_event(sender, e)
+        End Sub
+
+        Public Shared Event set_active_master_page_class_event As on_set_active_master_page_class_event
+        Public Overridable Sub set_active_master_page_class(sender As String, e As EventArgs)
+            RaiseEvent set_active_master_page_class_event(sender, e)
         End Sub
 
         Public Shared Event lock_timestamp_update_event As on_lock_timestamp_update_event

@@ -6,6 +6,10 @@ Imports System.Web.HttpContext
 ''' lock_user_id of 0 means unlocked.
 ''' </summary>
 Public Class facebook_post
+
+    Public Enum item_types
+        news_story = 2
+    End Enum
     Protected _ID As Integer
     Protected _active As Integer
     Protected _item_type As Integer
@@ -313,7 +317,7 @@ Public Class facebook_post
                 If Me.lock_user_id <> edit_user_id Then
                     'if locked by someone else check logout timeout value and matching timestamp
                     Dim i_interval As Integer = CInt(Current.Application("auto_logout_interval")) * 60
-                    If CInt(DateDiff(DateInterval.Second, Me.lock_timestamp, Now)) > i_interval Then
+                    If CInt(DateDiff(DateInterval.Second, CType(Me.lock_timestamp, Date), Now)) > i_interval Then
                         'lots of time has elapsed since the timer was reset by the locking user - just take the lock!
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id

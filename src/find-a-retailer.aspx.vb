@@ -39,7 +39,7 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
         ' The search is logged before it runs and whatever it finds, but only for trackable IPs.
         ' An empty term is logged too and then falls through to the current-location path.
         If tracking_tools.tack_this_ip(tracking_tools.get_ip_address) Then 'check if this IP is trackable 
-            Using track_retailer_search As New retailer.track_retailer_search
+            Using track_retailer_search As New track_retailer_search
                 track_retailer_search.active = 1
                 track_retailer_search.search_term = search_term
                 track_retailer_search.tracked_timestamp = Now.ToString

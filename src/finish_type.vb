@@ -378,7 +378,7 @@ Public Class finish_type
 
                     ' Age in whole seconds between the stored timestamp string, converted to Date,
                     ' and the server clock. A lock stored 10 minutes ago gives 600.
-                    Dim lock_age As Integer = DateDiff(DateInterval.Second, lock_timestamp, Now)
+                    Dim lock_age As Integer = DateDiff(DateInterval.Second, CType(lock_timestamp, Date), Now)
 
                     ' The test is strictly greater, so a lock exactly at the limit still blocks.
                     If lock_age > temp_logout_interval_in_seconds Then

@@ -1,6 +1,12 @@
 Imports System.IO
 Imports System.Net
 Public Class general_tools
+
+    Public Enum user_types
+        master_admin = 1
+        company_admin = 4
+    End Enum
+
     Function route_safe(ByVal source_string As String) As String
         'https://www.dotnet-tricks.com/Tutorial/csharp/CYC7090512-Remove-Specific-Html-Tags-or-all-HTML-Tags-using-Regular-Expression
         '&#228;  ä

@@ -587,7 +587,7 @@ Public Class login_v3
         Dim login_sessions_match As Boolean = False
         If Request.Cookies(Application("user_session_cookie_name")) IsNot Nothing Then
             'session cookie exists (user is marked as currently logged in)
-            If Request.Cookies(Application("user_session_cookie_name"))("session_id").ToString() = logout_user.session_id.Trim And DateDiff(DateInterval.Second, Request.Cookies(Application("user_session_cookie_name"))("session_start_timestamp").ToString, logout_user.login_timestamp) = 0 Then
+            If Request.Cookies(Application("user_session_cookie_name"))("session_id").ToString() = logout_user.session_id.Trim And DateDiff(DateInterval.Second, CType(Request.Cookies(Application("user_session_cookie_name"))("session_start_timestamp").ToString, Date), CType(logout_user.login_timestamp, Date)) = 0 Then
                 login_sessions_match = True
             End If
         End If

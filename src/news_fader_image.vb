@@ -280,7 +280,7 @@ Public Class news_fader_image
                     ' 1201 seconds old can be taken and one exactly 1200 seconds old cannot.
                     ' lock_timestamp is converted from text, so it must parse whenever
                     ' lock_user_id is set.
-                    Dim time_since_lock_datetime As Integer = DateDiff(DateInterval.Second, Me.lock_timestamp, Now)
+                    Dim time_since_lock_datetime As Integer = DateDiff(DateInterval.Second, CType(Me.lock_timestamp, Date), Now)
                     If time_since_lock_datetime > logout_interval_in_seconds Then
 
                         'we are editing, so return a message and lock it

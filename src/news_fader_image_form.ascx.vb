@@ -113,7 +113,7 @@ Public Class admin_news_fader_image_form
     End Sub
     Private Sub rpt_images_ItemDataBound(sender As Object, e As RepeaterItemEventArgs) Handles rpt_images.ItemDataBound
         ' When the collection is empty, only the footer's empty-list label is shown.
-        If ((From ip In rpt_images.DataSource Select ip).Count = 0) Then
+        If CType(rpt_images.DataSource, IEnumerable).Cast(Of Object).Count = 0 Then
             If (e.Item.ItemType = ListItemType.Footer) Then
                 CType(e.Item.FindControl("lbl_images_empty"), Label).Visible = True
             End If

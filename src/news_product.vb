@@ -398,7 +398,7 @@ Public Class news_product
                     ' With a 20-minute interval the limit is 1200 seconds, so a lock 1201 seconds
                     ' old is taken over and one exactly 1200 seconds old is not. The text
                     ' lock_timestamp must parse as a date whenever lock_user_id is set.
-                    Dim time_since_lock_datetime As Integer = DateDiff(DateInterval.Second, Me.lock_timestamp, Now)
+                    Dim time_since_lock_datetime As Integer = DateDiff(DateInterval.Second, CType(Me.lock_timestamp, Date), Now)
                     If time_since_lock_datetime > logout_interval_in_seconds Then
 
                         'we are editing, so return a message and lock it

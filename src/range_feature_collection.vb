@@ -7,7 +7,7 @@ Imports System.Data
 ''' Typed list of range_feature objects. Loaders append to the items already held and never clear
 ''' them.
 ''' </summary>
-Public Class range_feature_collection
+Partial Public Class range_feature_collection
     Inherits CollectionBase
 
     Public Sub Add(ByVal NewObj As range_feature)
@@ -57,7 +57,7 @@ Public Class range_feature_collection
     ''' </summary>
     Public Function get_all_index_items_dt(order_string As String, ByVal dt_list_filters As DataTable, ByVal target_class As Object) As DataTable
         Dim dt_all_records As DataTable
-        dt_all_records = databutler.get_all_index_items_range_feature_collection_dt(order_string, dt_list_filters)
+        dt_all_records = databutler.get_all_index_items_range_features_collection_dt(order_string, dt_list_filters)
         dt_all_records.Columns.Add(New DataColumn("readable_range_feature_active", GetType(String)))
         For Each dr_current_record As DataRow In dt_all_records.Rows
             '  loop through records

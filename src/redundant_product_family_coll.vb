@@ -320,7 +320,7 @@ Public Class redundant_product_family_coll
                     Dim auto_logout_interval As Integer = CInt(HttpContext.Current.Application("auto_logout_interval")) * 60
                     ' lock_timestamp must parse as a date here. Another user's lock with an empty
                     ' timestamp would fail this conversion.
-                    Dim sec_elapsed_since_lock As Integer = DateDiff(DateInterval.Second, Me.lock_timestamp, Now)
+                    Dim sec_elapsed_since_lock As Integer = DateDiff(DateInterval.Second, CType(Me.lock_timestamp, Date), Now)
                     ' The comparison is strict. With a 1200 second limit, a lock 1201 seconds old
                     ' is taken over and one 1200 seconds old is not.
                     If sec_elapsed_since_lock > auto_logout_interval Then

@@ -425,7 +425,7 @@ Public Class redundant_range
                     'record locked by another (non-admin) user
                     Dim auto_logout_interval_seconds As Integer = CInt(HttpContext.Current.Application("auto_logout_interval")) * 60
                     'first test and see if the interval has expired
-                    If CInt(DateDiff(DateInterval.Second, Me.lock_timestamp, Now)) > auto_logout_interval_seconds Then
+                    If CInt(DateDiff(DateInterval.Second, CType(Me.lock_timestamp, Date), Now)) > auto_logout_interval_seconds Then
                         'the session of the original user has already expired, so grant access to the requesting user because it's not needed any more anyway
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id

@@ -10,6 +10,23 @@ Imports System.Web.HttpContext
 ''' </summary>
 <Serializable()> _
 Public Class retailer
+
+    Public Enum update_details_statuses
+        awaiting_ret_response = 1
+        ret_response_no_update = 2
+        ret_suggested_updates_awaiting_acceptance = 3
+        ret_suggested_updates_accepted = 4
+        ret_suggested_updates_declined = 5
+    End Enum
+
+    Public Enum last_update_types
+        Admin = 1
+        Retailer = 2
+    End Enum
+
+    Public Enum shop_types
+        prospective = 2
+    End Enum
     'PROPERTIES
     Protected _ID As Integer
     Public Property ID() As Integer
@@ -937,7 +954,7 @@ Public Class retailer
                     ' current time. Example: an auto_logout_interval of 20 gives an allowance of
                     ' 1200 seconds, so a lock taken 25 minutes ago (1500 seconds) is handed over,
                     ' while one taken 15 minutes ago (900 seconds) is not.
-                    Dim my_lock_age As Integer = DateDiff(DateInterval.Second, Me.lock_timestamp, Now)
+                    Dim my_lock_age As Integer = DateDiff(DateInterval.Second, CType(Me.lock_timestamp, Date), Now)
                     ' The comparison is strictly greater, so a lock whose age exactly equals the
                     ' allowance still belongs to its holder and the request gets outcome 2.
                     If my_lock_age > my_lock_age_allowance Then

@@ -32,7 +32,7 @@ Public Class tracking_tools
             db_con.Close()
             db_con.Dispose()
 
-            If ds.Tables(0)(0)("ip_match_count") > 0 Then
+            If ds.Tables(0).Rows(0)("ip_match_count") > 0 Then
                 track = False
             End If
 

@@ -7,6 +7,11 @@ Imports System.Web.HttpContext
 ''' </summary>
 Public Class user_base
 
+    Public Enum user_types
+        super_user = 1
+        generic_user = 3
+    End Enum
+
     Protected _ID As Integer
     Protected _user_type As Integer
     Protected _retailer_id As Integer
