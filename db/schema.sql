@@ -1,0 +1,795 @@
+-- Sydavia database schema for MariaDB 10.11 (default sql_mode; do not add ONLY_FULL_GROUP_BY or ANSI_QUOTES)
+CREATE DATABASE IF NOT EXISTS sydavia CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
+USE sydavia;
+
+CREATE TABLE IF NOT EXISTS asm_mapping (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  asm_number INT NOT NULL DEFAULT 0,
+  county VARCHAR(100) NOT NULL DEFAULT '',
+  product_family_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS associated_ranges (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  range_1_id INT NOT NULL DEFAULT 0,
+  range_2_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS audit (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  user_id INT NOT NULL DEFAULT 0,
+  audit_timestamp DATETIME NULL DEFAULT NULL,
+  item_name VARCHAR(255) NOT NULL DEFAULT '',
+  original_data_byte_array MEDIUMBLOB NULL DEFAULT NULL,
+  new_data_byte_array MEDIUMBLOB NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS carousel_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  page_id INT NOT NULL DEFAULT 0,
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  caption VARCHAR(255) NOT NULL DEFAULT '',
+  link VARCHAR(255) NOT NULL DEFAULT '',
+  image_position INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS collections (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  public_item INT NOT NULL DEFAULT 0,
+  collection_name VARCHAR(255) NOT NULL DEFAULT '',
+  collection_full_name VARCHAR(255) NOT NULL DEFAULT '',
+  description TEXT NOT NULL DEFAULT '',
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  display_order INT NOT NULL DEFAULT 0,
+  display_on_sydavia_site INT NOT NULL DEFAULT 0,
+  display_on_oblavik_site INT NOT NULL DEFAULT 0,
+  display_in_caption INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS company_event_registrations (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  event_id INT NOT NULL DEFAULT 0,
+  company_name VARCHAR(255) NOT NULL DEFAULT '',
+  account_number VARCHAR(50) NOT NULL DEFAULT '',
+  primary_contact_name VARCHAR(255) NOT NULL DEFAULT '',
+  email_address VARCHAR(255) NOT NULL DEFAULT '',
+  opt_in INT NOT NULL DEFAULT 0,
+  registration_timestamp DATETIME NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS company_events (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  event_title VARCHAR(255) NOT NULL DEFAULT '',
+  event_duration VARCHAR(255) NOT NULL DEFAULT '',
+  registration_opening_date DATETIME NULL DEFAULT NULL,
+  registration_closing_date DATETIME NULL DEFAULT NULL,
+  t_and_c TEXT NOT NULL DEFAULT ''
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS document_categories (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  active INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS document_types (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  active INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS documents (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  title VARCHAR(255) NOT NULL DEFAULT '',
+  product_family_id INT NOT NULL DEFAULT 0,
+  collection_id INT NOT NULL DEFAULT 0,
+  range_id INT NOT NULL DEFAULT 0,
+  pdf_original_filename VARCHAR(255) NOT NULL DEFAULT '',
+  pdf_file_size DECIMAL(10,2) NOT NULL DEFAULT 0,
+  pdf_file_date DATETIME NULL DEFAULT NULL,
+  display_order INT NOT NULL DEFAULT 0,
+  image_library INT NOT NULL DEFAULT 0,
+  sydavia INT NOT NULL DEFAULT 0,
+  kitchen_makers INT NOT NULL DEFAULT 0,
+  oblavik INT NOT NULL DEFAULT 0,
+  order_online INT NOT NULL DEFAULT 0,
+  document_type INT NOT NULL DEFAULT 0,
+  document_category INT NOT NULL DEFAULT 0,
+  sydavia_premium INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS excluded_ip_addresses (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  ip_address VARCHAR(500) NOT NULL DEFAULT ''
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS facebook_posts (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  item_type INT NOT NULL DEFAULT 0,
+  item_id INT NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  description TEXT NOT NULL DEFAULT '',
+  caption VARCHAR(255) NOT NULL DEFAULT '',
+  link VARCHAR(255) NOT NULL DEFAULT '',
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  post_date DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS features (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  description TEXT NOT NULL DEFAULT '',
+  display_on_sydavia_site INT NOT NULL DEFAULT 0,
+  display_on_oblavik_site INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS finish_types (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  public_item INT NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  description TEXT NOT NULL DEFAULT '',
+  SEO_phrase VARCHAR(255) NOT NULL DEFAULT '',
+  include_in_name INT NOT NULL DEFAULT 0,
+  display_on_site INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS finishes (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  public_item INT NOT NULL DEFAULT 0,
+  finish_name VARCHAR(255) NOT NULL DEFAULT '',
+  finish_code VARCHAR(50) NOT NULL DEFAULT '',
+  finish_type_id INT NOT NULL DEFAULT 0,
+  redundant_finish_type_id INT NOT NULL DEFAULT 0,
+  SEO_phrase VARCHAR(255) NOT NULL DEFAULT '',
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  r_value INT NULL DEFAULT NULL,
+  g_value INT NULL DEFAULT NULL,
+  b_value INT NULL DEFAULT NULL,
+  c_value INT NULL DEFAULT NULL,
+  m_value INT NULL DEFAULT NULL,
+  y_value INT NULL DEFAULT NULL,
+  k_value INT NULL DEFAULT NULL,
+  display_on_tab INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  rgb VARCHAR(50) NOT NULL DEFAULT '',
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS km_guarantee_registrations (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  first_name VARCHAR(255) NOT NULL DEFAULT '',
+  last_name VARCHAR(255) NOT NULL DEFAULT '',
+  email VARCHAR(255) NOT NULL DEFAULT '',
+  phone_number VARCHAR(50) NOT NULL DEFAULT '',
+  street_address VARCHAR(255) NOT NULL DEFAULT '',
+  address_line_2 VARCHAR(255) NOT NULL DEFAULT '',
+  city VARCHAR(100) NOT NULL DEFAULT '',
+  county VARCHAR(100) NOT NULL DEFAULT '',
+  postcode VARCHAR(20) NOT NULL DEFAULT '',
+  retailer VARCHAR(255) NOT NULL DEFAULT '',
+  order_reference VARCHAR(100) NOT NULL DEFAULT '',
+  feedback TEXT NOT NULL DEFAULT '',
+  keep_me_up_to_date INT NOT NULL DEFAULT 0,
+  date_of_purchase DATETIME NULL DEFAULT NULL,
+  registration_timestamp DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS km_training_dates (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  training_day_date DATETIME NULL DEFAULT NULL,
+  fully_booked INT NOT NULL DEFAULT 0,
+  limited_availability INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS km_training_reservations (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  attend_date DATETIME NULL DEFAULT NULL,
+  retailer_name VARCHAR(255) NOT NULL DEFAULT '',
+  attendee_name_1 VARCHAR(255) NOT NULL DEFAULT '',
+  attendee_name_2 VARCHAR(255) NOT NULL DEFAULT '',
+  attendee_name_3 VARCHAR(255) NOT NULL DEFAULT '',
+  contact_email VARCHAR(255) NOT NULL DEFAULT '',
+  contact_telephone VARCHAR(50) NOT NULL DEFAULT '',
+  submission_timestamp DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS library_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  original_filename VARCHAR(255) NOT NULL DEFAULT '',
+  resolution VARCHAR(50) NOT NULL DEFAULT '',
+  photographer VARCHAR(255) NOT NULL DEFAULT '',
+  retouched INT NOT NULL DEFAULT 0,
+  description TEXT NOT NULL DEFAULT '',
+  sydavia_premium INT NOT NULL DEFAULT 0,
+  real_kitchen INT NOT NULL DEFAULT 0,
+  seasonal_content INT NOT NULL DEFAULT 0,
+  publish INT NOT NULL DEFAULT 0,
+  original_file_date DATETIME NULL DEFAULT NULL,
+  shoot_date DATETIME NULL DEFAULT NULL,
+  discontinued_date DATETIME NULL DEFAULT NULL,
+  availability_date DATETIME NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS library_permissions (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  retailer_id INT NOT NULL DEFAULT 0,
+  collection_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS literature (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  active INT NOT NULL DEFAULT 0,
+  title VARCHAR(255) NOT NULL DEFAULT '',
+  product_family_id INT NOT NULL DEFAULT 0,
+  pdf_original_filename VARCHAR(255) NOT NULL DEFAULT '',
+  pdf_file_size DECIMAL(10,2) NOT NULL DEFAULT 0,
+  pdf_file_date DATETIME NULL DEFAULT NULL,
+  display_order INT NOT NULL DEFAULT 0,
+  image_library INT NOT NULL DEFAULT 0,
+  sydavia INT NOT NULL DEFAULT 0,
+  kitchen_makers INT NOT NULL DEFAULT 0,
+  oblavik INT NOT NULL DEFAULT 0,
+  order_online INT NOT NULL DEFAULT 0,
+  sydavia_premium INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS news (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  redundant_record INT NOT NULL DEFAULT 0,
+  display_on_sydavia_site INT NOT NULL DEFAULT 0,
+  display_on_oblavik_site INT NOT NULL DEFAULT 0,
+  headline VARCHAR(255) NOT NULL DEFAULT '',
+  introduction TEXT NOT NULL DEFAULT '',
+  story TEXT NOT NULL DEFAULT '',
+  quote TEXT NOT NULL DEFAULT '',
+  quote_name VARCHAR(255) NOT NULL DEFAULT '',
+  publish_date DATETIME NULL DEFAULT NULL,
+  retailer_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS news_fader_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  news_id INT NOT NULL DEFAULT 0,
+  original_filename VARCHAR(255) NOT NULL DEFAULT '',
+  image_position INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS news_products (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  news_id INT NOT NULL DEFAULT 0,
+  product_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS pos_votes (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  pos_id INT NOT NULL DEFAULT 0,
+  your_project_id INT NOT NULL DEFAULT 0,
+  ip_address VARCHAR(45) NOT NULL DEFAULT '',
+  vote_timestamp DATETIME NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS postcode_lookup (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  postcode_districts TEXT NOT NULL DEFAULT '',
+  town VARCHAR(100) NOT NULL DEFAULT '',
+  county VARCHAR(100) NOT NULL DEFAULT ''
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS product_families (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS product_family_collections (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  product_family_id INT NOT NULL DEFAULT 0,
+  collection_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS product_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  image_id INT NOT NULL DEFAULT 0,
+  product_id INT NOT NULL DEFAULT 0,
+  collection_id INT NOT NULL DEFAULT 0,
+  range_id INT NOT NULL DEFAULT 0,
+  finish_type_id INT NOT NULL DEFAULT 0,
+  finish_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS products (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  public_item INT NOT NULL DEFAULT 0,
+  range_id INT NOT NULL DEFAULT 0,
+  finish_id INT NOT NULL DEFAULT 0,
+  stock INT NOT NULL DEFAULT 0,
+  seasonal_finish INT NOT NULL DEFAULT 0,
+  new_finish INT NOT NULL DEFAULT 0,
+  sample_door INT NOT NULL DEFAULT 0,
+  sample_door_image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS project_of_the_season (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  redundant_record INT NOT NULL DEFAULT 0,
+  project_type INT NOT NULL DEFAULT 0,
+  season_title VARCHAR(255) NOT NULL DEFAULT '',
+  season_start_date DATETIME NULL DEFAULT NULL,
+  your_project_id_1 INT NOT NULL DEFAULT 0,
+  your_project_id_2 INT NOT NULL DEFAULT 0,
+  your_project_id_3 INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS range_fader_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  range_id INT NOT NULL DEFAULT 0,
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  image_position INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS range_features (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  range_id INT NOT NULL DEFAULT 0,
+  feature_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS range_literature (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  range_id INT NOT NULL DEFAULT 0,
+  literature_id INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS range_product_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  range_id INT NOT NULL DEFAULT 0,
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  search_image INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS range_units (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  range_id INT NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS ranges (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  public_item INT NOT NULL DEFAULT 0,
+  range_name VARCHAR(255) NOT NULL DEFAULT '',
+  range_code VARCHAR(50) NOT NULL DEFAULT '',
+  collection_id INT NOT NULL DEFAULT 0,
+  range_description TEXT NOT NULL DEFAULT '',
+  SEO_phrase VARCHAR(255) NOT NULL DEFAULT '',
+  page_title VARCHAR(255) NOT NULL DEFAULT '',
+  page_description TEXT NOT NULL DEFAULT '',
+  bespoke_painted INT NOT NULL DEFAULT 0,
+  tailored_fit INT NOT NULL DEFAULT 0,
+  simply_sydavia INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_collections (
+  id INT NOT NULL PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  live INT NOT NULL DEFAULT 0,
+  public_item INT NOT NULL DEFAULT 0,
+  collection_name VARCHAR(255) NOT NULL DEFAULT '',
+  collection_full_name VARCHAR(255) NOT NULL DEFAULT '',
+  description TEXT NOT NULL DEFAULT '',
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  display_order INT NOT NULL DEFAULT 0,
+  display_on_sydavia_site INT NOT NULL DEFAULT 0,
+  display_on_oblavik_site INT NOT NULL DEFAULT 0,
+  display_in_caption INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_finish_types (
+  id INT NOT NULL PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  live INT NOT NULL DEFAULT 0,
+  public_item INT NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  description TEXT NOT NULL DEFAULT '',
+  SEO_phrase VARCHAR(255) NOT NULL DEFAULT '',
+  include_in_name INT NOT NULL DEFAULT 0,
+  display_on_site INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_finishes (
+  id INT NOT NULL PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  live INT NOT NULL DEFAULT 0,
+  public_item INT NOT NULL DEFAULT 0,
+  finish_name VARCHAR(255) NOT NULL DEFAULT '',
+  finish_code VARCHAR(50) NOT NULL DEFAULT '',
+  finish_type_id INT NOT NULL DEFAULT 0,
+  redundant_finish_type_id INT NOT NULL DEFAULT 0,
+  SEO_phrase VARCHAR(255) NOT NULL DEFAULT '',
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  r_value INT NULL DEFAULT NULL,
+  g_value INT NULL DEFAULT NULL,
+  b_value INT NULL DEFAULT NULL,
+  c_value INT NULL DEFAULT NULL,
+  m_value INT NULL DEFAULT NULL,
+  y_value INT NULL DEFAULT NULL,
+  k_value INT NULL DEFAULT NULL,
+  display_on_tab INT NOT NULL DEFAULT 0,
+  rgb VARCHAR(50) NOT NULL DEFAULT '',
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_library_images (
+  id INT NOT NULL PRIMARY KEY,
+  successor_image_id INT NULL DEFAULT NULL,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_image_file_processed INT NOT NULL DEFAULT 0,
+  redundant_notes TEXT NULL DEFAULT NULL,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  original_filename VARCHAR(255) NOT NULL DEFAULT '',
+  resolution VARCHAR(50) NOT NULL DEFAULT '',
+  photographer VARCHAR(255) NOT NULL DEFAULT '',
+  retouched INT NOT NULL DEFAULT 0,
+  description TEXT NOT NULL DEFAULT '',
+  sydavia_premium INT NOT NULL DEFAULT 0,
+  real_kitchen INT NOT NULL DEFAULT 0,
+  seasonal_content INT NOT NULL DEFAULT 0,
+  publish INT NOT NULL DEFAULT 0,
+  original_file_date DATETIME NULL DEFAULT NULL,
+  shoot_date DATETIME NULL DEFAULT NULL,
+  discontinued_date DATETIME NULL DEFAULT NULL,
+  availability_date DATETIME NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_product_family_collections (
+  id INT NOT NULL PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  live INT NOT NULL DEFAULT 0,
+  product_family_id INT NOT NULL DEFAULT 0,
+  collection_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_product_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  image_id INT NOT NULL DEFAULT 0,
+  product_id INT NOT NULL DEFAULT 0,
+  redundant_product_id INT NOT NULL DEFAULT 0,
+  collection_id INT NOT NULL DEFAULT 0,
+  range_id INT NOT NULL DEFAULT 0,
+  finish_type_id INT NOT NULL DEFAULT 0,
+  finish_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_products (
+  id INT NOT NULL PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  live INT NOT NULL DEFAULT 0,
+  public_item INT NOT NULL DEFAULT 0,
+  range_id INT NOT NULL DEFAULT 0,
+  finish_id INT NOT NULL DEFAULT 0,
+  stock INT NOT NULL DEFAULT 0,
+  seasonal_finish INT NOT NULL DEFAULT 0,
+  new_finish INT NOT NULL DEFAULT 0,
+  sample_door INT NOT NULL DEFAULT 0,
+  sample_door_image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  display_finish_type INT NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS redundant_ranges (
+  id INT NOT NULL PRIMARY KEY,
+  redundant_status INT NOT NULL DEFAULT 0,
+  redundant_timestamp DATETIME NULL DEFAULT NULL,
+  live INT NOT NULL DEFAULT 0,
+  public_item INT NOT NULL DEFAULT 0,
+  range_name VARCHAR(255) NOT NULL DEFAULT '',
+  range_code VARCHAR(50) NOT NULL DEFAULT '',
+  collection_id INT NOT NULL DEFAULT 0,
+  range_description TEXT NOT NULL DEFAULT '',
+  SEO_phrase VARCHAR(255) NOT NULL DEFAULT '',
+  page_title VARCHAR(255) NOT NULL DEFAULT '',
+  page_description TEXT NOT NULL DEFAULT '',
+  bespoke_painted INT NOT NULL DEFAULT 0,
+  tailored_fit INT NOT NULL DEFAULT 0,
+  simply_sydavia INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS retailer_displays (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  sydavia_display_id BIGINT NOT NULL DEFAULT 0,
+  retailer_id INT NOT NULL DEFAULT 0,
+  product_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS retailers (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  sydavia_id BIGINT NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  trading_name VARCHAR(255) NULL DEFAULT NULL,
+  account_number INT NOT NULL DEFAULT 0,
+  image_filename VARCHAR(255) NOT NULL DEFAULT '',
+  address_1 VARCHAR(255) NULL DEFAULT NULL,
+  address_2 VARCHAR(255) NULL DEFAULT NULL,
+  address_3 VARCHAR(255) NULL DEFAULT NULL,
+  address_4 VARCHAR(255) NULL DEFAULT NULL,
+  postcode VARCHAR(20) NULL DEFAULT NULL,
+  country VARCHAR(100) NULL DEFAULT NULL,
+  email VARCHAR(255) NULL DEFAULT NULL,
+  web_address VARCHAR(255) NULL DEFAULT NULL,
+  telephone VARCHAR(50) NULL DEFAULT NULL,
+  opening_hours_Mon VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Tue VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Wed VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Thur VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Fri VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Sat VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Sun VARCHAR(100) NULL DEFAULT NULL,
+  description TEXT NULL DEFAULT NULL,
+  sydavia_premium INT NOT NULL DEFAULT 0,
+  fifty_percent_displays INT NOT NULL DEFAULT 0,
+  oblavik_retailer INT NOT NULL DEFAULT 0,
+  sydavia_retailer INT NOT NULL DEFAULT 0,
+  km_retailer INT NOT NULL DEFAULT 0,
+  longitude DECIMAL(10,7) NULL DEFAULT NULL,
+  latitude DECIMAL(10,7) NULL DEFAULT NULL,
+  location VARCHAR(100) NOT NULL DEFAULT '',
+  location_city VARCHAR(100) NOT NULL DEFAULT '',
+  cross_system_key VARCHAR(50) NULL DEFAULT NULL,
+  creation_date DATETIME NULL DEFAULT NULL,
+  update_details_timestamp DATETIME NULL DEFAULT NULL,
+  update_details_status INT NOT NULL DEFAULT 0,
+  last_update_timestamp DATETIME NULL DEFAULT NULL,
+  last_update_type INT NOT NULL DEFAULT 0,
+  prospective_date DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS sample_door_requests (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  company_name VARCHAR(255) NOT NULL DEFAULT '',
+  account_number VARCHAR(50) NOT NULL DEFAULT '',
+  contact_name VARCHAR(255) NOT NULL DEFAULT '',
+  email VARCHAR(255) NOT NULL DEFAULT '',
+  telephone VARCHAR(50) NOT NULL DEFAULT '',
+  samples TEXT NOT NULL DEFAULT '',
+  request_date DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS teaser_responses (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  chosen_option VARCHAR(255) NOT NULL DEFAULT '',
+  ip_address VARCHAR(500) NOT NULL DEFAULT '',
+  response_timestamp DATETIME NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS temp_oblavik (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  account_number VARCHAR(20) NOT NULL DEFAULT '',
+  postcode VARCHAR(20) NOT NULL DEFAULT ''
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS temp_retailers (
+  retailer_id INT NOT NULL PRIMARY KEY,
+  update_token VARCHAR(64) NULL DEFAULT NULL,
+  name VARCHAR(255) NOT NULL DEFAULT '',
+  trading_name VARCHAR(255) NULL DEFAULT NULL,
+  address_1 VARCHAR(255) NULL DEFAULT NULL,
+  address_2 VARCHAR(255) NULL DEFAULT NULL,
+  address_3 VARCHAR(255) NULL DEFAULT NULL,
+  address_4 VARCHAR(255) NULL DEFAULT NULL,
+  postcode VARCHAR(20) NULL DEFAULT NULL,
+  country VARCHAR(100) NULL DEFAULT NULL,
+  email VARCHAR(255) NULL DEFAULT NULL,
+  telephone VARCHAR(50) NULL DEFAULT NULL,
+  opening_hours_Mon VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Tue VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Wed VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Thur VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Fri VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Sat VARCHAR(100) NULL DEFAULT NULL,
+  opening_hours_Sun VARCHAR(100) NULL DEFAULT NULL,
+  description TEXT NULL DEFAULT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS track_email_retailer (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  retailer_id INT NOT NULL DEFAULT 0,
+  tracked_timestamp DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS track_retailer_search (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  search_term VARCHAR(255) NOT NULL DEFAULT '',
+  tracked_timestamp DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS track_retailer_view (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  retailer_id INT NOT NULL DEFAULT 0,
+  results_position VARCHAR(20) NOT NULL DEFAULT '',
+  referring_page INT NOT NULL DEFAULT 0,
+  tracked_timestamp DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS user_base (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  user_type INT NOT NULL DEFAULT 0,
+  retailer_id INT NOT NULL DEFAULT 0,
+  first_name VARCHAR(255) NOT NULL DEFAULT '',
+  surname VARCHAR(255) NOT NULL DEFAULT '',
+  email VARCHAR(255) NOT NULL DEFAULT '',
+  password VARCHAR(255) NOT NULL DEFAULT '',
+  salt VARCHAR(255) NOT NULL DEFAULT '',
+  reset_token VARCHAR(255) NOT NULL DEFAULT '',
+  reset_request_timestamp DATETIME NULL DEFAULT NULL,
+  auto_login_key VARCHAR(255) NULL DEFAULT NULL,
+  session_id VARCHAR(255) NULL DEFAULT NULL,
+  login_timestamp DATETIME NULL DEFAULT NULL,
+  generic_user INT NOT NULL DEFAULT 0,
+  asm_number INT NOT NULL DEFAULT 0,
+  retailer_web_report INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS user_types (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  type_name VARCHAR(50) NOT NULL DEFAULT ''
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS your_kitchen_redundant_products (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  your_kitchen_id INT NOT NULL DEFAULT 0,
+  redundant_product_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS your_project_fader_images (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  your_project_id INT NOT NULL DEFAULT 0,
+  original_filename VARCHAR(255) NOT NULL DEFAULT '',
+  image_position INT NOT NULL DEFAULT 0,
+  display_order INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS your_project_products (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  your_project_id INT NOT NULL DEFAULT 0,
+  product_id INT NOT NULL DEFAULT 0,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE TABLE IF NOT EXISTS your_projects (
+  id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  redundant_record INT NOT NULL DEFAULT 0,
+  project_type INT NOT NULL DEFAULT 0,
+  retailer_id INT NOT NULL DEFAULT 0,
+  brief TEXT NOT NULL DEFAULT '',
+  project_date DATETIME NULL DEFAULT NULL,
+  active INT NOT NULL DEFAULT 0,
+  lock_timestamp DATETIME NULL DEFAULT NULL,
+  lock_user_id INT NOT NULL DEFAULT 0
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+
+CREATE OR REPLACE VIEW retailers_live AS SELECT * FROM retailers;
