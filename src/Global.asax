@@ -1,0 +1,1 @@
+<%@ Application Inherits="Sydavia.Global_asax" %>

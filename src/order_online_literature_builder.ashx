@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Sydavia.order_online_literature_builder" %>

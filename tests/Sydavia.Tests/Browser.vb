@@ -1,0 +1,115 @@
+''' <summary>
+''' A browser for the tests: keeps cookies, follows redirects and posts a page's form back with
+''' its fields (hidden, text, checked boxes, selected options) plus the pressed button.
+''' </summary>
+Public Class Browser
+    Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080")
+    Public ReadOnly Cookies As New CookieContainer
+    Private ReadOnly client As HttpClient
+    Public Property Html As String = ""
+    Public Property Url As Uri
+    Public Property Status As HttpStatusCode
+
+    Public Sub New()
+        client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = True}) With {.Timeout = TimeSpan.FromMinutes(3)}
+    End Sub
+
+    Private Function Absolute(path As String) As Uri
+        If Url Is Nothing Then Return New Uri(New Uri(BaseUrl), path)
+        Return New Uri(Url, path)
+    End Function
+
+    Private Function Take(response As HttpResponseMessage) As String
+        Status = response.StatusCode
+        Url = response.RequestMessage.RequestUri
+        Html = response.Content.ReadAsStringAsync().Result
+        Return Html
+    End Function
+
+    Public Function [Get](path As String) As String
+        Return Take(client.GetAsync(Absolute(path)).Result)
+    End Function
+
+    ''' <summary>The form's successful controls, by full name.</summary>
+    Public Function Fields() As Dictionary(Of String, String)
+        Dim f As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
+            Dim name = Attr(m.Value, "name"), type = If(Attr(m.Value, "type"), "text").ToLower
+            If name Is Nothing OrElse {"submit", "image", "button", "file", "reset"}.Contains(type) Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\bchecked\b", RegexOptions.IgnoreCase) Then Continue For
+            f(name) = If(Attr(m.Value, "value"), If(type = "checkbox", "on", ""))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>(.*?)</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim name = Attr(m.Value, "name")
+            Dim options = Regex.Matches(m.Groups(1).Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
+            If name Is Nothing OrElse options.Count = 0 Then Continue For
+            Dim chosen = options.Cast(Of Match).FirstOrDefault(Function(o) Regex.IsMatch(o.Value, "\bselected\b", RegexOptions.IgnoreCase))
+            f(name) = Attr(If(chosen, options(0)).Value, "value")
+        Next
+        For Each m As Match In Regex.Matches(Html, "<textarea\b([^>]*)>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim name = Attr(m.Value, "name")
+            If name IsNot Nothing Then f(name) = WebUtility.HtmlDecode(m.Groups(2).Value.TrimStart(ChrW(10), ChrW(13)))
+        Next
+        Return f
+    End Function
+
+    ''' <summary>The full name of the control whose name or ID ends with the given ID.</summary>
+    Public Function NameOf_(id As String) As String
+        For Each m As Match In Regex.Matches(Html, "<(input|select|textarea|a)\b[^>]*>", RegexOptions.IgnoreCase)
+            Dim name = Attr(m.Value, "name")
+            If name IsNot Nothing AndAlso (name = id OrElse name.EndsWith("$" & id)) Then Return name
+            Dim href = Attr(m.Value, "href")
+            If href IsNot Nothing AndAlso href.Contains("__doPostBack") Then
+                Dim target = Regex.Match(href, "__doPostBack\('([^']*)'").Groups(1).Value
+                If target = id OrElse target.EndsWith("$" & id) Then Return target
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Posts the form back as if the button (a Button, ImageButton or a LinkButton / AutoPostBack
+    ''' control, found by the end of its ID) were pressed; values are set by the end of a field's name.
+    ''' </summary>
+    Public Function Post(button As String, Optional values As Dictionary(Of String, String) = Nothing) As String
+        Dim f = Fields()
+        For Each kv In If(values, New Dictionary(Of String, String))
+            Dim key = If(f.Keys.FirstOrDefault(Function(k) k = kv.Key OrElse k.EndsWith("$" & kv.Key)), If(NameOf_(kv.Key), kv.Key))
+            If kv.Value Is Nothing Then f.Remove(key) Else f(key) = kv.Value
+        Next
+        If button IsNot Nothing Then
+            Dim tag = Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase).Cast(Of Match).FirstOrDefault(Function(m) If(Attr(m.Value, "name"), "").EndsWith(button) AndAlso (If(Attr(m.Value, "name"), "") = button OrElse Attr(m.Value, "name").EndsWith("$" & button)) AndAlso {"submit", "image"}.Contains(If(Attr(m.Value, "type"), "").ToLower))
+            If tag IsNot Nothing AndAlso Attr(tag.Value, "type").ToLower = "image" Then
+                f(Attr(tag.Value, "name") & ".x") = "1" : f(Attr(tag.Value, "name") & ".y") = "1"
+            ElseIf tag IsNot Nothing Then
+                f(Attr(tag.Value, "name")) = Attr(tag.Value, "value")
+            Else
+                f("__EVENTTARGET") = If(NameOf_(button), button)
+                f("__EVENTARGUMENT") = ""
+            End If
+        End If
+        Dim form = Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value
+        Dim action = WebUtility.HtmlDecode(If(Attr(form, "action"), Url.ToString))
+        Return Take(client.PostAsync(Absolute(action), New FormUrlEncodedContent(f)).Result)
+    End Function
+
+    Public Shared Function Attr(tag As String, name As String) As String
+        Dim m = Regex.Match(tag, "\s" & name & "\s*=\s*(""([^""]*)""|'([^']*)')", RegexOptions.IgnoreCase)
+        If Not m.Success Then Return Nothing
+        Return WebUtility.HtmlDecode(If(m.Groups(2).Success, m.Groups(2).Value, m.Groups(3).Value))
+    End Function
+
+    ''' <summary>The text of the element whose id ends with the given ID, tags removed.</summary>
+    Public Function Text(id As String) As String
+        Dim m = Regex.Match(Html, "<(\w+)\b[^>]*\bid=""[^""]*" & id & """[^>]*>(.*?)</\1>", RegexOptions.Singleline)
+        Return WebUtility.HtmlDecode(Regex.Replace(m.Groups(2).Value, "<[^>]+>", "")).Trim
+    End Function
+
+    ''' <summary>A browser signed in as the seeded admin.</summary>
+    Public Shared Function SignedIn() As Browser
+        Dim b As New Browser
+        b.Get("/login/")
+        b.Post("btn_login", New Dictionary(Of String, String) From {{"tb_email", "admin@sydavia.local"}, {"tb_password", "Admin123!"}})
+        Return b
+    End Function
+End Class
