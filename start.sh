@@ -51,5 +51,7 @@ echo $! > "$run/fastcgi.pid"
 sed "s#@ROOT@#$top/src#g; s#@RUN@#$run#g" "$top/nginx.conf" > "$run/nginx.conf"
 nginx -c "$run/nginx.conf" -p "$run"
 
-for i in $(seq 120); do curl -s -o /dev/null http://127.0.0.1:8080/ && break; sleep 1; done
+for i in $(seq 120); do
+  case $(curl -s -o /dev/null -w '%{http_code}' http://127.0.0.1:8080/) in 000|502) sleep 1;; *) break;; esac
+done
 echo "Site: http://127.0.0.1:8080/"
