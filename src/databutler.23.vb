@@ -573,7 +573,7 @@ Partial Public Class databutler
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
             .Parameters.Add("@target_range_id", MySqlDbType.Int16).Value = target_range_id
-            .CommandText = "select redundant_finish_types.* from redundant_finish_types where redundant_finish_types.id in (select redundant_finishes.redundant_finish_type_id from redundant_finishes where redundant_finishes.display_on_tab=1 AND redundant_finishes.id in (select products.finish_id from products where products.range_id=@target_range_id)) order by redundant_finish_types.name asc"
+            .CommandText = "select redundant_finish_types.* from redundant_finish_types where redundant_finish_types.id in (select redundant_finishes.finish_type_id from redundant_finishes where redundant_finishes.display_on_tab=1 AND redundant_finishes.id in (select products.finish_id from products where products.range_id=@target_range_id)) order by redundant_finish_types.name asc"
         End With
 
         Dim this_DataSet As New DataSet
@@ -702,7 +702,7 @@ Partial Public Class databutler
             Next
             Dim sql_string As New StringBuilder
             sql_string.Append("select finishes.id as finish_id, redundant_finish_types.id as redundant_finish_type_id, redundant_finish_types.name as redundant_finish_type_name from redundant_finish_types ")
-            sql_string.Append("left join finishes on finishes.redundant_finish_type_id = redundant_finish_types.id ")
+            sql_string.Append("left join finishes on finishes.finish_type_id = redundant_finish_types.id ")
             ' Because the WHERE tests finishes.id, types with no finish in the list are dropped
             ' even though the join is LEFT. GROUP BY gives one row per type, and finish_id then
             ' shows only one of its matching finishes.
@@ -746,7 +746,7 @@ Partial Public Class databutler
             Dim sql_string As New StringBuilder
             sql_string.Append("select * from redundant_finish_types where redundant_finish_types.display_on_site=1 AND redundant_finish_types.id IN ")
             sql_string.Append("(")
-            sql_string.Append("select finishes.redundant_finish_type_id from finishes where finishes.id in")
+            sql_string.Append("select finishes.finish_type_id from finishes where finishes.id in")
             sql_string.Append("(")
             sql_string.Append("select products.finish_id from products where products.range_id in")
             sql_string.Append("(")

@@ -22,7 +22,7 @@ Partial Public Class databutler
             ' GROUP_CONCAT without GROUP BY always returns exactly one row, so Tables(0) has a row
             ' even for a range with no products; children_csv is then NULL. DISTINCT collapses
             ' repeats, so finish types 3, 7, 3 give "3,7" in no fixed order. NULL ids are skipped.
-            .CommandText = "select group_concat(DISTINCT finishes.redundant_finish_type_id SEPARATOR ',') as children_csv from finishes where finishes.id in (select products.finish_id from products where products.range_id=@target_range_id)"
+            .CommandText = "select group_concat(DISTINCT finishes.finish_type_id SEPARATOR ',') as children_csv from finishes where finishes.id in (select products.finish_id from products where products.range_id=@target_range_id)"
         End With
 
         Dim this_dataset As New DataSet
@@ -100,7 +100,7 @@ Partial Public Class databutler
             Dim finish_csv_conditions As String = "AND (" & String.Join(" OR ", finish_id_conditions) & ")"
 
             Dim sSQL As New StringBuilder
-            sSQL.Append("select group_concat(DISTINCT finishes.redundant_finish_type_id SEPARATOR ',') as children_csv from finishes where finishes.id in ")
+            sSQL.Append("select group_concat(DISTINCT finishes.finish_type_id SEPARATOR ',') as children_csv from finishes where finishes.id in ")
             sSQL.Append("(select products.finish_id from products where products.range_id=@target_range_id " & finish_csv_conditions & ")")
             .CommandText = sSQL.ToString
 
@@ -147,7 +147,7 @@ Partial Public Class databutler
                 sSQL.Append("select redundant_finishes.id as finish_id, redundant_finish_types.id as redundant_finish_type_id, redundant_finish_types.name as redundant_finish_type_name from redundant_finish_types ")
                 ' Because the WHERE tests redundant_finishes.id, types with no matching finish
                 ' drop out. Only types used by one of the listed finishes are returned.
-                sSQL.Append("left join redundant_finishes on redundant_finishes.redundant_finish_type_id = redundant_finish_types.id ")
+                sSQL.Append("left join redundant_finishes on redundant_finishes.finish_type_id = redundant_finish_types.id ")
                 sSQL.Append("where (" & finish_id_condition.ToString & ") ")
                 ' Grouping by type id gives one row per finish type. When several of the listed
                 ' finishes share a type, which of their ids appears as finish_id is not fixed by
@@ -203,7 +203,7 @@ Partial Public Class databutler
             Dim finish_csv_conditions As String = "AND (" & String.Join(" OR ", finish_id_conditions) & ")"
 
             Dim sSQL As New StringBuilder
-            sSQL.Append("select group_concat(DISTINCT redundant_finishes.redundant_finish_type_id SEPARATOR ',') as children_csv from redundant_finishes where redundant_finishes.id in ")
+            sSQL.Append("select group_concat(DISTINCT redundant_finishes.finish_type_id SEPARATOR ',') as children_csv from redundant_finishes where redundant_finishes.id in ")
             sSQL.Append("(select redundant_products.finish_id from redundant_products where redundant_products.range_id=@target_range_id " & finish_csv_conditions & ")")
             .CommandText = sSQL.ToString
 

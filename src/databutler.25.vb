@@ -522,7 +522,7 @@ Partial Public Class databutler
             sql_string.Append("LEFT JOIN redundant_finish_types ON finish_type_id=redundant_finish_types.id ")
             ' A product is kept only when its range resolves to a collection with
             ' display_in_caption=1. A missing range or collection removes it entirely.
-            sql_string.Append("WHERE redundant_collections.display_in_caption=1 AND redundant_products.active >= 0 AND redundant_products.id in (select redundant_product_id from redundant_product_images where image_id = @image_id) ORDER BY collection_name ASC, range_name ASC, finish_type_name ASC, finish_name ASC")
+            sql_string.Append("WHERE redundant_collections.display_in_caption=1 AND redundant_products.active >= 0 AND redundant_products.id in (select product_id from redundant_product_images where image_id = @image_id) ORDER BY collection_name ASC, range_name ASC, finish_type_name ASC, finish_name ASC")
             .CommandText = sql_string.ToString
         End With
         Dim object_data_adapter As New MySqlDataAdapter

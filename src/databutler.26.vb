@@ -83,7 +83,7 @@ Partial Public Class databutler
             sqlquery.Append("redundant_ranges.range_name as parent_range_name, ")
             sqlquery.Append("redundant_ranges.range_code as parent_range_code,")
             sqlquery.Append("redundant_products.id as redundant_product_id,")
-            sqlquery.Append("range_redundant_product_images.image_filename AS range_handle_image_filename ")
+            sqlquery.Append("range_product_images.image_filename AS range_handle_image_filename ")
             sqlquery.Append("from redundant_products ")
             sqlquery.Append("join redundant_ranges on redundant_products.range_id=redundant_ranges.id ")
             sqlquery.Append("join range_product_images on redundant_ranges.id=range_product_images.range_id ")
@@ -127,7 +127,7 @@ Partial Public Class databutler
             sqlquery.Append("join redundant_ranges on redundant_products.range_id=redundant_ranges.id ")
             sqlquery.Append("where ")
             sqlquery.Append("redundant_products.range_id in (select redundant_ranges.id from redundant_ranges where redundant_ranges.collection_id=@handles_collection_id)")
-            sqlquery.Append("and redundant_products.id in (select redundant_product_images.redundant_product_id from redundant_product_images where redundant_product_images.image_id = @image_id)")
+            sqlquery.Append("and redundant_products.id in (select redundant_product_images.product_id from redundant_product_images where redundant_product_images.image_id = @image_id)")
             sqlquery.Append("group by redundant_products.id")
 
             .CommandText = sqlquery.ToString()
