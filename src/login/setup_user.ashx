@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Sydavia.setup_user" %>

@@ -1,0 +1,45 @@
+// Client helpers for the back office: the admin master, list_v2, form_tabs_v1 and login_v3 call these.
+
+function show_element(id) {
+    document.getElementById(id).style.visibility = 'visible';
+}
+
+// ASP.NET AJAX calls pageLoad after every (partial) postback: the processing popup has done its job.
+function pageLoad() {
+    var popup = document.getElementById('div_processing_popup');
+    if (popup) popup.style.visibility = 'hidden';
+}
+
+// The list's scroll box is the element holding list_v2's hidden field hf_list_scroll_position.
+function list_scroll_field() {
+    return document.querySelector("input[id$='hf_list_scroll_position']");
+}
+
+// Before a list item posts back: keep the list's scroll position in the hidden field.
+function setScrollValue() {
+    var field = list_scroll_field();
+    if (field) field.value = field.parentNode.scrollTop;
+}
+
+// After a list postback: fit the list to the window and scroll it back to where it was.
+function resize_body() {
+    var field = list_scroll_field();
+    if (!field) return;
+    var box = field.parentNode;
+    box.style.height = (window.innerHeight - box.getBoundingClientRect().top) + 'px';
+    box.style.overflowY = 'auto';
+    box.scrollTop = parseInt(field.value, 10) || 0;
+}
+
+// Once the signed-in admin has been idle for the auto-logout interval (ms), show the prompt; without
+// an answer within a minute, press the hidden logout button (login_v3 then says "automatically logged out").
+var session_expire_timer;
+function SessionExpireAlert(timeout) {
+    clearTimeout(session_expire_timer);
+    session_expire_timer = setTimeout(function () {
+        show_element('div_session_expire_prompt');
+        session_expire_timer = setTimeout(function () {
+            document.getElementById('btn_popup_prompt_hidden_logout').click();
+        }, 60000);
+    }, timeout);
+}
