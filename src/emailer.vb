@@ -53,6 +53,10 @@ Public Class emailer
             If Len(HttpContext.Current.Application("smtp_password")) <> 0 Then
                 ic_smtp.Credentials = New NetworkCredential(HttpContext.Current.Application("send_from_email_address").ToString, HttpContext.Current.Application("smtp_password").ToString)
             End If
+            ' Mono takes no deliveryMethod from <mailSettings>, so the configured one is applied here.
+            Dim smtp_settings As System.Net.Configuration.SmtpSection = ConfigurationManager.GetSection("system.net/mailSettings/smtp")
+            ic_smtp.DeliveryMethod = smtp_settings.DeliveryMethod
+            ic_smtp.PickupDirectoryLocation = smtp_settings.SpecifiedPickupDirectory.PickupDirectoryLocation
 
             ic_smtp.Send(ico)
             Return True
