@@ -10,22 +10,21 @@ function pageLoad() {
     if (popup) popup.style.visibility = 'hidden';
 }
 
-// The list's scroll box is the element holding list_v2's hidden field hf_list_scroll_position.
-function list_scroll_field() {
-    return document.querySelector("input[id$='hf_list_scroll_position']");
-}
+// list_v2 keeps its items in the scroll box div.list_content, and that box's scroll position in
+// its hidden field hf_list_scroll_position across postbacks.
+function list_box() { return document.querySelector('.list_content'); }
+function list_scroll_field() { return document.querySelector("input[id$='hf_list_scroll_position']"); }
 
-// Before a list item posts back: keep the list's scroll position in the hidden field.
+// Before a list item posts back: keep the list's scroll position.
 function setScrollValue() {
-    var field = list_scroll_field();
-    if (field) field.value = field.parentNode.scrollTop;
+    var box = list_box(), field = list_scroll_field();
+    if (box && field) field.value = box.scrollTop;
 }
 
-// After a list postback: fit the list to the window and scroll it back to where it was.
+// After a list postback: fit the list box to the window and scroll it back to where it was.
 function resize_body() {
-    var field = list_scroll_field();
-    if (!field) return;
-    var box = field.parentNode;
+    var box = list_box(), field = list_scroll_field();
+    if (!box || !field) return;
     box.style.height = (window.innerHeight - box.getBoundingClientRect().top) + 'px';
     box.style.overflowY = 'auto';
     box.scrollTop = parseInt(field.value, 10) || 0;
