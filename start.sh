@@ -7,7 +7,7 @@ run=$top/.run
 mkdir -p "$run"
 
 stop() {
-  for p in nginx fastcgi mariadb stubs; do
+  for p in nginx fastcgi mariadb stubs contactsdb webservices; do
     if [ -f "$run/$p.pid" ]; then kill "$(cat "$run/$p.pid")" 2>/dev/null || true; rm -f "$run/$p.pid"; fi
   done
   sleep 1
@@ -30,12 +30,24 @@ for i in $(seq 60); do $sql -e 'select 1' >/dev/null 2>&1 && break; sleep 0.5; d
 if [ -n "${fresh:-}" ]; then
   $sql < "$top/db/schema.sql"
   $sql < "$top/db/seed.sql"
+  $sql < "$top/stubs/ContactsDb/contacts.sql"
   $sql -e "CREATE USER IF NOT EXISTS 'sydavia'@'localhost' IDENTIFIED BY 'sydavia';
     CREATE USER IF NOT EXISTS 'sydavia'@'127.0.0.1' IDENTIFIED BY 'sydavia';
     CREATE USER IF NOT EXISTS 'sydavia'@'%' IDENTIFIED BY 'sydavia';
     GRANT ALL ON *.* TO 'sydavia'@'localhost'; GRANT ALL ON *.* TO 'sydavia'@'127.0.0.1';
     GRANT ALL ON *.* TO 'sydavia'@'%'; FLUSH PRIVILEGES;"
 fi
+
+# Stand-in for the external SQL Server of the contacts (external_sydavia_db, 127.0.0.1:14330).
+dotnet build "$top/stubs/ContactsDb/ContactsDb.vbproj" -nologo -v q
+mono "$top/stubs/ContactsDb/bin/ContactsDb.exe" >"$run/contactsdb.log" 2>&1 &
+echo $! > "$run/contactsdb.pid"
+
+# Stand-ins for the outside web services (Google geocoding, postcodes.io, Facebook, the image
+# service) on 127.0.0.1:8091-8095; Web.config points the site there.
+dotnet build "$top/stubs/WebServices/WebServices.vbproj" -nologo -v q
+mono "$top/stubs/WebServices/bin/WebServices.exe" >"$run/webservices.log" 2>&1 &
+echo $! > "$run/webservices.pid"
 
 # The folders the code writes into.
 for d in uploads/documents/pdf uploads/documents/preview_image uploads/news uploads/your_projects \

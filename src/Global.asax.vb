@@ -26,7 +26,7 @@ Public Class Global_asax
 
         Application("auto_logout_interval") = 30
 
-        Application("generate_web_image_uri") = "https://images.sydavia.co.uk/automated_services/generate_web_image.ashx"
+        Application("generate_web_image_uri") = ConfigurationManager.AppSettings("images:GenerateWebImageUri")
 
         ' Routes go into the shared RouteTable once; registering them again in the same
         ' application would repeat route names, which RouteCollection rejects.

@@ -186,7 +186,7 @@ Public Class display_search
             Dim address_to_lookup_encoded As String = Server.UrlEncode(current_fad_search_term & ",UK")
 
             Dim xmlDoc As XmlDocument = New XmlDocument
-            xmlDoc.Load("https://maps.googleapis.com/maps/api/geocode/xml?address=" & address_to_lookup_encoded & "&key=YOUR_GOOGLE_MAPS_API_KEY")
+            xmlDoc.Load(ConfigurationManager.AppSettings("google:GeocodeXmlUrl") & "?address=" & address_to_lookup_encoded & "&key=YOUR_GOOGLE_MAPS_API_KEY")
             Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes("/GeocodeResponse")
 
             Dim lookup_status As String = String.Empty

@@ -118,6 +118,8 @@ Public Class admin_your_project_fb_post_form
 
         ' Registering against the UpdatePanel lets the script run after asynchronous postbacks as
         ' well. The fixed key prevents duplicate registration within one request.
+        ' The SDK the script calls comes first; the app id in its address makes it initialise itself.
+        ScriptManager.RegisterClientScriptInclude(updatePanel_edit, updatePanel_edit.GetType(), "FacebookSdk", ConfigurationManager.AppSettings("facebook:SdkUrl") & "#xfbml=1&version=v2.12&appId=" & facebook_app_id)
         ScriptManager.RegisterStartupScript(updatePanel_edit, updatePanel_edit.GetType(), "FacebookUserControl", sb_fb.ToString, True)
     End Sub
 
@@ -252,7 +254,7 @@ Public Class admin_your_project_fb_post_form
                 Dim fb_page_token_strings As String = ""
                 ' Exchanges the user token for the page token. This returns no page token unless
                 ' the logged-in user can manage facebook_page_id.
-                Dim fb_page_access_token_api_url As String = String.Format("https://graph.facebook.com/{0}?fields=access_token&access_token={1}", facebook_page_id, str_a_t)
+                Dim fb_page_access_token_api_url As String = String.Format("{2}/{0}?fields=access_token&access_token={1}", facebook_page_id, str_a_t, ConfigurationManager.AppSettings("facebook:GraphUrl"))
 
                 'get page access token
                 Dim webClient As New System.Net.WebClient
@@ -278,7 +280,7 @@ Public Class admin_your_project_fb_post_form
                     Page_Access_Token = node.SelectSingleNode("access_token").InnerText
                 Next node
 
-                Dim fb_page_feed_api_url As String = String.Format("https://graph.facebook.com/v2.12/{0}/feed", facebook_page_id)
+                Dim fb_page_feed_api_url As String = String.Format("{1}/v2.12/{0}/feed", facebook_page_id, ConfigurationManager.AppSettings("facebook:GraphUrl"))
 
                 ' Only the link is sent to Facebook. The name, description and image are stored in
                 ' the database record only.

@@ -73,7 +73,7 @@ Public Class location_tools
 
         If postcode.Trim.Length Then
             Dim country As String = String.Empty
-            Dim URL As String = String.Format("https://api.postcodes.io/postcodes/{0}/validate", postcode)
+            Dim URL As String = String.Format("{1}/postcodes/{0}/validate", postcode, ConfigurationManager.AppSettings("postcodesio:Url"))
 
             Try
                 ' make_get_request does not throw. It returns an error text or an empty string
@@ -133,7 +133,7 @@ Public Class location_tools
         Dim lat_lng As New List(Of String)
 
         Dim country As String = String.Empty
-        Dim URL As String = String.Format("https://api.postcodes.io/postcodes/{0}", postcode)
+        Dim URL As String = String.Format("{1}/postcodes/{0}", postcode, ConfigurationManager.AppSettings("postcodesio:Url"))
 
         Try
             Dim res As location_tools.postcodes_io_result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of location_tools.postcodes_io_result)(make_get_request(URL))
@@ -161,7 +161,7 @@ Public Class location_tools
             ' This needs a live HttpContext. Outside a web request it throws, and the outer Catch
             ' turns that into an empty list.
             Dim URLPostCode As String = System.Web.HttpContext.Current.Server.UrlEncode(postcode & "," & country)
-            response = get_google_api_response("https://maps.googleapis.com/maps/api/geocode/xml?address=" & URLPostCode & "&key=YOUR_GOOGLE_API_KEY")
+            response = get_google_api_response(ConfigurationManager.AppSettings("google:GeocodeXmlUrl") & "?address=" & URLPostCode & "&key=YOUR_GOOGLE_API_KEY")
 
             Dim statusNode As XmlNodeList = response.DocumentElement.SelectNodes("/GeocodeResponse")
 

@@ -26,7 +26,7 @@ Public Class search_tools
 			Dim google_response_xml As XmlDocument = New XmlDocument()
 			' The suffix is added before encoding, e.g. "Leeds" is sent as "Leeds%2cUK".
 			Dim url_encoded_search_term As String = HttpContext.Current.Server.UrlEncode(search_term.Trim + ",UK")
-			google_response_xml = get_google_api_response("https://maps.googleapis.com/maps/api/geocode/xml?address=" + url_encoded_search_term + "&key=YOUR_GOOGLE_API_KEY")
+			google_response_xml = get_google_api_response(ConfigurationManager.AppSettings("google:GeocodeXmlUrl") + "?address=" + url_encoded_search_term + "&key=YOUR_GOOGLE_API_KEY")
 
 			Dim google_outcome As XmlNodeList = google_response_xml.DocumentElement.SelectNodes("/GeocodeResponse")
 
@@ -86,7 +86,7 @@ Public Class search_tools
 			' own result or error.
 			If cannot_find_with_suffix_uk Then
 				url_encoded_search_term = HttpContext.Current.Server.UrlEncode(search_term.Trim + ",IRE")
-				google_response_xml = get_google_api_response("https://maps.googleapis.com/maps/api/geocode/xml?address=" + url_encoded_search_term + "&key=YOUR_GOOGLE_API_KEY")
+				google_response_xml = get_google_api_response(ConfigurationManager.AppSettings("google:GeocodeXmlUrl") + "?address=" + url_encoded_search_term + "&key=YOUR_GOOGLE_API_KEY")
 				google_outcome = google_response_xml.DocumentElement.SelectNodes("/GeocodeResponse")
 
 				my_status = String.Empty
@@ -208,7 +208,7 @@ Public Class search_tools
 			Dim google_response_xml As XmlDocument = New XmlDocument()
 			' E.g. "AB1 2CD" with "GB" is sent as "AB1 2CD,GB" after URL encoding.
 			Dim url_encoded_search_term As String = HttpContext.Current.Server.UrlEncode(String.Format("{0},{1}", postcode, country_code))
-			google_response_xml = get_google_api_response("https://maps.googleapis.com/maps/api/geocode/xml?address=" + url_encoded_search_term + "&key=YOUR_GOOGLE_API_KEY")
+			google_response_xml = get_google_api_response(ConfigurationManager.AppSettings("google:GeocodeXmlUrl") + "?address=" + url_encoded_search_term + "&key=YOUR_GOOGLE_API_KEY")
 
 			Dim google_outcome As XmlNodeList = google_response_xml.DocumentElement.SelectNodes("/GeocodeResponse")
 

@@ -83,7 +83,7 @@ Public Class set_retailer_location
                 ' Spaces become plus signs, so "AB1 2CD" is sent as "AB1+2CD".
                 Dim url_friendly_search As String = Server.UrlEncode(r.postcode.Trim)
                 Dim xDoc As New XmlDocument
-                xDoc.Load("https://maps.googleapis.com/maps/api/geocode/xml?address=" & url_friendly_search & "&key=YOUR_GOOGLE_MAPS_API_KEY")
+                xDoc.Load(ConfigurationManager.AppSettings("google:GeocodeXmlUrl") & "?address=" & url_friendly_search & "&key=YOUR_GOOGLE_MAPS_API_KEY")
 
                 Dim xStatus As XmlNodeList = xDoc.DocumentElement.SelectNodes("/GeocodeResponse")
                 Dim status As String = String.Empty
