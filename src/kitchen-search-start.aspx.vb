@@ -249,10 +249,10 @@ Public Class kitchen_search
         Dim img_kitchen As Web.UI.WebControls.Image = CType(e.Item.FindControl("img_kitchen"), Web.UI.WebControls.Image)
         Dim ypfic As New your_project_fader_image_collection
         ypfic.get_active_your_project_fader_images_by_your_project_id(CInt(drv.Item("id").ToString))
-        ' The first fader image is the thumbnail, e.g. ~/images/your_kitchens/42/thumbnail/7.jpg.
+        ' The first fader image is the thumbnail, e.g. ~/images/your_projects/42/thumbnail/7.jpg.
         ' Without one, the image is hidden.
         If ypfic.Count <> 0 Then
-            img_kitchen.ImageUrl = "~/images/your_kitchens/" & drv.Item("id").ToString & "/thumbnail/" & ypfic(0).id & ".jpg"
+            img_kitchen.ImageUrl = "~/images/your_projects/" & drv.Item("id").ToString & "/thumbnail/" & ypfic(0).id & ".jpg"
             img_kitchen.Visible = True
         Else
             img_kitchen.Visible = False

@@ -273,7 +273,7 @@ Public Class news_story
             If str_img_custom_transitions.Trim.Length <> 0 Then str_img_custom_transitions &= ","
             str_img_custom_transitions &= """" & cust_transition & """"
         Next
-        Dim js_object_line As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}])", slider_name, slider_name, image_dir, str_img_ids, str_img_custom_positions, slider_labels_id, str_img_custom_divs, str_img_custom_transitions)
+        Dim js_object_line As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", slider_name, slider_name, image_dir, str_img_ids, str_img_custom_positions, slider_labels_id, str_img_custom_divs, str_img_custom_transitions)
         ' Registering through ScriptManager lets the script run on a full page load. The
         ' "slider_script" key registers it only once per request.
         ScriptManager.RegisterStartupScript(Me.Page, Me.Page.GetType(), "slider_script", js_object_line, True)

@@ -544,7 +544,7 @@ Public Class yourkitchen
         ' Example for kitchen 15 with images 203 and 204: slider_1 = new
         ' slider("slider_1","/images/your_projects/15/fullsize/",["203.jpg","204.jpg"],['50%
         ' 30%','50% 60%'],"label",[...],[...]).
-        Dim sb_slider_javascript As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}])", slider_id, slider_id, image_url, array_image_ids_csv, array_image_positions_csv, dropdown_style, array_related_ranges_csv, array_descriptions_csv)
+        Dim sb_slider_javascript As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", slider_id, slider_id, image_url, array_image_ids_csv, array_image_positions_csv, dropdown_style, array_related_ranges_csv, array_descriptions_csv)
         ' A second registration under the same type and key in one request is ignored. This runs
         ' only on the first request, so postbacks do not register it again.
         ScriptManager.RegisterStartupScript(Page, Page.GetType(), "slider_script", sb_slider_javascript, True)
