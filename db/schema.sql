@@ -254,7 +254,7 @@ CREATE TABLE IF NOT EXISTS literature (
   title VARCHAR(255) NOT NULL DEFAULT '',
   product_family_id INT NOT NULL DEFAULT 0,
   pdf_original_filename VARCHAR(255) NOT NULL DEFAULT '',
-  pdf_file_size DECIMAL(10,2) NOT NULL DEFAULT 0,
+  pdf_file_size INT NOT NULL DEFAULT 0,
   pdf_file_date DATETIME NULL DEFAULT NULL,
   display_order INT NOT NULL DEFAULT 0,
   image_library INT NOT NULL DEFAULT 0,

@@ -118,6 +118,8 @@ Public Class add_missing_redundant_ranges
                             new_redundant_range.collection_id = live_range.collection_id
                             new_redundant_range.range_description = live_range.range_description
                             new_redundant_range.SEO_phrase = live_range.SEO_phrase
+                            new_redundant_range.page_title = live_range.page_title
+                            new_redundant_range.page_description = live_range.page_description
                             new_redundant_range.bespoke_painted = live_range.bespoke_painted
                             new_redundant_range.tailored_fit = live_range.tailored_fit
                             new_redundant_range.simply_sydavia = live_range.simply_sydavia

@@ -229,6 +229,7 @@ Public Class import_retailers
                         .longitude = Nothing
                         .latitude = Nothing
                         .location = ""
+                        .location_city = ""
                         .cross_system_key = ""
                         .creation_date = creation_now
                         .last_update_timestamp = creation_now

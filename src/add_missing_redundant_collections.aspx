@@ -1,0 +1,12 @@
+<%@ Page Inherits="Sydavia.add_missing_redundant_collections" AutoEventWireup="false" %>
+<!DOCTYPE html>
+<html>
+<head><title>Add missing redundant collections</title></head>
+<body>
+<form id="form1" runat="server">
+<asp:Literal ID="lit_last_load_time" runat="server" />
+<asp:Button ID="btn_submit" runat="server" Text="Submit" />
+<asp:GridView ID="gv_output" runat="server" />
+</form>
+</body>
+</html>
