@@ -269,10 +269,12 @@ Public Class audit_browser_v1
         ' triggers the comparison.
         If e.Row.RowIndex > 0 Then
             'There are at least two rows
-            Dim iColumnCount As Integer = gvParent.Rows(0).Cells.Count
+            ' Mono fills GridView.Rows only after binding, so the rows are read from the grid's
+            ' table, which holds the header first: the previous data row sits at this RowIndex.
+            Dim iColumnCount As Integer = e.Row.Cells.Count
             Dim iRowAwithNothing As Integer = 0
             Dim iRowBwithNothing As Integer = 0
-            Dim gvParentRowPrevious As GridViewRow = gvParent.Rows(e.Row.DataItemIndex - 1)
+            Dim gvParentRowPrevious As GridViewRow = CType(e.Row.Parent, Table).Rows(e.Row.RowIndex)
             'Loop through all the cells of the current and previous row
             For intColumn As Integer = 0 To iColumnCount - 1
                 Dim strPrevText As String = gvParentRowPrevious.Cells(intColumn).Text

@@ -170,9 +170,9 @@ Public Class export_v1
                 Dim file_path As String = DirectCast(sender, Button).CommandArgument
 
                 '' split file path to get file name
-                Dim file_path_parts() As String = Split(file_path, "\")
-                ' The part after the last backslash becomes the download name, so
-                ' "C:\exports\report.csv" gives "report.csv".
+                Dim file_path_parts() As String = Split(file_path, IO.Path.DirectorySeparatorChar)
+                ' The part after the last path separator becomes the download name, so
+                ' "/exports/data/report.csv" gives "report.csv".
                 Dim file_name As String = file_path_parts(file_path_parts.Length - 1).ToString
 
                 '' set current file path
