@@ -36,6 +36,10 @@ Public Class AdminListTests
         Return id
     End Function
 
+    Private Shared Function Value(table As String, column As String, id As Long) As Object
+        Return Db.Scalar("SELECT " & column & " FROM " & table & " WHERE id = @p0", id)
+    End Function
+
     Private Shared Function Field(b As Browser, id As String) As String
         Return b.Fields()(b.Fields().Keys.First(Function(k) k.EndsWith("$" & id))).Trim
     End Function
@@ -88,11 +92,11 @@ Public Class AdminListTests
         Assert.Equal("Eve", Field(b, "tb_edit_user_first_name"))
         b.Post("btn_edit_user_revert", New Dictionary(Of String, String) From {{"tb_edit_user_first_name", "Changed"}})
         Assert.Equal("Eve", Field(b, "tb_edit_user_first_name"))
-        Assert.Equal("Eve", CStr(Db.Scalar("SELECT first_name FROM user_base WHERE id = @p0", id)))
+        Assert.Equal("Eve", CStr(Value("user_base", "first_name", id)))
         b.Post("btn_edit_user_save", New Dictionary(Of String, String) From {{"tb_edit_user_first_name", "Evelyn"}})
         Assert.Contains(surname & ", Evelyn has been saved.", b.Html)
-        Assert.Equal("Evelyn", CStr(Db.Scalar("SELECT first_name FROM user_base WHERE id = @p0", id)))
-        Assert.Equal(0, CInt(Db.Scalar("SELECT lock_user_id FROM user_base WHERE id = @p0", id)))
+        Assert.Equal("Evelyn", CStr(Value("user_base", "first_name", id)))
+        Assert.Equal(0, CInt(Value("user_base", "lock_user_id", id)))
     End Sub
 
     <Fact>
@@ -104,11 +108,11 @@ Public Class AdminListTests
         Assert.Contains("Please enter a last name", b.Html)
         Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
         Assert.DoesNotContain("has been saved", b.Html)
-        Assert.Equal("Bea", CStr(Db.Scalar("SELECT first_name FROM user_base WHERE id = @p0", id)))
-        Assert.Equal(surname, CStr(Db.Scalar("SELECT surname FROM user_base WHERE id = @p0", id)))
+        Assert.Equal("Bea", CStr(Value("user_base", "first_name", id)))
+        Assert.Equal(surname, CStr(Value("user_base", "surname", id)))
     End Sub
 
-    ' ---- B10 collections ----
+    ' ---- B10 collections, B30 audit browser ----
 
     <Fact>
     Public Sub Adding_a_collection_saves_it_with_its_family_and_an_audit_row()
@@ -125,25 +129,13 @@ Public Class AdminListTests
     End Sub
 
     <Fact>
-    Public Sub Editing_a_collection_saves_it()
-        Dim name = Db.Unique("Editcoll")
-        Dim id = NewCollection(name)
-        Dim b = Open(SignedInAt("/admin/collections.aspx"), name & " (Sydavia)")
-        Assert.Equal("Old words", Field(b, "tb_edit_collection_description"))
-        b.Post("btn_edit_collection_save", New Dictionary(Of String, String) From {{"tb_edit_collection_description", "New words"}})
-        Assert.Contains(name & " (Sydavia) has been saved.", b.Html)
-        Assert.Equal("New words", CStr(Db.Scalar("SELECT description FROM collections WHERE id = @p0", id)))
-        Assert.Equal(0, CInt(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
-    End Sub
-
-    <Fact>
     Public Sub Cancelling_an_add_leaves_no_row_and_the_draft_is_recycled()
         Dim b = SignedInAt("/admin/collections.aspx")
         b.Post("btn_list_item_add")
         Dim draft = CLng(Regex.Match(b.Html, "ft_control_(\d+)_").Groups(1).Value)
         b.Post("btn_cancel_add")
         Assert.Contains("The new collection was not added.", b.Html)
-        Assert.Equal(-1, CInt(Db.Scalar("SELECT active FROM collections WHERE id = @p0", draft)))
+        Assert.Equal(-1, CInt(Value("collections", "active", draft)))
         ' Once the draft's lock is over an hour old the next add takes a draft again instead of a new row.
         Db.Exec("UPDATE collections SET lock_timestamp = NOW() - INTERVAL 2 HOUR WHERE id = @p0", draft)
         Dim expired = "SELECT COUNT(*) FROM collections WHERE active = -1 AND lock_timestamp < NOW() - INTERVAL 1 HOUR"
@@ -170,14 +162,16 @@ Public Class AdminListTests
         Assert.Equal(20, CInt(Db.Scalar("SELECT product_family_id FROM redundant_product_family_collections WHERE collection_id = @p0 AND redundant_status = 2", id)))
     End Sub
 
-    ' ---- B30 audit browser ----
-
     <Fact>
-    Public Sub Audit_browser_shows_a_saved_collections_rows_for_the_chosen_user_and_item_type()
-        Dim name = Db.Unique("Auditcoll")
-        NewCollection(name)
+    Public Sub Editing_a_collection_saves_it_and_the_audit_browser_shows_the_change_for_the_user_and_item_type()
+        Dim name = Db.Unique("Editcoll")
+        Dim id = NewCollection(name)
         Dim b = Open(SignedInAt("/admin/collections.aspx"), name & " (Sydavia)")
+        Assert.Equal("Old words", Field(b, "tb_edit_collection_description"))
         b.Post("btn_edit_collection_save", New Dictionary(Of String, String) From {{"tb_edit_collection_description", "Audited words"}})
+        Assert.Contains(name & " (Sydavia) has been saved.", b.Html)
+        Assert.Equal("Audited words", CStr(Value("collections", "description", id)))
+        Assert.Equal(0, CInt(Value("collections", "lock_user_id", id)))
         b.Get("/admin/audit_browser.aspx")
         Assert.Contains("Choose a user and an item type", b.Html)
         b.Post("filter_v1_users$lst_filter", New Dictionary(Of String, String) From {{"filter_v1_users$lst_filter", CStr(AdminId)}})
@@ -222,7 +216,7 @@ Public Class AdminListTests
         Dim name = Db.Unique("Lockcoll")
         Dim id = NewCollection(name)
         Dim first = Open(SignedInAt("/admin/collections.aspx"), name & " (Sydavia)")
-        Assert.Equal(AdminId, CInt(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
+        Assert.Equal(AdminId, CInt(Value("collections", "lock_user_id", id)))
         Dim second = SecondAdmin()
         second.Browser.Get("/admin/collections.aspx")
         Assert.Matches("value=""" & name & " \(Sydavia\)""[^>]*class=""e_state_locked""", second.Browser.Html)
@@ -230,17 +224,17 @@ Public Class AdminListTests
         Assert.Contains("This item is being edited by", second.Browser.Html)
         Assert.Contains("Site Admin", second.Browser.Text("lbl_other_admin_user_name"))
         Assert.DoesNotContain("btn_edit_collection_save", second.Browser.Html)
-        Assert.Equal(AdminId, CInt(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
+        Assert.Equal(AdminId, CInt(Value("collections", "lock_user_id", id)))
         ' auto_logout_interval is 30 minutes: a lock that old is taken over.
         Db.Exec("UPDATE collections SET lock_timestamp = NOW() - INTERVAL 31 MINUTE WHERE id = @p0", id)
         second.Browser.Post("btn_other_user_locked_close")
         Open(second.Browser, name & " (Sydavia)")
         Assert.Contains("btn_edit_collection_save", second.Browser.Html)
-        Assert.Equal(second.Id, CLng(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
+        Assert.Equal(second.Id, CLng(Value("collections", "lock_user_id", id)))
         ' The first user's save is then refused.
         first.Post("btn_edit_collection_save", New Dictionary(Of String, String) From {{"tb_edit_collection_description", "Too late"}})
         Assert.Contains("the item was taken over by", first.Html)
-        Assert.Equal("Old words", CStr(Db.Scalar("SELECT description FROM collections WHERE id = @p0", id)))
+        Assert.Equal("Old words", CStr(Value("collections", "description", id)))
     End Sub
 
     <Fact>
@@ -248,15 +242,15 @@ Public Class AdminListTests
         Dim name = Db.Unique("Cookiecoll")
         Dim id = NewCollection(name)
         Dim b = Open(SignedInAt("/admin/collections.aspx"), name & " (Sydavia)")
-        Assert.Equal(AdminId, CInt(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
+        Assert.Equal(AdminId, CInt(Value("collections", "lock_user_id", id)))
         Assert.Contains("list_cookie_1_", b.Cookies.GetCookieHeader(New Uri(Browser.BaseUrl)))
         b.Get("/admin/collections.aspx")
-        Assert.Equal(0, CInt(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
+        Assert.Equal(0, CInt(Value("collections", "lock_user_id", id)))
         Assert.DoesNotContain("list_cookie_1_", b.Cookies.GetCookieHeader(New Uri(Browser.BaseUrl)))
         ' A lock renewed since the click (another timestamp) is not the cookie's, and stays.
         Open(b, name & " (Sydavia)")
         Db.Exec("UPDATE collections SET lock_timestamp = lock_timestamp + INTERVAL 5 SECOND WHERE id = @p0", id)
         b.Get("/admin/collections.aspx")
-        Assert.Equal(AdminId, CInt(Db.Scalar("SELECT lock_user_id FROM collections WHERE id = @p0", id)))
+        Assert.Equal(AdminId, CInt(Value("collections", "lock_user_id", id)))
     End Sub
 End Class
