@@ -183,6 +183,24 @@ Public Class DataMaintenanceTests
         Assert.Equal("Old|old hash", Value("SELECT CONCAT_WS('|', first_name, password) FROM user_base WHERE id=@p0", person))
     End Sub
 
+    ''' <summary>Through the postcodes.io and geocoding stand-ins (stubs/WebServices/places.txt knows BT1 5GS).</summary>
+    <Fact>
+    Public Sub Retailer_locations_are_recomputed_for_uk_and_irish_retailers()
+        Dim name = Db.Unique("Located"), outcode = "ZQ" & Rnd.Next(100, 999)
+        Db.Exec("INSERT INTO postcode_lookup (postcode_districts, town, county) VALUES (@p0, @p1, @p2)", "ZQ1," & outcode, name & " town", name & " county")
+        Dim known = Retailer(name, Account(), "BT1 5GS", "Northern Ireland", 0, 1, 0)
+        Dim unknown = Retailer(name, Account(), outcode & " 1AA", "UK", 1, 0, 0)
+        Dim abroad = Retailer(name, Account(), "75001", "France", 1, 0, 0)
+        Db.Exec("UPDATE retailers SET latitude=1, longitude=2, location='Old', location_city='Old' WHERE id IN (@p0, @p1)", unknown, abroad)
+        Dim place = "SELECT CONCAT_WS('|', latitude, longitude, location_city, location) FROM retailers WHERE id=@p0"
+
+        Dim b = Press("/update_retailer_county_locations.aspx", "btn_update")
+        Assert.Matches("\d+ of \d+ retailers locations updated at", b.Html)
+        Assert.StartsWith("54.5963000|-5.9302000|", Value(place, known))
+        Assert.Equal($"{name} town|{name} county", Value(place, unknown))
+        Assert.Equal("1.0000000|2.0000000|Old|Old", Value(place, abroad))
+    End Sub
+
     <Fact>
     Public Sub Rgb_columns_are_filled_from_the_rgb_text_of_finishes_and_archived_finishes()
         Dim name = Db.Unique("Colour")
