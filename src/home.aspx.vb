@@ -103,7 +103,7 @@ Public Class home
         ' The four arrays are parallel: entry i of each belongs to the same image. With two images
         ' this gives slider_1 = new slider("slider_1", base URL, ["a.jpg","b.jpg"], ['50%
         ' 30%','50% 60%'], "title", ["c1","c2"], ["l1","l2"]). With no images, each array is [].
-        Dim script_string As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}])", _
+        Dim script_string As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", _
                                                     slider_name, _
                                                     slider_name, _
                                                     slider_base_url, _

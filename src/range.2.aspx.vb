@@ -473,7 +473,7 @@ Public Class range1
 
         Next
 
-        Dim js_init As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}])", New Object() {slider_name, slider_name, image_path, images, positions, action_type, tooltips, permalinks})
+        Dim js_init As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", New Object() {slider_name, slider_name, image_path, images, positions, action_type, tooltips, permalinks})
         ' Registered through ScriptManager with addTags True, under the single key
         ' "slider_script". This only runs on the first load, because populate_image_slider is
         ' called only inside the Not IsPostBack branch.
@@ -779,7 +779,7 @@ Public Class range1
                     ' Drops the last four characters of the original filename, so "brochure.pdf"
                     ' becomes "brochure". A filename shorter than four characters makes Left
                     ' throw.
-                    li.Value = "javascript:window.open('/Documents/Download/" & this_document.ID & "/" & Left(this_document.pdf_original_filename, Len(this_document.pdf_original_filename) - 4) & "');"
+                    li.Value = "javascript:window.open('/Literature/Download/" & this_document.ID & "/" & Left(this_document.pdf_original_filename, Len(this_document.pdf_original_filename) - 4) & "');"
                     bl_literature.Items.Add(li)
 
                 Next

@@ -488,7 +488,7 @@ Public Class rangeBACKUP
         Dim strSliderScript As String
 
         ' The slider name is used both as the script variable and as the first argument.
-        strSliderScript = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}])", strSliderName, strSliderName, strBasePath, strImagesCSV, strImagePositionsCSV, strPlaceholderImage, strNavigateUrlCSV, strPlaceholderImageCSV)
+        strSliderScript = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", strSliderName, strSliderName, strBasePath, strImagesCSV, strImagePositionsCSV, strPlaceholderImage, strNavigateUrlCSV, strPlaceholderImageCSV)
 
         ' The True argument wraps the script in script tags. The key "slider_script" registers it
         ' once per page type.
