@@ -16,8 +16,12 @@ Public Module Mail
 
     ''' <summary>Undoes quoted-printable and base64 bodies so that tests can read the text.</summary>
     Private Function Decode(raw As String) As String
-        Dim text = Regex.Replace(raw, "=\r?\n", "")
-        text = Regex.Replace(text, "=([0-9A-F]{2})", Function(m) ChrW(Convert.ToInt32(m.Groups(1).Value, 16)))
+        Dim text = raw
+        If raw.Contains("quoted-printable") Then
+            text = Regex.Replace(raw, "=\r?\n", "")
+            text = Regex.Replace(text, "=([0-9A-F]{2})", Function(m) ChrW(Convert.ToInt32(m.Groups(1).Value, 16)))
+        End If
+        If Not raw.Contains("base64") Then Return text
         For Each m As Match In Regex.Matches(raw, "\r?\n\r?\n([A-Za-z0-9+/=\r\n]{40,})")
             Try
                 text &= Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(1).Value.Replace(vbCr, "").Replace(vbLf, "")))
