@@ -603,7 +603,7 @@ Partial Public Class databutler
         cmd.Connection = cn
         With cmd
             .Parameters.Add("@id", MySqlDbType.Int16).Value = track_retailer_search_id
-            .CommandText = "SELECT track_retailer_search.* FROM track_retailer_searchs WHERE track_retailer_search.id = @id"
+            .CommandText = "SELECT track_retailer_search.* FROM track_retailer_search WHERE track_retailer_search.id = @id"
         End With
 
         Dim da As New MySqlDataAdapter

@@ -30,6 +30,13 @@ Public Class Browser
         Return Take(client.GetAsync(Absolute(path)).Result)
     End Function
 
+    ''' <summary>The page sent as the Referer of the following requests (Nothing sends none).</summary>
+    Public WriteOnly Property Referrer As String
+        Set(value As String)
+            client.DefaultRequestHeaders.Referrer = If(value Is Nothing, Nothing, Absolute(value))
+        End Set
+    End Property
+
     ''' <summary>The form's successful controls, by full name.</summary>
     Public Function Fields() As Dictionary(Of String, String)
         Dim f As New Dictionary(Of String, String)
