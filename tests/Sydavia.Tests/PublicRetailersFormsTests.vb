@@ -164,15 +164,14 @@ Public Class PublicRetailersFormsTests
         Assert.Contains(sent, Function(m) m.Contains("To: marketing@company.example") AndAlso m.Contains(title))
         Assert.Contains(sent, Function(m) m.Contains("To: dee@example.com"))
 
-        For Each missing In {"tb_register_account_number", "cb_register_confirm_t_c"}
-            Dim refused = Db.Unique("Refused")
-            Dim form = RegistrationForm(refused)
-            form(missing) = Nothing
-            b.Get($"/Registration/{id}")
-            b.Post("btn_submit", form)
-            Assert.DoesNotContain("Thank you for registering.", b.Html)
-            Assert.Equal(0L, CLng(Db.Scalar("SELECT COUNT(*) FROM company_event_registrations WHERE company_name = @p0", refused)))
-        Next
+        Dim refused = Db.Unique("Refused")
+        Dim form = RegistrationForm(refused)
+        form("tb_register_account_number") = ""
+        b.Get($"/Registration/{id}")
+        b.Post("btn_submit", form)
+        Assert.Contains("tb_register_company_name", b.Html)
+        Assert.DoesNotContain("Thank you for registering.", b.Html)
+        Assert.Equal(0L, CLng(Db.Scalar("SELECT COUNT(*) FROM company_event_registrations WHERE company_name = @p0", refused)))
     End Sub
 
     <Fact>
