@@ -21,6 +21,14 @@ Public Class OutsideServicesTests
         Assert.Equal(location, If(IsDBNull(stored), Nothing, CStr(stored)))
     End Sub
 
+    ''' <summary>Signed in, the admin list page with the item of that text opened.</summary>
+    Private Shared Function Opened(path As String, item As String) As Browser
+        Dim b = Browser.SignedIn()
+        b.Get(path)
+        b.Post(Regex.Match(b.Html, "name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(item) & """").Groups(1).Value)
+        Return b
+    End Function
+
     Private Shared Function Recorded(file As String) As String()
         Dim path = IO.Path.Combine("/tmp/sydavia-stubs", file)
         Return If(IO.File.Exists(path), IO.File.ReadAllLines(path), {})
@@ -35,12 +43,21 @@ Public Class OutsideServicesTests
         Dim product = Db.Exec("INSERT INTO products (active, range_id) VALUES (1, @p0)", range)
         Dim image = Db.Exec("INSERT INTO library_images (original_filename, original_file_date, shoot_date, discontinued_date, availability_date) VALUES (@p0, NOW(), NOW(), NOW(), NOW())", name & ".jpg")
         Db.Exec("INSERT INTO product_images (image_id, product_id) VALUES (@p0, @p1)", image, product)
-        Dim b = Browser.SignedIn()
-        b.Get("/admin/collections.aspx")
-        b.Post(Regex.Match(b.Html, "name=""[^""]*\$([^""$]+)"" value=""" & name & " \(Sydavia\)""").Groups(1).Value)
+        Dim b = Opened("/admin/collections.aspx", name & " (Sydavia)")
         b.Post("btn_edit_collection_save", New Dictionary(Of String, String) From {{"lst_collection_images", image.ToString}})
         Assert.Contains(name & " (Sydavia) has been saved.", b.Html)
         Assert.Equal(image, CLng(Db.Scalar("SELECT image_filename FROM collections WHERE id = @p0", coll)))
         Assert.Contains(image.ToString, Recorded("images.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub Saving_a_uk_retailer_with_a_new_postcode_checks_and_locates_it_through_postcodes_io()
+        Dim name = Db.Unique("Postcode retailer")
+        Dim id = Db.Exec("INSERT INTO retailers (name, account_number, postcode, country, active) VALUES (@p0, 8, '', 'UK', 1)", name)
+        Dim b = Opened("/admin/retailers.aspx", name & " (8)")
+        b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "ZZ9 9ZZ"}, {"lst_edit_retailer_country", "UK_1"}})
+        Assert.Contains("Postcode is invalid", b.Html)
+        b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "LS1 4AP"}, {"lst_edit_retailer_country", "UK_1"}})
+        Assert.Equal("LS1 4AP|53.7960000|-1.5479000", CStr(Db.Scalar("SELECT CONCAT_WS('|', postcode, latitude, longitude) FROM retailers WHERE id = @p0", id)))
     End Sub
 End Class
