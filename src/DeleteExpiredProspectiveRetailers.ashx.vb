@@ -38,7 +38,7 @@ Public Class delete_expired_prospective_retailers
     Sub update_library_permissions(ByVal target_retailer As retailer)
 
         Dim new_library_permissions As New library_permission_collection
-        new_library_permissions.create_default_library_permissions(target_retailer.ID, target_retailer.sydavia_retailer, target_retailer.km_retailer, target_retailer.oblavik_retailer)
+        new_library_permissions.create_default_library_permissions(target_retailer.ID, 0, 0, 0)
 
     End Sub
 

@@ -349,7 +349,7 @@ Public Class emailer
         For Each current_row As DataRow In dt_current_row_provided.Rows
 
             email_body = Replace(email_body, "[" & current_row.Item("tag_name") & "]", current_row.Item("csv_column_value"))
-            Dim filter_criteria As String = "csv_column_number_zero_based=" & current_row.Item("csv_column_number_zero_based")
+            Dim filter_criteria As String = "csv_column_number_zero_based='" & current_row.Item("csv_column_number_zero_based") & "'"
             Dim filtered_rows() As DataRow = dt_validation_results.Select(filter_criteria)
 
             If filtered_rows.Count <> 0 Then

@@ -526,6 +526,8 @@ Public Class inbound_retailer_data
                                     ' has already matched on this ID.
                                     .sydavia_id = sydavia_retailer_id
                                     .location = String.Empty
+                                    .location_city = String.Empty
+                                    .image_filename = String.Empty
                                     .cross_system_key = String.Empty
                                     .creation_date = Now.ToString("yyyy-MM-dd HH:mm:ss")
                                 End If

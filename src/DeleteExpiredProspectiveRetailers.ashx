@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Sydavia.delete_expired_prospective_retailers" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Sydavia.asm_prospective_retailers_report" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Sydavia.asm_retailer_search_report_email" %>

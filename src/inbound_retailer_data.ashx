@@ -1,0 +1,1 @@
+<%@ WebHandler Class="Sydavia.inbound_retailer_data" %>
