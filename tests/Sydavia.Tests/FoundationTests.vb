@@ -13,7 +13,7 @@ Public Class FoundationTests
     <Fact>
     Public Sub Literature_builder_lists_the_active_documents_of_the_type()
         Dim first = Db.Unique("Brochure A"), second = Db.Unique("Brochure B"), other = Db.Unique("Price guide")
-        Dim sql = "INSERT INTO documents (title, product_family_id, pdf_original_filename, document_type, document_category, active) VALUES (@p0, 20, 'brochure.pdf', @p1, 0, 1)"
+        Dim sql = "INSERT INTO documents (title, product_family_id, pdf_original_filename, pdf_file_date, document_type, document_category, active) VALUES (@p0, 20, 'brochure.pdf', CURDATE(), @p1, 0, 1)"
         Db.Exec(sql, first, 1)
         Db.Exec(sql, second, 1)
         Db.Exec(sql, other, 2)

@@ -134,7 +134,7 @@ Public Class PublicCatalogueTests
             Db.Exec("INSERT INTO product_images (image_id, product_id) VALUES (@p0, @p1)", image, p)
         Next
         Dim title = Db.Unique("Gresham brochure")
-        Dim doc = Db.Exec("INSERT INTO documents (title, pdf_original_filename, document_type, active) VALUES (@p0, 'gresham.pdf', 1, 1)", title)
+        Dim doc = Db.Exec("INSERT INTO documents (title, pdf_original_filename, pdf_file_date, document_type, active) VALUES (@p0, 'gresham.pdf', CURDATE(), 1, 1)", title)
         Db.Exec("INSERT INTO range_literature (range_id, literature_id, active) VALUES (184, @p0, 1)", doc)
         Dim partner = Word("Range"), partnerId = NewRange(partner, collId)
         Db.Exec("INSERT INTO associated_ranges (range_1_id, range_2_id, active) VALUES (184, @p0, 1)", partnerId)

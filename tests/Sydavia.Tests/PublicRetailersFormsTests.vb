@@ -19,7 +19,7 @@ Public Class PublicRetailersFormsTests
     End Function
 
     Private Shared Function AddDocument(title As String, active As Integer, sydavia As Integer) As Long
-        Return Db.Exec("INSERT INTO documents (title, product_family_id, pdf_original_filename, document_type, sydavia, active) VALUES (@p0, 20, 'brochure.pdf', 1, @p1, @p2)", title, sydavia, active)
+        Return Db.Exec("INSERT INTO documents (title, product_family_id, pdf_original_filename, pdf_file_date, document_type, sydavia, active) VALUES (@p0, 20, 'brochure.pdf', CURDATE(), 1, @p1, @p2)", title, sydavia, active)
     End Function
 
     <Fact>
