@@ -124,7 +124,7 @@ Public Class PublicCatalogueTests
         Dim door = Db.Unique("Shaker door")
         Db.Exec("INSERT INTO range_product_images (range_id, image_filename, name, active) VALUES (184, '4321', @p0, 1)", door)
         ' A slide picturing a Gresham product and a knob of the handles collection (id 7).
-        Dim image = Db.Exec("INSERT INTO library_images (original_filename) VALUES ('kitchen.jpg')")
+        Dim image = Db.Exec("INSERT INTO library_images (original_filename, original_file_date, shoot_date, discontinued_date, availability_date) VALUES ('kitchen.jpg', NOW(), NOW(), NOW(), NOW())")
         Db.Exec("INSERT INTO range_fader_images (range_id, image_filename, image_position, active) VALUES (184, @p0, 40, 1)", image)
         Db.Exec("INSERT INTO collections (id, collection_name, collection_full_name, public_item, active) VALUES (7, 'Handles', 'Handles', 1, 1) ON DUPLICATE KEY UPDATE public_item=1, active=1")
         Dim knob = Word("Knob"), knobRange = NewRange(knob, 7)
