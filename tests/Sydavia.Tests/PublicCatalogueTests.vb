@@ -45,7 +45,8 @@ Public Class PublicCatalogueTests
 
     <Fact>
     Public Sub Home_page_shows_the_carousel_and_the_three_latest_kitchens_and_news_stories()
-        Dim file = Word("car"), caption = Db.Unique("Caption"), otherPage = Word("car")
+        ' A carousel image names its library image by id, as the home managers write it.
+        Dim file = CStr(Random.Shared.Next(100000000, 999999999)), caption = Db.Unique("Caption"), otherPage = CStr(Random.Shared.Next(100000000, 999999999))
         Db.Exec("INSERT INTO carousel_images (page_id, image_filename, caption, link, image_position, active) VALUES (1, @p0, @p1, '/OurKitchens', 30, 1)", file, caption)
         Db.Exec("INSERT INTO carousel_images (page_id, image_filename, caption, link, image_position, active) VALUES (2, @p0, 'Oblavik', '', 30, 1)", otherPage)
         ' Dated after every kitchen and story already there, so these are the latest.
