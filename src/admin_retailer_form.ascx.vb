@@ -1062,7 +1062,7 @@ Public Class admin_retailer_form
                     Dim str_postcode As String = Server.UrlEncode(tb_edit_retailer_postcode.Text.Trim.Replace("+", " "))
 
                     'here we will continue to use postcodes.io when the call is for a UK based postcode, but use google api for the rest
-                    If obj_retailer_database.country = "UK" Or obj_retailer_database.country = "Northern Ireland" Or obj_retailer_database.country = "Scotland" Or obj_retailer_database.country = "Isle Of Man" Or obj_retailer_database.country = "Eire" Or obj_retailer_database.country = "Southern Ireland" Then
+                    If lst_edit_retailer_country.SelectedItem.Text = "UK" Or lst_edit_retailer_country.SelectedItem.Text = "Northern Ireland" Or lst_edit_retailer_country.SelectedItem.Text = "Scotland" Or lst_edit_retailer_country.SelectedItem.Text = "Isle Of Man" Or lst_edit_retailer_country.SelectedItem.Text = "Eire" Or lst_edit_retailer_country.SelectedItem.Text = "Southern Ireland" Then
                         postcode_lat_lng_lookup = location_tools.get_lat_lng_by_postcode(str_postcode, str_country)
                         'update lat and long
                         'here we will get the outcode

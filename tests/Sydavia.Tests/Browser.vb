@@ -112,11 +112,11 @@ Public Class Browser
         Return WebUtility.HtmlDecode(Regex.Replace(m.Groups(2).Value, "<[^>]+>", "")).Trim
     End Function
 
-    ''' <summary>A browser signed in as the seeded admin.</summary>
-    Public Shared Function SignedIn() As Browser
+    ''' <summary>A browser signed in as the seeded admin (or another user with its password).</summary>
+    Public Shared Function SignedIn(Optional email As String = "admin@sydavia.local") As Browser
         Dim b As New Browser
         b.Get("/login/")
-        b.Post("btn_login", New Dictionary(Of String, String) From {{"tb_email", "admin@sydavia.local"}, {"tb_password", "Admin123!"}})
+        b.Post("btn_login", New Dictionary(Of String, String) From {{"tb_email", email}, {"tb_password", "Admin123!"}})
         Return b
     End Function
 End Class
