@@ -288,11 +288,13 @@ Public Class admin_project_of_the_season_form
                     Dim li_1 As New ListItem
                     li_1.Value = "1"
                     li_1.Text = "Your Kitchen"
+                    li_1.Selected = True
                     lst_project_types.Items.Add(li_1)
                 Case 2
                     Dim li_2 As New ListItem
                     li_2.Value = "2"
                     li_2.Text = "Your Bathroom"
+                    li_2.Selected = True
                     lst_project_types.Items.Add(li_2)
 
             End Select

@@ -204,8 +204,8 @@ Public Class admin_your_project_fb_post_form
             Dim str_form_your_project_fb_post_name As String = tb_your_kitchen_fb_post_name.Text.Trim
             Dim str_form_your_project_fb_post_description As String = tb_your_kitchen_fb_post_description.Text.Trim
             ' The selected list value is the image ID. For example, item_id 42 with image 7 gives
-            ' "images/your_kitchens/42/thumbnail/7.jpg".
-            Dim str_form_your_project_fb_post_image As String = String.Format("images/your_kitchens/{0}/thumbnail/{1}.jpg", item_id, lst_images.SelectedValue.ToString.Trim)
+            ' "images/your_projects/42/thumbnail/7.jpg".
+            Dim str_form_your_project_fb_post_image As String = String.Format("images/your_projects/{0}/thumbnail/{1}.jpg", item_id, lst_images.SelectedValue.ToString.Trim)
 
             Dim obj_your_project As New your_project(item_id, False)
             Dim obj_retailer As New retailer(obj_your_project.retailer_id, False)

@@ -83,8 +83,8 @@ Public Class admin_news_product_form
                     If current_postback_control_id <> "lst_retailer_display_collections" And
                          current_postback_control_id <> "lst_retailer_display_ranges" And
                          current_postback_control_id <> "lst_retailer_display_products" And
-                         current_postback_control_id <> "btn_edit_retailer_display_add" And
-                         current_postback_control_id <> "btn_edit_retailer_display_close" Then
+                         current_postback_control_id <> "btn_edit_project_product_add" And
+                         current_postback_control_id <> "btn_edit_project_products_close" Then
                         ' Session keys carry the story ID, so two stories edited in one session
                         ' keep separate collection/range/product choices.
                         Session("news_product_project_" & item_id) = item_id
@@ -102,8 +102,8 @@ Public Class admin_news_product_form
                     If current_postback_control_id = "lst_retailer_display_collections" Or
                         current_postback_control_id = "lst_retailer_display_ranges" Or
                         current_postback_control_id = "lst_retailer_display_products" Or
-                        current_postback_control_id = "btn_edit_retailer_display_add" Or
-                        current_postback_control_id = "btn_edit_retailer_display_close" Then
+                        current_postback_control_id = "btn_edit_project_product_add" Or
+                        current_postback_control_id = "btn_edit_project_products_close" Then
                         populate_collections_list(False)
                         populate_ranges_list(False)
                         populate_retailer_display_products_list(False)
@@ -113,8 +113,8 @@ Public Class admin_news_product_form
                     If current_postback_control_id <> "lst_retailer_display_collections" And
                          current_postback_control_id <> "lst_retailer_display_ranges" And
                          current_postback_control_id <> "lst_retailer_display_products" And
-                         current_postback_control_id <> "btn_edit_retailer_display_add" And
-                         current_postback_control_id <> "btn_edit_retailer_display_close" Then
+                         current_postback_control_id <> "btn_edit_project_product_add" And
+                         current_postback_control_id <> "btn_edit_project_products_close" Then
                         Session("news_product_project_" & item_id) = item_id
                         Session("news_product_collection_" & item_id) = 0
                         Session("news_product_range_" & item_id) = 0
@@ -129,8 +129,8 @@ Public Class admin_news_product_form
                     If current_postback_control_id = "lst_retailer_display_collections" Or
                         current_postback_control_id = "lst_retailer_display_ranges" Or
                         current_postback_control_id = "lst_retailer_display_products" Or
-                        current_postback_control_id = "btn_edit_retailer_display_add" Or
-                        current_postback_control_id = "btn_edit_retailer_display_close" Then
+                        current_postback_control_id = "btn_edit_project_product_add" Or
+                        current_postback_control_id = "btn_edit_project_products_close" Then
                         populate_collections_list(False)
                         populate_ranges_list(False)
                         populate_retailer_display_products_list(False)

@@ -70,8 +70,8 @@ Public Class admin_your_project_product_form
                     If current_postback_control_id <> "lst_retailer_display_collections" And _
                        current_postback_control_id <> "lst_retailer_display_ranges" And _
                        current_postback_control_id <> "lst_retailer_display_products" And _
-                       current_postback_control_id <> "btn_edit_retailer_display_add" And _
-                       current_postback_control_id <> "btn_edit_retailer_display_close" Then
+                       current_postback_control_id <> "btn_edit_project_product_add" And _
+                       current_postback_control_id <> "btn_edit_project_products_close" Then
 
                         'if user has choosed to edit an exisiting item or is adding a new item set up the session items and populate the 3 levels of lists
                         Session("project_product_project_" & item_id) = item_id
@@ -87,8 +87,8 @@ Public Class admin_your_project_product_form
                     If current_postback_control_id = "lst_retailer_display_collections" Or _
                        current_postback_control_id = "lst_retailer_display_ranges" Or _
                        current_postback_control_id = "lst_retailer_display_products" Or _
-                       current_postback_control_id = "btn_edit_retailer_display_add" Or _
-                       current_postback_control_id = "btn_edit_retailer_display_close" Then
+                       current_postback_control_id = "btn_edit_project_product_add" Or _
+                       current_postback_control_id = "btn_edit_project_products_close" Then
                         'a posted back drop down value has occured, refresh the list from the session value
                         populate_collections_list(False)
                         populate_ranges_list(False)
@@ -98,8 +98,8 @@ Public Class admin_your_project_product_form
                     If current_postback_control_id <> "lst_retailer_display_collections" And _
                        current_postback_control_id <> "lst_retailer_display_ranges" And _
                        current_postback_control_id <> "lst_retailer_display_products" And _
-                       current_postback_control_id <> "btn_edit_retailer_display_add" And _
-                       current_postback_control_id <> "btn_edit_retailer_display_close" Then
+                       current_postback_control_id <> "btn_edit_project_product_add" And _
+                       current_postback_control_id <> "btn_edit_project_products_close" Then
 
                         'if user has choosed to edit an exisiting item or is adding a new item set up the session items and populate the 3 levels of lists
                         Session("project_product_project_" & item_id) = item_id
@@ -113,8 +113,8 @@ Public Class admin_your_project_product_form
                     If current_postback_control_id = "lst_retailer_display_collections" Or _
                        current_postback_control_id = "lst_retailer_display_ranges" Or _
                        current_postback_control_id = "lst_retailer_display_products" Or _
-                       current_postback_control_id = "btn_edit_retailer_display_add" Or _
-                       current_postback_control_id = "btn_edit_retailer_display_close" Then
+                       current_postback_control_id = "btn_edit_project_product_add" Or _
+                       current_postback_control_id = "btn_edit_project_products_close" Then
                         'a posted back drop down value has occured, refresh the list from the session value
                         populate_collections_list(False)
                         populate_ranges_list(False)
