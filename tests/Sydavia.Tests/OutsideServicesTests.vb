@@ -21,15 +21,16 @@ Public Class OutsideServicesTests
         Assert.Equal(location, If(IsDBNull(stored), Nothing, CStr(stored)))
     End Sub
 
-    ''' <summary>Signed in, the admin list page with the item of that text opened.</summary>
+    ''' <summary>Signed in, the admin list page with the item whose text starts so opened.</summary>
     Private Shared Function Opened(path As String, item As String) As Browser
         Dim b = Browser.SignedIn()
         b.Get(path)
-        b.Post(Regex.Match(b.Html, "name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(item) & """").Groups(1).Value)
+        b.Post(Regex.Match(b.Html, "name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(item)).Groups(1).Value)
         Return b
     End Function
 
-    Private Shared Function Recorded(file As String) As String()
+    ''' <summary>The lines a stand-in recorded in /tmp/sydavia-stubs (images.txt, facebook-feed.txt).</summary>
+    Friend Shared Function Recorded(file As String) As String()
         Dim path = IO.Path.Combine("/tmp/sydavia-stubs", file)
         Return If(IO.File.Exists(path), IO.File.ReadAllLines(path), {})
     End Function
@@ -59,5 +60,21 @@ Public Class OutsideServicesTests
         Assert.Contains("Postcode is invalid", b.Html)
         b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "LS1 4AP"}, {"lst_edit_retailer_country", "UK_1"}})
         Assert.Equal("LS1 4AP|53.7960000|-1.5479000", CStr(Db.Scalar("SELECT CONCAT_WS('|', postcode, latitude, longitude) FROM retailers WHERE id = @p0", id)))
+    End Sub
+
+    <Fact>
+    Public Sub Posting_a_kitchen_to_facebook_swaps_the_user_token_for_a_page_token_and_posts_its_link()
+        Dim name = Db.Unique("Fb retailer"), token = Db.Unique("user-token").Replace(" ", "-")
+        Dim retailer = Db.Exec("INSERT INTO retailers (name, account_number, active) VALUES (@p0, 9, 1)", name)
+        Dim project = Db.Exec("INSERT INTO your_projects (project_type, retailer_id, brief, project_date, active) VALUES (1, @p0, 'A kitchen', NOW(), 1)", retailer)
+        Dim image = Db.Exec("INSERT INTO your_project_fader_images (your_project_id, original_filename, active) VALUES (@p0, 'k.jpg', 1)", project)
+        Dim b = Opened("/admin/your_kitchens.aspx", name & " - ")
+        b.Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", b.NameOf_("bl_tabs")}, {"__EVENTARGUMENT", "3"}})
+        Assert.Contains("http://127.0.0.1:8094/en_US/sdk.js#", b.Html)
+        b.Post("btn_post", New Dictionary(Of String, String) From {{"hf_a_t", token}, {"tb_your_kitchen_fb_post_name", name}, {"lst_images", image.ToString}})
+        Dim post = Recorded("facebook-feed.txt").Single(Function(l) l.EndsWith(vbTab & "page-" & token))
+        Assert.StartsWith("100000000000002" & vbTab & "http://dev.yourkitchens.example/YourKitchens/", post)
+        Assert.Contains("/YourKitchen/" & project & vbTab, post)
+        Assert.Equal(1, CInt(Db.Scalar("SELECT COUNT(*) FROM facebook_posts WHERE item_type = 1 AND item_id = @p0 AND name = @p1", project, name)))
     End Sub
 End Class
