@@ -186,4 +186,13 @@ Public Class AdminLoginTests
         Assert.Contains("You have been automatically logged out.", b.Text("lbl_login_feedback"))
         Assert.Equal("", StoredSession(email))
     End Sub
+
+    <Fact>
+    Public Sub Finishes_and_literature_pages_mark_their_own_nav_link()
+        Dim b = SignIn(NewUser(1))
+        b.Get("/admin/finishes.aspx")
+        Assert.Matches("id=""\w*hyp_finishes"" class=""selected""", b.Html)
+        b.Get("/admin/documents.aspx")
+        Assert.Matches("id=""\w*hyp_literature"" class=""selected""", b.Html)
+    End Sub
 End Class
