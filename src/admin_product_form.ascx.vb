@@ -475,11 +475,13 @@ Public Class admin_product_form
     End Sub
 
     ''' <summary>
-    ''' Every command raised inside a repeater row arrives here, and CommandName is not checked. The
-    ''' row's five checkboxes are written to the product, active is forced to 1, and the record lock
-    ''' is cleared.
+    ''' Every button inside a repeater row bubbles its command here, so only the apply button is
+    ''' acted on. The row's five checkboxes are written to the product, active is forced to 1, and
+    ''' the record lock is cleared.
     ''' </summary>
     Private Sub rpt_products_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.RepeaterCommandEventArgs) Handles rpt_products.ItemCommand
+
+        If CType(e.CommandSource, Control).ID <> "btn_apply_existing_product_settings" Then Exit Sub
 
         Dim p As New product(CInt(e.CommandArgument), True)
         Dim cb_public As CheckBox = CType(e.Item.FindControl("cb_edit_existing_public"), CheckBox)
@@ -1118,6 +1120,8 @@ Public Class admin_product_form
                             range_test.collection_id = r.collection_id
                             range_test.range_description = r.range_description
                             range_test.SEO_phrase = r.SEO_phrase
+                            range_test.page_title = r.page_title
+                            range_test.page_description = r.page_description
                             range_test.bespoke_painted = r.bespoke_painted
                             range_test.tailored_fit = r.tailored_fit
                             range_test.simply_sydavia = r.simply_sydavia

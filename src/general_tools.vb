@@ -36,11 +36,12 @@ Public Class general_tools
         'KeyCDN function to inspire a pull
         Dim myWebRequest As WebRequest = WebRequest.Create(URI)
         ' For HTTP, an error status throws here.
-        Dim myWebResponse As WebResponse = myWebRequest.GetResponse()
+        Using myWebResponse As WebResponse = myWebRequest.GetResponse()
         Dim ReceiveStream As Stream = myWebResponse.GetResponseStream()
         Dim readStream As StreamReader = New StreamReader(ReceiveStream)
 
         Return readStream.ReadToEnd().Trim()
+        End Using
     End Function
 
 End Class
