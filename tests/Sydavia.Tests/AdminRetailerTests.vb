@@ -2,15 +2,15 @@
 ''' Admin retailers: the list with its filters, the record form (geocoding through the stand-ins of
 ''' stubs/WebServices: postcodes.io knows YO1 7HH, the geocoder also 75001 in France), the details
 ''' e-mail, the displays, users and library-permission tabs, ~/delete_retailer.aspx and the area
-''' sales manager's list. Signed in as the seeded admin unless said otherwise.
+''' sales manager's list, each test signed in as a user of its own.
 ''' </summary>
 Public Class AdminRetailerTests
 
     Private Const ListPage As String = "/admin/retailers.aspx"
 
     ''' <summary>A retailer of its own, listed as "name (account)".</summary>
-    Private Shared Function NewRetailer(name As String, account As Integer, Optional country As String = "UK", Optional postcode As String = "YO1 7HH", Optional location As String = "") As Long
-        Return Db.Exec("INSERT INTO retailers (active, name, account_number, address_1, postcode, country, email, location, latitude, longitude, sydavia_retailer) VALUES (1, @p0, @p1, '1 High Street', @p2, @p3, 'shop@example.test', @p4, 53.9623, -1.0819, 1)", name, account, postcode, country, location)
+    Private Shared Function NewRetailer(name As String, account As Integer, Optional location As String = "") As Long
+        Return Db.Exec("INSERT INTO retailers (active, name, account_number, address_1, postcode, country, email, location, latitude, longitude, sydavia_retailer) VALUES (1, @p0, @p1, '1 High Street', 'YO1 7HH', 'UK', 'shop@example.test', @p2, 53.9623, -1.0819, 1)", name, account, location)
     End Function
 
     Private Shared Function NewUser(retailerId As Long, firstName As String, generic As Integer) As Long
