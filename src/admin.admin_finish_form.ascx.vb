@@ -981,6 +981,8 @@ Public Class admin_finish_form
                             oRedundantRange.collection_id = oRange.collection_id
                             oRedundantRange.range_description = oRange.range_description
                             oRedundantRange.SEO_phrase = oRange.SEO_phrase
+                            oRedundantRange.page_title = oRange.page_title
+                            oRedundantRange.page_description = oRange.page_description
                             oRedundantRange.bespoke_painted = oRange.bespoke_painted
                             oRedundantRange.tailored_fit = oRange.tailored_fit
                             oRedundantRange.simply_sydavia = oRange.simply_sydavia
@@ -1387,7 +1389,7 @@ Public Class admin_finish_form
                         .SEO_phrase = tb_edit_finish_SEO_phrase.Text.Trim
 
                         'image
-                        If lst_finish_images.SelectedValue <> "0" Then
+                        If lst_finish_images.SelectedIndex > 0 Then
                             .image_filename = lst_finish_images.SelectedItem.ToString.Trim
                         Else
                             .image_filename = ""
@@ -1533,7 +1535,7 @@ Public Class admin_finish_form
                 .SEO_phrase = tb_edit_finish_SEO_phrase.Text.Trim
 
                 'image
-                If lst_finish_images.SelectedValue <> "0" Then
+                If lst_finish_images.SelectedIndex > 0 Then
                     .image_filename = lst_finish_images.SelectedItem.ToString.Trim
                 Else
                     .image_filename = ""

@@ -1,12 +1,12 @@
 ''' <summary>
-''' The back-office catalogue: ranges with their tabs (products, features, units, slider images,
-''' door images, literature), finish types, finishes, associated ranges and the caption builder,
-''' signed in as the seeded admin. Every row a test reads is its own.
+''' The back-office catalogue, signed in as a master admin of the tests' own: here the ranges page
+''' with its tabs (B11-B17) and the required-list rule; finish types and finishes, associated ranges
+''' and captions are in the other AdminCatalogueTests files. Every row a test reads is its own.
 ''' </summary>
 Public Class AdminCatalogueTests
 
     ''' <summary>The ID of the list item button showing the text (list_v2 gives them static IDs).</summary>
-    Friend Shared Function ItemButton(b As Browser, text As String) As String
+    Private Shared Function ItemButton(b As Browser, text As String) As String
         Dim m = Regex.Match(b.Html, "<input type=""submit"" name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(text)) & """")
         Assert.True(m.Success, "no list item " & text)
         Return m.Groups(1).Value
@@ -20,56 +20,65 @@ Public Class AdminCatalogueTests
             Return email
         End Function)
 
-    Friend Shared Function SignedIn() As Browser
+    Private Shared Function SignedIn() As Browser
         Return Browser.SignedIn(AdminEmail.Value)
     End Function
 
     ''' <summary>A signed-in browser on the page with the list item opened.</summary>
-    Friend Shared Function Open(path As String, text As String) As Browser
+    Private Shared Function Open(path As String, text As String) As Browser
         Dim b = SignedIn()
         b.Get(path)
         b.Post(ItemButton(b, text))
         Return b
     End Function
 
+    ''' <summary>A signed-in browser that pressed the page's Add button, then the form's save button with the values.</summary>
+    Private Shared Function AddThrough(path As String, save As String, values As Dictionary(Of String, String)) As Browser
+        Dim b = SignedIn()
+        b.Get(path)
+        b.Post("btn_list_item_add")
+        b.Post(save, values)
+        Return b
+    End Function
+
     ''' <summary>Switches the open item to the tab at the index.</summary>
-    Friend Shared Sub Tab(b As Browser, index As Integer)
+    Private Shared Sub Tab(b As Browser, index As Integer)
         b.Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", b.NameOf_("bl_tabs")}, {"__EVENTARGUMENT", CStr(index)}})
     End Sub
 
-    Friend Shared Function Count(sql As String, ParamArray args As Object()) As Integer
+    Private Shared Function Count(sql As String, ParamArray args As Object()) As Integer
         Return CInt(Db.Scalar(sql, args))
     End Function
 
-    Friend Shared Function NewCollection(name As String) As Long
+    Private Shared Function NewCollection(name As String) As Long
         Return Db.Exec("INSERT INTO collections (active, public_item, collection_name, collection_full_name, display_order) VALUES (1, 1, @p0, @p0, 1)", name)
     End Function
 
-    Friend Shared Function NewRange(name As String, collectionId As Long) As Long
+    Private Shared Function NewRange(name As String, collectionId As Long) As Long
         Return Db.Exec("INSERT INTO ranges (active, public_item, range_name, range_code, collection_id, range_description, page_title, page_description) VALUES (1, 1, @p0, 'RC', @p1, 'Words', 'Title', 'Page words')", name, collectionId)
     End Function
 
     ''' <summary>A range in a collection of its own, shown on the list as "name (RC) - name coll".</summary>
-    Friend Shared Function NewRange(name As String) As Long
+    Private Shared Function NewRange(name As String) As Long
         Return NewRange(name, NewCollection(name & " coll"))
     End Function
 
-    Friend Shared Function NewFinishType(name As String) As Long
+    Private Shared Function NewFinishType(name As String) As Long
         Return Db.Exec("INSERT INTO finish_types (active, public_item, name, include_in_name, display_on_site) VALUES (1, 1, @p0, 1, 1)", name)
     End Function
 
     ''' <summary>A finish of the type, or of a new type of its own.</summary>
-    Friend Shared Function NewFinish(name As String, Optional typeId As Long = 0) As Long
+    Private Shared Function NewFinish(name As String, Optional typeId As Long = 0) As Long
         If typeId = 0 Then typeId = NewFinishType(name & " type")
         Return Db.Exec("INSERT INTO finishes (active, public_item, finish_name, finish_code, finish_type_id) VALUES (1, 1, @p0, 'FC', @p1)", name, typeId)
     End Function
 
-    Friend Shared Function NewProduct(rangeId As Long, finishId As Long) As Long
+    Private Shared Function NewProduct(rangeId As Long, finishId As Long) As Long
         Return Db.Exec("INSERT INTO products (active, public_item, range_id, finish_id) VALUES (1, 1, @p0, @p1)", rangeId, finishId)
     End Function
 
     ''' <summary>A library image (written by the image library in real use) showing the product.</summary>
-    Friend Shared Function NewImage(productId As Long) As Long
+    Private Shared Function NewImage(productId As Long) As Long
         Dim id = Db.Exec("INSERT INTO library_images (original_filename, description, publish, original_file_date, shoot_date, discontinued_date, availability_date) VALUES (@p0, '', 1, NOW(), NOW(), NOW(), NOW())", Db.Unique("img") & ".jpg")
         Db.Exec("INSERT INTO product_images (image_id, product_id, collection_id, range_id, finish_type_id, finish_id) SELECT @p0, p.id, r.collection_id, r.id, f.finish_type_id, f.id FROM products p JOIN ranges r ON r.id = p.range_id JOIN finishes f ON f.id = p.finish_id WHERE p.id = @p1", id, productId)
         Return id
@@ -81,10 +90,7 @@ Public Class AdminCatalogueTests
     Public Sub Adding_a_range_saves_it_in_its_collection()
         Dim name = Db.Unique("Addrange")
         Dim collection = NewCollection(name & " coll")
-        Dim b = SignedIn()
-        b.Get("/admin/ranges.aspx")
-        b.Post("btn_list_item_add")
-        b.Post("btn_edit_range_save", New Dictionary(Of String, String) From {
+        Dim b = AddThrough("/admin/ranges.aspx", "btn_edit_range_save", New Dictionary(Of String, String) From {
             {"cb_edit_range_active", "on"}, {"tb_edit_range_name", name}, {"tb_edit_range_code", "AR1"},
             {"tb_edit_range_page_title", "Its title"}, {"lst_collections", CStr(collection)}})
         Assert.Contains(name & " (AR1) - " & name & " coll has been added.", b.Html)
@@ -310,5 +316,20 @@ Public Class AdminCatalogueTests
         Assert.Contains(title & " (in use)", b.Html)
         b.Post("btn_delete_literature_item")
         Assert.Equal(0, Count("SELECT COUNT(*) FROM range_literature WHERE range_id = @p0", range))
+    End Sub
+
+    ' ---- rules: a required list left at its "0" placeholder ----
+
+    ''' <summary>Each add form refuses a save whose required list is left at "Please choose …", and adds nothing.</summary>
+    <Theory>
+    <InlineData("/admin/ranges.aspx", "btn_edit_range_save", "range", "lst_collections", "Please choose a collection")>
+    <InlineData("/admin/finishes.aspx", "btn_edit_finish_close", "finish", "lst_finish_types", "Please choose a finish type")>
+    Public Sub A_required_list_left_at_its_placeholder_is_refused(path As String, save As String, item As String, list As String, message As String)
+        Dim name = Db.Unique("Unchosen")
+        Dim b = AddThrough(path, save, New Dictionary(Of String, String) From {{"tb_edit_" & item & "_name", name}, {"tb_edit_" & item & "_code", "C1"}, {list, "0"}})
+        Assert.Contains(message, b.Html)
+        Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM " & item & If(item = "range", "s", "es") & " WHERE " & item & "_name = @p0", name))
+        b.Post("btn_cancel_add")
     End Sub
 End Class
