@@ -6,7 +6,7 @@
 Public Class AdminCatalogueTests
 
     ''' <summary>The ID of the list item button showing the text (list_v2 gives them static IDs).</summary>
-    Private Shared Function ItemButton(b As Browser, text As String) As String
+    Friend Shared Function ItemButton(b As Browser, text As String) As String
         Dim m = Regex.Match(b.Html, "<input type=""submit"" name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(text)) & """")
         Assert.True(m.Success, "no list item " & text)
         Return m.Groups(1).Value
@@ -20,12 +20,12 @@ Public Class AdminCatalogueTests
             Return email
         End Function)
 
-    Private Shared Function SignedIn() As Browser
+    Friend Shared Function SignedIn() As Browser
         Return Browser.SignedIn(AdminEmail.Value)
     End Function
 
     ''' <summary>A signed-in browser on the page with the list item opened.</summary>
-    Private Shared Function Open(path As String, text As String) As Browser
+    Friend Shared Function Open(path As String, text As String) As Browser
         Dim b = SignedIn()
         b.Get(path)
         b.Post(ItemButton(b, text))
@@ -33,7 +33,7 @@ Public Class AdminCatalogueTests
     End Function
 
     ''' <summary>A signed-in browser that pressed the page's Add button, then the form's save button with the values.</summary>
-    Private Shared Function AddThrough(path As String, save As String, values As Dictionary(Of String, String)) As Browser
+    Friend Shared Function AddThrough(path As String, save As String, values As Dictionary(Of String, String)) As Browser
         Dim b = SignedIn()
         b.Get(path)
         b.Post("btn_list_item_add")
@@ -42,43 +42,43 @@ Public Class AdminCatalogueTests
     End Function
 
     ''' <summary>Switches the open item to the tab at the index.</summary>
-    Private Shared Sub Tab(b As Browser, index As Integer)
+    Friend Shared Sub Tab(b As Browser, index As Integer)
         b.Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", b.NameOf_("bl_tabs")}, {"__EVENTARGUMENT", CStr(index)}})
     End Sub
 
-    Private Shared Function Count(sql As String, ParamArray args As Object()) As Integer
+    Friend Shared Function Count(sql As String, ParamArray args As Object()) As Integer
         Return CInt(Db.Scalar(sql, args))
     End Function
 
-    Private Shared Function NewCollection(name As String) As Long
+    Friend Shared Function NewCollection(name As String) As Long
         Return Db.Exec("INSERT INTO collections (active, public_item, collection_name, collection_full_name, display_order) VALUES (1, 1, @p0, @p0, 1)", name)
     End Function
 
-    Private Shared Function NewRange(name As String, collectionId As Long) As Long
+    Friend Shared Function NewRange(name As String, collectionId As Long) As Long
         Return Db.Exec("INSERT INTO ranges (active, public_item, range_name, range_code, collection_id, range_description, page_title, page_description) VALUES (1, 1, @p0, 'RC', @p1, 'Words', 'Title', 'Page words')", name, collectionId)
     End Function
 
     ''' <summary>A range in a collection of its own, shown on the list as "name (RC) - name coll".</summary>
-    Private Shared Function NewRange(name As String) As Long
+    Friend Shared Function NewRange(name As String) As Long
         Return NewRange(name, NewCollection(name & " coll"))
     End Function
 
-    Private Shared Function NewFinishType(name As String) As Long
+    Friend Shared Function NewFinishType(name As String) As Long
         Return Db.Exec("INSERT INTO finish_types (active, public_item, name, include_in_name, display_on_site) VALUES (1, 1, @p0, 1, 1)", name)
     End Function
 
     ''' <summary>A finish of the type, or of a new type of its own.</summary>
-    Private Shared Function NewFinish(name As String, Optional typeId As Long = 0) As Long
+    Friend Shared Function NewFinish(name As String, Optional typeId As Long = 0) As Long
         If typeId = 0 Then typeId = NewFinishType(name & " type")
         Return Db.Exec("INSERT INTO finishes (active, public_item, finish_name, finish_code, finish_type_id) VALUES (1, 1, @p0, 'FC', @p1)", name, typeId)
     End Function
 
-    Private Shared Function NewProduct(rangeId As Long, finishId As Long) As Long
+    Friend Shared Function NewProduct(rangeId As Long, finishId As Long) As Long
         Return Db.Exec("INSERT INTO products (active, public_item, range_id, finish_id) VALUES (1, 1, @p0, @p1)", rangeId, finishId)
     End Function
 
     ''' <summary>A library image (written by the image library in real use) showing the product.</summary>
-    Private Shared Function NewImage(productId As Long) As Long
+    Friend Shared Function NewImage(productId As Long) As Long
         Dim id = Db.Exec("INSERT INTO library_images (original_filename, description, publish, original_file_date, shoot_date, discontinued_date, availability_date) VALUES (@p0, '', 1, NOW(), NOW(), NOW(), NOW())", Db.Unique("img") & ".jpg")
         Db.Exec("INSERT INTO product_images (image_id, product_id, collection_id, range_id, finish_type_id, finish_id) SELECT @p0, p.id, r.collection_id, r.id, f.finish_type_id, f.id FROM products p JOIN ranges r ON r.id = p.range_id JOIN finishes f ON f.id = p.finish_id WHERE p.id = @p1", id, productId)
         Return id
