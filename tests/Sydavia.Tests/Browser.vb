@@ -77,8 +77,9 @@ Public Class Browser
     ''' <summary>
     ''' Posts the form back as if the button (a Button, ImageButton or a LinkButton / AutoPostBack
     ''' control, found by the end of its ID) were pressed; values are set by the end of a field's name.
+    ''' Files (file input ID, file name, content) make it a multipart post, as a browser uploads them.
     ''' </summary>
-    Public Function Post(button As String, Optional values As Dictionary(Of String, String) = Nothing) As String
+    Public Function Post(button As String, Optional values As Dictionary(Of String, String) = Nothing, Optional files As (Input As String, Name As String, Data As Byte())() = Nothing) As String
         Dim f = Fields()
         For Each kv In If(values, New Dictionary(Of String, String))
             Dim key = If(f.Keys.FirstOrDefault(Function(k) k = kv.Key OrElse k.EndsWith("$" & kv.Key)), If(NameOf_(kv.Key), kv.Key))
@@ -97,7 +98,14 @@ Public Class Browser
         End If
         Dim form = Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value
         Dim action = WebUtility.HtmlDecode(If(Attr(form, "action"), Url.ToString))
-        Return Take(client.PostAsync(Absolute(action), New FormUrlEncodedContent(f)).Result)
+        Dim content As HttpContent = New FormUrlEncodedContent(f)
+        If files IsNot Nothing Then
+            Dim parts As New MultipartFormDataContent
+            For Each kv In f : parts.Add(New StringContent(kv.Value), kv.Key) : Next
+            For Each file In files : parts.Add(New ByteArrayContent(file.Data), NameOf_(file.Input), file.Name) : Next
+            content = parts
+        End If
+        Return Take(client.PostAsync(Absolute(action), content).Result)
     End Function
 
     Public Shared Function Attr(tag As String, name As String) As String
