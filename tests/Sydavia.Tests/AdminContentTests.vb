@@ -170,6 +170,17 @@ Partial Public Class AdminContentTests
         Assert.Contains("Not posted yet.", b.Html)
     End Sub
 
+    <Fact>
+    Public Sub Without_a_facebook_sign_in_the_tab_sends_to_the_facebook_login_which_returns_to_your_kitchens()
+        Dim b As Browser = Nothing
+        FacebookTab(b)
+        b.Post("btn_hidden_redirect")
+        Assert.Equal("/admin/facebook_login.aspx?target=yk", b.Url.PathAndQuery)
+        Assert.Contains("http://127.0.0.1:8094/en_US/sdk.js#xfbml=1&version=v2.12&appId=100000000000001", b.Html)
+        b.Post("btn_hidden_redirect")
+        Assert.Equal("/admin/your_kitchens.aspx", b.Url.AbsolutePath)
+    End Sub
+
     ' ---- B24 project of the season ----
 
     <Fact>
