@@ -51,15 +51,16 @@ Public Class OutsideServicesTests
         Assert.Contains(image.ToString, Recorded("images.txt"))
     End Sub
 
-    <Fact>
-    Public Sub Saving_a_uk_retailer_with_a_new_postcode_checks_and_locates_it_through_postcodes_io()
+    <Theory>
+    <InlineData("LS1 4AP", "has been saved", "LS1 4AP|53.7960000|-1.5479000")>
+    <InlineData("ZZ9 9ZZ", "Postcode is invalid", "")>
+    Public Sub Saving_a_uk_retailer_with_a_new_postcode_checks_and_locates_it_through_postcodes_io(postcode As String, message As String, stored As String)
         Dim name = Db.Unique("Postcode retailer")
         Dim id = Db.Exec("INSERT INTO retailers (name, account_number, postcode, country, active) VALUES (@p0, 8, '', 'UK', 1)", name)
         Dim b = Opened("/admin/retailers.aspx", name & " (8)")
-        b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "ZZ9 9ZZ"}, {"lst_edit_retailer_country", "UK_1"}})
-        Assert.Contains("Postcode is invalid", b.Html)
-        b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "LS1 4AP"}, {"lst_edit_retailer_country", "UK_1"}})
-        Assert.Equal("LS1 4AP|53.7960000|-1.5479000", CStr(Db.Scalar("SELECT CONCAT_WS('|', postcode, latitude, longitude) FROM retailers WHERE id = @p0", id)))
+        b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", postcode}, {"lst_edit_retailer_country", "UK_1"}})
+        Assert.Contains(message, b.Html)
+        Assert.Equal(stored, CStr(Db.Scalar("SELECT CONCAT_WS('|', postcode, latitude, longitude) FROM retailers WHERE id = @p0", id)))
     End Sub
 
     <Fact>
