@@ -7,7 +7,7 @@ run=$top/.run
 mkdir -p "$run"
 
 stop() {
-  for p in nginx fastcgi mariadb stubs contactsdb webservices; do
+  for p in nginx fastcgi mariadb contactsdb webservices; do
     if [ -f "$run/$p.pid" ]; then kill "$(cat "$run/$p.pid")" 2>/dev/null || true; rm -f "$run/$p.pid"; fi
   done
   sleep 1
