@@ -73,6 +73,8 @@ Partial Public Class AdminContentTests
     Public Sub A_library_picture_joins_the_carousel_of_its_page_is_moved_up_and_removed(page As String, pageId As Integer)
         Dim image = Db.Exec("INSERT INTO library_images (original_filename, description, publish, original_file_date, shoot_date, discontinued_date, availability_date) VALUES (@p0, '', 1, NOW(), NOW(), NOW(), NOW())", Db.Unique("car") & ".jpg")
         Dim caption = Db.Unique("Caption"), start = If(IO.File.Exists(ImageRequests), IO.File.ReadAllLines(ImageRequests).Length, 0)
+        ' Another picture on the page, so that the new one has a place to move up into.
+        Db.Exec("INSERT INTO carousel_images (page_id, image_filename, caption, display_order, active) SELECT @p0, @p1, @p2, COALESCE(MAX(display_order), 0) + 1, 1 FROM carousel_images WHERE page_id = @p0 AND active = 1", pageId, image, Db.Unique("Caption"))
         Dim b = SignedIn($"/admin/home_manager_{page}.aspx")
         b.Post("btn_add", New Dictionary(Of String, String) From {{"lst_images", "0"}})
         Assert.Contains("Please choose an image", b.Html)
