@@ -96,6 +96,11 @@ Public Class Browser
                 f("__EVENTARGUMENT") = ""
             End If
         End If
+        ' A list item or tab click renews the open record's lock at the end of its request (the edit
+        ' forms' Page_Unload), after the page holding the lock time was written; such a click goes at
+        ' the start of a second so that both times fall in the same second, as they do for a person.
+        Dim pressed = If(button, If(f.ContainsKey("__EVENTTARGET"), f("__EVENTTARGET"), ""))
+        If Regex.IsMatch(pressed, "(^|\$)([a-z0-9](_\d+)?|bl_tabs)$") AndAlso DateTime.Now.Millisecond > 50 Then Threading.Thread.Sleep(1000 - DateTime.Now.Millisecond)
         Dim form = Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value
         Dim action = WebUtility.HtmlDecode(If(Attr(form, "action"), Url.ToString))
         Dim content As HttpContent = New FormUrlEncodedContent(f)
