@@ -151,7 +151,13 @@ Partial Public Class AdminContentTests
     Public Sub A_post_to_facebook_is_recorded_with_the_project_thumbnail()
         Dim b As Browser = Nothing, tab = FacebookTab(b)
         Assert.Equal("Sunny brief", b.Fields().First(Function(f) f.Key.EndsWith("$tb_your_kitchen_fb_post_description")).Value.Trim)
-        b.Post("btn_post", New Dictionary(Of String, String) From {{"hf_a_t", "user-token"}, {"tb_your_kitchen_fb_post_name", "Our porch"}, {"lst_images", CStr(tab.Image)}})
+        Assert.Contains("http://127.0.0.1:8094/en_US/sdk.js#", b.Html)
+        Dim token = Db.Unique("user-token").Replace(" ", "-")
+        b.Post("btn_post", New Dictionary(Of String, String) From {{"hf_a_t", token}, {"tb_your_kitchen_fb_post_name", "Our porch"}, {"lst_images", CStr(tab.Image)}})
+        ' The stand-in's feed holds the post, made with the page token the user token was swapped for.
+        Dim post = OutsideServicesTests.Recorded("facebook-feed.txt").Single(Function(l) l.EndsWith(vbTab & "page-" & token))
+        Assert.StartsWith("100000000000002" & vbTab & "http://dev.yourkitchens.example/YourKitchens/", post)
+        Assert.Contains("/YourKitchen/" & tab.Project & vbTab, post)
         Dim thumbnail = $"images/your_projects/{tab.Project}/thumbnail/{tab.Image}.jpg"
         Assert.Equal(thumbnail, CStr(Db.Scalar("SELECT image_filename FROM facebook_posts WHERE item_type = 1 AND item_id = @p0 AND name = 'Our porch'", tab.Project)))
         Assert.Contains(thumbnail, b.Html)

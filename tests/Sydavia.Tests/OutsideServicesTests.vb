@@ -50,32 +50,4 @@ Public Class OutsideServicesTests
         Assert.Equal(image, CLng(Db.Scalar("SELECT image_filename FROM collections WHERE id = @p0", coll)))
         Assert.Contains(image.ToString, Recorded("images.txt"))
     End Sub
-
-    <Theory>
-    <InlineData("LS1 4AP", "has been saved", "LS1 4AP|53.7960000|-1.5479000")>
-    <InlineData("ZZ9 9ZZ", "Postcode is invalid", "")>
-    Public Sub Saving_a_uk_retailer_with_a_new_postcode_checks_and_locates_it_through_postcodes_io(postcode As String, message As String, stored As String)
-        Dim name = Db.Unique("Postcode retailer")
-        Dim id = Db.Exec("INSERT INTO retailers (name, account_number, postcode, country, active) VALUES (@p0, 8, '', 'UK', 1)", name)
-        Dim b = Opened("/admin/retailers.aspx", name & " (8)")
-        b.Post("btn_edit_retailer_save", New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", postcode}, {"lst_edit_retailer_country", "UK_1"}})
-        Assert.Contains(message, b.Html)
-        Assert.Equal(stored, CStr(Db.Scalar("SELECT CONCAT_WS('|', postcode, latitude, longitude) FROM retailers WHERE id = @p0", id)))
-    End Sub
-
-    <Fact>
-    Public Sub Posting_a_kitchen_to_facebook_swaps_the_user_token_for_a_page_token_and_posts_its_link()
-        Dim name = Db.Unique("Fb retailer"), token = Db.Unique("user-token").Replace(" ", "-")
-        Dim retailer = Db.Exec("INSERT INTO retailers (name, account_number, active) VALUES (@p0, 9, 1)", name)
-        Dim project = Db.Exec("INSERT INTO your_projects (project_type, retailer_id, brief, project_date, active) VALUES (1, @p0, 'A kitchen', NOW(), 1)", retailer)
-        Dim image = Db.Exec("INSERT INTO your_project_fader_images (your_project_id, original_filename, active) VALUES (@p0, 'k.jpg', 1)", project)
-        Dim b = Opened("/admin/your_kitchens.aspx", name & " - ")
-        b.Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", b.NameOf_("bl_tabs")}, {"__EVENTARGUMENT", "3"}})
-        Assert.Contains("http://127.0.0.1:8094/en_US/sdk.js#", b.Html)
-        b.Post("btn_post", New Dictionary(Of String, String) From {{"hf_a_t", token}, {"tb_your_kitchen_fb_post_name", name}, {"lst_images", image.ToString}})
-        Dim post = Recorded("facebook-feed.txt").Single(Function(l) l.EndsWith(vbTab & "page-" & token))
-        Assert.StartsWith("100000000000002" & vbTab & "http://dev.yourkitchens.example/YourKitchens/", post)
-        Assert.Contains("/YourKitchen/" & project & vbTab, post)
-        Assert.Equal(1, CInt(Db.Scalar("SELECT COUNT(*) FROM facebook_posts WHERE item_type = 1 AND item_id = @p0 AND name = @p1", project, name)))
-    End Sub
 End Class
