@@ -38,6 +38,8 @@ Partial Public Class AdminContentTests
     <Fact>
     Public Sub A_pdf_is_published_with_its_preview_classified_and_ordered_but_not_without_a_file()
         Dim title = Db.Unique("Guide")
+        ' Another document, so that the new one has a place to move up into.
+        Db.Exec("INSERT INTO documents (title, product_family_id, pdf_original_filename, pdf_file_date, document_type, document_category, display_order, active) SELECT @p0, 20, 'before.pdf', NOW(), 1, 0, COALESCE(MAX(display_order), 0) + 1, 1 FROM documents WHERE active = 1", Db.Unique("Guide"))
         Dim b = SignedIn("/admin/documents.aspx")
         b.Post("btn_mode_add")
         b.Post("lst_product_family", New Dictionary(Of String, String) From {{"lst_product_family", "20"}})
