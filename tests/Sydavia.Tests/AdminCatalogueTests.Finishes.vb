@@ -45,7 +45,7 @@ Partial Public Class AdminCatalogueTests
         Dim b = Open("/admin/finish_types.aspx", name & " (Show)")
         Assert.Contains("btn_edit_finish_type_close", b.Html)
         Assert.DoesNotContain("btn_discontinue_finish_type", b.Html)
-        Tab(b, 1)
+        b.Tab(1)
         Assert.Contains(finish & " (FC)", b.Html)
     End Sub
 
@@ -115,7 +115,7 @@ Partial Public Class AdminCatalogueTests
         Db.Exec("INSERT INTO product_family_collections (product_family_id, collection_id, active) VALUES (20, @p0, 1)", collection)
         NewProduct(NewRange(rangeName, collection), id)
         Dim b = Open("/admin/finishes.aspx", name & " type " & name)
-        Tab(b, 1)
+        b.Tab(1)
         Assert.Contains(rangeName & " (RC)", b.Html)
     End Sub
 End Class

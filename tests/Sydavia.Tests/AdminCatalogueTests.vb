@@ -5,13 +5,6 @@
 ''' </summary>
 Public Class AdminCatalogueTests
 
-    ''' <summary>The ID of the list item button showing the text (list_v2 gives them static IDs).</summary>
-    Friend Shared Function ItemButton(b As Browser, text As String) As String
-        Dim m = Regex.Match(b.Html, "<input type=""submit"" name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(text)) & """")
-        Assert.True(m.Success, "no list item " & text)
-        Return m.Groups(1).Value
-    End Function
-
     ''' <summary>A master admin of these tests' own: a sign-in ends the user's other sessions, and other tests sign in as the seeded admin.</summary>
     Private Shared ReadOnly AdminEmail As New Lazy(Of String)(
         Function()
@@ -28,7 +21,7 @@ Public Class AdminCatalogueTests
     Friend Shared Function Open(path As String, text As String) As Browser
         Dim b = SignedIn()
         b.Get(path)
-        b.Post(ItemButton(b, text))
+        b.Post(b.ListItem(text))
         Return b
     End Function
 
@@ -40,11 +33,6 @@ Public Class AdminCatalogueTests
         b.Post(save, values)
         Return b
     End Function
-
-    ''' <summary>Switches the open item to the tab at the index.</summary>
-    Friend Shared Sub Tab(b As Browser, index As Integer)
-        b.Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", b.NameOf_("bl_tabs")}, {"__EVENTARGUMENT", CStr(index)}})
-    End Sub
 
     Friend Shared Function Count(sql As String, ParamArray args As Object()) As Integer
         Return CInt(Db.Scalar(sql, args))
@@ -143,7 +131,7 @@ Public Class AdminCatalogueTests
         rangeId = NewRange(name)
         productId = NewProduct(rangeId, NewFinish(Db.Unique("Fin")))
         Dim b = Open("/admin/ranges.aspx", name & " (RC) - " & name & " coll")
-        Tab(b, tabIndex)
+        b.Tab(tabIndex)
         Return b
     End Function
 
@@ -158,7 +146,7 @@ Public Class AdminCatalogueTests
         Dim b = RangeOnTab(1, range, product)
         Dim image = NewImage(product)
         Dim finish = NewFinish(Db.Unique("Newfin"))
-        Tab(b, 1)
+        b.Tab(1)
         b.Post("btn_edit_product_add", New Dictionary(Of String, String) From {
             {"lst_product_finishes", CStr(finish)}, {"cb_edit_product_stock", "on"}, {"cb_edit_product_sample_door", "on"}, {"lst_images", CStr(image)}})
         Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE range_id = @p0 AND finish_id = @p1 AND active = 1 AND stock = 1 AND sample_door = 1 AND public_item = 0 AND sample_door_image_filename = @p2", range, finish, CStr(image)))
@@ -189,7 +177,7 @@ Public Class AdminCatalogueTests
         Dim range As Long, product As Long
         Dim b = RangeOnTab(1, range, product)
         Db.Exec("UPDATE products SET stock = 1, active = 0 WHERE id = @p0", product)
-        Tab(b, 1)
+        b.Tab(1)
         b.Post("btn_discontinue_product", New Dictionary(Of String, String) From {{"cb_edit_existing_stock", Nothing}})
         Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE id = @p0 AND stock = 1 AND active = 0", product))
     End Sub
@@ -208,7 +196,7 @@ Public Class AdminCatalogueTests
         Dim range As Long, product As Long
         Dim b = RangeOnTab(1, range, product)
         Dim image = NewImage(product)
-        Tab(b, 1)
+        b.Tab(1)
         b.Post("btn_discontinue_product")
         Assert.Equal("1", b.Text("lbl_preview_image_count"))
         b.Post("btn_confirm_discontinue")
@@ -274,7 +262,7 @@ Public Class AdminCatalogueTests
         Dim range As Long, product As Long
         Dim b = RangeOnTab(1, range, product)
         Dim image = NewImage(product)
-        Tab(b, 4)
+        b.Tab(4)
         b.Post("btn_edit_range_image_add", New Dictionary(Of String, String) From {{"lst_images", CStr(image)}, {"lst_image_positions", "30"}})
         Assert.Equal(1, Count("SELECT COUNT(*) FROM range_fader_images WHERE range_id = @p0 AND image_filename = @p1 AND image_position = 30 AND active = 1", range, CStr(image)))
         Assert.Equal("30%", b.Text("lbl_image_position_0"))
@@ -289,7 +277,7 @@ Public Class AdminCatalogueTests
         Dim range As Long, product As Long
         Dim b = RangeOnTab(1, range, product)
         Dim first = NewImage(product), second = NewImage(product)
-        Tab(b, 5)
+        b.Tab(5)
         b.Post("btn_edit_range_door_add", New Dictionary(Of String, String) From {{"tb_range_door_name", "Shaker"}, {"lst_images", CStr(first)}, {"cb_edit_range_door_search_image", "on"}})
         b.Post("btn_edit_range_door_add", New Dictionary(Of String, String) From {{"tb_range_door_name", "Slab"}, {"lst_images", CStr(second)}, {"cb_edit_range_door_search_image", "on"}})
         Assert.Equal(0, Count("SELECT search_image FROM range_product_images WHERE range_id = @p0 AND name = 'Shaker' AND image_filename = @p1", range, CStr(first)))
@@ -309,7 +297,7 @@ Public Class AdminCatalogueTests
         Db.Exec("INSERT INTO product_family_collections (product_family_id, collection_id, active) VALUES (21, @p0, 1)", collection)
         Dim range = NewRange(name, collection)
         Dim b = Open("/admin/ranges.aspx", name & " (RC) - " & name & " coll")
-        Tab(b, 6)
+        b.Tab(6)
         b.Post("btn_edit_range_literature_add", New Dictionary(Of String, String) From {{"lst_literature_items", CStr(doc)}})
         Assert.Equal(1, Count("SELECT COUNT(*) FROM range_literature WHERE range_id = @p0 AND literature_id = @p1 AND display_order = 1", range, doc))
         Assert.Equal(title, b.Text("lbl_literature_item_title_0"))

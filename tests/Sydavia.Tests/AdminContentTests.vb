@@ -16,7 +16,7 @@ Partial Public Class AdminContentTests
 
     Private Shared Function Opened(path As String, item As String) As Browser
         Dim b = SignedIn(path)
-        b.Post(AdminCatalogueTests.ItemButton(b, item))
+        b.Post(b.ListItem(item))
         Return b
     End Function
 
@@ -78,7 +78,7 @@ Partial Public Class AdminContentTests
             {"tb_edit_project_brief", "A bright bathroom"}, {"tb_edit_project_date", "03/04/2023"}})
         Assert.Contains(shop & " - 03/04/2023 has been added.", b.Html)
         Assert.Equal($"1|2|{retailer}|A bright bathroom|2023-04-03", CStr(Db.Scalar("SELECT CONCAT_WS('|', active, project_type, retailer_id, brief, DATE(project_date)) FROM your_projects WHERE id = @p0", id)))
-        b.Post(AdminCatalogueTests.ItemButton(b, shop & " - 03/04/2023"))
+        b.Post(b.ListItem(shop & " - 03/04/2023"))
         b.Post("btn_edit_project_save", New Dictionary(Of String, String) From {{"tb_edit_project_brief", "A brighter bathroom"}})
         Assert.Contains(shop & " - 03/04/2023 has been saved.", b.Html)
         Assert.Equal("A brighter bathroom|0", CStr(Db.Scalar("SELECT CONCAT_WS('|', brief, lock_user_id) FROM your_projects WHERE id = @p0", id)))
@@ -93,7 +93,7 @@ Partial Public Class AdminContentTests
         ' A range outside every collection: a choice reset to "no collection" would list it.
         Dim stray = Db.Exec("INSERT INTO ranges (active, public_item, range_name, range_code, collection_id) VALUES (1, 1, @p0, 'RC', 0)", Db.Unique("Stray"))
         Dim b = Opened("/admin/your_kitchens.aspx", shop & " - 03/04/2023")
-        AdminCatalogueTests.Tab(b, 1)
+        b.Tab(1)
         Assert.Contains("No products linked.", b.Html)
         b.Post("lst_retailer_display_collections", New Dictionary(Of String, String) From {{"lst_retailer_display_collections", CStr(Db.Scalar("SELECT collection_id FROM ranges WHERE id = @p0", range))}})
         b.Post("lst_retailer_display_ranges", New Dictionary(Of String, String) From {{"lst_retailer_display_ranges", CStr(range)}})
@@ -117,8 +117,8 @@ Partial Public Class AdminContentTests
         Dim b = SignedIn("/admin/image_manager.aspx")
         Dim folder = Uploaded(b, "your_projects", ("porch.jpg", Picture(1300, 400)), ("hall.jpg", Picture(10, 10)))
         b.Get("/admin/your_kitchens.aspx")
-        b.Post(AdminCatalogueTests.ItemButton(b, shop & " - 03/04/2023"))
-        AdminCatalogueTests.Tab(b, 2)
+        b.Post(b.ListItem(shop & " - 03/04/2023"))
+        b.Tab(2)
         b.Post("btn_apply_your_kitchen_image_folder", New Dictionary(Of String, String) From {{"lst_your_kitchen_new_image_folder", folder}})
         Dim porch = CLng(Db.Scalar("SELECT id FROM your_project_fader_images WHERE your_project_id = @p0 AND original_filename = 'porch.jpg'", project))
         Assert.Equal(2, AdminCatalogueTests.Count("SELECT COUNT(*) FROM your_project_fader_images WHERE your_project_id = @p0", project))
@@ -143,7 +143,7 @@ Partial Public Class AdminContentTests
         Dim shop = Db.Unique("Fb shop"), project = NewProject(NewRetailer(shop))
         Dim image = Db.Exec("INSERT INTO your_project_fader_images (your_project_id, original_filename, display_order, image_position, active) VALUES (@p0, 'porch.jpg', 1, 2, 1)", project)
         b = Opened("/admin/your_kitchens.aspx", shop & " - 03/04/2023")
-        AdminCatalogueTests.Tab(b, 3)
+        b.Tab(3)
         Return (project, image)
     End Function
 
@@ -218,7 +218,7 @@ Partial Public Class AdminContentTests
         Assert.Equal("", b.Text("lbl_voting_started"))
         b.Get("/admin/project_of_the_season.aspx")
         Db.Exec("INSERT INTO pos_votes (pos_id, your_project_id, ip_address, vote_timestamp) VALUES (@p0, 2, '10.0.0.1', NOW())", id)
-        b.Post(AdminCatalogueTests.ItemButton(b, season & " (01/09/2026 00:00:00)"))
+        b.Post(b.ListItem(season & " (01/09/2026 00:00:00)"))
         Assert.Equal("Voting has started, so this season cannot be deleted.", b.Text("lbl_voting_started"))
         Assert.Null(b.NameOf_("btn_edit_delete"))
     End Sub

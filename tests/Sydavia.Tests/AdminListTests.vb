@@ -6,13 +6,6 @@
 Public Class AdminListTests
     Private Const AdminId As Integer = 1
 
-    ''' <summary>The ID of the list item button showing the text (list_v2 gives them static IDs).</summary>
-    Private Shared Function ItemButton(b As Browser, text As String) As String
-        Dim m = Regex.Match(b.Html, "<input type=""submit"" name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(text)) & """")
-        Assert.True(m.Success, "no list item " & text)
-        Return m.Groups(1).Value
-    End Function
-
     ''' <summary>A browser signed in as the admin, showing the page.</summary>
     Private Shared Function SignedInAt(path As String) As Browser
         Dim b = Browser.SignedIn()
@@ -22,7 +15,7 @@ Public Class AdminListTests
 
     ''' <summary>Opens the item on the page's list and returns the browser showing its edit form.</summary>
     Private Shared Function Open(b As Browser, text As String) As Browser
-        b.Post(ItemButton(b, text))
+        b.Post(b.ListItem(text))
         Return b
     End Function
 

@@ -35,9 +35,7 @@ Public Class AdminRetailerTests
     Private Shared Function Opened(text As String, Optional b As Browser = Nothing) As Browser
         b = If(b, Staff().Browser)
         b.Get(ListPage)
-        Dim item = Regex.Match(b.Html, "name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(text)) & """")
-        Assert.True(item.Success, "no list item " & text)
-        b.Post(item.Groups(1).Value)
+        b.Post(b.ListItem(text))
         Return b
     End Function
 
@@ -60,11 +58,6 @@ Public Class AdminRetailerTests
         b.Post(button)
         Assert.Contains(emptyText, b.Html)
         Assert.Equal(0, Rows(table, retailerId))
-    End Sub
-
-    ''' <summary>Clicks tab n of the open record (0 record, 1 displays, 2 users, 3 library permissions).</summary>
-    Private Shared Sub Tab(b As Browser, n As Integer)
-        b.Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", b.NameOf_("bl_tabs")}, {"__EVENTARGUMENT", n.ToString}})
     End Sub
 
     ''' <summary>The retailer's columns joined by "|".</summary>
@@ -150,7 +143,7 @@ Public Class AdminRetailerTests
         Dim finish = Db.Exec("INSERT INTO finishes (active, finish_name, finish_code, finish_type_id) VALUES (1, 'Oak', 'FC', @p0)", type)
         Dim product = Db.Exec("INSERT INTO products (active, range_id, finish_id) VALUES (1, @p0, @p1)", range, finish)
         Dim b = Opened(name & " (" & acct & ")")
-        Tab(b, 1)
+        b.Tab(1)
         Assert.Contains("No displays recorded.", b.Html)
         Pick(b, "lst_retailer_display_collections", "lst_retailer_display_collections", coll.ToString)
         Pick(b, "lst_retailer_display_ranges", "lst_retailer_display_ranges", range.ToString)
@@ -170,7 +163,7 @@ Public Class AdminRetailerTests
         Dim generic = NewUser(id, acct & " " & name, 1)
         Dim person = NewUser(id, "Rita", 0)
         Dim b = Opened(name & " (" & acct & ")")
-        Tab(b, 2)
+        b.Tab(2)
         Assert.Contains("Rita Person", b.Html)
         Assert.Contains(acct & " " & name, b.Html)
         b.Post("btn_delete_retailer_user")
@@ -190,7 +183,7 @@ Public Class AdminRetailerTests
         Dim id = NewRetailer(name, acct)
         Dim coll = Db.Exec("INSERT INTO collections (active, collection_name, collection_full_name, display_order) VALUES (1, @p0, @p0, 1)", label)
         Dim b = Opened(name & " (" & acct & ")")
-        Tab(b, 3)
+        b.Tab(3)
         Assert.Contains("This retailer has no auto log-in account.", b.Html)
         b.Post("btn_create_generic_user")
         Assert.Contains("This retailer has an auto log-in account.", b.Html)

@@ -113,6 +113,18 @@ Public Class Browser
         Return Take(client.PostAsync(Absolute(action), content).Result)
     End Function
 
+    ''' <summary>The ID of the list item button showing the text (list_v2 gives them static IDs).</summary>
+    Public Function ListItem(text As String) As String
+        Dim m = Regex.Match(Html, "<input type=""submit"" name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(WebUtility.HtmlEncode(text)) & """")
+        Assert.True(m.Success, "no list item " & text)
+        Return m.Groups(1).Value
+    End Function
+
+    ''' <summary>Switches the open item to the form_tabs_v1 tab at the index.</summary>
+    Public Sub Tab(index As Integer)
+        Post(Nothing, New Dictionary(Of String, String) From {{"__EVENTTARGET", NameOf_("bl_tabs")}, {"__EVENTARGUMENT", CStr(index)}})
+    End Sub
+
     Public Shared Function Attr(tag As String, name As String) As String
         Dim m = Regex.Match(tag, "\s" & name & "\s*=\s*(""([^""]*)""|'([^']*)')", RegexOptions.IgnoreCase)
         If Not m.Success Then Return Nothing

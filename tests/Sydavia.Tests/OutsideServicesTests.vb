@@ -21,11 +21,11 @@ Public Class OutsideServicesTests
         Assert.Equal(location, If(IsDBNull(stored), Nothing, CStr(stored)))
     End Sub
 
-    ''' <summary>Signed in, the admin list page with the item whose text starts so opened.</summary>
+    ''' <summary>Signed in, the admin list page with the item showing the text opened.</summary>
     Private Shared Function Opened(path As String, item As String) As Browser
         Dim b = Browser.SignedIn()
         b.Get(path)
-        b.Post(Regex.Match(b.Html, "name=""[^""]*\$([^""$]+)"" value=""" & Regex.Escape(item)).Groups(1).Value)
+        b.Post(b.ListItem(item))
         Return b
     End Function
 
