@@ -9,7 +9,7 @@ Partial Public Class AdminCatalogueTests
         Dim b = AddThrough("/admin/finish_types.aspx", "btn_edit_finish_type_close", New Dictionary(Of String, String) From {
             {"cb_edit_finish_type_active", "on"}, {"tb_edit_finish_type_name", name}, {"cb_edit_finish_type_include_in_name", "on"}, {"tb_edit_finish_type_description", "Hand painted"}})
         Assert.Contains(name & " (Show) has been added.", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM finish_types WHERE name = @p0 AND active = 1 AND include_in_name = 1 AND description = 'Hand painted'", name))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM finish_types WHERE name = @p0 AND active = 1 AND include_in_name = 1 AND description = 'Hand painted'", name))
     End Sub
 
     <Fact>
@@ -19,7 +19,7 @@ Partial Public Class AdminCatalogueTests
         Dim b = Open("/admin/finish_types.aspx", name & " (Show)")
         b.Post("btn_edit_finish_type_close", New Dictionary(Of String, String) From {{"cb_edit_finish_type_include_in_name", Nothing}, {"tb_edit_finish_type_SEO_phrase", "painted kitchens"}})
         Assert.Contains(name & " (Hide) has been saved.", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM finish_types WHERE id = @p0 AND include_in_name = 0 AND SEO_phrase = 'painted kitchens' AND lock_user_id = 0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM finish_types WHERE id = @p0 AND include_in_name = 0 AND SEO_phrase = 'painted kitchens' AND lock_user_id = 0", id))
     End Sub
 
     <Fact>
@@ -31,8 +31,8 @@ Partial Public Class AdminCatalogueTests
         Assert.Equal(name, b.Text("lbl_preview_discontinue_finish_type_name"))
         b.Post("btn_confirm_discontinue")
         Assert.Contains(name & " has been discontinued", b.Html)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM finish_types WHERE id = @p0", id))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_finish_types WHERE id = @p0 AND name = @p1 AND live = 0 AND redundant_status = 2", id, name))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM finish_types WHERE id = @p0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_finish_types WHERE id = @p0 AND name = @p1 AND live = 0 AND redundant_status = 2", id, name))
     End Sub
 
     ''' <summary>The finishes tab lists the type's finishes; while one uses the type it cannot be discontinued.</summary>
@@ -72,7 +72,7 @@ Partial Public Class AdminCatalogueTests
             {"cb_edit_finish_active", "on"}, {"tb_edit_finish_name", name}, {"tb_edit_finish_code", "AF1"}, {"lst_finish_types", CStr(type)},
             {"tb_edit_r_value", "12"}, {"tb_edit_g_value", "34"}, {"tb_edit_b_value", "56"}})
         Assert.Contains(name & " type " & name & " has been added.", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM finishes WHERE finish_name = @p0 AND finish_code = 'AF1' AND finish_type_id = @p1 AND active = 1 AND r_value = 12 AND g_value = 34 AND b_value = 56", name, type))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM finishes WHERE finish_name = @p0 AND finish_code = 'AF1' AND finish_type_id = @p1 AND active = 1 AND r_value = 12 AND g_value = 34 AND b_value = 56", name, type))
     End Sub
 
     <Fact>
@@ -82,7 +82,7 @@ Partial Public Class AdminCatalogueTests
         Dim b = Open("/admin/finishes.aspx", name & " type " & name)
         b.Post("btn_edit_finish_close", New Dictionary(Of String, String) From {{"tb_edit_finish_code", "EF2"}, {"tb_edit_k_value", "90"}})
         Assert.Contains(name & " type " & name & " has been saved.", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM finishes WHERE id = @p0 AND finish_code = 'EF2' AND k_value = 90 AND lock_user_id = 0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM finishes WHERE id = @p0 AND finish_code = 'EF2' AND k_value = 90 AND lock_user_id = 0", id))
     End Sub
 
     <Fact>
@@ -98,12 +98,12 @@ Partial Public Class AdminCatalogueTests
         Assert.Equal("1", b.Text("lbl_preview_product_count"))
         b.Post("btn_confirm_discontinue")
         Assert.Contains(name & " has been discontinued.", b.Html)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM finishes WHERE id = @p0", id))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_finishes WHERE id = @p0 AND live = 0", id))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_products WHERE id = @p0", product))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_ranges WHERE id = @p0 AND live = 1 AND page_title = 'Title'", range))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM finishes WHERE id = @p0", id))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_finishes WHERE id = @p0 AND live = 0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_products WHERE id = @p0", product))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_ranges WHERE id = @p0 AND live = 1 AND page_title = 'Title'", range))
     End Sub
 
     <Fact>

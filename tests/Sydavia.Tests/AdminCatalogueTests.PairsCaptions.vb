@@ -14,14 +14,14 @@ Partial Public Class AdminCatalogueTests
         b.Post("btn_edit_associated_range_save", New Dictionary(Of String, String) From {{"cb_edit_associated_range_feature_active", "on"}, {"lst_ranges_2", CStr(firstId)}})
         Assert.Contains(first & " + " & second & " has been added.", b.Html)
         Dim pair = "SELECT COUNT(*) FROM associated_ranges WHERE range_1_id = @p0 AND range_2_id = @p1 AND active = @p2"
-        Assert.Equal(1, Count(pair, firstId, secondId, 1))
+        Assert.Equal(1, Db.Count(pair, firstId, secondId, 1))
         b.Post(b.ListItem(first & " + " & second))
         b.Post("btn_edit_associated_range_save", New Dictionary(Of String, String) From {{"cb_edit_associated_range_feature_active", Nothing}})
         Assert.Contains(first & " + " & second & " has been saved.", b.Html)
-        Assert.Equal(1, Count(pair, firstId, secondId, 0))
+        Assert.Equal(1, Db.Count(pair, firstId, secondId, 0))
         b.Post(b.ListItem(first & " + " & second))
         b.Post("btn_edit_associated_range_delete")
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM associated_ranges WHERE range_1_id = @p0", firstId))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM associated_ranges WHERE range_1_id = @p0", firstId))
     End Sub
 
     ' ---- B34 captions ----

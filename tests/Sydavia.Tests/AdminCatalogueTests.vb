@@ -34,10 +34,6 @@ Public Class AdminCatalogueTests
         Return b
     End Function
 
-    Friend Shared Function Count(sql As String, ParamArray args As Object()) As Integer
-        Return CInt(Db.Scalar(sql, args))
-    End Function
-
     Friend Shared Function NewCollection(name As String) As Long
         Return Db.Exec("INSERT INTO collections (active, public_item, collection_name, collection_full_name, display_order) VALUES (1, 1, @p0, @p0, 1)", name)
     End Function
@@ -82,7 +78,7 @@ Public Class AdminCatalogueTests
             {"cb_edit_range_active", "on"}, {"tb_edit_range_name", name}, {"tb_edit_range_code", "AR1"},
             {"tb_edit_range_page_title", "Its title"}, {"lst_collections", CStr(collection)}})
         Assert.Contains(name & " (AR1) - " & name & " coll has been added.", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM ranges WHERE range_name = @p0 AND collection_id = @p1 AND active = 1 AND page_title = 'Its title'", name, collection))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM ranges WHERE range_name = @p0 AND collection_id = @p1 AND active = 1 AND page_title = 'Its title'", name, collection))
     End Sub
 
     <Fact>
@@ -92,7 +88,7 @@ Public Class AdminCatalogueTests
         Dim b = Open("/admin/ranges.aspx", name & " (RC) - " & name & " coll")
         b.Post("btn_edit_range_save", New Dictionary(Of String, String) From {{"tb_edit_range_description", "New words"}, {"cb_edit_range_tailored_fit", "on"}})
         Assert.Contains(name & " (RC) - " & name & " coll has been saved.", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM ranges WHERE id = @p0 AND range_description = 'New words' AND tailored_fit = 1 AND lock_user_id = 0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM ranges WHERE id = @p0 AND range_description = 'New words' AND tailored_fit = 1 AND lock_user_id = 0", id))
     End Sub
 
     <Fact>
@@ -111,16 +107,16 @@ Public Class AdminCatalogueTests
         Assert.Equal("1", b.Text("lbl_preview_image_count"))
         b.Post("btn_confirm_discontinue")
         Assert.Contains(name & " has been discontinued.", b.Html)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM ranges WHERE id = @p0", id))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM product_images WHERE product_id = @p0", product))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM library_images WHERE id = @p0", image))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM associated_ranges WHERE range_1_id = @p0", id))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM range_features WHERE range_id = @p0", id))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_ranges WHERE id = @p0 AND live = 0 AND redundant_status = 2 AND page_title = 'Title'", id))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_products WHERE id = @p0 AND range_id = @p1", product, id))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_product_images WHERE product_id = @p0 AND image_id = @p1", product, image))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM ranges WHERE id = @p0", id))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM product_images WHERE product_id = @p0", product))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM library_images WHERE id = @p0", image))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM associated_ranges WHERE range_1_id = @p0", id))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_features WHERE range_id = @p0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_ranges WHERE id = @p0 AND live = 0 AND redundant_status = 2 AND page_title = 'Title'", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_products WHERE id = @p0 AND range_id = @p1", product, id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_product_images WHERE product_id = @p0 AND image_id = @p1", product, image))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
     End Sub
 
     ' ---- B12 products ----
@@ -149,7 +145,7 @@ Public Class AdminCatalogueTests
         b.Tab(1)
         b.Post("btn_edit_product_add", New Dictionary(Of String, String) From {
             {"lst_product_finishes", CStr(finish)}, {"cb_edit_product_stock", "on"}, {"cb_edit_product_sample_door", "on"}, {"lst_images", CStr(image)}})
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE range_id = @p0 AND finish_id = @p1 AND active = 1 AND stock = 1 AND sample_door = 1 AND public_item = 0 AND sample_door_image_filename = @p2", range, finish, CStr(image)))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM products WHERE range_id = @p0 AND finish_id = @p1 AND active = 1 AND stock = 1 AND sample_door = 1 AND public_item = 0 AND sample_door_image_filename = @p2", range, finish, CStr(image)))
         Assert.Contains(image & ".jpg", b.Html)
         Assert.Contains(CStr(image), ImagesAsked())
     End Sub
@@ -159,7 +155,7 @@ Public Class AdminCatalogueTests
         Dim range As Long, product As Long
         Dim b = RangeOnTab(1, range, product)
         b.Post("btn_apply_existing_product_settings", New Dictionary(Of String, String) From {{"cb_edit_existing_public", Nothing}, {"cb_edit_existing_new_finish", "on"}})
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE id = @p0 AND public_item = 0 AND new_finish = 1 AND stock = 0", product))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0 AND public_item = 0 AND new_finish = 1 AND stock = 0", product))
     End Sub
 
     <Fact>
@@ -167,7 +163,7 @@ Public Class AdminCatalogueTests
         Dim range As Long, product As Long
         Dim b = RangeOnTab(1, range, product)
         b.Post("btn_delete_product")
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
         Assert.Contains("This range has no products.", b.Html)
     End Sub
 
@@ -179,7 +175,7 @@ Public Class AdminCatalogueTests
         Db.Exec("UPDATE products SET stock = 1, active = 0 WHERE id = @p0", product)
         b.Tab(1)
         b.Post("btn_discontinue_product", New Dictionary(Of String, String) From {{"cb_edit_existing_stock", Nothing}})
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE id = @p0 AND stock = 1 AND active = 0", product))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0 AND stock = 1 AND active = 0", product))
     End Sub
 
     <Fact>
@@ -188,7 +184,7 @@ Public Class AdminCatalogueTests
         Dim b = RangeOnTab(1, range, product)
         NewImage(product)
         b.Post("btn_delete_product")
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
     End Sub
 
     <Fact>
@@ -201,14 +197,14 @@ Public Class AdminCatalogueTests
         Assert.Equal("1", b.Text("lbl_preview_image_count"))
         b.Post("btn_confirm_discontinue")
         Assert.Contains("has been discontinued.", b.Html)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM library_images WHERE id = @p0", image))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_products WHERE id = @p0 AND live = 0 AND redundant_status = 2", product))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_product_images WHERE product_id = @p0 AND image_id = @p1", product, image))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM products WHERE id = @p0", product))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM library_images WHERE id = @p0", image))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_products WHERE id = @p0 AND live = 0 AND redundant_status = 2", product))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_product_images WHERE product_id = @p0 AND image_id = @p1", product, image))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
         ' The range stays live; its archived copy carries the page title and description too.
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM ranges WHERE id = @p0", range))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM redundant_ranges WHERE id = @p0 AND live = 1 AND page_title = 'Title' AND page_description = 'Page words'", range))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM ranges WHERE id = @p0", range))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_ranges WHERE id = @p0 AND live = 1 AND page_title = 'Title' AND page_description = 'Page words'", range))
     End Sub
 
     <Fact>
@@ -218,7 +214,7 @@ Public Class AdminCatalogueTests
         b.Post("btn_edit_product_add", New Dictionary(Of String, String) From {{"lst_product_finishes", "0"}, {"cb_edit_product_stock", "on"}})
         Assert.Contains("Please choose a finish", b.Html)
         Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM products WHERE range_id = @p0", range))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM products WHERE range_id = @p0", range))
     End Sub
 
     ' ---- B13-B17 the range's other tabs: add one and remove one ----
@@ -231,9 +227,9 @@ Public Class AdminCatalogueTests
         Dim b = RangeOnTab(2, range, product)
         b.Post("btn_edit_range_feature_add", New Dictionary(Of String, String) From {{"lst_features", CStr(featureId)}})
         Assert.Equal(feature, b.Text("lbl_feature_name_0"))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM range_features WHERE range_id = @p0 AND feature_id = @p1 AND active = 1", range, featureId))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM range_features WHERE range_id = @p0 AND feature_id = @p1 AND active = 1", range, featureId))
         b.Post("btn_delete_feature")
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM range_features WHERE range_id = @p0", range))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_features WHERE range_id = @p0", range))
         Assert.Contains("This range has no features.", b.Html)
     End Sub
 
@@ -247,10 +243,10 @@ Public Class AdminCatalogueTests
             Dim range As Long, product As Long
             Dim b = RangeOnTab(3, range, product)
             b.Post("btn_edit_range_unit_add", New Dictionary(Of String, String) From {{"tb_unit_name", "Tall larder"}, {"lst_images", file}})
-            Assert.Equal(1, Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0 AND name = 'Tall larder' AND image_filename = @p1 AND display_order = 1", range, file))
+            Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0 AND name = 'Tall larder' AND image_filename = @p1 AND display_order = 1", range, file))
             Assert.Contains(file & " (in use)", b.Html)
             b.Post("btn_delete_image")
-            Assert.Equal(0, Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0", range))
+            Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0", range))
             Assert.Contains("This range has no units.", b.Html)
         Finally
             IO.File.Delete(path)
@@ -264,11 +260,11 @@ Public Class AdminCatalogueTests
         Dim image = NewImage(product)
         b.Tab(4)
         b.Post("btn_edit_range_image_add", New Dictionary(Of String, String) From {{"lst_images", CStr(image)}, {"lst_image_positions", "30"}})
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM range_fader_images WHERE range_id = @p0 AND image_filename = @p1 AND image_position = 30 AND active = 1", range, CStr(image)))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM range_fader_images WHERE range_id = @p0 AND image_filename = @p1 AND image_position = 30 AND active = 1", range, CStr(image)))
         Assert.Equal("30%", b.Text("lbl_image_position_0"))
         Assert.Contains(CStr(image), ImagesAsked())
         b.Post("btn_delete_image")
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM range_fader_images WHERE range_id = @p0", range))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_fader_images WHERE range_id = @p0", range))
     End Sub
 
     ''' <summary>A range keeps one search image: ticking it on a new door image clears the old one.</summary>
@@ -280,11 +276,11 @@ Public Class AdminCatalogueTests
         b.Tab(5)
         b.Post("btn_edit_range_door_add", New Dictionary(Of String, String) From {{"tb_range_door_name", "Shaker"}, {"lst_images", CStr(first)}, {"cb_edit_range_door_search_image", "on"}})
         b.Post("btn_edit_range_door_add", New Dictionary(Of String, String) From {{"tb_range_door_name", "Slab"}, {"lst_images", CStr(second)}, {"cb_edit_range_door_search_image", "on"}})
-        Assert.Equal(0, Count("SELECT search_image FROM range_product_images WHERE range_id = @p0 AND name = 'Shaker' AND image_filename = @p1", range, CStr(first)))
-        Assert.Equal(1, Count("SELECT search_image FROM range_product_images WHERE range_id = @p0 AND name = 'Slab' AND image_filename = @p1 AND display_order = 2", range, CStr(second)))
+        Assert.Equal(0, Db.Count("SELECT search_image FROM range_product_images WHERE range_id = @p0 AND name = 'Shaker' AND image_filename = @p1", range, CStr(first)))
+        Assert.Equal(1, Db.Count("SELECT search_image FROM range_product_images WHERE range_id = @p0 AND name = 'Slab' AND image_filename = @p1 AND display_order = 2", range, CStr(second)))
         b.Post("btn_delete_door")
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM range_product_images WHERE range_id = @p0 AND name = 'Shaker'", range))
-        Assert.Equal(1, Count("SELECT display_order FROM range_product_images WHERE range_id = @p0 AND name = 'Slab'", range))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_product_images WHERE range_id = @p0 AND name = 'Shaker'", range))
+        Assert.Equal(1, Db.Count("SELECT display_order FROM range_product_images WHERE range_id = @p0 AND name = 'Slab'", range))
     End Sub
 
     ''' <summary>The list offers the documents of the product families of the range's collection.</summary>
@@ -299,11 +295,11 @@ Public Class AdminCatalogueTests
         Dim b = Open("/admin/ranges.aspx", name & " (RC) - " & name & " coll")
         b.Tab(6)
         b.Post("btn_edit_range_literature_add", New Dictionary(Of String, String) From {{"lst_literature_items", CStr(doc)}})
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM range_literature WHERE range_id = @p0 AND literature_id = @p1 AND display_order = 1", range, doc))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM range_literature WHERE range_id = @p0 AND literature_id = @p1 AND display_order = 1", range, doc))
         Assert.Equal(title, b.Text("lbl_literature_item_title_0"))
         Assert.Contains(title & " (in use)", b.Html)
         b.Post("btn_delete_literature_item")
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM range_literature WHERE range_id = @p0", range))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_literature WHERE range_id = @p0", range))
     End Sub
 
     ' ---- rules: a required list left at its "0" placeholder ----
@@ -317,7 +313,7 @@ Public Class AdminCatalogueTests
         Dim b = AddThrough(path, save, New Dictionary(Of String, String) From {{"tb_edit_" & item & "_name", name}, {"tb_edit_" & item & "_code", "C1"}, {list, "0"}})
         Assert.Contains(message, b.Html)
         Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM " & item & If(item = "range", "s", "es") & " WHERE " & item & "_name = @p0", name))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM " & item & If(item = "range", "s", "es") & " WHERE " & item & "_name = @p0", name))
         b.Post("btn_cancel_add")
     End Sub
 End Class

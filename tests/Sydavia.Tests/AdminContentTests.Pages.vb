@@ -48,7 +48,7 @@ Partial Public Class AdminContentTests
         Dim form = New Dictionary(Of String, String) From {{"tb_title", title}, {"tb_file_date", "01/02/2024"}, {"cb_sydavia", "on"}}
         b.Post("btn_upload", form)
         Assert.Contains("You must select a document file, an accompanying image file is optional.", b.Html)
-        Assert.Equal(0, AdminCatalogueTests.Count("SELECT COUNT(*) FROM documents WHERE title = @p0", title))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM documents WHERE title = @p0", title))
         b.Post("btn_upload", form, {("fu_1", "spring.pdf", Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "%%EOF")), ("fu_1", "cover.jpg", Picture(500, 700))})
         Assert.Equal("Your document has been published.", b.Text("lbl_feedback"))
         Dim id = CLng(Db.Scalar("SELECT id FROM documents WHERE title = @p0", title))

@@ -104,7 +104,7 @@ Partial Public Class AdminContentTests
         Assert.Contains(name & " Matt Oak", b.Html)
         b.Post("btn_edit_project_product_add", New Dictionary(Of String, String) From {{"lst_retailer_display_products", CStr(sage)}})
         Assert.Contains("The selected product already exists for this project", b.Html)
-        Assert.Equal(2, AdminCatalogueTests.Count("SELECT COUNT(*) FROM your_project_products WHERE your_project_id = @p0", project))
+        Assert.Equal(2, Db.Count("SELECT COUNT(*) FROM your_project_products WHERE your_project_id = @p0", project))
         b.Post(RowButton(b, name & " Matt Sage", "btn_delete_project_product"))
         Assert.Equal(oak, CLng(Db.Scalar("SELECT product_id FROM your_project_products WHERE your_project_id = @p0", project)))
     End Sub
@@ -121,7 +121,7 @@ Partial Public Class AdminContentTests
         b.Tab(2)
         b.Post("btn_apply_your_kitchen_image_folder", New Dictionary(Of String, String) From {{"lst_your_kitchen_new_image_folder", folder}})
         Dim porch = CLng(Db.Scalar("SELECT id FROM your_project_fader_images WHERE your_project_id = @p0 AND original_filename = 'porch.jpg'", project))
-        Assert.Equal(2, AdminCatalogueTests.Count("SELECT COUNT(*) FROM your_project_fader_images WHERE your_project_id = @p0", project))
+        Assert.Equal(2, Db.Count("SELECT COUNT(*) FROM your_project_fader_images WHERE your_project_id = @p0", project))
         Assert.Equal((1250, 385), Size($"/images/your_projects/{project}/fullsize/{porch}.jpg"))
         Assert.Equal((1136, 350), Size($"/images/your_projects/{project}/thumbnail/{porch}.jpg"))
         Assert.DoesNotContain(folder, Values(b, "lst_your_kitchen_new_image_folder"))
@@ -172,7 +172,7 @@ Partial Public Class AdminContentTests
         Assert.Contains("FACEBOOK POST ERROR: ", b.Html)
         Assert.Contains("(400) Bad Request", b.Html)
         Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
-        Assert.Equal(0, AdminCatalogueTests.Count("SELECT COUNT(*) FROM facebook_posts WHERE item_type = 1 AND item_id = @p0", tab.Project))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM facebook_posts WHERE item_type = 1 AND item_id = @p0", tab.Project))
         Assert.Contains("Not posted yet.", b.Html)
     End Sub
 

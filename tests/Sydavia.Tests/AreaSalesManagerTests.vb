@@ -23,12 +23,8 @@ Public Class AreaSalesManagerTests
         Return RetailerSelfServiceTests.NewRetailer(name, county, LastMonth.AddDays(3), sydavia, km, oblavik)
     End Function
 
-    Private Shared Function Count(sql As String, id As Long) As Integer
-        Return CInt(Db.Scalar(sql, id))
-    End Function
-
     Private Shared Function Leftovers(id As Long) As Integer
-        Return Count("SELECT (SELECT COUNT(*) FROM retailers WHERE id=@p0) + (SELECT COUNT(*) FROM user_base WHERE retailer_id=@p0) + (SELECT COUNT(*) FROM library_permissions WHERE retailer_id=@p0)", id)
+        Return Db.Count("SELECT (SELECT COUNT(*) FROM retailers WHERE id=@p0) + (SELECT COUNT(*) FROM user_base WHERE retailer_id=@p0) + (SELECT COUNT(*) FROM library_permissions WHERE retailer_id=@p0)", id)
     End Function
 
     ''' <summary>The full name of a button in the review row of the named retailer ("" when the row has none).</summary>
@@ -87,7 +83,7 @@ Public Class AreaSalesManagerTests
         Dim b = Review(key)
 
         b.Post(ButtonOf(b, both, "btn_remove_oblavik"))
-        Assert.Equal("2|0|0", RetailerSelfServiceTests.Value("SELECT CONCAT_WS('|', sydavia_retailer, km_retailer, oblavik_retailer) FROM retailers WHERE id=@p0", bothId))
+        Assert.Equal("2|0|0", Db.Value("SELECT CONCAT_WS('|', sydavia_retailer, km_retailer, oblavik_retailer) FROM retailers WHERE id=@p0", bothId))
         Assert.Equal("", ButtonOf(b, both, "btn_remove_oblavik"))
         Assert.NotEqual("", ButtonOf(b, both, "btn_extend"))
 
@@ -122,7 +118,7 @@ Public Class AreaSalesManagerTests
         b.Get("/DeleteExpiredProspectiveRetailers.ashx")
         Assert.StartsWith("Delete expired prospective retailers process complete", b.Html)
         Assert.Equal(0, Leftovers(expired))
-        Assert.Equal(1, Count("SELECT COUNT(*) FROM retailers WHERE id=@p0", boundary))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM retailers WHERE id=@p0", boundary))
         Assert.Equal(3, Leftovers(stockist))
     End Sub
 
@@ -136,9 +132,9 @@ Public Class AreaSalesManagerTests
         b.Get("/asm_prospective_retailers_report.ashx")
         Assert.StartsWith("ASM reports complete", b.Html)
 
-        Dim key = RetailerSelfServiceTests.Value("SELECT auto_login_key FROM user_base WHERE email=@p0", asm.email)
+        Dim key = Db.Value("SELECT auto_login_key FROM user_base WHERE email=@p0", asm.email)
         Assert.NotEqual("old-key", key)
-        Assert.Equal("", RetailerSelfServiceTests.Value("SELECT auto_login_key FROM user_base WHERE email=@p0", idle.email))
+        Assert.Equal("", Db.Value("SELECT auto_login_key FROM user_base WHERE email=@p0", idle.email))
         Assert.Empty(Mail.Since(start, idle.email))
         Dim sent = Assert.Single(Mail.Since(start, asm.email))
         Assert.Contains($"<tr><td>{name}</td><td>Old Street<br>AB1 2CD</td><td>Pat {surname}</td><td>Sydavia<br>Kitchen Makers</td></tr>", sent)

@@ -11,10 +11,6 @@ Public Class DataMaintenanceTests
             Where(Function(cells) cells.Length > 0).ToList
     End Function
 
-    Private Shared Function Value(sql As String, ParamArray args As Object()) As String
-        Return CStr(Db.Scalar(sql, args))
-    End Function
-
     Private Shared Function Press(page As String, button As String) As Browser
         Dim b As New Browser
         b.Get(page)
@@ -93,8 +89,8 @@ Public Class DataMaintenanceTests
             Assert.Contains("<p>1 retailers were successfully imported.</p><p>0 retailers failed", b.Html)
             Dim id = Db.Scalar("SELECT id FROM retailers WHERE sydavia_id=@p0", sydaviaId)
             Assert.Equal({CStr(sydaviaId), CStr(id), "OK", "OK", "OK", "OK"}, Rows(b, "gv_import_report").Single)
-            Assert.Equal("|Bristol|1|1", Value("SELECT CONCAT_WS('|', address_2, address_3, sydavia_retailer, oblavik_retailer) FROM retailers WHERE id=@p0", id))
-            Assert.Equal($"{acct} {name}|Auto log-in account|3", Value("SELECT CONCAT_WS('|', first_name, surname, user_type) FROM user_base WHERE retailer_id=@p0 AND generic_user=1", id))
+            Assert.Equal("|Bristol|1|1", Db.Value("SELECT CONCAT_WS('|', address_2, address_3, sydavia_retailer, oblavik_retailer) FROM retailers WHERE id=@p0", id))
+            Assert.Equal($"{acct} {name}|Auto log-in account|3", Db.Value("SELECT CONCAT_WS('|', first_name, surname, user_type) FROM user_base WHERE retailer_id=@p0 AND generic_user=1", id))
 
             ' The same file again: the sydavia_id exists, so nothing is added.
             b.Get("/web_tools/import_retailers.aspx")
@@ -115,7 +111,7 @@ Public Class DataMaintenanceTests
         Try
             Dim b = Press("/import_documents.aspx", "btn_populate_documents_with_literature")
             Assert.StartsWith("1 literature itmes added", b.Text("lbl_feedback"))
-            Assert.Equal($"{title}|21|-2|-2|2019-03-04|1|0|1", Value("SELECT CONCAT_WS('|', title, product_family_id, collection_id, range_id, DATE(pdf_file_date), order_online, document_type, active) FROM documents WHERE id=@p0", id))
+            Assert.Equal($"{title}|21|-2|-2|2019-03-04|1|0|1", Db.Value("SELECT CONCAT_WS('|', title, product_family_id, collection_id, range_id, DATE(pdf_file_date), order_online, document_type, active) FROM documents WHERE id=@p0", id))
         Finally
             ' Imported rows would clash with their own copies on a later run.
             Db.Exec("DELETE FROM literature WHERE id=@p0", id)
@@ -175,12 +171,12 @@ Public Class DataMaintenanceTests
 
         Dim b = Press("/update_auto_login_account_formatting.aspx", "btn_update_accounts")
         Assert.Matches("^Auto-login account formatting complete\. \d+ user accounts updated\.$", b.Text("lbl_feedback"))
-        Assert.Equal($"{acct} {name}|Auto log-in account|-|3", Value("SELECT CONCAT_WS('|', first_name, surname, email, user_type) FROM user_base WHERE id=@p0", auto))
+        Assert.Equal($"{acct} {name}|Auto log-in account|-|3", Db.Value("SELECT CONCAT_WS('|', first_name, surname, email, user_type) FROM user_base WHERE id=@p0", auto))
         Dim salt = CStr(Db.Scalar("SELECT salt FROM user_base WHERE id=@p0", auto))
         Assert.NotEqual("old salt", salt)
         Dim hash = Convert.ToBase64String(Security.Cryptography.SHA512.HashData(Encoding.UTF8.GetBytes(salt & acct)))
-        Assert.Equal(hash, Value("SELECT password FROM user_base WHERE id=@p0", auto))
-        Assert.Equal("Old|old hash", Value("SELECT CONCAT_WS('|', first_name, password) FROM user_base WHERE id=@p0", person))
+        Assert.Equal(hash, Db.Value("SELECT password FROM user_base WHERE id=@p0", auto))
+        Assert.Equal("Old|old hash", Db.Value("SELECT CONCAT_WS('|', first_name, password) FROM user_base WHERE id=@p0", person))
     End Sub
 
     ''' <summary>Through the postcodes.io and geocoding stand-ins (stubs/WebServices/places.txt knows BT1 5GS).</summary>
@@ -196,9 +192,9 @@ Public Class DataMaintenanceTests
 
         Dim b = Press("/update_retailer_county_locations.aspx", "btn_update")
         Assert.Matches("\d+ of \d+ retailers locations updated at", b.Html)
-        Assert.StartsWith("54.5963000|-5.9302000|", Value(place, known))
-        Assert.Equal($"{name} town|{name} county", Value(place, unknown))
-        Assert.Equal("1.0000000|2.0000000|Old|Old", Value(place, abroad))
+        Assert.StartsWith("54.5963000|-5.9302000|", Db.Value(place, known))
+        Assert.Equal($"{name} town|{name} county", Db.Value(place, unknown))
+        Assert.Equal("1.0000000|2.0000000|Old|Old", Db.Value(place, abroad))
     End Sub
 
     <Fact>
@@ -207,7 +203,7 @@ Public Class DataMaintenanceTests
         Dim full = Db.Exec("INSERT INTO finishes (finish_name, rgb, active) VALUES (@p0, 'rgb(12, 34, 56)', 1)", name)
         Dim partial_ = Db.Exec("INSERT INTO finishes (finish_name, rgb, active) VALUES (@p0, 'rgb(12, 34)', 1)", name)
         Db.Exec("INSERT INTO redundant_finishes (id, finish_name, rgb, active) VALUES (@p0, @p1, 'rgb(200,100,0)', 1)", partial_, name)
-        Dim rgb = Function(table As String, id As Long) Value($"SELECT CONCAT_WS(',', r_value, g_value, b_value) FROM {table} WHERE id=@p0", id)
+        Dim rgb = Function(table As String, id As Long) Db.Value($"SELECT CONCAT_WS(',', r_value, g_value, b_value) FROM {table} WHERE id=@p0", id)
 
         Dim b = Press("/populate_rgb.aspx", "btn_populate_finish_rgb_values")
         Assert.Matches("^\d+ Finish rgb cols populated", b.Text("lbl_feedback"))
@@ -228,7 +224,7 @@ Public Class DataMaintenanceTests
         Dim b = Press("/refresh_product_image_shortcuts.aspx", "btn_submit")
         Assert.Contains("Refresh complete at", b.Html)
         Assert.Contains({CStr(image), "1", "0", CStr(chain(0)), "0", CStr(chain(1)), "0", CStr(chain(2)), "0", CStr(chain(3))}, Rows(b, "gv_output"))
-        Assert.Equal(String.Join("|", chain.Take(4)), Value("SELECT CONCAT_WS('|', collection_id, range_id, finish_type_id, finish_id) FROM product_images WHERE id=@p0", image))
+        Assert.Equal(String.Join("|", chain.Take(4)), Db.Value("SELECT CONCAT_WS('|', collection_id, range_id, finish_type_id, finish_id) FROM product_images WHERE id=@p0", image))
     End Sub
 
     <Fact>
@@ -276,7 +272,7 @@ Public Class DataMaintenanceTests
 
         Dim b = Press($"/populate_missing_redundant_quick_search_{name}_ids.aspx", "btn_submit")
         Assert.Contains({CStr(filled), name & "_id", "0", CStr(chain(index))}, Rows(b, "gv_output"))
-        Assert.Equal(String.Join("|", Enumerable.Range(0, 4).Select(Function(i) If(i = index, chain(i), 0L))), Value(ids, filled))
-        Assert.Equal("0|0|0|0", Value(ids, unarchived))
+        Assert.Equal(String.Join("|", Enumerable.Range(0, 4).Select(Function(i) If(i = index, chain(i), 0L))), Db.Value(ids, filled))
+        Assert.Equal("0|0|0|0", Db.Value(ids, unarchived))
     End Sub
 End Class

@@ -29,6 +29,16 @@ Public Module Db
         End Using
     End Function
 
+    ''' <summary>The statement's single value as a number (a count, as a rule).</summary>
+    Public Function Count(sql As String, ParamArray args As Object()) As Integer
+        Return CInt(Scalar(sql, args))
+    End Function
+
+    ''' <summary>The statement's single value as text; NULL and no row give "".</summary>
+    Public Function Value(sql As String, ParamArray args As Object()) As String
+        Return Convert.ToString(Scalar(sql, args))
+    End Function
+
     ''' <summary>A name no other test row has.</summary>
     Public Function Unique(prefix As String) As String
         Return prefix & " " & Guid.NewGuid.ToString("N").Substring(0, 8)

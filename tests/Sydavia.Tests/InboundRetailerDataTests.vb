@@ -25,7 +25,7 @@ Public Class InboundRetailerDataTests
     End Function
 
     Private Shared Function Stored(sydaviaId As Long) As String
-        Return RetailerSelfServiceTests.Value("SELECT CONCAT_WS('|', name, trading_name, account_number, address_1, address_3, email, opening_hours_Sat, description, sydavia_premium, active, creation_date IS NOT NULL, last_update_timestamp IS NOT NULL) FROM retailers WHERE sydavia_id=@p0", sydaviaId)
+        Return Db.Value("SELECT CONCAT_WS('|', name, trading_name, account_number, address_1, address_3, email, opening_hours_Sat, description, sydavia_premium, active, creation_date IS NOT NULL, last_update_timestamp IS NOT NULL) FROM retailers WHERE sydavia_id=@p0", sydaviaId)
     End Function
 
     <Fact>

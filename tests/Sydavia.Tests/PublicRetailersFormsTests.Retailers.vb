@@ -43,10 +43,6 @@ Partial Public Class PublicRetailersFormsTests
         Next
     End Sub
 
-    Private Shared Function Count(sql As String, ParamArray args As Object()) As Long
-        Return CLng(Db.Scalar(sql, args))
-    End Function
-
     <Fact>
     Public Sub Finder_lists_premium_retailers_first_and_records_the_search()
         Dim start = DateTime.Now.AddSeconds(-1), range = AddRange(Db.Unique("Finder range"))
@@ -63,7 +59,7 @@ Partial Public Class PublicRetailersFormsTests
         Assert.InRange(b.Html.IndexOf("Retailers with displays"), at_premium, at_displaying)
         Assert.DoesNotContain(small, b.Html)
         Assert.DoesNotContain(far, b.Html)
-        Assert.True(Count("SELECT COUNT(*) FROM track_retailer_search WHERE search_term = 'Harrogate' AND tracked_timestamp >= @p0", start) >= 1)
+        Assert.True(Db.Count("SELECT COUNT(*) FROM track_retailer_search WHERE search_term = 'Harrogate' AND tracked_timestamp >= @p0", start) >= 1)
 
         ' The retailer page records the position the visitor came from in the results.
         b.Referrer = b.Url.ToString
@@ -82,7 +78,7 @@ Partial Public Class PublicRetailersFormsTests
         Dim unknown = Db.Unique("Nowhere")
         b.Post("btn_find_a_retailer", Values("tb_find_retailer", unknown))
         Assert.Contains($"We could not find a place called {unknown}.", b.Html)
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM track_retailer_search WHERE search_term = @p0", unknown))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM track_retailer_search WHERE search_term = @p0", unknown))
 
         b.Post("btn_find_a_retailer", Values("tb_find_retailer", "France"))
         Assert.Contains("That area is too wide", b.Html)
@@ -109,14 +105,14 @@ Partial Public Class PublicRetailersFormsTests
         Assert.Contains("sydavia_premium_logo.png", b.Html)
         Assert.Matches($"href=""/News/[^""]*/\d+"">{headline}<", b.Html)
         Assert.Contains($"Other kitchens by <span id=""ctl00_main_content_lbl_other_kitchens_company_name"">{name}", b.Html)
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM track_retailer_view WHERE retailer_id = @p0 AND referring_page = 1", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM track_retailer_view WHERE retailer_id = @p0 AND referring_page = 1", id))
 
         b.Referrer = b.Url.ToString
         b.Post(Nothing, Values("__EVENTTARGET", b.NameOf_("bl_info_tabs"), "__EVENTARGUMENT", "1"))
         Assert.Matches($"href=""/OurKitchens/[^""]*/{range(0)}"">{range_name} Oak<", b.Html)
         b.Post("lb_email_this_retailer")
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM track_email_retailer WHERE retailer_id = @p0", id))
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM track_retailer_view WHERE retailer_id = @p0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM track_email_retailer WHERE retailer_id = @p0", id))
+        Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM track_retailer_view WHERE retailer_id = @p0", id))
     End Sub
 
     <Fact>
@@ -125,7 +121,7 @@ Partial Public Class PublicRetailersFormsTests
         Dim b As New Browser
         b.Get($"/Retailers/x/{id}")
         Assert.Contains("1 Station Road", b.Html)
-        Assert.Equal(0L, Count("SELECT COUNT(*) FROM track_retailer_view WHERE retailer_id = @p0", id))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM track_retailer_view WHERE retailer_id = @p0", id))
 
         Db.Exec("UPDATE retailers SET sydavia_retailer = 0 WHERE id = @p0", id)
         b.Get($"/Retailers/x/{id}")

@@ -14,10 +14,6 @@ Public Class RetailerSelfServiceTests
         Return token
     End Function
 
-    Friend Shared Function Value(sql As String, ParamArray args As Object()) As String
-        Return Convert.ToString(Db.Scalar(sql, args))
-    End Function
-
     Private Shared Function PendingCount(retailerId As Long) As Integer
         Return CInt(Db.Scalar("SELECT COUNT(*) FROM temp_retailers WHERE retailer_id=@p0", retailerId))
     End Function
@@ -30,7 +26,7 @@ Public Class RetailerSelfServiceTests
         Dim b As New Browser
         b.Get("/Retailer/CorrectDetails/" & token)
         Assert.Contains("confirming that your details are correct", b.Text("pnl_update_details_form"))
-        Assert.Equal("2", Value("SELECT update_details_status FROM retailers WHERE id=@p0", id))
+        Assert.Equal("2", Db.Value("SELECT update_details_status FROM retailers WHERE id=@p0", id))
         Assert.Equal(0, PendingCount(id))
         Dim sent = Assert.Single(Mail.Since(start, name))
         Assert.Contains("To: retailer.updates@company.example", sent)
@@ -50,11 +46,11 @@ Public Class RetailerSelfServiceTests
         b.Post("btn_submit_details", New Dictionary(Of String, String) From {{"tb_edit_retailer_address_1", " New Street "}, {"tb_edit_retailer_telephone", "0123 456"}})
         Assert.Contains("sent to us for review", b.Text("pnl_update_details_confirmation"))
 
-        Dim newToken = Value("SELECT update_token FROM temp_retailers WHERE retailer_id=@p0", id)
+        Dim newToken = Db.Value("SELECT update_token FROM temp_retailers WHERE retailer_id=@p0", id)
         Assert.NotEqual(token, newToken)
-        Assert.Equal("New Street", Value("SELECT address_1 FROM temp_retailers WHERE retailer_id=@p0", id))
-        Assert.Equal("Old Street", Value("SELECT address_1 FROM retailers WHERE id=@p0", id))
-        Assert.Equal("3", Value("SELECT update_details_status FROM retailers WHERE id=@p0", id))
+        Assert.Equal("New Street", Db.Value("SELECT address_1 FROM temp_retailers WHERE retailer_id=@p0", id))
+        Assert.Equal("Old Street", Db.Value("SELECT address_1 FROM retailers WHERE id=@p0", id))
+        Assert.Equal("3", Db.Value("SELECT update_details_status FROM retailers WHERE id=@p0", id))
 
         Dim sent = Assert.Single(Mail.Since(start, "New Street"))
         Assert.Contains("To: updates@retailer-portal.example", sent)
@@ -82,7 +78,7 @@ Public Class RetailerSelfServiceTests
     <Fact>
     Public Sub B5_accepting_copies_the_pending_details_onto_the_retailer_once()
         Dim r = Reviewed("AcceptUpdate", "accepted")
-        Assert.Equal(r.name & " Ltd|AcceptUpdate Avenue|10-4|4|2", Value("SELECT CONCAT_WS('|', name, address_1, opening_hours_Mon, update_details_status, last_update_type) FROM retailers WHERE id=@p0", r.id))
+        Assert.Equal(r.name & " Ltd|AcceptUpdate Avenue|10-4|4|2", Db.Value("SELECT CONCAT_WS('|', name, address_1, opening_hours_Mon, update_details_status, last_update_type) FROM retailers WHERE id=@p0", r.id))
         Dim b As New Browser
         b.Get("/Retailer/AcceptUpdate/" & r.token)
         Assert.Contains("not valid", b.Text("pnl_invalid_request"))
@@ -91,7 +87,7 @@ Public Class RetailerSelfServiceTests
     <Fact>
     Public Sub B5_declining_keeps_the_retailer_details_and_drops_the_pending_row()
         Dim r = Reviewed("DeclineUpdate", "declined")
-        Assert.Equal(r.name & "|Old Street|9-5|5|0", Value("SELECT CONCAT_WS('|', name, address_1, opening_hours_Mon, update_details_status, last_update_type) FROM retailers WHERE id=@p0", r.id))
+        Assert.Equal(r.name & "|Old Street|9-5|5|0", Db.Value("SELECT CONCAT_WS('|', name, address_1, opening_hours_Mon, update_details_status, last_update_type) FROM retailers WHERE id=@p0", r.id))
     End Sub
 
     <Fact>
