@@ -6,12 +6,7 @@
 Public Class AdminCatalogueTests
 
     ''' <summary>A master admin of these tests' own: a sign-in ends the user's other sessions, and other tests sign in as the seeded admin.</summary>
-    Private Shared ReadOnly AdminEmail As New Lazy(Of String)(
-        Function()
-            Dim email = Guid.NewGuid.ToString("N") & "@example.test"
-            Db.Exec("INSERT INTO user_base (user_type, active, first_name, surname, email, password, salt) SELECT 1, 1, 'Catalogue', 'Admin', @p0, password, salt FROM user_base WHERE id = 1", email)
-            Return email
-        End Function)
+    Private Shared ReadOnly AdminEmail As New Lazy(Of String)(Function() Db.NewStaff().Email)
 
     Friend Shared Function SignedIn() As Browser
         Return Browser.SignedIn(AdminEmail.Value)

@@ -7,9 +7,7 @@
 Partial Public Class AdminContentTests
 
     Private Shared Function SignedIn(path As String) As Browser
-        Dim email = Guid.NewGuid.ToString("N") & "@example.test"
-        Db.Exec("INSERT INTO user_base (user_type, active, first_name, surname, email, password, salt) SELECT 1, 1, 'Content', 'Admin', @p0, password, salt FROM user_base WHERE id = 1", email)
-        Dim b = Browser.SignedIn(email)
+        Dim b = Browser.SignedInStaff().Browser
         b.Get(path)
         Return b
     End Function

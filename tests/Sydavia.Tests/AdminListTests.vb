@@ -194,23 +194,13 @@ Public Class AdminListTests
 
     ' ---- the record lock ----
 
-    ''' <summary>A second master admin who signs in with the seeded admin's password.</summary>
-    Private Shared Function SecondAdmin() As (Id As Long, Browser As Browser)
-        Dim email = Guid.NewGuid.ToString("N") & "@example.test"
-        Dim id = Db.Exec("INSERT INTO user_base (user_type, active, first_name, surname, email, password, salt) SELECT 1, 1, 'Second', @p0, @p1, password, salt FROM user_base WHERE id = 1", Db.Unique("Admin"), email)
-        Dim b As New Browser
-        b.Get("/login/")
-        b.Post("btn_login", New Dictionary(Of String, String) From {{"tb_email", email}, {"tb_password", "Admin123!"}})
-        Return (id, b)
-    End Function
-
     <Fact>
     Public Sub A_held_lock_is_refused_to_a_second_user_until_it_is_older_than_the_auto_logout_interval()
         Dim name = Db.Unique("Lockcoll")
         Dim id = NewCollection(name)
         Dim first = Open(SignedInAt("/admin/collections.aspx"), name & " (Sydavia)")
         Assert.Equal(AdminId, CInt(Value("collections", "lock_user_id", id)))
-        Dim second = SecondAdmin()
+        Dim second = Browser.SignedInStaff()
         second.Browser.Get("/admin/collections.aspx")
         Assert.Matches("value=""" & name & " \(Sydavia\)""[^>]*class=""e_state_locked""", second.Browser.Html)
         Open(second.Browser, name & " (Sydavia)")

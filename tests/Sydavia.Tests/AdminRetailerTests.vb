@@ -17,23 +17,13 @@ Public Class AdminRetailerTests
         Return Db.Exec("INSERT INTO user_base (user_type, active, first_name, surname, email, retailer_id, generic_user) VALUES (3, 1, @p0, 'Person', @p1, @p2, @p3)", firstName, Guid.NewGuid.ToString("N") & "@example.test", retailerId, generic)
     End Function
 
-    ''' <summary>
-    ''' A user of its own with the seeded admin's password, so that another sign-in as the seeded
-    ''' admin (which ends that user's other session and frees its locks) does not touch this test.
-    ''' </summary>
-    Private Shared Function Staff(Optional type As Integer = 1, Optional asm As Integer = 0) As (Id As Long, Browser As Browser)
-        Dim email = Guid.NewGuid.ToString("N") & "@example.test"
-        Dim id = Db.Exec("INSERT INTO user_base (user_type, asm_number, active, first_name, surname, email, password, salt) SELECT @p0, @p1, 1, 'Retail', @p2, @p3, password, salt FROM user_base WHERE id = 1", type, asm, Db.Unique("Staff"), email)
-        Return (id, Browser.SignedIn(email))
-    End Function
-
     Private Shared Function Account() As Integer
         Return New Random().Next(100000, 999999)
     End Function
 
     ''' <summary>The signed-in list page with the retailer's record open (list_v2 buttons carry static IDs).</summary>
     Private Shared Function Opened(text As String, Optional b As Browser = Nothing) As Browser
-        b = If(b, Staff().Browser)
+        b = If(b, Browser.SignedInStaff().Browser)
         b.Get(ListPage)
         b.Post(b.ListItem(text))
         Return b
@@ -72,7 +62,7 @@ Public Class AdminRetailerTests
         ' Town and county of a UK postcode come from the postcode_lookup table (the geocoder would say North Yorkshire).
         Db.Exec("INSERT INTO postcode_lookup (postcode_districts, town, county) SELECT 'YO1', 'York', 'City of York' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM postcode_lookup WHERE LOCATE(',YO1,', CONCAT(',', postcode_districts, ',')) > 0)")
         Dim name = Db.Unique("Added shop"), acct = Account()
-        Dim b = Staff().Browser
+        Dim b = Browser.SignedInStaff().Browser
         b.Get(ListPage)
         b.Post("btn_list_item_add")
         Save(b, New Dictionary(Of String, String) From {
@@ -89,7 +79,7 @@ Public Class AdminRetailerTests
     Public Sub Editing_a_retailer_refuses_an_unknown_UK_postcode_then_saves_and_releases_its_lock()
         Dim name = Db.Unique("Edited shop"), acct = Account()
         Dim id = NewRetailer(name, acct)
-        Dim me_ = Staff()
+        Dim me_ = Browser.SignedInStaff()
         Dim b = Opened(name & " (" & acct & ")", me_.Browser)
         Assert.Equal(me_.Id, CLng(Db.Scalar("SELECT lock_user_id FROM retailers WHERE id = @p0", id)))
         Save(b, New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "ZZ9 9ZZ"}, {"tb_edit_retailer_telephone", "01904 000000"}})
@@ -206,7 +196,7 @@ Public Class AdminRetailerTests
         Dim id = NewRetailer(name, acct)
         NewUser(id, "Dora", 0)
         Db.Exec("INSERT INTO retailer_displays (retailer_id, product_id, active) VALUES (@p0, 1, 1)", id)
-        Dim b = Staff().Browser
+        Dim b = Browser.SignedInStaff().Browser
         b.Get("/delete_retailer.aspx")
         b.Post(Regex.Match(b.Html, "<td>" & name & "</td>.*?name=""([^""]*btn_delete_retailer)""", RegexOptions.Singleline).Groups(1).Value)
         Assert.Equal(name, b.Text("pnl_form_feedback").Split(":"c)(1).Split(","c)(0).Trim)
@@ -226,11 +216,11 @@ Public Class AdminRetailerTests
         Dim mine = Db.Unique("Asm shop"), other = Db.Unique("Other shop")
         NewRetailer(mine, acct, location:=county)
         NewRetailer(other, acct, location:=Db.Unique("County"))
-        Dim b = Staff(4, asm).Browser
+        Dim b = Browser.SignedInStaff(4, asm).Browser
         Assert.Equal(ListPage, b.Url.AbsolutePath)
         Assert.Contains(mine & " (" & acct & ")", b.Html)
         Assert.DoesNotContain(other, b.Html)
-        Assert.Contains(other & " (" & acct & ")", Staff().Browser.Get(ListPage))
+        Assert.Contains(other & " (" & acct & ")", Browser.SignedInStaff().Browser.Get(ListPage))
     End Sub
 
     ' ---- the rules the jobs rest on ----
@@ -269,7 +259,7 @@ Public Class AdminRetailerTests
         Db.Exec("UPDATE retailers SET sydavia_premium = 1 WHERE id = @p0", premiumId)
         Db.Exec("INSERT INTO retailer_displays (retailer_id, product_id, active) VALUES (@p0, 1, 1)", premiumId)
         NewRetailer(plain, acct)
-        Dim b = Staff().Browser
+        Dim b = Browser.SignedInStaff().Browser
         b.Get(ListPage)
         Dim premiumFilter = "filter_v1_retailer_premium_status$lst_filter", displayFilter = "filter_v1_retailer_display_count$lst_filter"
         Pick(b, premiumFilter, premiumFilter, "1")

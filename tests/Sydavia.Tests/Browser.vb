@@ -144,4 +144,10 @@ Public Class Browser
         b.Post("btn_login", New Dictionary(Of String, String) From {{"tb_email", email}, {"tb_password", "Admin123!"}})
         Return b
     End Function
+
+    ''' <summary>A browser signed in as a new staff user of the test's own (Db.NewStaff).</summary>
+    Public Shared Function SignedInStaff(Optional type As Integer = 1, Optional asm As Integer = 0) As (Id As Long, Browser As Browser)
+        Dim user = Db.NewStaff(type, asm)
+        Return (user.Id, SignedIn(user.Email))
+    End Function
 End Class

@@ -39,6 +39,15 @@ Public Module Db
         Return Convert.ToString(Scalar(sql, args))
     End Function
 
+    ''' <summary>
+    ''' A staff user of the test's own with the seeded admin's password: a sign-in ends the user's
+    ''' other session, so tests that sign in as one shared account would sign each other out.
+    ''' </summary>
+    Public Function NewStaff(Optional type As Integer = 1, Optional asm As Integer = 0) As (Id As Long, Email As String)
+        Dim email = Guid.NewGuid.ToString("N") & "@example.test"
+        Return (Exec("INSERT INTO user_base (user_type, asm_number, active, first_name, surname, email, password, salt) SELECT @p0, @p1, 1, 'Staff', @p2, @p3, password, salt FROM user_base WHERE id = 1", type, asm, Unique("Admin"), email), email)
+    End Function
+
     ''' <summary>A name no other test row has.</summary>
     Public Function Unique(prefix As String) As String
         Return prefix & " " & Guid.NewGuid.ToString("N").Substring(0, 8)
