@@ -159,8 +159,9 @@ Public Class form_tabs_v1
             edit_control_path = GetInstance(active_tab_info).edit_control
             new_control = Me.LoadControl(edit_control_path)
             ' The ID depends only on the tab's type name, so a form reloaded for the same tab
-            ' keeps the same ID across postbacks.
-            new_control.ID = "edit_" & active_tab_info
+            ' keeps the same ID across postbacks; the dot of the type name can't stand in the
+            ' validators' script names.
+            new_control.ID = "edit_" & active_tab_info.Replace(".", "_")
             Dim control_type As Type = new_control.GetType()
             ' item_id, locked_timestamp and save_mode must exist on every edit control, because
             ' GetProperty returns Nothing otherwise and SetValue then throws.

@@ -4,7 +4,7 @@
     <p><asp:Label ID="lbl_feedback" runat="server" /></p>
     <asp:PlaceHolder ID="ph_add_form" runat="server">
         <h2>Add a document</h2>
-        <p>PDF and preview image (JPG, optional) <asp:FileUpload ID="fu_1" runat="server" AllowMultiple="true" />
+        <p>PDF and preview image (JPG, optional) <asp:FileUpload ID="fu_1" runat="server" multiple="multiple" />
             <asp:CustomValidator ID="custom_val_files" runat="server" Text="*" ValidationGroup="form_group" /></p>
         <p>Title <asp:TextBox ID="tb_title" runat="server" />
             <asp:CustomValidator ID="custom_val_title" runat="server" Text="*" ValidationGroup="form_group" /></p>

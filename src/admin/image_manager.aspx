@@ -15,7 +15,7 @@
                     <asp:ListItem Value="retailer_images">Retailer images</asp:ListItem>
                 </asp:ListBox>
                 <asp:RequiredFieldValidator ID="val_image_type" runat="server" ControlToValidate="lst_image_types" ErrorMessage="Please choose a section" Text="*" ValidationGroup="form_group" /></p>
-            <p>Images <asp:FileUpload ID="fu_1" runat="server" AllowMultiple="true" />
+            <p>Images <asp:FileUpload ID="fu_1" runat="server" multiple="multiple" />
                 <asp:Button ID="btn_upload" runat="server" Text="Upload" ValidationGroup="form_group" /></p>
             <p><asp:Label ID="lbl_feedback" runat="server" /></p>
             <h2>News folders</h2>

@@ -8,6 +8,31 @@ function show_element(id) {
 function pageLoad() {
     var popup = document.getElementById('div_processing_popup');
     if (popup) popup.style.visibility = 'hidden';
+    mend_ajax_scripts();
+}
+
+// Two mends to the ASP.NET AJAX scripts that Mono serves, made once they are loaded:
+// - Mono's ScriptManager names the update panels nested in a refreshed panel among the panels to
+//   refresh, although their HTML comes only inside that panel. The page request manager drops the
+//   whole answer when one of them is not on the page yet (an edit form just loaded into the list),
+//   so those are left out of the names it checks.
+// - The script loader takes Chrome for Safari and hears twice that a script it loads (the
+//   validators' script, with the first edit form) has loaded; the second time it holds no task.
+function mend_ajax_scripts() {
+    var prm = Sys.WebForms.PageRequestManager.prototype, split = prm._splitNodeIntoArray;
+    var loader = Sys._ScriptLoader.prototype, loaded = loader._scriptLoadedHandler;
+    if (split.mended) return;
+    prm._splitNodeIntoArray = function (node) {
+        var ids = split.call(this, node), self = this;
+        if (node.type !== 'panelsToRefreshIDs') return ids;
+        return ids.filter(function (id) { return document.getElementById(self._uniqueIDToClientID(id)); });
+    };
+    prm._splitNodeIntoArray.mended = true;
+    loader._scriptLoadedHandler = function (script, notified) {
+        if (this._currentTask) loaded.call(this, script, notified);
+    };
+    var instance = Sys._ScriptLoader._activeInstance;
+    if (instance) instance._scriptLoadedDelegate = Function.createDelegate(instance, loader._scriptLoadedHandler);
 }
 
 // list_v2 keeps its items in the scroll box div.list_content, and that box's scroll position in
