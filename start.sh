@@ -37,7 +37,7 @@ if [ -n "${fresh:-}" ]; then
     GRANT ALL ON *.* TO 'sydavia'@'localhost'; GRANT ALL ON *.* TO 'sydavia'@'127.0.0.1';
     GRANT ALL ON *.* TO 'sydavia'@'%'; FLUSH PRIVILEGES;"
   # Files the site wrote for the rows of an earlier database would clash with the new rows' ids.
-  (cd "$top/src" && rm -rf uploads/documents uploads/news uploads/your_projects images/news images/your_projects exports/data)
+  (cd "$top/src" && find uploads/documents -type f ! -name acrobat-icon.png -delete && rm -rf uploads/news uploads/your_projects images/news images/your_projects exports/data)
 fi
 
 # Stand-in for the external SQL Server of the contacts (external_sydavia_db, 127.0.0.1:14330).

@@ -115,13 +115,14 @@ Public Class admin_range_unit_form
         End If
 
         For Each file_name As String In list
+            Dim item_text As String = file_name
 
             For Each range_unit As range_unit In range_unit_list
 
                 If file_name = range_unit.image_filename Then
-                    ' The suffix goes into both Value and Text, so a picture in use is stored and
-                    ' posted as, for example, "a.jpg (in use)".
-                    file_name = file_name & " (in use)"
+                    ' The suffix goes into the Text only, so a picture in use still posts its own
+                    ' file name, shown for example as "a.jpg (in use)".
+                    item_text = file_name & " (in use)"
                     Exit For 'and get back to the next file_name_list value
                 End If
 
@@ -129,7 +130,7 @@ Public Class admin_range_unit_form
 
             Dim list_item As New ListItem()
             list_item.Value = file_name
-            list_item.Text = file_name
+            list_item.Text = item_text
 
             'check it is not already added
             If lst_images.Items.IndexOf(list_item) = -1 Then

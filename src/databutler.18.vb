@@ -551,9 +551,9 @@ Partial Public Class databutler
 
             Dim sb As New StringBuilder
             sb.Append("SELECT ranges.*, collections.collection_name AS collection_name FROM ranges LEFT JOIN collections ON ranges.collection_id=collections.id WHERE collections.active=1 AND collections.public_item=1 AND ranges.active=1 AND ranges.public_item=1 AND ")
-            sb.Append("ranges.id in (select associated_ranges.range_2_id from associated_ranges where associated_ranges.range_1_id IN (SELECT products.range_id From products WHERE (" & filter_clauses.ToString & ")))")
+            sb.Append("(ranges.id in (select associated_ranges.range_2_id from associated_ranges where associated_ranges.range_1_id IN (SELECT products.range_id From products WHERE (" & filter_clauses.ToString & ")))")
             sb.Append(" OR ")
-            sb.Append("ranges.id in (select associated_ranges.range_1_id from associated_ranges where associated_ranges.range_2_id IN (SELECT products.range_id From products WHERE (" & filter_clauses.ToString & ")))")
+            sb.Append("ranges.id in (select associated_ranges.range_1_id from associated_ranges where associated_ranges.range_2_id IN (SELECT products.range_id From products WHERE (" & filter_clauses.ToString & "))))")
 
             .CommandText = sb.ToString
         End With

@@ -349,8 +349,8 @@ Public Class documents1
         Dim postcode As String = new_postcode.CommandArgument.ToString.Trim
         ' store in Session (farsearch page load routine reads & deletes it then redirect)
         Session("far_search_term") = postcode
-        ' redirect to Farsearch page (hide dropdowns - show postcode)
-        Response.Redirect("~/RetailerSearch")
+        ' redirect to the retailer finder, which searches for the postcode
+        Response.Redirect("~/find-a-retailer")
 
 
     End Sub

@@ -30,6 +30,12 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
         If Not IsPostBack Then
             ph_slider_and_intro.Visible = True
             ph_results_content.Visible = False
+            ' A brochure confirmation hands on the visitor's postcode to search for.
+            If Session("far_search_term") IsNot Nothing Then
+                tb_find_retailer.Text = Session("far_search_term")
+                Session.Remove("far_search_term")
+                conduct_retailer_search(tb_find_retailer.Text)
+            End If
         End If
     End Sub
 

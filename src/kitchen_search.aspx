@@ -10,8 +10,8 @@
                 <h2>Features</h2>
                 <asp:PlaceHolder ID="ph_checkboxes_features" runat="server" />
                 <asp:Button ID="btn_kitchen_search" runat="server" Text="Search" />
+                <asp:PlaceHolder ID="ph_no_criteria_selected" runat="server"><p id="no_criteria">Please tick at least one finish type or feature.</p></asp:PlaceHolder>
             </asp:PlaceHolder>
-            <asp:PlaceHolder ID="ph_no_criteria_selected" runat="server"><p id="no_criteria">Please tick at least one finish type or feature.</p></asp:PlaceHolder>
             <asp:PlaceHolder ID="ph_search_results" runat="server">
                 <asp:LinkButton ID="lb_search_again" runat="server" Text="Search again" />
                 <asp:Repeater ID="rpt_search_results" runat="server">

@@ -47,15 +47,14 @@ Public Class _default4
 
     ''' <summary>
     ''' v is fixed at 1 whatever the link said, so this always records an opt in, looking the
-    ''' contact up again by the UID still in the query string.
+    ''' contact up by the key that the first load kept, since that load's update cleared the UID.
     ''' </summary>
     Private Sub btn_opt_in_Click(sender As Object, e As EventArgs) Handles btn_opt_in.Click
         Dim rid As String = hf_rid.Value.ToString.Trim
         Dim uid As String = Request.QueryString("UID")
         Dim v As String = 1
         If rid.Trim.Length <> 0 AndAlso uid IsNot Nothing AndAlso uid.Trim.Length <> 0 Then
-            Dim o_external_sydavia_contact As New external_sydavia_contact
-            o_external_sydavia_contact.get_external_sydavia_contact_by_UID(uid)
+            Dim o_external_sydavia_contact As New external_sydavia_contact(CLng(rid))
 
             If (o_external_sydavia_contact.recordKey = 0) Then
                 Return

@@ -90,7 +90,7 @@ Public Class redundant_data_preview
                     the_newrow("rdnt_collection_record") = the_collection.ID
                     Dim the_product_collection_link_collection As New redundant_product_family_coll
                     the_product_collection_link_collection.get_redundant_product_family_coll_by_collection_id(the_product_image.collection_id)
-                    the_newrow("rdnt_collection_product_family_link_record") = the_collection.ID
+                    the_newrow("rdnt_collection_product_family_link_record") = the_product_collection_link_collection.ID
                 Else
                     the_newrow("rdnt_collection_record") = 0
                     the_newrow("rdnt_collection_product_family_link_record") = 0

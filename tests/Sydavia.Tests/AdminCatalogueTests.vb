@@ -240,6 +240,10 @@ Public Class AdminCatalogueTests
             b.Post("btn_edit_range_unit_add", New Dictionary(Of String, String) From {{"tb_unit_name", "Tall larder"}, {"lst_images", file}})
             Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0 AND name = 'Tall larder' AND image_filename = @p1 AND display_order = 1", range, file))
             Assert.Contains(file & " (in use)", b.Html)
+            ' A picture in use is offered again under its own file name.
+            b.Post("btn_edit_range_unit_add", New Dictionary(Of String, String) From {{"tb_unit_name", "Wall unit"}, {"lst_images", file}})
+            Assert.Equal(2, Db.Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0 AND image_filename = @p1", range, file))
+            b.Post("btn_delete_image")
             b.Post("btn_delete_image")
             Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM range_units WHERE range_id = @p0", range))
             Assert.Contains("This range has no units.", b.Html)

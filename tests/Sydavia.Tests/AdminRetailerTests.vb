@@ -59,20 +59,23 @@ Public Class AdminRetailerTests
 
     <Fact>
     Public Sub Adding_a_UK_retailer_validates_its_postcode_and_fills_its_location()
-        ' Town and county of a UK postcode come from the postcode_lookup table (the geocoder would say North Yorkshire).
-        Db.Exec("INSERT INTO postcode_lookup (postcode_districts, town, county) SELECT 'YO1', 'York', 'City of York' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM postcode_lookup WHERE LOCATE(',YO1,', CONCAT(',', postcode_districts, ',')) > 0)")
+        ' Town and county of a UK postcode come from the seeded postcode_lookup table, by outcode.
         Dim name = Db.Unique("Added shop"), acct = Account()
         Dim b = Browser.SignedInStaff().Browser
         b.Get(ListPage)
         b.Post("btn_list_item_add")
         Save(b, New Dictionary(Of String, String) From {
             {"tb_edit_retailer_name", name}, {"tb_edit_retailer_account_number", acct.ToString},
-            {"tb_edit_retailer_postcode", "YO1 7HH"}, {"lst_edit_retailer_country", "UK_1"}})
+            {"tb_edit_retailer_postcode", "LS1 4AP"}, {"lst_edit_retailer_country", "UK_1"}})
         Assert.Contains(name & " (" & acct & ") has been added.", b.Html)
         Dim id = CLng(Db.Scalar("SELECT id FROM retailers WHERE name = @p0 AND active = 1", name))
-        Assert.Equal("UK|53.9623000|-1.0819000|York|City of York|1", Row(id, "country, latitude, longitude, location_city, location, last_update_type"))
+        Assert.Equal("UK|53.7960000|-1.5479000|Leeds|West Yorkshire|1", Row(id, "country, latitude, longitude, location_city, location, last_update_type"))
         ' The add also creates the retailer's auto log-in account.
         Assert.Equal(acct & " " & name, CStr(Db.Scalar("SELECT first_name FROM user_base WHERE retailer_id = @p0 AND generic_user = 1 AND user_type = 3", id)))
+        ' An area sales manager of West Yorkshire has it in the list.
+        Dim asm = New Random().Next(1000, 30000)
+        Db.Exec("INSERT INTO asm_mapping (asm_number, county) VALUES (@p0, 'West Yorkshire')", asm)
+        Assert.Contains(name & " (" & acct & ")", Browser.SignedInStaff(4, asm).Browser.Html)
     End Sub
 
     <Fact>

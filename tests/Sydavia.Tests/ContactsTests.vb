@@ -55,6 +55,19 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub Opting_back_in_after_the_opt_out_link_records_the_opt_in_and_shows_its_panel()
+        Dim uid As String = Nothing
+        Dim key = NewContact(Db.Unique("Optback"), 1, uid)
+        Dim b As New Browser
+        b.Get("/opt.aspx?UID=" & uid & "&v=2")
+        Db.Exec("UPDATE " & Contacts & " SET OptInDate = NULL WHERE `Key` = @p0", key)
+        b.Post("btn_opt_in")
+        Assert.Contains("id=""pnl_opt_in_content""", b.Html)
+        Assert.Equal(1, CInt(Column(key, "OptIn")))
+        Assert.False(IsDBNull(Column(key, "OptInDate")))
+    End Sub
+
+    <Fact>
     Public Sub Opt_link_with_a_UID_no_contact_has_redirects_to_the_home_site()
         Using client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False})
             Dim response = client.GetAsync(Browser.BaseUrl & "/opt.aspx?UID=" & Guid.NewGuid.ToString & "&v=1").Result

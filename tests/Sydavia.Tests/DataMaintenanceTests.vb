@@ -229,15 +229,19 @@ Public Class DataMaintenanceTests
 
     <Fact>
     Public Sub Redundant_data_preview_lists_archived_product_images_with_a_missing_link()
-        Dim chain = ArchivedChain(Db.Unique("Preview"), Tables)
+        Dim chain = ArchivedChain(Db.Unique("Preview"), Tables), unlinked = ArchivedChain(Db.Unique("Preview unlinked"), Tables)
+        Dim link = CLng(Db.Scalar("SELECT COALESCE(MAX(id), 0) + 1 FROM redundant_product_family_collections"))
+        Db.Exec("INSERT INTO redundant_product_family_collections (id, redundant_status, redundant_timestamp, product_family_id, collection_id, active) VALUES (@p0, 1, NOW(), 20, @p1, 1)", link, chain(0))
         Dim image = ArchivedImage(Db.Unique("Preview image"))
         Dim complete = ArchivedProductImage(image, chain(4), chain(0), chain(1), chain(2), chain(3))
         Dim noFinish = ArchivedProductImage(image, chain(4), chain(0), chain(1), chain(2), 0)
+        Dim noLink = ArchivedProductImage(image, unlinked(4), unlinked(0), unlinked(1), unlinked(2), unlinked(3))
 
         Dim b = Press("/redundant_data_preview.aspx", "btn_refresh_list")
         Dim mine = Rows(b, "gv_preview").Where(Function(r) r(0) = CStr(image)).ToList
-        Assert.Equal({CStr(noFinish)}, mine.Select(Function(r) r(3)))
-        Assert.Equal({CStr(chain(4)), CStr(chain(0)), CStr(chain(1)), CStr(chain(2)), "0", CStr(chain(0)), CStr(chain(0)), CStr(chain(1)), CStr(chain(2)), "0", CStr(chain(4))}, mine(0).Skip(4))
+        Assert.Equal({CStr(noFinish), CStr(noLink)}, mine.Select(Function(r) r(3)))
+        Assert.Equal({CStr(chain(4)), CStr(chain(0)), CStr(chain(1)), CStr(chain(2)), "0", CStr(chain(0)), CStr(link), CStr(chain(1)), CStr(chain(2)), "0", CStr(chain(4))}, mine(0).Skip(4))
+        Assert.Equal("0", mine(1)(10))
     End Sub
     <Theory>
     <InlineData("products", 4, "")>

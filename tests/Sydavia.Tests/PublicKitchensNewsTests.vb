@@ -98,6 +98,20 @@ Public Class PublicKitchensNewsTests
     End Sub
 
     <Fact>
+    Public Sub Kitchen_page_offers_only_active_public_associated_ranges_paired_either_way()
+        Dim ft = NewFinishType(Db.Unique("matt")), range = NewRange(Db.Unique("alto"))
+        Dim shown = Db.Unique("Paired range"), withdrawn = Db.Unique("Withdrawn range")
+        Dim shownId = NewRange(shown), withdrawnId = NewRange(withdrawn)
+        Db.Exec("UPDATE ranges SET active = 0 WHERE id = @p0", withdrawnId)
+        Db.Exec("INSERT INTO associated_ranges (range_1_id, range_2_id, active) VALUES (@p0, @p1, 1), (@p2, @p0, 1)", range, shownId, withdrawnId)
+        Dim shop = Db.Unique("Paired Shop"), kitchen = NewKitchen(NewRetailer(shop), 1, Now, NewProduct(range, ft, Db.Unique("oak")))
+        Dim b As New Browser
+        b.Get($"/YourKitchens/{shop.Replace(" ", "-")}/YourKitchen/{kitchen}")
+        Assert.Contains(shown, b.Html)
+        Assert.DoesNotContain(withdrawn, b.Html)
+    End Sub
+
+    <Fact>
     Public Sub Kitchen_and_story_routes_whose_id_is_not_a_number_show_no_item()
         Dim b As New Browser
         b.Get("/YourKitchens/Shop/YourKitchen/abc")
@@ -133,6 +147,10 @@ Public Class PublicKitchensNewsTests
         b.Post("btn_kitchen_search", New Dictionary(Of String, String) From {{$"finish_type_cb_{ft}", Nothing}, {$"feature_cb_{f1}", Nothing}, {$"feature_cb_{f2}", Nothing}})
         Assert.Contains("Please tick at least one finish type or feature.", b.Html)
         Assert.DoesNotContain($">{rangeA} for ", b.Html)
+        ' A good search after it shows the results without the prompt.
+        b.Post("btn_kitchen_search", New Dictionary(Of String, String) From {{$"finish_type_cb_{ft}", "on"}})
+        Assert.Contains($">{rangeA} for ", b.Html)
+        Assert.DoesNotContain("Please tick at least one finish type or feature.", b.Html)
     End Sub
 
     <Fact>

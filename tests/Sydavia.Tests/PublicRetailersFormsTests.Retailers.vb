@@ -162,4 +162,15 @@ Partial Public Class PublicRetailersFormsTests
         Assert.Contains("No retailers display those ranges near that postcode.", b.Html)
     End Sub
 
+    <Fact>
+    Public Sub Brochure_confirmations_nearest_retailer_link_searches_the_finder_for_the_postcode()
+        Dim near = Db.Unique("Leeds showroom")
+        AddRetailer(near, 53.796, -1.5479, premium:=1)
+        Dim form = BrochureForm(Db.Unique("Nearest")), b As New Browser
+        form("tb_postcode") = "LS1 4AP"
+        b.Get("/Literature")
+        b.Post("btn_submit", form)
+        b.Post("lb_nearest_retailer")
+        Assert.Contains(near, b.Html)
+    End Sub
 End Class
