@@ -3,7 +3,7 @@
 ''' audit_v1, save_controller_v1, audit_browser_v1): users, collections, the audit browser and
 ''' the record lock, signed in as the seeded admin (user id 1).
 ''' </summary>
-Public Class AdminListTests
+Partial Public Class AdminListTests
     Private Const AdminId As Integer = 1
 
     ''' <summary>A browser signed in as the admin, showing the page.</summary>
