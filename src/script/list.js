@@ -17,7 +17,9 @@ function pageLoad() {
 //   whole answer when one of them is not on the page yet (an edit form just loaded into the list),
 //   so those are left out of the names it checks.
 // - The script loader takes Chrome for Safari and hears twice that a script it loads (the
-//   validators' script, with the first edit form) has loaded; the second time it holds no task.
+//   validators' script, with the first edit form) has loaded, and it refuses a script that does not
+//   tell it so itself (the Facebook SDK of the your-kitchens form). It takes the first word of each
+//   script it is loading.
 function mend_ajax_scripts() {
     var prm = Sys.WebForms.PageRequestManager.prototype, split = prm._splitNodeIntoArray;
     var loader = Sys._ScriptLoader.prototype, loaded = loader._scriptLoadedHandler;
@@ -28,8 +30,11 @@ function mend_ajax_scripts() {
         return ids.filter(function (id) { return document.getElementById(self._uniqueIDToClientID(id)); });
     };
     prm._splitNodeIntoArray.mended = true;
-    loader._scriptLoadedHandler = function (script, notified) {
-        if (this._currentTask) loaded.call(this, script, notified);
+    loader._scriptLoadedHandler = function (script, ok) {
+        var task = this._currentTask;
+        if (!task || task.get_scriptElement() !== script) return;
+        if (ok && !task._notified) task._notified = 1;
+        loaded.call(this, script, ok);
     };
     var instance = Sys._ScriptLoader._activeInstance;
     if (instance) instance._scriptLoadedDelegate = Function.createDelegate(instance, loader._scriptLoadedHandler);
