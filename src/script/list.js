@@ -18,8 +18,8 @@ function pageLoad() {
 //   so those are left out of the names it checks.
 // - The script loader takes Chrome for Safari and hears twice that a script it loads (the
 //   validators' script, with the first edit form) has loaded, and it refuses a script that does not
-//   tell it so itself (the Facebook SDK of the your-kitchens form). It takes the first word of each
-//   script it is loading.
+//   tell it so itself (the Facebook SDK of the your-kitchens form). It now hears only the first
+//   report for the script in hand, and takes its load event as that report when it made none.
 function mend_ajax_scripts() {
     var prm = Sys.WebForms.PageRequestManager.prototype, split = prm._splitNodeIntoArray;
     var loader = Sys._ScriptLoader.prototype, loaded = loader._scriptLoadedHandler;

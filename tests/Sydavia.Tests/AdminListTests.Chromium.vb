@@ -23,7 +23,7 @@ Partial Public Class AdminListTests
             wait.Until(Function(d) d.Url.Contains("/admin/"))
             driver.Navigate.GoToUrl(Browser.BaseUrl & "/admin/collections.aspx")
             ' As Browser.Post does: the open's lock renewal falls in the second the page was written.
-            If DateTime.Now.Millisecond > 50 Then Threading.Thread.Sleep(1000 - DateTime.Now.Millisecond)
+            Browser.AtTheStartOfASecond()
             driver.FindElement(By.CssSelector($"input[value='{name} (Sydavia)']")).Click()
             Dim description = shown("tb_edit_collection_description")
             description.Clear()

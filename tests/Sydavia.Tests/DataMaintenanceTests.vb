@@ -40,7 +40,7 @@ Public Class DataMaintenanceTests
     Private Shared ReadOnly MirrorColumns As New Dictionary(Of String, String) From {
         {"collections", "id, collection_name, active"}, {"ranges", "id, range_name, range_code, collection_id, active"},
         {"finish_types", "id, name, active"}, {"finishes", "id, finish_name, finish_code, finish_type_id, active"},
-        {"products", "id, range_id, finish_id, active"}}
+        {"products", "id, range_id, finish_id, active"}, {"product_family_collections", "id, product_family_id, collection_id, active"}}
 
     ''' <summary>Archives the live row of the table under its own id, as the admin discontinue does.</summary>
     Private Shared Sub Mirror(table As String, id As Long)
@@ -230,8 +230,8 @@ Public Class DataMaintenanceTests
     <Fact>
     Public Sub Redundant_data_preview_lists_archived_product_images_with_a_missing_link()
         Dim chain = ArchivedChain(Db.Unique("Preview"), Tables), unlinked = ArchivedChain(Db.Unique("Preview unlinked"), Tables)
-        Dim link = CLng(Db.Scalar("SELECT COALESCE(MAX(id), 0) + 1 FROM redundant_product_family_collections"))
-        Db.Exec("INSERT INTO redundant_product_family_collections (id, redundant_status, redundant_timestamp, product_family_id, collection_id, active) VALUES (@p0, 1, NOW(), 20, @p1, 1)", link, chain(0))
+        Dim link = Db.Exec("INSERT INTO product_family_collections (product_family_id, collection_id, active) VALUES (20, @p0, 1)", chain(0))
+        Mirror("product_family_collections", link)
         Dim image = ArchivedImage(Db.Unique("Preview image"))
         Dim complete = ArchivedProductImage(image, chain(4), chain(0), chain(1), chain(2), chain(3))
         Dim noFinish = ArchivedProductImage(image, chain(4), chain(0), chain(1), chain(2), 0)
