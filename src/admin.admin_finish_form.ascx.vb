@@ -1304,8 +1304,8 @@ Public Class admin_finish_form
     ''' <summary>
     ''' Runs at the end of every request. When the postback came from the tab control or from a
     ''' control whose id marks leaving the form, it saves the form and updates the lock, because the
-    ''' editor left without pressing the close button. The handler added in Page_Init is removed at
-    ''' the end of this method.
+    ''' editor left without pressing the close button; the form the page shows does neither. The
+    ''' handler added in Page_Init is removed at the end of this method.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
         'if not closed via the button, then need to do the same, to ensure page lock removed
@@ -1327,7 +1327,7 @@ Public Class admin_finish_form
         End If
 
         'only operate on system ID
-        If postBackButtonID = "bl_tabs" Or blnPageUnloadInstruction Then
+        If (postBackButtonID = "bl_tabs" Or blnPageUnloadInstruction) And Context.Items("edit_form_shown") Is Nothing Then
             ' "bl_tabs" splits into "bl" and "tabs", whose second part is not numeric. So a tab
             ' switch saves here while the instruction flag stays False, and the lock is kept
             ' rather than released.

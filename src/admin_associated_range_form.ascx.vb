@@ -366,9 +366,10 @@ Public Class admin_associated_range_form
             End If
 
         End If
-        ' Only a tab switch ("bl_tabs") or a natural close writes here. Save, revert, delete and
-        ' list-change postbacks skip straight to removing the handler.
-        If PostBackItemID = "bl_tabs" Or natural_page_unload = True Then
+        ' Only a tab switch ("bl_tabs") or a natural close writes here, in the form being left. Save,
+        ' revert, delete and list-change postbacks, and the form the page shows, skip straight to
+        ' removing the handler.
+        If (PostBackItemID = "bl_tabs" Or natural_page_unload = True) And Context.Items("edit_form_shown") Is Nothing Then
             'this to avoid any saves/actions being spawned during the on unload event
             Dim user_can_save As Boolean = False
             'get the latest timestamp

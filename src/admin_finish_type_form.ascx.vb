@@ -386,8 +386,8 @@ Public Class admin_finish_type_form
             End If
         End If
         ' "bl_tabs" saves too, but save_ok stays False, so the lock is kept and editing can carry
-        ' on.
-        If btn_pressed = "bl_tabs" Or save_ok Then
+        ' on. Only the form being left saves, not the one the page shows.
+        If (btn_pressed = "bl_tabs" Or save_ok) And Context.Items("edit_form_shown") Is Nothing Then
             Dim save_permitted As Boolean = False
             If save_mode = 2 Then
 

@@ -290,8 +290,8 @@ Public Class admin_news_form
     End Sub
 
     ''' <summary>
-    ''' When the postback came from the tab strip or a silent-save control, the form is saved here;
-    ''' other postbacks save nothing.
+    ''' When the postback came from the tab strip or a silent-save control, the form that the click
+    ''' removes is saved here; the form the page shows and other postbacks save nothing.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
 
@@ -319,7 +319,7 @@ Public Class admin_news_form
             End If
         End If
 
-        If postBackControlId = "bl_tabs" Or _silent_save Then
+        If (postBackControlId = "bl_tabs" Or _silent_save) And Context.Items("edit_form_shown") Is Nothing Then
 
             'Authenticate if locked
             Dim _authenticated As Boolean = False

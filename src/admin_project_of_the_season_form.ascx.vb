@@ -711,8 +711,10 @@ Public Class admin_project_of_the_season_form
         End If
     End Sub
     ''' <summary>
-    ''' Unload runs after the response is rendered. Only the database writes here take effect, and
-    ''' control values set here, such as hf_native_lock_timestamp, are not sent back to the browser.
+    ''' Unload runs when a click removes the form, before the page is written, and after the
+    ''' response is rendered, when the form the page shows writes nothing. Control values set here,
+    ''' such as hf_native_lock_timestamp, are not sent back to the browser; the renewed lock time
+    ''' reaches the next form through lock_timestamp_update.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
         'examining current data as it will be at the end of this operation
@@ -747,7 +749,7 @@ Public Class admin_project_of_the_season_form
         ' Only leaving through a tab or "bl_tabs" persists the form here. A tab switch releases
         ' the lock and audits as type 2, while "bl_tabs" keeps the current lock holder and audits
         ' as type 1.
-        If current_control_id = "bl_tabs" Or current_control_is_tabs Then
+        If (current_control_id = "bl_tabs" Or current_control_is_tabs) And Context.Items("edit_form_shown") Is Nothing Then
 
             Dim lock_allowed As Boolean
             lock_allowed = False

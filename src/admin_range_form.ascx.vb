@@ -1078,9 +1078,10 @@ Public Class admin_range_form
     ''' <summary>
     ''' Runs at the end of every request, not only on save. It saves the form silently only when the
     ''' postback came from "bl_tabs", from a control whose ID is one character long, or from an ID
-    ''' of exactly two underscore-separated parts ending in a number. Other postbacks, and requests
-    ''' where no control is identified ("auto", four characters with no underscore), leave the
-    ''' record untouched.
+    ''' of exactly two underscore-separated parts ending in a number, and only in the form that the
+    ''' click removes, before the page is written. The form the page shows, other postbacks, and
+    ''' requests where no control is identified ("auto", four characters with no underscore), leave
+    ''' the record untouched.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
 
@@ -1111,7 +1112,7 @@ Public Class admin_range_form
         ' The "bl_tabs" path keeps the lock and passes save state 1, so editing can continue after
         ' switching tab. The other paths release the lock and pass save state 2. The response
         ' handler shows feedback only for mode 0.
-        If post_back_control_id = "bl_tabs" Or commit_bulk_settings = True Then
+        If (post_back_control_id = "bl_tabs" Or commit_bulk_settings = True) And Context.Items("edit_form_shown") Is Nothing Then
 
             Dim activate_article_clicked As Boolean = False
             Dim sync_guid As String = Guid.NewGuid.ToString

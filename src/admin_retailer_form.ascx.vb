@@ -842,9 +842,9 @@ Public Class admin_retailer_form
     End Sub
 
     ''' <summary>
-    ''' On a tab change ("bl_tabs") or a detected timeout, the form is handed to the save controller
-    ''' silently: mode 1 keeps the lock and mode 2 releases it. The shared event handler is always
-    ''' removed here.
+    ''' On a tab change ("bl_tabs") or a detected timeout, the form being left (not the one the page
+    ''' shows) is handed to the save controller silently: mode 1 keeps the lock and mode 2 releases
+    ''' it. The shared event handler is always removed here.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
 
@@ -867,7 +867,7 @@ Public Class admin_retailer_form
             End If
         End If
 
-        If postback_control_id = "bl_tabs" Or is_timeout Then
+        If (postback_control_id = "bl_tabs" Or is_timeout) And Context.Items("edit_form_shown") Is Nothing Then
             Dim can_save As Boolean = False
             Dim save_silent_mode As Integer
             Dim guid As String = System.Guid.NewGuid.ToString

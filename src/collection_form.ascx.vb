@@ -688,7 +688,8 @@ Public Class admin_collection_form
     ''' Runs at the end of every request. It autosaves only when the postback came from "bl_tabs",
     ''' from a control whose ID is one character long, or from one whose ID is a word, one
     ''' underscore and a number. For example, "item_3" splits into "item" and "3" and qualifies. On
-    ''' a first load nothing is resolved, "auto" comes back, and no save happens.
+    ''' a first load nothing is resolved, "auto" comes back, and no save happens. The form the page
+    ''' shows does not save either; only the form that the click removes does.
     ''' </summary>
     Private Sub Page_Unload(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Unload
         '
@@ -718,7 +719,7 @@ Public Class admin_collection_form
         End If
         ' blx also decides the lock outcome further down. A one-character or numbered control
         ' releases the lock and reports mode 2. "bl_tabs" keeps the lock and reports mode 1.
-        If controlx = "bl_tabs" Or blx Then
+        If (controlx = "bl_tabs" Or blx) And Context.Items("edit_form_shown") Is Nothing Then
             '
             ' Save the data if we are in auto save mode or in edit save mode and we have the lock
             '

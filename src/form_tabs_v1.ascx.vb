@@ -91,6 +91,9 @@ Public Class form_tabs_v1
     End Sub
     Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
         ViewState.Add("active_tab_position", active_tab_position)
+        ' The page is written from here on, so the edit form it shows must not renew its lock in
+        ' Page_Unload: the new time would miss the page. Only a form left before now does that.
+        Context.Items("edit_form_shown") = True
     End Sub
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
         ' Pairs with AddHandler in Page_Init so this instance is detached once the request ends.

@@ -288,8 +288,9 @@ Public Class admin_km_guarantee_registration_form
 
         End If
 
-        ' bl_tabs alone keeps the lock (mode 1). The save triggers above release it (mode 2).
-        If event_target_control_id = "bl_tabs" Or go_to_db_for_save Then
+        ' bl_tabs alone keeps the lock (mode 1). The save triggers above release it (mode 2). Only
+        ' the form being left saves, not the one the page shows.
+        If (event_target_control_id = "bl_tabs" Or go_to_db_for_save) And Context.Items("edit_form_shown") Is Nothing Then
 
             'lock check, default false
             Dim lock_check_passed As Boolean = False

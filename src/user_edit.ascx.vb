@@ -479,8 +479,8 @@ Public Class user_edit
             End If
         End If
 
-        ' check for tab postbacks or modal close button postbacks
-        If var_post_back_control_id = "bl_tabs" Or var_modal_close_control_postback = True Then
+        ' check for tab postbacks or modal close button postbacks, in the form being left
+        If (var_post_back_control_id = "bl_tabs" Or var_modal_close_control_postback = True) And Context.Items("edit_form_shown") Is Nothing Then
 
             ' generate random password reset token
             Dim var_uuid As String = Guid.NewGuid.ToString()

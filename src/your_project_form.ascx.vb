@@ -274,8 +274,9 @@ Public Class admin_your_project_form
     Private Sub btn_edit_project_delete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btn_edit_project_delete.Click
     End Sub
     ''' <summary>
-    ''' Runs at the end of every request, after rendering. It saves when the user moved away through
-    ''' a tab or a numbered control, then always detaches the response handler added in Page_Init.
+    ''' Runs when a click removes the form and at the end of every request, after rendering. It saves
+    ''' only in the form the user moved away from through a tab or a numbered control, then always
+    ''' detaches the response handler added in Page_Init.
     ''' </summary>
     Private Sub Page_Unload(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Unload
         ' Larger event cycle is completed and we now need to release the event subscriptions
@@ -302,7 +303,7 @@ Public Class admin_your_project_form
         ' "bl_tabs" splits into two parts, but "tabs" is not numeric, so it arrives here with
         ' save_silent_mode False. That gives a soft save (result 1) that keeps the lock, not a
         ' silent one that releases it.
-        If this_control_info = "bl_tabs" Or save_silent_mode Then
+        If (this_control_info = "bl_tabs" Or save_silent_mode) And Context.Items("edit_form_shown") Is Nothing Then
             ' Check if the item can be saved we have a lock timestamp, native lock timestamp, user ids match and timestamps match – otherwise drop claims
             Dim save_permitted As Boolean = False
             Dim this_unique_id = Guid.NewGuid().ToString()

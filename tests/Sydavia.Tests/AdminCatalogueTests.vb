@@ -87,6 +87,20 @@ Public Class AdminCatalogueTests
     End Sub
 
     <Fact>
+    Public Sub A_range_saves_a_change_made_after_a_switch_to_another_tab_and_back()
+        Dim name = Db.Unique("Backrange")
+        Dim id = NewRange(name)
+        Dim b = Open("/admin/ranges.aspx", name & " (RC) - " & name & " coll")
+        b.Tab(1)
+        ' A person looks at the products for a moment before going back.
+        Threading.Thread.Sleep(1000)
+        b.Tab(0)
+        b.Post("btn_edit_range_save", New Dictionary(Of String, String) From {{"tb_edit_range_description", "Words after tabs"}})
+        Assert.Contains(name & " (RC) - " & name & " coll has been saved.", b.Html)
+        Assert.Equal("Words after tabs", Db.Value("SELECT range_description FROM ranges WHERE id = @p0", id))
+    End Sub
+
+    <Fact>
     Public Sub Discontinuing_a_range_moves_its_products_images_and_links_to_the_redundant_tables()
         Dim name = Db.Unique("Oldrange")
         Dim id = NewRange(name)

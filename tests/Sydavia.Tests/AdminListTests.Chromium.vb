@@ -22,8 +22,6 @@ Partial Public Class AdminListTests
             shown("btn_login").Click()
             wait.Until(Function(d) d.Url.Contains("/admin/"))
             driver.Navigate.GoToUrl(Browser.BaseUrl & "/admin/collections.aspx")
-            ' As Browser.Post does: the open's lock renewal falls in the second the page was written.
-            Browser.AtTheStartOfASecond()
             driver.FindElement(By.CssSelector($"input[value='{name} (Sydavia)']")).Click()
             Dim description = shown("tb_edit_collection_description")
             description.Clear()
