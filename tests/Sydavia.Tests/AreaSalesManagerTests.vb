@@ -11,11 +11,11 @@ Public Class AreaSalesManagerTests
         Return (number, county, email)
     End Function
 
-    ''' <summary>A contact (login user) and a library permission of the retailer; returns the contact's surname.</summary>
+    ''' <summary>A contact (login user) and a library permission of the retailer, to a collection of its own; returns the contact's surname.</summary>
     Private Shared Function Contact(retailerId As Long) As String
         Dim surname = Db.Unique("Contact")
         Db.Exec("INSERT INTO user_base (user_type, retailer_id, first_name, surname, email, active) VALUES (3, @p0, 'Pat', @p1, @p2, 1)", retailerId, surname, Guid.NewGuid.ToString("N") & "@example.test")
-        Db.Exec("INSERT INTO library_permissions (retailer_id, collection_id, active) VALUES (@p0, 1, 1)", retailerId)
+        Db.Exec("INSERT INTO library_permissions (retailer_id, collection_id, active) VALUES (@p0, @p1, 1)", retailerId, AdminCatalogueTests.NewCollection(surname))
         Return surname
     End Function
 
