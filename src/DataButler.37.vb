@@ -4,6 +4,7 @@ Partial Public Class databutler
     Private Shared Function add_your_project_product(ByRef this_your_project_product As your_project_product) As Integer
 
         Dim o_db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Try
 
         Dim o_db_command As New MySql.Data.MySqlClient.MySqlCommand()
         o_db_command.Connection = o_db_connection
@@ -45,9 +46,6 @@ Partial Public Class databutler
         new_record_dataadapter.SelectCommand = o_new_record_db_command
         new_record_dataadapter.Fill(new_record_dataset)
 
-        o_db_connection.Close()
-        o_db_connection.Dispose()
-
         '--- get id from last insert
         Dim new_record_id As Integer = 0
         ' The new id is read only when exactly one row comes back; otherwise 0 is returned.
@@ -56,6 +54,10 @@ Partial Public Class databutler
         End If
 
         Return new_record_id
+        Finally
+            o_db_connection.Close()
+            o_db_connection.Dispose()
+        End Try
 
     End Function
 
@@ -184,6 +186,7 @@ Partial Public Class databutler
 
     Public Shared Function get_all_index_items_your_project_product_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
         Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Try
 
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         With db_command
@@ -258,10 +261,11 @@ Partial Public Class databutler
         dataadapter.SelectCommand = db_command
         dataadapter.Fill(dataset)
 
-        db_connection.Close()
-        db_connection.Dispose()
-
         Return dataset.Tables(0)
+        Finally
+            db_connection.Close()
+            db_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_expired_unused_your_project_product_record() As DataTable
