@@ -87,6 +87,7 @@ Public Class gdpr
             End Using
         Catch ex As Exception
             lbl_feedback.Text = ex.Message.ToString
+            Throw
         End Try
     End Sub
 
