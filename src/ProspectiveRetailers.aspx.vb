@@ -176,16 +176,17 @@ Public Class prospective_retailers
         Dim row_retailer As retailer = CType(e.Item.DataItem, retailer)
 
         'retailer name
-        CType(e.Item.FindControl("lit_retailer_name"), Literal).Text = row_retailer.name
+        CType(e.Item.FindControl("lit_retailer_name"), Literal).Text = Server.HtmlEncode(row_retailer.name)
 
         'retailer address
         Dim retailer_address As String = String.Empty
-        If Not row_retailer.address_1.Trim.Length = 0 Then retailer_address &= row_retailer.address_1.Trim & "<br>"
-        If Not row_retailer.address_2.Trim.Length = 0 Then retailer_address &= row_retailer.address_2.Trim & "<br>"
-        If Not row_retailer.address_3.Trim.Length = 0 Then retailer_address &= row_retailer.address_3.Trim & "<br>"
-        If Not row_retailer.address_4.Trim.Length = 0 Then retailer_address &= row_retailer.address_4.Trim & "<br>"
-        If Not row_retailer.postcode.Trim.Length = 0 Then retailer_address &= row_retailer.postcode.Trim
-        retailer_address = retailer_address.Trim.TrimEnd("<")
+        If Not row_retailer.address_1.Trim.Length = 0 Then retailer_address &= Server.HtmlEncode(row_retailer.address_1.Trim) & "<br>"
+        If Not row_retailer.address_2.Trim.Length = 0 Then retailer_address &= Server.HtmlEncode(row_retailer.address_2.Trim) & "<br>"
+        If Not row_retailer.address_3.Trim.Length = 0 Then retailer_address &= Server.HtmlEncode(row_retailer.address_3.Trim) & "<br>"
+        If Not row_retailer.address_4.Trim.Length = 0 Then retailer_address &= Server.HtmlEncode(row_retailer.address_4.Trim) & "<br>"
+        If Not row_retailer.postcode.Trim.Length = 0 Then retailer_address &= Server.HtmlEncode(row_retailer.postcode.Trim)
+        retailer_address = retailer_address.Trim
+        If retailer_address.EndsWith("<br>") Then retailer_address = retailer_address.Substring(0, retailer_address.Length - 4)
 
         CType(e.Item.FindControl("lit_retailer_full_address"), Literal).Text = retailer_address
 
@@ -196,10 +197,11 @@ Public Class prospective_retailers
         Dim contact_names As String = String.Empty
 
         For Each user As user_base In users
-            contact_names &= user.screen_name & "<br>"
+            contact_names &= Server.HtmlEncode(user.screen_name) & "<br>"
         Next
 
-        contact_names = contact_names.Trim.TrimEnd("<")
+        contact_names = contact_names.Trim
+        If contact_names.EndsWith("<br>") Then contact_names = contact_names.Substring(0, contact_names.Length - 4)
         CType(e.Item.FindControl("lit_retailer_contact_names"), Literal).Text = contact_names
 
         'build buttons to remove prospective retailer from product lines and calc total removable lines
@@ -292,7 +294,7 @@ Public Class prospective_retailers
             End If
 
         Catch ex As Exception
-
+            ScriptManager.RegisterStartupScript(up_prospective_retailers, up_prospective_retailers.GetType(), "extend_error", "alert('The prospective retailer could not be extended.');", True)
         End Try
 
 
@@ -326,7 +328,7 @@ Public Class prospective_retailers
             End If
 
         Catch ex As Exception
-
+            ScriptManager.RegisterStartupScript(up_prospective_retailers, up_prospective_retailers.GetType(), "extend_all_error", "alert('The prospective retailer could not be extended.');", True)
         End Try
 
 
