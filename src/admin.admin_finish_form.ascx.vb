@@ -559,9 +559,9 @@ Public Class admin_finish_form
             Else
                 'deny save because currently locked by another user session
                 Dim oUser As New user_base(oRecord.lock_user_id, False)
-                ' The denial message shows who holds the lock and since when, formatted as
-                ' day/month/year and 24-hour time.
-                Dim msg_screen_name As String = oUser.screen_name & " (on " & CType(oRecord.lock_timestamp, Date).ToString("dd/MM/yyyy") & " at " & CType(oRecord.lock_timestamp, Date).ToString("HH:mm:ss") & ")"
+                ' The denial message shows who holds the lock and, when a lock time is stored,
+                ' since when, formatted as day/month/year and 24-hour time.
+                Dim msg_screen_name As String = oUser.screen_name & If(IsDate(oRecord.lock_timestamp), " (on " & CType(oRecord.lock_timestamp, Date).ToString("dd/MM/yyyy") & " at " & CType(oRecord.lock_timestamp, Date).ToString("HH:mm:ss") & ")", "")
                 'new click event
                 Dim events_module As New events_controller
                 events_module.edit_save_denied_click(msg_screen_name, e)
@@ -865,19 +865,17 @@ Public Class admin_finish_form
                 Catch ex As Exception
                     Try
                         ' A retry with the negated id, for example 42 becomes -42. If this save
-                        ' also fails, the error is swallowed, and the loop still deletes the link
-                        ' row below.
+                        ' also fails, the error is raised and the link row is kept.
                         rcd_redundant_product_image.ID = -rcd_Image.ID
                         rcd_redundant_product_image.Save()
 
                     Catch ex1 As Exception
-
+                        Throw
                     End Try
                 End Try
 
 
-                ' The link row is deleted after its copy is attempted, whether or not a copy was
-                ' saved.
+                ' The link row is deleted only after its copy has been saved.
                 rcd_redundant_product_image = Nothing
 
                 'this is their final parting
@@ -1191,7 +1189,7 @@ Public Class admin_finish_form
                         .ID = -oLibraryImage.ID
                         .Save()
                     Catch ex1 As Exception
-
+                        Throw
                     End Try
                 End Try
 
@@ -1308,6 +1306,7 @@ Public Class admin_finish_form
     ''' handler added in Page_Init is removed at the end of this method.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
+        Try
         'if not closed via the button, then need to do the same, to ensure page lock removed
         'get date values from object
         Dim oFinish As New finish(item_id, False)
@@ -1499,8 +1498,10 @@ Public Class admin_finish_form
             End If
         End If
 
+        Finally
         'remove event sub for popup session save selection
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
 
     End Sub
     ''' <summary>
