@@ -314,9 +314,9 @@ Public Class admin_associated_range_form
 
             Else
                 Dim temp_user = New user_base(this_associated_range.lock_user_id, False)
-                ' Builds "name (on dd/MM/yyyy at HH:mm:ss)". CDate throws if the stored lock
-                ' timestamp is empty or not a date.
-                Dim temp_screen_name = temp_user.screen_name & " (on " & CDate(this_associated_range.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(this_associated_range.lock_timestamp).ToString("HH:mm:ss") & ")"
+                ' Builds "name (on dd/MM/yyyy at HH:mm:ss)". The date part is left out if the stored
+                ' lock timestamp is empty or not a date.
+                Dim temp_screen_name = temp_user.screen_name & If(IsDate(this_associated_range.lock_timestamp), " (on " & CDate(this_associated_range.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(this_associated_range.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 Dim events As New events_controller
                 events.edit_save_denied_click(temp_screen_name, e)
             End If
@@ -446,17 +446,19 @@ Public Class admin_associated_range_form
             Else
                 ' With a placeholder still selected, only the lock fields are written and the
                 ' stored ranges stay as they were.
+                If user_can_save = True Then
                 With this_associated_range
 
                     If natural_page_unload = True Then
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else                        
-                        .lock_timestamp = CDate(this_associated_range_original.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(this_associated_range_original.lock_timestamp), CDate(this_associated_range_original.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), this_associated_range_original.lock_timestamp)
                         .lock_user_id = this_associated_range_original.lock_user_id
                     End If
                     .Save()
                 End With
+                End If
             End If
         Else
         End If
@@ -467,6 +469,8 @@ Public Class admin_associated_range_form
     End Sub
 
     Private Sub external_save_controller_response_event(save_silent_mode As Integer, sender As Object, e As System.EventArgs)
+        ' Only the request that raised the shared event is handled by this control.
+        If Me.Context IsNot System.Web.HttpContext.Current Then Exit Sub
         ' sender carries the has-audit-data flag, and the conversion throws if it is not
         ' Boolean-compatible.
         Dim has_audit_data As Boolean = sender
