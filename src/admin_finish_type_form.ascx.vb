@@ -276,7 +276,7 @@ Public Class admin_finish_type_form
                 Dim u As New user_base(item.lock_user_id, False)
                 ' Shows the lock holder and lock time, for example "name (on 05/03/2021 at
                 ' 14:07:09)".
-                Dim screen_name As String = u.screen_name & " (on " & CDate(item.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(item.lock_timestamp).ToString("HH:mm:ss") & ")"
+                Dim screen_name As String = u.screen_name & If(IsDate(item.lock_timestamp), " (on " & CDate(item.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(item.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 Dim ec As New events_controller
                 ec.edit_save_denied_click(screen_name, e)
 
@@ -362,14 +362,17 @@ Public Class admin_finish_type_form
 
         End If
 
+        If native_active_item.ID <> 0 Then
         Dim ec As New events_controller
 
         Dim msg As String
         msg = String.Format("{0} has been discontinued", native_active_item.name)
         ec.edit_discontinue_complete(msg, e)
+        End If
 
     End Sub
     Private Sub Page_Unload(sender As Object, e As System.EventArgs) Handles Me.Unload
+        Try
 
         Dim native_active_item As New finish_type(item_id, False)   ' get native copy
         Dim save_ok As Boolean = False
@@ -467,7 +470,7 @@ Public Class admin_finish_type_form
                     ec.lock_timestamp_update(item.lock_timestamp, e)
 
                 End If
-            Else
+            ElseIf save_permitted Then
                 ' When the form is invalid, no field values are written. Only the lock state is
                 ' updated, using the same rule as a valid save.
                 With item
@@ -488,7 +491,9 @@ Public Class admin_finish_type_form
         ' The handler is attached to a shared event on every Init. Removing it here stops this
         ' unloaded instance from reacting to later save responses and prevents handlers from
         ' piling up.
+        Finally
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
 
     End Sub
 
