@@ -271,7 +271,7 @@ Public Class admin_news_form
                 item_events.action_save_controller(save_mode, _item_copy.audit_dataset, e)
             Else
                 Dim _user As New user_base(_item_copy.lock_user_id, False)
-                Dim denied_user As String = _user.screen_name & " (on " & CDate(_item_copy.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(_item_copy.lock_timestamp).ToString("HH:mm:ss") & ")"
+                Dim denied_user As String = _user.screen_name & If(IsDate(_item_copy.lock_timestamp), " (on " & CDate(_item_copy.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(_item_copy.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 Dim item_events As New events_controller()
                 item_events.edit_save_denied_click(denied_user, e)
             End If
@@ -294,6 +294,7 @@ Public Class admin_news_form
     ''' removes is saved here; the form the page shows and other postbacks save nothing.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
+        Try
 
         Dim _item As New news(item_id, False)
 
@@ -366,7 +367,7 @@ Public Class admin_news_form
                             .lock_timestamp = ""
                             .lock_user_id = 0
                         Else                                                                                    'Keep lock post save
-                            .lock_timestamp = CDate(_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                            .lock_timestamp = If(IsDate(_item.lock_timestamp), CDate(_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), _item.lock_timestamp)
                             .lock_user_id = _item.lock_user_id
                         End If
                     End With
@@ -393,7 +394,7 @@ Public Class admin_news_form
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else                                                                                              'Keep lock post save
-                        .lock_timestamp = CDate(_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(_item.lock_timestamp), CDate(_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), _item.lock_timestamp)
                         .lock_user_id = _item.lock_user_id
                     End If
                     .Save()
@@ -401,9 +402,11 @@ Public Class admin_news_form
             End If
         End If
 
+        Finally
         ' The event is Shared, so the handler added in Page_Init must be removed here. Otherwise
         ' the controller keeps this request's control alive and calls it on later saves.
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
 
     End Sub
 
