@@ -611,9 +611,9 @@ Public Class admin_project_of_the_season_form
                 Dim user_base As Sydavia.user_base
                 user_base = New Sydavia.user_base(this_project_of_the_season_upd.lock_user_id, False)
                 Dim audit_note As String
-                ' The denial note names the lock holder and the lock time as "dd/MM/yyyy" and
-                ' "HH:mm:ss".
-                audit_note = user_base.screen_name & " (on " & CDate(this_project_of_the_season_upd.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(this_project_of_the_season_upd.lock_timestamp).ToString("HH:mm:ss") & ")"
+                ' The denial note names the lock holder and, when a lock time is stored, the lock
+                ' time as "dd/MM/yyyy" and "HH:mm:ss".
+                audit_note = user_base.screen_name & If(IsDate(this_project_of_the_season_upd.lock_timestamp), " (on " & CDate(this_project_of_the_season_upd.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(this_project_of_the_season_upd.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 Dim events_controller As Sydavia.events_controller
                 events_controller = New Sydavia.events_controller
                 events_controller.edit_save_denied_click(audit_note, e)
@@ -696,7 +696,7 @@ Public Class admin_project_of_the_season_form
             Else
                 Dim user_base As Sydavia.user_base
                 user_base = New Sydavia.user_base(this_project_of_the_season_2.lock_user_id, False)
-                delete_text = user_base.screen_name & " (on " & CDate(this_project_of_the_season_2.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(this_project_of_the_season_2.lock_timestamp).ToString("HH:mm:ss") & ")"
+                delete_text = user_base.screen_name & If(IsDate(this_project_of_the_season_2.lock_timestamp), " (on " & CDate(this_project_of_the_season_2.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(this_project_of_the_season_2.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 Dim events_controller As Sydavia.events_controller
                 events_controller = New Sydavia.events_controller
                 events_controller.edit_delete_denied_click(delete_text, e)
