@@ -438,9 +438,9 @@ Public Class admin_range_form
             Else
 
                 Dim range_locked_by_user As user_base = New user_base(range_holder.lock_user_id, False)
-                ' Both casts need lock_timestamp to parse as a date. The text is the screen name
-                ' followed by "(on dd/MM/yyyy at HH:mm:ss)".
-                Dim locked_by As String = range_locked_by_user.screen_name & " (on " & CType(range_holder.lock_timestamp, Date).ToString("dd/MM/yyyy") & " at " & CType(range_holder.lock_timestamp, Date).ToString("HH:mm:ss") & ")"
+                ' Both casts need lock_timestamp to parse as a date, so the date part is added only
+                ' when it does. The text is the screen name followed by "(on dd/MM/yyyy at HH:mm:ss)".
+                Dim locked_by As String = range_locked_by_user.screen_name & If(IsDate(range_holder.lock_timestamp), " (on " & CType(range_holder.lock_timestamp, Date).ToString("dd/MM/yyyy") & " at " & CType(range_holder.lock_timestamp, Date).ToString("HH:mm:ss") & ")", "")
 
                 'Pass the values to the feedback popup
                 Dim events_controller_holder As New events_controller
@@ -1085,6 +1085,7 @@ Public Class admin_range_form
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
 
+        Try
         Dim range_holder_temp As range = New range(item_id, False)
 
         Dim commit_bulk_settings As Boolean = False
@@ -1200,7 +1201,7 @@ Public Class admin_range_form
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CType(range_holder_temp.lock_timestamp, Date).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(range_holder_temp.lock_timestamp), CType(range_holder_temp.lock_timestamp, Date).ToString("yyyy-MM-dd HH:mm:ss"), range_holder_temp.lock_timestamp)
                         .lock_user_id = range_holder_temp.lock_user_id
                     End If
                     .Save()
@@ -1210,10 +1211,12 @@ Public Class admin_range_form
 
         End If
 
+        Finally
         ' The handler is attached to a shared event in Page_Init, and removing it stops later
         ' requests' saves from reaching this instance. It must stay after action_save_controller
         ' above, so a response raised during that call still reaches this control.
         RemoveHandler events_controller.save_controller_response_event, AddressOf Me.external_save_controller_response_event
+        End Try
 
     End Sub
 
@@ -1222,6 +1225,11 @@ Public Class admin_range_form
     ''' 1 keeps it. Only 0 shows feedback to the user.
     ''' </summary>
     Private Sub external_save_controller_response_event(ByVal save_silent_mode As Integer, ByVal sender As Object, ByVal e As System.EventArgs)
+
+        ' Only the control belonging to the request that raised the event responds.
+        If System.Web.HttpContext.Current IsNot Me.Context Then
+            Exit Sub
+        End If
 
         Dim save_requested As Boolean = CBool(sender)
 
