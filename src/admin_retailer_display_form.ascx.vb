@@ -201,7 +201,7 @@ Public Class admin_retailer_display_form
         If current_postback_control_id = "lst_retailer_display_collections" Then
             ' set selected values
             Session.Item("retailer_display_collection_" & item_id) = lst_retailer_display_collections.SelectedValue
-            Session.Item("retailer_display_range_" & item_id) = lst_retailer_display_ranges.SelectedValue
+            Session.Item("retailer_display_range_" & item_id) = 0
             Session.Item("retailer_display_product_" & item_id) = lst_retailer_display_products.SelectedValue
 
             ' refresh ranges and product dropdowns
