@@ -11,8 +11,8 @@ Public Class asm_prospective_retailers_report
 
         context.Response.ContentType = "text/plain"
 
-        Dim search_month As String = MonthName(Month(Date.Now), False).ToString()
-        Dim search_year As String = Year(Date.Now).ToString
+        Dim search_month As String = MonthName(Month(DateAdd(DateInterval.Month, -1, Date.Now)), False).ToString()
+        Dim search_year As String = Year(DateAdd(DateInterval.Month, -1, Date.Now)).ToString
         Dim current_date = DateAdd(DateInterval.Month, -1, Date.Now)
         Dim search_start_date = String.Format("{0}-{1}-01", Year(current_date), Month(current_date).ToString("00"))
         Dim search_end_date As Date = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, CDate(search_start_date)))
@@ -45,7 +45,8 @@ Public Class asm_prospective_retailers_report
                 Try
                     new_email.send_email(0)
                 Catch ex As Exception
-
+                    form_error = True
+                    Continue For
                 End Try
 
                 'update user with auto_login_key
@@ -56,7 +57,11 @@ Public Class asm_prospective_retailers_report
 
         Next
 
-        context.Response.Write("ASM reports complete " + Date.Now.ToString)
+        If form_error Then
+            context.Response.Write("ASM reports completed with errors " + Date.Now.ToString)
+        Else
+            context.Response.Write("ASM reports complete " + Date.Now.ToString)
+        End If
 
     End Sub
 
