@@ -54,7 +54,8 @@ Public Class asm_retailer_search_report_email
             Try
                 new_email.send_email(0)
             Catch ex As Exception
-
+                form_error = True
+                context.Response.Write(String.Format("{0}Report email failed for ASM {1}", Environment.NewLine, asm_user.asm_number))
             End Try
 
         Next
