@@ -55,9 +55,11 @@ Public Class audit_v1
     End Sub
 
     Private Sub external_prepare_audit_event(ByVal ds_original_source As DataSet, e As EventArgs)
+        If Not Object.ReferenceEquals(Context, HttpContext.Current) Then Return
         ds_original = ds_original_source
     End Sub
     Private Sub external_action_audit_event(ByVal ds_new_source As DataSet, e As EventArgs)
+        If Not Object.ReferenceEquals(Context, HttpContext.Current) Then Return
         ds_new = ds_new_source
         ' The item name is the DataSetName of the new snapshot, or of the original if there is no
         ' new one. It is empty if both are Nothing.
@@ -75,10 +77,12 @@ Public Class audit_v1
         audit.Save()
     End Sub
     Private Sub external_clear_audit_event(sender As Object, e As EventArgs)
+        If Not Object.ReferenceEquals(Context, HttpContext.Current) Then Return
         ds_original = Nothing
         ds_new = Nothing
     End Sub
     Private Sub external_audit_item_event(ByVal ds_original_source As DataSet, ByVal ds_new_source As DataSet, e As EventArgs)
+        If Not Object.ReferenceEquals(Context, HttpContext.Current) Then Return
         ds_original = ds_original_source
         ds_new = ds_new_source
         Dim item_name As String = String.Empty
