@@ -127,7 +127,7 @@ Public Class captions : Inherits System.Web.UI.Page
 
                         End If
 
-                        If last_finish_type_id = 0 Or current_finish_type_id <> last_finish_type_id Then
+                        If last_finish_type_id = 0 Or current_finish_type_id <> last_finish_type_id Or current_range_id <> last_range_id Then
 
                             finish_type_counter += 1
                             If finish_type_counter > 1 Then
