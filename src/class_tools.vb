@@ -109,6 +109,9 @@ Public Class class_tools
 
             ' FromFile keeps the source file locked until FullsizeImage is disposed.
             Dim FullsizeImage As Image = Image.FromFile(New FileInfo(source_image_file_path).FullName)
+            Dim ResizedImage As Bitmap = Nothing
+            Dim g As Graphics = Nothing
+            Try
 
             Dim ImageWidth As Integer
             Dim Imageheight As Integer
@@ -177,10 +180,10 @@ Public Class class_tools
             End Select
 
             'Image to draw the full size image onto
-            Dim ResizedImage As New Bitmap(ImageWidth, Imageheight)
+            ResizedImage = New Bitmap(ImageWidth, Imageheight)
 
             'Graphics object is a drawing surface associated with the Bitmap
-            Dim g As Graphics = Graphics.FromImage(ResizedImage)
+            g = Graphics.FromImage(ResizedImage)
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
             g.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
             g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
@@ -190,9 +193,11 @@ Public Class class_tools
             ' whatever the destination extension.
             ResizedImage.Save(destination_image_file_path)
 
+            Finally
             FullsizeImage.Dispose()
-            ResizedImage.Dispose()
-            g.Dispose()
+            If ResizedImage IsNot Nothing Then ResizedImage.Dispose()
+            If g IsNot Nothing Then g.Dispose()
+            End Try
         End If
 
     End Sub
@@ -226,6 +231,9 @@ Public Class class_tools
         Dim Fi As FileInfo
         For Each Fi In fiArray
             Dim FullsizeImage As Image = Image.FromFile(Fi.FullName)
+            Dim ResizedImage As Bitmap = Nothing
+            Dim g As Graphics = Nothing
+            Try
 
             ' Correct JPG rotations based on Exif properties
             If FullsizeImage.PropertyIdList.Contains(&H112) Then
@@ -286,18 +294,20 @@ Public Class class_tools
                     End If
             End Select
             'Image to draw the full size image onto
-            Dim ResizedImage As New Bitmap(newwidth, newheight)
+            ResizedImage = New Bitmap(newwidth, newheight)
             'Graphics object is a drawing surface associated with the Bitmap
-            Dim g As Graphics = Graphics.FromImage(ResizedImage)
+            g = Graphics.FromImage(ResizedImage)
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
             g.CompositingQuality = CompositingQuality.HighQuality
             g.SmoothingMode = SmoothingMode.HighQuality
             g.DrawImage(FullsizeImage, 0, 0, newwidth, newheight)
             ResizedImage.Save(DestinationFolder & resized_filename_prefix & Fi.Name)
 
+            Finally
             FullsizeImage.Dispose()
-            ResizedImage.Dispose()
-            g.Dispose()
+            If ResizedImage IsNot Nothing Then ResizedImage.Dispose()
+            If g IsNot Nothing Then g.Dispose()
+            End Try
         Next Fi
     End Sub
 
