@@ -541,7 +541,7 @@ Public Class admin_collection_form
                 Dim user_base As New user_base(collx.lock_user_id, False)
                 ' Builds text such as "screen name (on dd/MM/yyyy at HH:mm:ss)" for the current
                 ' lock holder. CDate needs collx.lock_timestamp to be a date.
-                Dim screen_name = String.Concat(user_base.screen_name, " (on ", CDate(collx.lock_timestamp).ToString("dd/MM/yyyy"), " at ", CDate(collx.lock_timestamp).ToString("HH:mm:ss"), ")")
+                Dim screen_name = user_base.screen_name & If(IsDate(collx.lock_timestamp), String.Concat(" (on ", CDate(collx.lock_timestamp).ToString("dd/MM/yyyy"), " at ", CDate(collx.lock_timestamp).ToString("HH:mm:ss"), ")"), "")
                 Dim events_controller As New events_controller
                 events_controller.edit_save_denied_click(screen_name, e)
             End If
@@ -701,6 +701,7 @@ Public Class admin_collection_form
         ' 1. Tab control postback
         ' 2. Any control with a number at the end of the ID created for numbered repeats of a control
         '
+        Try
         Dim collx As New coll(item_id, False)
         Dim blx As Boolean = False
         Dim controlx As String = getPostBackControlID()
@@ -805,9 +806,9 @@ Public Class admin_collection_form
                         .collection_full_name = tb_edit_collection_full_name.Text.Trim
                         .description = tb_edit_collection_description.Text.Trim
                         .image_filename = CInt(lst_collection_images.SelectedValue)
-                        ' CInt throws if the display order box holds anything that is not a whole
-                        ' number.
-                        .display_order = CInt(tb_edit_collection_display_order.Text.Trim)
+                        ' A display order box that does not hold a number keeps the stored
+                        ' value.
+                        If IsNumeric(tb_edit_collection_display_order.Text.Trim) Then .display_order = CInt(tb_edit_collection_display_order.Text.Trim)
                         .display_on_sydavia_site = Convert.ToInt32(cb_edit_collection_display_on_sydavia_site.Checked)
                         .display_on_oblavik_site = Convert.ToInt32(cb_edit_collection_display_on_oblavik_site.Checked)
                         .display_in_caption = Convert.ToInt32(cb_edit_collection_display_in_caption.Checked)
@@ -860,22 +861,25 @@ Public Class admin_collection_form
                 '
                 With collx1
                     ' A failed check still saves the record, so the lock is released or rewritten
-                    ' by the same blx rule. No field values are copied in this case.
-                    If blx Then
+                    ' by the same blx rule, but another user's lock is kept. No field values are
+                    ' copied in this case.
+                    If blx AndAlso (blx1 OrElse Not IsDate(collx.lock_timestamp)) Then
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CDate(collx.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(collx.lock_timestamp), CDate(collx.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), collx.lock_timestamp)
                         .lock_user_id = collx.lock_user_id
                     End If
                     .Save()
                 End With
             End If
         End If
+        Finally
         '
         ' Unsubscribe from the event controller
         '
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
     End Sub
     '
     ' This subroutine is launched after the event controller saves its audited data
@@ -922,7 +926,7 @@ Public Class admin_collection_form
                 .collection_full_name = tb_edit_collection_full_name.Text.Trim
                 .description = tb_edit_collection_description.Text.Trim
                 .image_filename = CInt(lst_collection_images.SelectedValue)
-                .display_order = CInt(tb_edit_collection_display_order.Text.Trim)
+                If IsNumeric(tb_edit_collection_display_order.Text.Trim) Then .display_order = CInt(tb_edit_collection_display_order.Text.Trim)
                 .display_on_sydavia_site = Convert.ToInt32(cb_edit_collection_display_on_sydavia_site.Checked)
                 .display_on_oblavik_site = Convert.ToInt32(cb_edit_collection_display_on_oblavik_site.Checked)
                 .display_in_caption = Convert.ToInt32(cb_edit_collection_display_in_caption.Checked)
@@ -944,7 +948,7 @@ Public Class admin_collection_form
             '
             product_family_coll.active = 1
             product_family_coll.collection_id = item_id
-            product_family_coll.product_family_id = CInt(lst_product_family.SelectedValue)
+            If CInt(lst_product_family.SelectedValue) <> 0 Then product_family_coll.product_family_id = CInt(lst_product_family.SelectedValue)
             product_family_coll.Save()
             '
             ' If we are changing an image
