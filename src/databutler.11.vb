@@ -12,6 +12,7 @@ Partial Public Class databutler
 
     Public Shared Function get_library_permissions_by_collection_id_csv(overide_collection_id_csv As String, Optional data_active_state As Integer = 0, Optional data_public_state As Integer = 0) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -68,12 +69,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_unique_product_families_by_library_permissions_retailer_id_dt(ByVal retailer_id As Integer, Optional data_active_state As Integer = 0, Optional data_public_state As Integer = 0) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -105,12 +109,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Sub delete_library_permission(ByVal library_permission_id As Integer)
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -121,11 +128,14 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Sub
     Public Shared Sub delete_permissions_by_collection_id(ByVal target_collection_id As Integer)
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -136,11 +146,14 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Sub
     Public Shared Function get_all_index_items_library_permissions_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -178,12 +191,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_expired_unused_library_permission_record() As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -203,9 +219,11 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
 
 #End Region
@@ -214,6 +232,7 @@ Partial Public Class databutler
 
     Public Shared Function get_news_by_id(ByVal news_id As Integer) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -224,9 +243,11 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function save_news(ByRef this_news As news) As Integer
         If this_news.ID = 0 Then
@@ -240,6 +261,7 @@ Partial Public Class databutler
     End Function
     Private Shared Function add_news(ByRef this_news As news) As Integer
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -308,16 +330,19 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = lastID
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Dim lastInsertID As Integer = 0
         If thisData.Tables(0).Rows.Count = 1 Then
             lastInsertID = thisData.Tables(0).Rows(0).Item("LAST_INSERT_ID()")
         End If
         Return lastInsertID
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Private Shared Sub update_news(ByRef this_news As news)
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -361,11 +386,14 @@ Partial Public Class databutler
                 "WHERE id=@id"
             .ExecuteNonQuery()
         End With
-        thisDb.Close()
-        thisDb.Dispose()
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Sub
     Public Shared Function get_all_index_items_news_collection() As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -375,12 +403,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_all_active_news_by_date_DESC(ByVal redundant_record_status As Integer) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -403,12 +434,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_active_news_by_retailer_id_date_DESC(ByVal target_retailer_id As Integer, ByVal redundant_record_status As Integer) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -431,12 +465,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_news_by_associated_products_in_range(ByVal range_id As Integer, ByVal redundant_record_status As Integer) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -464,12 +501,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_news_by_associated_products_id_csv(ByVal product_id_csv As String, ByVal redundant_record_status As Integer) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -505,12 +545,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_all_non_redundant_news_by_retailer_id(ByVal target_retailer_ID As Integer) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -525,12 +568,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_all_index_items_news_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -563,12 +609,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Function get_expired_unused_news_record() As DataTable
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         thisCommand.Connection = thisDb
         With thisCommand
@@ -579,12 +628,15 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
         Return thisData.Tables(0)
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Function
     Public Shared Sub news_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
         Dim thisDb As MySqlConnection = OpenDbConnection()
+        Try
         Dim thisCommand As New MySqlCommand
         With thisCommand
             .Connection = thisDb
@@ -602,8 +654,10 @@ Partial Public Class databutler
         Dim thisAdapter As New MySqlDataAdapter
         thisAdapter.SelectCommand = thisCommand
         thisAdapter.Fill(thisData)
-        thisDb.Close()
-        thisDb.Dispose()
+        Finally
+            thisDb.Close()
+            thisDb.Dispose()
+        End Try
     End Sub
 #End Region
 
