@@ -42,10 +42,12 @@ Partial Public Class databutler
         Dim dsSW As DataSet = New DataSet
         ' Fill copies the rows into the DataSet, so the returned table stays usable after the
         ' connection is closed; no match gives an empty table.
-        daSW.Fill(dsSW)
-
-        cnSW.Close()
-        cnSW.Dispose()
+        Try
+            daSW.Fill(dsSW)
+        Finally
+            cnSW.Close()
+            cnSW.Dispose()
+        End Try
 
         Return dsSW.Tables(0)
 
