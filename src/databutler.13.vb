@@ -6,6 +6,7 @@ Partial Public Class databutler
 #Region "news_products"
     Public Shared Function get_all_index_items_news_product_collection_dt(order_string As String, optional dt_list_filters as DataTable = Nothing) As DataTable
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -52,9 +53,11 @@ Partial Public Class databutler
         Dim ds As New DataSet()
         Dim da As New MySqlDataAdapter With {.SelectCommand = cmd}
         da.Fill(ds)
+        Return ds.Tables(0)
+        Finally
         cn.Close()
         cn.Dispose()
-        Return ds.Tables(0)
+        End Try
     End Function
     Public Shared Function get_expired_unused_news_product_record() As DataTable
         Dim cn As MySqlConnection = OpenDbConnection()
@@ -182,6 +185,7 @@ Partial Public Class databutler
     End Function
     Private Shared Function add_pos_vote(ByRef this_pos_vote as pos_vote) As Integer
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -204,13 +208,15 @@ Partial Public Class databutler
         Dim ds As New DataSet()
         Dim da As New MySqlDataAdapter With {.SelectCommand = cmd_return_id}
         da.Fill(ds)
-        cn.Close()
-        cn.Dispose()
         Dim newID As Integer = 0
         If ds.Tables(0).Rows.Count = 1 Then
             newID = CInt(ds.Tables(0).Rows(0)("LAST_INSERT_ID()"))
         End If
         Return newID
+        Finally
+        cn.Close()
+        cn.Dispose()
+        End Try
     End Function
     Private Shared Sub update_pos_vote(ByRef this_pos_vote as pos_vote)
         Dim cn As MySqlConnection = OpenDbConnection()
@@ -296,6 +302,7 @@ Partial Public Class databutler
     End Function
     Private Shared Function add_product(ByRef this_product As product) As Integer
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -325,13 +332,15 @@ Partial Public Class databutler
         Dim ds As New DataSet()
         Dim da As New MySqlDataAdapter With {.SelectCommand = cmd_return_id}
         da.Fill(ds)
-        cn.Close()
-        cn.Dispose()
         Dim newID As Integer = 0
         If ds.Tables(0).Rows.Count = 1 Then
             newID = CInt(ds.Tables(0).Rows(0)("LAST_INSERT_ID()"))
         End If
         Return newID
+        Finally
+        cn.Close()
+        cn.Dispose()
+        End Try
     End Function
     Private Shared Sub update_product(ByRef this_product As product)
         Dim cn As MySqlConnection = OpenDbConnection()
