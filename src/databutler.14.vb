@@ -49,9 +49,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -94,9 +97,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -139,9 +145,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -200,9 +209,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -253,9 +265,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -295,9 +310,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -317,9 +335,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
         End With
     End Sub
 
@@ -362,9 +383,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -440,9 +464,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -490,9 +517,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -541,9 +571,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -594,9 +627,12 @@ Partial Public Class databutler
             Dim da As New MySqlDataAdapter
             da.SelectCommand = comm
             Dim ds As New DataSet
-            da.Fill(ds)
-            conn.Close()
-            conn.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                conn.Close()
+                conn.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
