@@ -15,6 +15,7 @@ Partial Public Class databutler
         Dim data_set As DataSet
         Dim last_insert_user_id As Integer
 
+        Try
         'INSERT COMMAND
         db_command = New MySqlCommand()
         db_command.Connection = db_connection
@@ -46,8 +47,10 @@ Partial Public Class databutler
         data_adapter.SelectCommand = get_last_insert_id_command
         data_set = New DataSet
         data_adapter.Fill(data_set)
+        Finally
         db_connection.Close()
         db_connection.Dispose()
+        End Try
 
         last_insert_user_id = 0
         If data_set.Tables(0).Rows.Count = 1 Then
@@ -274,6 +277,7 @@ Partial Public Class databutler
         Dim db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
+        Try
         db_command = New MySqlCommand()
         With db_command
             .Connection = db_connection
@@ -315,9 +319,11 @@ Partial Public Class databutler
         data_adapter.SelectCommand = db_command
         Dim data_set As New DataSet
         data_adapter.Fill(data_set)
+        Return data_set.Tables(0)
+        Finally
         db_connection.Close()
         db_connection.Dispose()
-        Return data_set.Tables(0)
+        End Try
     End Function
 
     ''' <summary>
@@ -700,6 +706,7 @@ Partial Public Class databutler
         Dim data_set As DataSet
         Dim last_insert_user_id As Integer
 
+        Try
         'INSERT COMMAND
         db_command = New MySqlCommand()
         db_command.Connection = db_connection
@@ -742,8 +749,10 @@ Partial Public Class databutler
         data_adapter.SelectCommand = get_last_insert_id_command
         data_set = New DataSet
         data_adapter.Fill(data_set)
+        Finally
         db_connection.Close()
         db_connection.Dispose()
+        End Try
 
         last_insert_user_id = 0
         If data_set.Tables(0).Rows.Count = 1 Then
