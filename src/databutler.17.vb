@@ -37,10 +37,13 @@ Partial Public Class databutler
 
 
         this_command.CommandText = "UPDATE project_of_the_season SET redundant_record=@redundant_record, active=@active, project_type=@project_type, season_title=@season_title, season_start_date=@season_start_date, your_project_id_1=@your_project_id_1, your_project_id_2=@your_project_id_2, your_project_id_3=@your_project_id_3, lock_timestamp=@lock_timestamp, lock_user_id=@lock_user_id WHERE id=@id"
-        this_command.ExecuteNonQuery()
-        this_command = Nothing
-        this_connection.Close()
-        this_connection.Dispose()
+        Try
+            this_command.ExecuteNonQuery()
+        Finally
+            this_command = Nothing
+            this_connection.Close()
+            this_connection.Dispose()
+        End Try
     End Sub
     Public Shared Function get_all_index_items_project_of_the_season_collection() As DataTable
         Dim this_connection As MySqlConnection
