@@ -7,6 +7,7 @@ Partial Public Class databutler
 
 	Public Shared Sub range_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		With dbcomm
 			.Connection = dbconn
@@ -24,10 +25,14 @@ Partial Public Class databutler
 		dbdataadapt.Fill(this_dataset) 'fill the dataset
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Sub
 
 	Public Shared Function get_range_search_results_dt(ByVal finish_types_csv As String) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -60,9 +65,13 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 	Public Shared Function get_active_public_site_ranges_dt() As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -85,9 +94,13 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 	Public Shared Function get_active_public_finish_types_by_range_id_finish_types_csv_dt(ByVal target_range_id As Integer, ByVal finish_types_csv As String) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -128,9 +141,13 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 	Public Shared Function get_range_associates_by_range_id(ByVal range_id As Integer) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -150,6 +167,9 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 	Public Shared Function construct_multi_collection_id_sql_statement(ByVal collection_id_csv As String) As String
@@ -166,6 +186,7 @@ Partial Public Class databutler
 	End Function
 	Public Shared Function get_report_ranges_dt() As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -190,10 +211,14 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 	Public Shared Function get_range_fader_image_by_id(ByVal range_image_id As Integer) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -216,6 +241,9 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 	Public Shared Function save_range_fader_image(ByRef this_range_fader_image As range_fader_image) As Integer
@@ -230,6 +258,7 @@ Partial Public Class databutler
 
 	Private Shared Function add_range_fader_image(ByRef this_range_fader_image As range_fader_image) As Integer
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		With dbcomm
 			.Connection = dbconn 'set the command object connection
@@ -263,10 +292,14 @@ Partial Public Class databutler
 		Dim new_id As Integer = 0
 		If this_dataset.Tables(0).Rows.Count = 1 Then new_id = CInt(this_dataset.Tables(0).Rows(0).Item("LAST_INSERT_ID()")) 'this should always be the case
 		Return new_id 'return the new ID
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 	Private Shared Sub update_range_fader_image(ByRef this_range_fader_image As range_fader_image)
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		With dbcomm
 			.Connection = dbconn 'set the command object connection
@@ -287,10 +320,14 @@ Partial Public Class databutler
 		End With
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Sub
 
 	Public Shared Function get_range_fader_images_by_range_id(ByVal range_id As Integer) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -313,9 +350,13 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 	Public Shared Sub delete_range_fader_image(ByVal range_image_id As Integer)
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		With dbcomm
 			.Connection = dbconn 'set the command object connection
@@ -328,10 +369,14 @@ Partial Public Class databutler
 		dbdataadapt.Fill(this_dataset) 'fill the dataset
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Sub
 
 	Public Shared Function get_range_fader_images_by_image_id_csv(ByVal image_id_csv As String) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -365,11 +410,15 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 
 	Public Shared Function get_all_index_items_range_fader_images_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		Dim sb As New System.Text.StringBuilder 'set up the string builder for the filters (we need to do the filters below, and then add into this string in the right order)
@@ -409,10 +458,14 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 	Public Shared Function get_expired_unused_range_fader_image_record() As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -435,10 +488,14 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 	Public Shared Function get_range_feature_by_id(ByVal range_feature_id As Integer) As DataTable
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		dbcomm.Connection = dbconn 'set the command object connection
 		With dbcomm
@@ -464,6 +521,9 @@ Partial Public Class databutler
 		dbconn.Close() 'close the db connection
 		dbconn.Dispose() 'dispose the db connection
 		Return this_dataset.Tables(0) 'return the datatable
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 	Public Shared Function save_range_feature(ByRef this_range_feature As range_feature) As Integer
 		'check if we are saving a new record, or updating an existing one
@@ -476,6 +536,7 @@ Partial Public Class databutler
 	End Function
 	Private Shared Function add_range_feature(ByRef this_range_feature As range_feature) As Integer
 		Dim dbconn As MySqlConnection = OpenDbConnection() 'open the db connection
+		Try
 		Dim dbcomm As New MySqlCommand 'prep the command object
 		With dbcomm
 			.Connection = dbconn 'set the command object connection
@@ -507,6 +568,9 @@ Partial Public Class databutler
 		Dim new_id As Integer = 0
 		If this_dataset.Tables(0).Rows.Count = 1 Then new_id = CInt(this_dataset.Tables(0).Rows(0).Item("LAST_INSERT_ID()")) 'this should always be the case
 		Return new_id 'return the new ID
+		Finally
+			dbconn.Dispose() 'dispose the db connection
+		End Try
 	End Function
 
 End Class
