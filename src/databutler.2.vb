@@ -173,9 +173,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim dap As New MySql.Data.MySqlClient.MySqlDataAdapter
         dap.SelectCommand = dbcmd
-        dap.Fill(ds)
-        dbc.Close()
-        dbc.Dispose()
+        Try
+            dap.Fill(ds)
+        Finally
+            dbc.Close()
+            dbc.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -205,6 +208,8 @@ Partial Public Class databutler
             ' runs.
             Dim order_pattern As String = "^\s*(ORDER\s+BY\s+" & identifier_pattern & "(\s+(ASC|DESC))?(\s*,\s*" & identifier_pattern & "(\s+(ASC|DESC))?)*)?(\s*LIMIT\s+\d+(\s*,\s*\d+)?)?\s*$"
             If Not System.Text.RegularExpressions.Regex.IsMatch(If(order_string, ""), order_pattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                dbc.Close()
+                dbc.Dispose()
                 Throw New ArgumentException("Invalid order clause.", "order_string")
             End If
             Dim sql As New System.Text.StringBuilder
@@ -225,6 +230,8 @@ Partial Public Class databutler
                         ' plain column or table.column name. Only the value is sent as a
                         ' parameter.
                         If Not System.Text.RegularExpressions.Regex.IsMatch(filter_column, "^" & identifier_pattern & "$") Then
+                            dbc.Close()
+                            dbc.Dispose()
                             Throw New ArgumentException("Invalid filter column.", "dt_list_filters")
                         End If
                         ' A value that reads as a number, such as "3", is bound as an integer and
