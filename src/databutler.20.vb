@@ -10,6 +10,7 @@ Partial Public Class databutler
     Private Shared Sub update_range_feature(ByRef this_range_feature As range_feature)
 
         Dim db_connection As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -29,11 +30,14 @@ Partial Public Class databutler
         sql_command.ExecuteNonQuery()
         sql_command = Nothing
 
+        Finally
         db_connection.Close()
         db_connection.Dispose()
+        End Try
     End Sub
     Public Shared Function get_range_features_by_range_id(ByVal range_id As Integer) As DataTable
         Dim db_connection As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -61,9 +65,11 @@ Partial Public Class databutler
         Dim data_set As New DataSet
         data_adapter.Fill(data_set)
 
+        Return data_set.Tables(0)
+        Finally
         db_connection.Close()
         db_connection.Dispose()
-        Return data_set.Tables(0)
+        End Try
     End Function
     Public Shared Function get_active_public_range_features_by_range_id(ByVal range_id As Integer) As DataTable
         Dim db_connection As MySqlConnection = OpenDbConnection()
@@ -130,7 +136,7 @@ Partial Public Class databutler
             sql_string.Append("LEFT JOIN ranges on range_features.range_id=ranges.id ")
             sql_string.Append("LEFT JOIN collections ON collections.id = (select ranges.collection_id from ranges where ranges.id=range_features.range_id) ")
             sql_string.Append("LEFT JOIN features ON range_features.feature_id=features.id ")
-            sql_string.Append("WHERE range_features.active = 1 AND ranges.active=1 AND ranges.public_item=1 AND collections.active=1 AND collections.public_item=1 AND " & sql_whereText.ToString & " ORDER BY feature_name ASC")
+            sql_string.Append("WHERE range_features.active = 1 AND ranges.active=1 AND ranges.public_item=1 AND collections.active=1 AND collections.public_item=1 AND (" & sql_whereText.ToString & ") ORDER BY feature_name ASC")
             .CommandText = sql_string.ToString
         End With
 
@@ -339,6 +345,7 @@ Partial Public Class databutler
     Private Shared Function add_range_literature_item(ByRef this_range_literature_item As range_literature) As Integer
 
         Dim db_connection As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -367,14 +374,15 @@ Partial Public Class databutler
         Dim last_data_set As New DataSet
         last_data_adapter.Fill(last_data_set)
 
-        db_connection.Close()
-        db_connection.Dispose()
-
         Dim return_id As Integer = 0
         If last_data_set.Tables(0).Rows.Count = 1 Then
             return_id = CInt(last_data_set.Tables(0).Rows(0).Item("LAST_INSERT_ID()"))
         End If
         Return return_id
+        Finally
+        db_connection.Close()
+        db_connection.Dispose()
+        End Try
     End Function
     Private Shared Sub update_range_literature_item(ByRef this_range_literature_item As range_literature)
 
