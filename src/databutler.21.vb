@@ -38,15 +38,18 @@ Partial Public Class databutler
     Public Shared Sub reset_range_product_image_search_image_owner(ByVal range_id As Integer)
 
         Dim dbconn As MySqlConnection = OpenDbConnection()
-        Dim dbcmd As New MySqlCommand
-        dbcmd.Connection = dbconn
-        With dbcmd
-            .Parameters.Add("@range_id", MySqlDbType.Int16).Value = range_id
-            .CommandText = "UPDATE range_product_images SET search_image=0 WHERE range_product_images.range_id=@range_id"
-            .ExecuteNonQuery()
-        End With
-        dbconn.Close()
-        dbconn.Dispose()
+        Try
+            Dim dbcmd As New MySqlCommand
+            dbcmd.Connection = dbconn
+            With dbcmd
+                .Parameters.Add("@range_id", MySqlDbType.Int16).Value = range_id
+                .CommandText = "UPDATE range_product_images SET search_image=0 WHERE range_product_images.range_id=@range_id"
+                .ExecuteNonQuery()
+            End With
+        Finally
+            dbconn.Close()
+            dbconn.Dispose()
+        End Try
 
     End Sub
 
