@@ -261,6 +261,8 @@ Partial Public Class databutler
 
     Public Shared Function get_all_index_items_redundant_finish_type_collection(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
+        Dim checked_order As String = checked_order_clause(order_string)
+
         Dim myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
@@ -306,7 +308,7 @@ Partial Public Class databutler
 
             ' The order string is appended only after checked_order_clause accepts it. A rejected
             ' string throws before any query runs.
-            sSQL.Append(" " & checked_order_clause(order_string))
+            sSQL.Append(" " & checked_order)
 
             .CommandText = sSQL.ToString
 
@@ -487,27 +489,34 @@ Partial Public Class databutler
 
         ' LAST_INSERT_ID is kept per connection, so the select below must run on this same
         ' connection after the INSERT and before the connection is closed.
-        modify_record_command.ExecuteNonQuery()
-
-
-        Dim get_inserted_id_command As New MySqlCommand
-        get_inserted_id_command.Connection = myConnection
-        get_inserted_id_command.CommandText = "SELECT LAST_INSERT_ID()"
-
         Dim this_image_dataset As New DataSet
-        Dim this_image_adapter As New MySqlDataAdapter
-        this_image_adapter.SelectCommand = get_inserted_id_command
-        this_image_adapter.Fill(this_image_dataset)
+        Try
+            modify_record_command.ExecuteNonQuery()
 
-        myConnection.Close()
-        myConnection.Dispose()
 
-        ' Returns 0 unless the select yields exactly one row. The column is read by the expression
+            Dim get_inserted_id_command As New MySqlCommand
+            get_inserted_id_command.Connection = myConnection
+            get_inserted_id_command.CommandText = "SELECT LAST_INSERT_ID()"
+
+            Dim this_image_adapter As New MySqlDataAdapter
+            this_image_adapter.SelectCommand = get_inserted_id_command
+            this_image_adapter.Fill(this_image_dataset)
+        Finally
+            myConnection.Close()
+            myConnection.Dispose()
+        End Try
+
+        ' With a non-zero ID that ID is returned; otherwise returns 0 unless the select yields
+        ' exactly one row. The column is read by the expression
         ' text "LAST_INSERT_ID()", which is the label MySQL gives an unaliased select expression.
         save_redundant_library_image = 0
 
         If this_image_dataset.Tables(0).Rows.Count = 1 Then
             save_redundant_library_image = CInt(this_image_dataset.Tables(0).Rows(0).Item("LAST_INSERT_ID()"))
+        End If
+
+        If CInt(this_redundant_library_image.ID) <> 0 Then
+            save_redundant_library_image = CInt(this_redundant_library_image.ID)
         End If
 
 
