@@ -9,7 +9,7 @@ Partial Public Class databutler
     ''' that ID explicitly, so the caller must supply it. The same ID is returned unchanged.
     ''' </summary>
     Public Shared Function save_redundant_product(ByRef this_redundant_product As redundant_product) As Integer
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_data_set As New DataSet
         Dim object_data_adapter As New MySqlDataAdapter
         Dim object_command As New MySqlCommand
@@ -66,6 +66,7 @@ Partial Public Class databutler
         object_connection.Dispose()
 
         Return this_redundant_product.ID
+        End Using
     End Function
     ''' <summary>
     ''' Counts other products with the same range and finish, leaving out existing_id so that
@@ -74,7 +75,7 @@ Partial Public Class databutler
     ''' holds the result.
     ''' </summary>
     Public Shared Function redundant_product_range_finish_duplicate_count(range_id As Integer, finish_id As Integer, existing_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -92,13 +93,14 @@ Partial Public Class databutler
         ' The rows were copied into the DataTable by Fill, so it stays usable after the connection
         ' is closed.
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists every product in the given range with its range, collection, finish and finish type
     ''' details. No active or stock filter is applied here.
     ''' </summary>
     Public Shared Function get_available_redundant_products_by_range_id(range_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -143,12 +145,13 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Same listing as by range, narrowed to the finish IDs given as a comma-separated string.
     ''' </summary>
     Public Shared Function get_available_redundant_products_by_range_id_finish_id_csv(range_id As Integer, finish_id_csv As String) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -201,13 +204,14 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists every product in the range and adds full_name_and_type, the finish type and finish
     ''' name joined for display.
     ''' </summary>
     Public Shared Function get_all_redundant_products_by_range_id(range_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -249,12 +253,13 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Same as the full range listing, limited to products flagged as sample doors.
     ''' </summary>
     Public Shared Function get_all_sample_door_redundant_products_by_range_id(range_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -292,13 +297,14 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists the products in a range that have the given finish type, in the usual collection,
     ''' range, type and finish name order.
     ''' </summary>
     Public Shared Function get_available_redundant_products_by_range_id_finish_type_id(range_id As Integer, finish_type_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -337,13 +343,14 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Same as the finish type listing, but limited to finishes marked for display on a tab and
     ''' ordered with the most stock first.
     ''' </summary>
     Public Shared Function get_available_redundant_products_by_range_id_finish_type_id_stock_first(range_id As Integer, finish_type_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -381,12 +388,13 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists products from every range and collection at once, with no range parameter.
     ''' </summary>
     Public Shared Function get_all_index_items_redundant_product_collection() As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -421,13 +429,14 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Removes one product row by ID. Deleting an ID that does not exist changes nothing and raises
     ''' no error.
     ''' </summary>
     Public Shared Sub delete_redundant_product(redundant_product_id As Integer)
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -441,13 +450,14 @@ Partial Public Class databutler
         object_data_adapter.Fill(object_data_set)
         object_connection.Close()
         object_connection.Dispose()
+        End Using
     End Sub
     ''' <summary>
     ''' Lists the non-negative active products linked to the given image, with range description and
     ''' code added to the usual columns.
     ''' </summary>
     Public Shared Function get_all_redundant_products_in_use_by_given_image_id(image_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -486,13 +496,14 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists the products linked to the given image whose collection is marked for display in
     ''' captions.
     ''' </summary>
     Public Shared Function get_all_caption_redundant_products_in_use_by_given_image_id(image_id As Integer) As DataTable
-        Dim object_connection As MySqlConnection = OpenDbConnection()
+        Using object_connection As MySqlConnection = OpenDbConnection()
         Dim object_command As New MySqlCommand
         object_command.Connection = object_connection
         With object_command
@@ -532,5 +543,6 @@ Partial Public Class databutler
         object_connection.Close()
         object_connection.Dispose()
         Return object_data_set.Tables(0)
+        End Using
     End Function
 End Class
