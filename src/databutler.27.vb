@@ -202,6 +202,7 @@ Partial Public Class databutler
             .CommandText = "SELECT count(*) AS duplicate_count FROM redundant_ranges WHERE id=@id"
         End With
         da.SelectCommand = cmd
+        Try
         da.Fill(ds)
         ' count(*) always yields one row, so this lookup cannot fail for lack of rows.
         If ds.Tables(0).Rows(0)("duplicate_count") = 0 Then
@@ -211,12 +212,14 @@ Partial Public Class databutler
             End With
         Else
             With cmd
-                .CommandText = "UPDATE redundant_ranges SET id=@id, active=@active, public_item=@public_item, live=@live, redundant_status=@redundant_status, redundant_timestamp=@redundant_timestamp, range_name=@range_name, range_code=@range_code, collection_id=@collection_id, range_description=@range_description, SEO_phrase=@SEO_phrase, lock_timestamp=@lock_timestamp, lock_user_id=@lock_user_id, bespoke_painted=@bespoke_painted, tailored_fit=@tailored_fit, simply_sydavia=@simply_sydavia WHERE id=@id"
+                .CommandText = "UPDATE redundant_ranges SET id=@id, active=@active, public_item=@public_item, live=@live, redundant_status=@redundant_status, redundant_timestamp=@redundant_timestamp, range_name=@range_name, range_code=@range_code, collection_id=@collection_id, range_description=@range_description, SEO_phrase=@SEO_phrase, page_title=@page_title, page_description=@page_description, lock_timestamp=@lock_timestamp, lock_user_id=@lock_user_id, bespoke_painted=@bespoke_painted, tailored_fit=@tailored_fit, simply_sydavia=@simply_sydavia WHERE id=@id"
                 .ExecuteNonQuery()
             End With
         End If
+        Finally
         cn.Close()
         cn.Dispose()
+        End Try
 
         Return this_redundant_range.ID
 
