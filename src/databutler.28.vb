@@ -30,9 +30,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -67,9 +70,12 @@ Partial Public Class databutler
             Dim ds As New DataSet
             Dim da As New MySqlDataAdapter
             da.SelectCommand = command
-            da.Fill(ds)
-            connection.Close()
-            connection.Dispose()
+            Try
+                da.Fill(ds)
+            Finally
+                connection.Close()
+                connection.Dispose()
+            End Try
             Return ds.Tables(0)
         End With
     End Function
@@ -104,9 +110,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -149,9 +158,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -174,9 +186,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return (ds.Tables(0))
     End Function
 
@@ -202,9 +217,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
     End Sub
 
     'retailers
@@ -226,9 +244,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
     Public Shared Function get_retailer_by_sydavia_id(ByVal sydavia_id As Long) As System.Data.DataTable
@@ -249,9 +270,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
     Public Shared Function get_retailer_by_name(ByVal retailer_name As String) As System.Data.DataTable
@@ -272,9 +296,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
     Public Shared Function get_retailer_by_account_number(ByVal account_number As Integer) As System.Data.DataTable
@@ -295,9 +322,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
     Public Shared Function save_retailer(ByRef this_retailer As retailer) As Integer
@@ -403,7 +433,13 @@ Partial Public Class databutler
 
         With command
             .CommandText = "INSERT INTO retailers (sydavia_id, active, name, trading_name, account_number, image_filename, address_1, address_2, address_3, address_4, postcode, country, email, web_address, telephone, opening_hours_Mon, opening_hours_Tue, opening_hours_Wed, opening_hours_Thur, opening_hours_Fri, opening_hours_Sat, opening_hours_Sun, description, sydavia_premium, fifty_percent_displays, oblavik_retailer, sydavia_retailer, km_retailer, longitude, latitude, location, location_city, cross_system_key, creation_date, update_details_timestamp, update_details_status, last_update_timestamp, last_update_type, prospective_date, lock_timestamp, lock_user_id) values (@sydavia_id, @active, @name, @trading_name, @account_number, @image_filename, @address_1, @address_2, @address_3, @address_4, @postcode, @country, @email, @web_address, @telephone, @opening_hours_Mon, @opening_hours_Tue, @opening_hours_Wed, @opening_hours_Thur, @opening_hours_Fri, @opening_hours_Sat, @opening_hours_Sun, @description, @sydavia_premium, @fifty_percent_displays, @oblavik_retailer, @sydavia_retailer, @km_retailer, @longitude, @latitude, @location, @location_city, @cross_system_key, @creation_date, @update_details_timestamp, @update_details_status, @last_update_timestamp, @last_update_type, @prospective_date, @lock_timestamp, @lock_user_id)"
-            .ExecuteNonQuery()
+            Try
+                .ExecuteNonQuery()
+            Catch
+                connection.Close()
+                connection.Dispose()
+                Throw
+            End Try
         End With
 
         Dim new_command As New MySqlCommand
@@ -413,9 +449,12 @@ Partial Public Class databutler
         Dim ds As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = new_command
-        da.Fill(ds)
-        connection.Close()
-        connection.Dispose()
+        Try
+            da.Fill(ds)
+        Finally
+            connection.Close()
+            connection.Dispose()
+        End Try
 
         'now return the last insert id
         Dim new_insert_id As Integer = 0
