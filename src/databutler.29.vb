@@ -18,6 +18,7 @@ Partial Public Class databutler
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         'Setup the SQL command parameters on a sql command        
+        Try
         sql_cmd.Parameters.Add("@id", MySqlDbType.Int16).Value = this_retailer.ID
         sql_cmd.Parameters.Add("@sydavia_id", MySqlDbType.Int64).Value = this_retailer.sydavia_id
         sql_cmd.Parameters.Add("@active", MySqlDbType.Int16).Value = this_retailer.active
@@ -97,8 +98,10 @@ Partial Public Class databutler
         'Execute the command
         sql_cmd.ExecuteNonQuery()
         sql_cmd = Nothing
+        Finally
         con.Close()
         con.Dispose()
+        End Try
     End Sub
     ''' <summary>
     ''' Returns a one-row table with a single column, duplicate_count. existing_id excludes the
@@ -354,14 +357,18 @@ Partial Public Class databutler
         sql_cmd.Parameters.Add("@id", MySqlDbType.Int16).Value = item_id
         sql_cmd.CommandText = "DELETE FROM retailers WHERE id=@id"
 
+        Try
         sql_cmd.ExecuteNonQuery()
+        Finally
         con.Close()
         con.Dispose()
+        End Try
     End Sub
     Public Shared Function get_prospective_retailers_by_user_asm_within_last_month(ByVal target_asm_number As Integer, ByVal last_month_start_date As String, ByVal last_month_end_date As String) As DataTable
         Dim con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
+        Try
         With sql_cmd
             Dim sb As StringBuilder = New StringBuilder
             .Parameters.Add("@target_asm_number", MySqlDbType.Int16).Value = target_asm_number
@@ -384,14 +391,17 @@ Partial Public Class databutler
         Dim ds As New DataSet
         da.SelectCommand = sql_cmd
         da.Fill(ds)
+        Return ds.Tables(0)
+        Finally
         con.Close()
         con.Dispose()
-        Return ds.Tables(0)
+        End Try
     End Function
     Public Shared Function get_expired_prospective_retailers(ByVal expiry_date As String) As DataTable
         Dim con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
+        Try
         With sql_cmd
             Dim sb As StringBuilder = New StringBuilder
             .Parameters.Add("@expiry_date", MySqlDbType.Date).Value = CDate(expiry_date).ToString("yyyy-MM-dd")
@@ -408,9 +418,11 @@ Partial Public Class databutler
         Dim ds As New DataSet
         da.SelectCommand = sql_cmd
         da.Fill(ds)
+        Return ds.Tables(0)
+        Finally
         con.Close()
         con.Dispose()
-        Return ds.Tables(0)
+        End Try
     End Function
 
 End Class
