@@ -11,6 +11,7 @@ Partial Public Class databutler
     Private Shared Function add_teaser_response(ByRef this_teaser_response As teaser_response) As Integer
 
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim insert_cmd As New MySqlCommand
         insert_cmd.Connection = cn
@@ -48,6 +49,9 @@ Partial Public Class databutler
         End If
 
         Return new_id
+        Finally
+            cn.Dispose()
+        End Try
 
     End Function
 
@@ -460,6 +464,7 @@ Partial Public Class databutler
     Public Shared Function get_all_index_items_associated_range_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
 
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -513,6 +518,9 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        Finally
+            cn.Dispose()
+        End Try
 
     End Function
 
@@ -559,6 +567,7 @@ Partial Public Class databutler
     Public Shared Sub associated_range_unlock_all_session_records(target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
 
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -579,8 +588,10 @@ Partial Public Class databutler
         Dim select_ds As New DataSet
         select_da.Fill(select_ds)
 
+        Finally
         cn.Close()
         cn.Dispose()
+        End Try
 
     End Sub
 
@@ -614,6 +625,7 @@ Partial Public Class databutler
     Public Shared Function save_audit(ByRef this_audit As audit) As Integer
 
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim insert_cmd As New MySqlCommand
         insert_cmd.Connection = cn
@@ -659,6 +671,9 @@ Partial Public Class databutler
         End If
 
         Return new_id
+        Finally
+            cn.Dispose()
+        End Try
 
     End Function
 
@@ -694,6 +709,7 @@ Partial Public Class databutler
     Public Shared Function get_all_index_items_audit_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
 
         Dim cn As MySqlConnection = OpenDbConnection()
+        Try
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -744,6 +760,9 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        Finally
+            cn.Dispose()
+        End Try
 
     End Function
 
