@@ -57,10 +57,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -84,10 +86,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -115,10 +119,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
     End Sub
 
     Public Shared Function get_temp_live_retailers_dt() As DataTable
@@ -140,10 +146,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -167,10 +175,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -186,10 +196,12 @@ Partial Public Class databutler
         cmd.Parameters.Add("@current_id", MySqlDbType.Int16).Value = current_id
         cmd.Parameters.Add("@new_id", MySqlDbType.Int16).Value = new_id
         cmd.CommandText = "UPDATE retailers SET id=@new_id WHERE id=@current_id"
-        cmd.ExecuteNonQuery()
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
     End Sub
 
     Public Shared Sub add_retailer_with_id(ByRef this_retailer As retailer)
@@ -199,6 +211,7 @@ Partial Public Class databutler
         Dim ds As DataSet
 
         conn = OpenDbConnection()
+        Try
         With New MySqlCommand
             .Connection = conn
             .Parameters.Add("@id", MySqlDbType.Int16).Value = this_retailer.ID
@@ -276,9 +289,10 @@ Partial Public Class databutler
         sda.SelectCommand = cmd
         ds = New DataSet
         sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
     End Sub
 
     Public Shared Function get_retailers_by_account_number_and_postcode(current_account_number As Integer, current_postcode As String) As DataTable
@@ -300,10 +314,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -346,10 +362,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -393,10 +411,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -442,10 +462,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
@@ -503,10 +525,12 @@ Partial Public Class databutler
         sda = New MySqlDataAdapter
         sda.SelectCommand = cmd
         ds = New DataSet
-        sda.Fill(ds)
-
-        conn.Close()
-        conn.Dispose()
+        Try
+            sda.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
         Return dt
