@@ -55,11 +55,14 @@ Partial Public Class databutler
 
         Dim list_ds As New DataSet
         Dim list_da As New MySqlDataAdapter
+        Try
         list_da.SelectCommand = cmd
         list_da.Fill(list_ds)
 
+        Finally
         dbcon.Close()
         dbcon.Dispose()
+        End Try
         Return list_ds.Tables(0)
 
     End Function
@@ -83,6 +86,8 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Function add_retailer_display(ByRef this_retailer_display As retailer_display) As Int32
         Dim dbcon As MySqlConnection = OpenDbConnection()
+        Dim ds_last_insert_id As New DataSet
+        Try
         Dim cmd As New MySqlCommand
         cmd.Connection = dbcon
 
@@ -112,13 +117,14 @@ Partial Public Class databutler
         ' before Close. Run on a fresh connection, it would not return the id of this row.
         cmd2.CommandText = "SELECT LAST_INSERT_ID()"
 
-        Dim ds_last_insert_id As New DataSet
         Dim da As New MySqlDataAdapter
         da.SelectCommand = cmd2
         da.Fill(ds_last_insert_id)
 
+        Finally
         dbcon.Close()
         dbcon.Dispose()
+        End Try
 
         Dim return_value As Int32 = 0
         ' return_value stays 0 if the SELECT returns no row.
@@ -534,14 +540,17 @@ Partial Public Class databutler
         Dim dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand()
 
+        Try
         cmd.Connection = dbcon
         cmd.Parameters.Add("@id", MySqlDbType.Int16).Value = current_id
         cmd.Parameters.Add("@new_retailer_id", MySqlDbType.Int16).Value = new_retailer_id
         cmd.CommandText = "UPDATE retailer_displays SET retailer_id=@new_retailer_id WHERE id=@id"
         cmd.ExecuteNonQuery()
 
+        Finally
         dbcon.Close()
         dbcon.Dispose()
+        End Try
 
     End Sub
 
