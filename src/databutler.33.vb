@@ -31,22 +31,24 @@ Partial Public Class databutler
 
         sqlCmd.CommandText = "INSERT INTO track_retailer_search (active, search_term, tracked_timestamp, lock_timestamp, lock_user_id) VALUES (@active, @search_term, @tracked_timestamp, @lock_timestamp, @lock_user_id)"
 
-        sqlCmd.ExecuteNonQuery()
-
-        sqlCmd = Nothing
-
-        Dim sqlCmd2 As New MySqlCommand
-        sqlCmd2.Connection = db_connection
-
-        sqlCmd2.CommandText = ("SELECT LAST_INSERT_ID()")
-
         Dim dbDataSet2 As New DataSet
-        Dim dbDataAdapter2 As New MySqlDataAdapter
-        dbDataAdapter2.SelectCommand = sqlCmd2
-        dbDataAdapter2.Fill(dbDataSet2)
+        Try
+            sqlCmd.ExecuteNonQuery()
 
-        db_connection.Close()
-        db_connection.Dispose()
+            sqlCmd = Nothing
+
+            Dim sqlCmd2 As New MySqlCommand
+            sqlCmd2.Connection = db_connection
+
+            sqlCmd2.CommandText = ("SELECT LAST_INSERT_ID()")
+
+            Dim dbDataAdapter2 As New MySqlDataAdapter
+            dbDataAdapter2.SelectCommand = sqlCmd2
+            dbDataAdapter2.Fill(dbDataSet2)
+        Finally
+            db_connection.Close()
+            db_connection.Dispose()
+        End Try
 
         Dim new_index As Integer = 0
         If dbDataSet2.Tables(0).Rows.Count = 1 Then
@@ -275,22 +277,24 @@ Partial Public Class databutler
 
         sqlCmd.CommandText = "INSERT INTO track_retailer_view (active, retailer_id, results_position, referring_page, tracked_timestamp, lock_timestamp, lock_user_id) VALUES (@active, @retailer_id, @results_position, @referring_page, @tracked_timestamp, @lock_timestamp, @lock_user_id)"
 
-        sqlCmd.ExecuteNonQuery()
-
-        sqlCmd = Nothing
-
-        Dim sqlCmd2 As New MySqlCommand
-        sqlCmd2.Connection = db_connection
-
-        sqlCmd2.CommandText = ("SELECT LAST_INSERT_ID()")
-
         Dim dbDataSet2 As New DataSet
-        Dim dbDataAdapter2 As New MySqlDataAdapter
-        dbDataAdapter2.SelectCommand = sqlCmd2
-        dbDataAdapter2.Fill(dbDataSet2)
+        Try
+            sqlCmd.ExecuteNonQuery()
 
-        db_connection.Close()
-        db_connection.Dispose()
+            sqlCmd = Nothing
+
+            Dim sqlCmd2 As New MySqlCommand
+            sqlCmd2.Connection = db_connection
+
+            sqlCmd2.CommandText = ("SELECT LAST_INSERT_ID()")
+
+            Dim dbDataAdapter2 As New MySqlDataAdapter
+            dbDataAdapter2.SelectCommand = sqlCmd2
+            dbDataAdapter2.Fill(dbDataSet2)
+        Finally
+            db_connection.Close()
+            db_connection.Dispose()
+        End Try
 
         Dim new_index As Integer = 0
         If dbDataSet2.Tables(0).Rows.Count = 1 Then
