@@ -322,6 +322,8 @@ Partial Public Class databutler
             "@first_name, @surname, @email, @password, @salt, @reset_token, " &
             "@reset_request_timestamp, @lock_timestamp, @lock_user_id, @session_id, @login_timestamp, @generic_user, @asm_number, " &
             "@retailer_web_report, @auto_login_key)"
+        Dim ds As New DataSet
+        Try
         comm_add_data.ExecuteNonQuery()
         comm_add_data = Nothing
 
@@ -331,12 +333,13 @@ Partial Public Class databutler
         comm_get_id.Connection = conn
         comm_get_id.CommandText = "SELECT LAST_INSERT_ID()"
 
-        Dim ds As New DataSet
         Dim da_get_data As New MySqlDataAdapter()
         da_get_data.SelectCommand = comm_get_id
         da_get_data.Fill(ds)
-        conn.Close()
-        conn.Dispose()
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
         'get the id for the record that has just been inserted and return it
         Dim new_id As Integer = 0
@@ -421,10 +424,13 @@ Partial Public Class databutler
             "retailer_web_report=@retailer_web_report, " &
             "auto_login_key=@auto_login_key " &
             "WHERE id=@id"
-        comm_add_data.ExecuteNonQuery()
-        comm_add_data = Nothing
-        conn.Close()
-        conn.Dispose()
+        Try
+            comm_add_data.ExecuteNonQuery()
+            comm_add_data = Nothing
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
     End Sub
 
@@ -578,9 +584,12 @@ Partial Public Class databutler
         ' The DELETE statement runs through the adapter's Fill; no result table is produced or
         ' read.
         da_get_data.SelectCommand = comm_search_data
-        da_get_data.Fill(ds)
-        conn.Close()
-        conn.Dispose()
+        Try
+            da_get_data.Fill(ds)
+        Finally
+            conn.Close()
+            conn.Dispose()
+        End Try
 
     End Sub
 
