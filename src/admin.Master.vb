@@ -31,6 +31,7 @@ Public Class admin
     ''' The section key arrives as sender; a sender that is not a String makes DirectCast throw.
     ''' </summary>
     Private Sub external_set_nav_selection_event(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         ' this listens for the set_nav_selection being issued from the wire (it can be sent by any page)....  it then determines which link in the navigation should be selected as active....
         Dim pram_1 As String = DirectCast(sender, String)
 

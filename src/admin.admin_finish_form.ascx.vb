@@ -1511,6 +1511,7 @@ Public Class admin_finish_form
     ''' so tab switches and other background saves show no popup.
     ''' </summary>
     Private Sub external_save_controller_response_event(ByVal save_silent_mode As Integer, ByVal sender As Object, ByVal e As System.EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'this procedure finalises all save routines and sends details back to the javascript tool
 
         'declare indicator on whether save has actually occurred from events save controller

@@ -499,6 +499,7 @@ Public Class admin_finish_type_form
 
 
     Private Sub external_save_controller_response_event(ByVal save_silent_mode As Integer, ByVal sender As Object, ByVal e As System.EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         ' sender carries the save controller's Boolean result, not a control.
         Dim save_ok As Boolean = CBool(sender)

@@ -54,6 +54,7 @@ Partial Public Class admin_master
     ''' throws InvalidCastException.
     ''' </summary>
     Private Sub external_set_active_admin_nav_item_event(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim active_nav_item As String = CType(sender, String)
         Me.ucHeader.ucMainMenu.set_active_menu_item(active_nav_item)
     End Sub
@@ -63,6 +64,7 @@ Partial Public Class admin_master
     ''' container.
     ''' </summary>
     Private Sub external_set_active_master_page_class_event(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim active_master_page_class As String = CType(sender, String)
         Me.ucHeader.ucMainMenu.set_active_menu_container(active_master_page_class)
     End Sub

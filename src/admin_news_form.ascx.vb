@@ -411,6 +411,7 @@ Public Class admin_news_form
     End Sub
 
     Private Sub external_save_controller_response_event(save_silent_mode As Integer, sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         ' sender carries the controller's decision on whether to write the form's values. When it
         ' is false, only the lock is rewritten.

@@ -871,6 +871,7 @@ Public Class admin_project_of_the_season_form
     ''' explicit save.
     ''' </summary>
     Private Sub external_save_controller_response_event(ByVal save_silent_mode As Integer, ByVal sender As Object, ByVal e As System.EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim save_enabled As Boolean
         save_enabled = CBool(sender)
 

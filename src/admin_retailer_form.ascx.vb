@@ -1016,6 +1016,7 @@ Public Class admin_retailer_form
     ''' save_silent_mode. It then brings linked users and library permissions into step.
     ''' </summary>
     Private Sub external_save_controller_response_event(ByVal save_silent_mode As Integer, ByVal sender As Object, ByVal e As System.EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         ' The save controller passes the save/discard decision as sender, and this cast requires
         ' it to be a Boolean.

@@ -320,6 +320,7 @@ Public Class audit_browser_v1
         Me.construct_list_content()
     End Sub
     Private Sub external_filter_changed_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         ' The sender must be a string array of instructor id, filter column and filter value. A
         ' value of "-1" removes that id's filter.
         Dim oParameterArray() As String = sender

@@ -886,6 +886,7 @@ Public Class admin_collection_form
     ' This is an asynchronous process but dependent on whether the database parent record was updated
     '
     Private Sub external_save_controller_response_event(save_silent_mode As Integer, sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         '
         ' Note that this sub gets called even if a language parent record is not changed or saved
         ' However, it will not have been inserted into the database audit log

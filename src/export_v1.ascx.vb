@@ -242,6 +242,7 @@ Public Class export_v1
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub external_export_data_ready(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         ' The sender is a string array: index 0 holds the target control id and index 1 the full
         ' path of the finished file.
@@ -266,6 +267,7 @@ Public Class export_v1
     ''' Any session-terminated notification disables this control, whatever session id it carries.
     ''' </summary>
     Private Sub external_session_terminated(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         Dim session_id As String = sender.ToString
 

@@ -216,6 +216,7 @@ Public Class form_tabs_v1
     ''' The sender carries the new lock timestamp string, not a control.
     ''' </summary>
     Private Sub external_lock_timestamp_update_event(sender As String, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim current_pid As String = sender
         current_locked_timestamp = current_pid
     End Sub

@@ -424,6 +424,7 @@ Public Class admin_km_guarantee_registration_form
     ''' acquired. Only the audit differs.
     ''' </summary>
     Private Sub external_save_controller_response_event(save_silent_mode As Integer, sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         'if true the save acquired the lock - if false it didnt
         Dim lock_check_passed As Boolean = CType(sender, Boolean)

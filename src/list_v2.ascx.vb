@@ -663,6 +663,7 @@ Public Class list_v2
 
     End Sub
     Private Sub external_filter_changed_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim params As String() = sender
         Dim instructor_checked As String = params(0).ToString
         Dim filter_column As String = params(1).ToString
@@ -701,6 +702,7 @@ Public Class list_v2
         End If
     End Sub
     Private Sub external_add_save_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'set up save file/controls
         Dim saved_record_id As Integer = CType(sender.ToString, Integer)
         Me.current_save_mode = 0
@@ -725,6 +727,7 @@ Public Class list_v2
         show_panel("save_add")
     End Sub
     Private Sub external_edit_save_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'set up save file/controls
         Dim saved_record_id As Integer = CType(sender.ToString, Integer)
         Me.current_save_mode = 0
@@ -746,6 +749,7 @@ Public Class list_v2
         show_panel("save_edit")
     End Sub
     Private Sub external_no_changes_saved(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'set up save file/controls
         Dim saved_record_id As Integer = CType(sender.ToString, Integer)
         Me.current_save_mode = 0
@@ -767,6 +771,7 @@ Public Class list_v2
         show_panel("no_changes")
     End Sub
     Private Sub external_edit_save_denied_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'save was denied due to locked record
         Dim locked_user_and_time As String = sender.ToString
         Me.pnl_edit.Controls.Clear()
@@ -775,6 +780,7 @@ Public Class list_v2
 
     End Sub
     Private Sub external_edit_delete_denied_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'delete was denied due to locked record
         Dim locked_user_and_time As String = sender.ToString
         Me.pnl_edit.Controls.Clear()
@@ -782,6 +788,7 @@ Public Class list_v2
         show_panel("delete_denied")
     End Sub
     Private Sub external_add_cancel_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim cancelled_record_id As Integer = CType(sender.ToString, Integer)
         apply_new_filter = True
         Create_ViewState()
@@ -799,6 +806,7 @@ Public Class list_v2
 
     End Sub
     Private Sub external_edit_cancel_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim cancelled_record_id As Integer = CType(sender.ToString, Integer)
         apply_new_filter = True
         Create_ViewState()
@@ -820,6 +828,7 @@ Public Class list_v2
 
     End Sub
     Private Sub external_edit_delete_event(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim delete_item_title As String = sender.ToString
         Me.current_save_mode = 0
         Me.current_edit_id = 0
@@ -837,6 +846,7 @@ Public Class list_v2
     ''' Records are unlocked only when an item was open and the session cookie is present.
     ''' </summary>
     Private Sub external_session_terminated(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'ensure that lists can no longer be edited
         Me.control_active = False
         If Me.current_edit_id <> 0 Then
@@ -860,6 +870,7 @@ Public Class list_v2
         End If
     End Sub
     Private Sub external_start_export_data(ByVal sender As List(Of String), ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim control_name As String = sender(0).ToString
         Dim filters_to_exclude As String() = sender(1).ToString.Split(","c)
         Dim current_list_name As String
@@ -944,6 +955,7 @@ Public Class list_v2
         End If
     End Sub
     Private Sub external_edit_discontinue_complete(ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         'edit discontinue
         Dim discontinue_item_title As String = sender.ToString
         Me.current_save_mode = 0

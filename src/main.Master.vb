@@ -62,6 +62,7 @@ Partial Public Class main
     End Sub
 
     Private Sub external_set_nav_selection_event(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         Dim menu_selection As String = CType(sender, String)
 

@@ -50,12 +50,14 @@ Public Class save_controller_v1
     End Sub
 
     Private Sub external_prepare_save_controller_event(ds_original_source As DataSet, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         ds_original = ds_original_source
 
     End Sub
 
     Private Sub external_action_save_controller_event(save_silent_mode As Integer, ds_new_source As DataSet, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
 
         ds_new = ds_new_source
 
@@ -131,6 +133,7 @@ Public Class save_controller_v1
     End Sub
 
     Private Sub external_clear_save_controller_event(sender As Object, e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         ds_original = Nothing
         ds_new = Nothing
 

@@ -609,6 +609,7 @@ Public Class user_edit
     ''' when this fires.
     ''' </summary>
     Private Sub external_save_controller_response_event(save_silent_mode As Integer, ByVal sender As Object, ByVal e As System.EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         Dim var_save_changes As Boolean = sender
         Dim var_events_controller As New events_controller
 

@@ -388,6 +388,7 @@ Public Class admin_your_project_form
     ''' and the lock fields; False writes only the lock fields.
     ''' </summary>
     Private Sub external_save_controller_response_event(ByVal save_silent_mode As Integer, ByVal sender As Object, ByVal e As EventArgs)
+        If Context IsNot HttpContext.Current Then Exit Sub
         ' CType throws if sender is not a Boolean.
         Dim boolean_result = CType(sender, Boolean)
         Dim this_events_controller As New events_controller
