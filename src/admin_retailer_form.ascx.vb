@@ -603,9 +603,9 @@ Public Class admin_retailer_form
             Else
                 'can't save because we have a concurrency error
                 Dim obj_user_base As New user_base(obj_retailer_live.lock_user_id, False)
-                ' The lock owner's name and lock time are shown as dd/MM/yyyy and HH:mm:ss. This
-                ' reads the stored lock, so it needs a parseable lock_timestamp.
-                Dim str_locker_name As String = obj_user_base.screen_name & " (on " & CType(obj_retailer_live.lock_timestamp, Date).ToString("dd/MM/yyyy") & " at " & CType(obj_retailer_live.lock_timestamp, Date).ToString("HH:mm:ss") & ")"
+                ' The lock owner's name and lock time are shown as dd/MM/yyyy and HH:mm:ss. The time
+                ' is left out when the stored lock_timestamp is not a date.
+                Dim str_locker_name As String = obj_user_base.screen_name & If(IsDate(obj_retailer_live.lock_timestamp), " (on " & CType(obj_retailer_live.lock_timestamp, Date).ToString("dd/MM/yyyy") & " at " & CType(obj_retailer_live.lock_timestamp, Date).ToString("HH:mm:ss") & ")", "")
                 Dim obj_events_controller As events_controller = New events_controller()
                 obj_events_controller.edit_save_denied_click(str_locker_name, e)
 

@@ -236,11 +236,12 @@ Public Class admin_km_guarantee_registration_form
                 'other user has control, tell this user no
                 Dim user_edit_denied_user_name As String =
                     user_instance_denying_save_current.screen_name &
+                    If(IsDate(km_guarantee_registration_refreshed.lock_timestamp),
                     " (on " &
                     CDate(km_guarantee_registration_refreshed.lock_timestamp).ToString("dd/MM/yyyy") &
                     " at " &
                     CDate(km_guarantee_registration_refreshed.lock_timestamp).ToString("HH:mm:ss") &
-                    ")"
+                    ")", "")
 
                 'tell user the save was denied due to another user having the edit lock
                 Dim events_controller_instance As New events_controller()

@@ -397,7 +397,7 @@ Public Class user_edit
                 ' someone else owns the lock
                 Dim var_working_user_base_current_lock_owner As New user_base(var_working_user_base.lock_user_id, False)
                 ' Builds text such as "Name (on 03/07/2024 at 14:05:09)" for the denial notice.
-                Dim var_current_lock_owner_info As String = var_working_user_base_current_lock_owner.screen_name & " (on " & CDate(var_working_user_base.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(var_working_user_base.lock_timestamp).ToString("HH:mm:ss") & ")"
+                Dim var_current_lock_owner_info As String = var_working_user_base_current_lock_owner.screen_name & If(IsDate(var_working_user_base.lock_timestamp), " (on " & CDate(var_working_user_base.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(var_working_user_base.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 Dim var_save_controller As New events_controller
                 var_save_controller.edit_save_denied_click(var_current_lock_owner_info, e)
             End If

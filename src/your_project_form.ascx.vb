@@ -257,7 +257,7 @@ Public Class admin_your_project_form
             Else
                 Dim this_user_id As Integer = live_item.lock_user_id
                 Dim this_user As New user_base(this_user_id, False)
-                Dim this_user_details As String = this_user.screen_name & " (on " & CDate(live_item.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(live_item.lock_timestamp).ToString("HH:mm:ss") & ")"
+                Dim this_user_details As String = this_user.screen_name & If(IsDate(live_item.lock_timestamp), " (on " & CDate(live_item.lock_timestamp).ToString("dd/MM/yyyy") & " at " & CDate(live_item.lock_timestamp).ToString("HH:mm:ss") & ")", "")
                 ' Save denied
                 Dim this_events_controller As New events_controller
                 this_events_controller.edit_save_denied_click(this_user_details, e)
