@@ -346,6 +346,7 @@ Public Class admin_associated_range_form
 #End Region
 
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles MyBase.Unload
+        Try
         '1. get the associated_range last timestamp saved in the database, 
         'this avoides the user using an older version of the form to save
         Dim this_associated_range_original = New associated_range(Me.item_id, False)
@@ -462,10 +463,12 @@ Public Class admin_associated_range_form
             End If
         Else
         End If
+        Finally
         ' events_controller.save_controller_response_event is reached through the type, so it is a
         ' Shared event. Page_Init adds this handler on every request, and removing it here stops
         ' the shared event from holding this control and firing into it on later requests.
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
     End Sub
 
     Private Sub external_save_controller_response_event(save_silent_mode As Integer, sender As Object, e As System.EventArgs)

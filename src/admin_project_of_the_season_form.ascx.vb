@@ -717,6 +717,7 @@ Public Class admin_project_of_the_season_form
     ''' reaches the next form through lock_timestamp_update.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
+        Try
         'examining current data as it will be at the end of this operation
         Dim this_project_of_the_season As Sydavia.project_of_the_season
         this_project_of_the_season = New Sydavia.project_of_the_season(item_id, False)
@@ -840,16 +841,16 @@ Public Class admin_project_of_the_season_form
 
 
                 End If
-            Else
+            ElseIf lock_allowed Then
 
                 ' An incomplete or duplicate form is not saved, but the lock is still released on
-                ' a tab switch or kept otherwise.
+                ' a tab switch or kept otherwise, when this user holds it.
                 With this_project_of_the_season_upd
                     If current_control_is_tabs Then
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CDate(this_project_of_the_season.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(this_project_of_the_season.lock_timestamp), CDate(this_project_of_the_season.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), this_project_of_the_season.lock_timestamp)
                         .lock_user_id = this_project_of_the_season.lock_user_id
                     End If
                     .Save()
@@ -859,9 +860,11 @@ Public Class admin_project_of_the_season_form
 
 
         End If
+        Finally
         ' The handler is attached to a shared event in Page_Init on every request. Detaching it
         ' here stops a finished control instance from still receiving later save responses.
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
 
 
     End Sub

@@ -847,6 +847,7 @@ Public Class admin_retailer_form
     ''' it. The shared event handler is always removed here.
     ''' </summary>
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
+        Try
 
         Dim obj_retailer_database_live As retailer = New retailer(item_id, False)
         Dim is_timeout As Boolean = False
@@ -989,14 +990,14 @@ Public Class admin_retailer_form
 
                 End If
 
-            Else
+            ElseIf can_save Then
                 'nothing is changed, so make sure the lock timestamp is preserved
                 With obj_retailer_database
                     If is_timeout Then
                         .lock_timestamp = String.Empty
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CType(obj_retailer_database_live.lock_timestamp, Date).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(obj_retailer_database_live.lock_timestamp), CType(obj_retailer_database_live.lock_timestamp, Date).ToString("yyyy-MM-dd HH:mm:ss"), obj_retailer_database_live.lock_timestamp)
                         .lock_user_id = obj_retailer_database_live.lock_user_id
                     End If
                     .Save()
@@ -1005,8 +1006,10 @@ Public Class admin_retailer_form
 
         End If
 
+        Finally
         'remove event handler
         RemoveHandler events_controller.save_controller_response_event, AddressOf Me.external_save_controller_response_event
+        End Try
 
     End Sub
 

@@ -258,6 +258,7 @@ Public Class admin_km_guarantee_registration_form
     End Sub
 
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
+        Try
 
         'save any unsaved changes when closing or changing tabs
 
@@ -387,7 +388,7 @@ Public Class admin_km_guarantee_registration_form
 
                 End If
 
-            Else
+            ElseIf lock_check_passed Then
 
                 'no save, only set the lock status
                 With km_guarantee_registration_refreshed
@@ -401,7 +402,7 @@ Public Class admin_km_guarantee_registration_form
                     Else
 
                         'restore the lock status from the current record
-                        .lock_timestamp = CDate(km_guarantee_registration_current.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(km_guarantee_registration_current.lock_timestamp), CDate(km_guarantee_registration_current.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), km_guarantee_registration_current.lock_timestamp)
                         .lock_user_id = km_guarantee_registration_current.lock_user_id
 
                     End If
@@ -414,8 +415,10 @@ Public Class admin_km_guarantee_registration_form
 
         End If
 
+        Finally
         'clean up event listeners
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
 
     End Sub
 

@@ -452,6 +452,7 @@ Public Class user_edit
     End Sub
 
     Private Sub Page_Unload(sender As Object, e As EventArgs) Handles Me.Unload
+        Try
         ' trigger save controller save or closure (in event code unknown)
 
         ' load user base object
@@ -583,13 +584,13 @@ Public Class user_edit
                     var_save_controller.lock_timestamp_update(var_working_user_base.lock_timestamp, e)
                 End If
 
-            Else ' validation fail, store the lock state only
+            ElseIf var_lock_owner Then ' validation fail, store the lock state only
                 With var_working_user_base
                     If var_modal_close_control_postback Then
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CDate(var_user_base.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(var_user_base.lock_timestamp), CDate(var_user_base.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), var_user_base.lock_timestamp)
                         .lock_user_id = var_user_base.lock_user_id
                     End If
                     .Save()
@@ -597,9 +598,11 @@ Public Class user_edit
 
             End If ' validation pass save changes
         End If ' modal close or tab click
+        Finally
         ' Runs on every request, outside the tab or modal branch, so the Shared event never keeps
         ' a handler from a finished request.
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
     End Sub
 
     ''' <summary>

@@ -279,6 +279,7 @@ Public Class admin_your_project_form
     ''' detaches the response handler added in Page_Init.
     ''' </summary>
     Private Sub Page_Unload(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Unload
+        Try
         ' Larger event cycle is completed and we now need to release the event subscriptions
         ' Reload item from database in order to check for lock status
         Dim live_item As New your_project(item_id, False)
@@ -367,21 +368,23 @@ Public Class admin_your_project_form
                     this_events_controller.clear_audit(Nothing, e)
                     this_events_controller.lock_timestamp_update(revert_item.lock_timestamp, e)
                 End If
-            Else
+            ElseIf save_permitted Then
                 ' This avoids the item still being locked by this user from a previous save attempt
                 With revert_item
                     If save_silent_mode Then
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CDate(live_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(live_item.lock_timestamp), CDate(live_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), live_item.lock_timestamp)
                         .lock_user_id = live_item.lock_user_id
                     End If
                     .Save()
                 End With
             End If
         End If
+        Finally
         RemoveHandler events_controller.save_controller_response_event, AddressOf external_save_controller_response_event
+        End Try
     End Sub
     ''' <summary>
     ''' The response handler receives the save result boxed in sender. True writes the form values
