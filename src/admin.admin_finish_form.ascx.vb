@@ -1480,7 +1480,7 @@ Public Class admin_finish_form
                     events_module_save.lock_timestamp_update(oRecord.lock_timestamp, e)
 
                 End If
-            Else
+            ElseIf blnIsSessionStatus Then
                 'update lock status only
                 With oRecord
                     'lock status and datetime
@@ -1488,7 +1488,7 @@ Public Class admin_finish_form
                         .lock_timestamp = String.Empty
                         .lock_user_id = 0
                     Else
-                        .lock_timestamp = CDate(oFinish.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                        .lock_timestamp = If(IsDate(oFinish.lock_timestamp), CDate(oFinish.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), oFinish.lock_timestamp)
                         .lock_user_id = CInt(oFinish.lock_user_id)
                     End If
 

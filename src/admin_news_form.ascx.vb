@@ -388,7 +388,7 @@ Public Class admin_news_form
                     ' kept time otherwise.
                     item_events.lock_timestamp_update(_item_copy.lock_timestamp, e)
                 End If
-            Else
+            ElseIf _authenticated Then
                 With _item_copy                                                                                       'Restore an unlocked version, if that was the original status
                     If _silent_save Then                                                                              'Remove lock post save
                         .lock_timestamp = ""

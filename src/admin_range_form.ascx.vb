@@ -1192,10 +1192,10 @@ Public Class admin_range_form
                     events_controller_holder.lock_timestamp_update(range_holder.lock_timestamp, e)
                 End If
 
-            Else
+            ElseIf activate_article_clicked Then
 
-                ' With an invalid form only the lock fields are written. The edited values are
-                ' discarded while the lock is released or kept as above.
+                ' With an invalid form only the lock fields are written, when this user holds the
+                ' lock. The edited values are discarded while the lock is released or kept as above.
                 With range_holder
                     If commit_bulk_settings = True Then
                         .lock_timestamp = ""
