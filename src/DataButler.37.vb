@@ -63,7 +63,7 @@ Partial Public Class databutler
 
     Private Shared Sub update_your_project_product(ByRef this_your_project_product As your_project_product)
 
-        Dim o_db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using o_db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim o_db_command As New MySql.Data.MySqlClient.MySqlCommand()
         o_db_command.Connection = o_db_connection
@@ -91,6 +91,7 @@ Partial Public Class databutler
 
         o_db_connection.Close()
         o_db_connection.Dispose()
+        End Using
     End Sub
 
 
@@ -99,7 +100,7 @@ Partial Public Class databutler
     ''' edited does not count itself. Returns a one-row table with the column duplicate_count.
     ''' </summary>
     Public Shared Function your_project_product_duplicate_count(your_project_id As Integer, product_id As Integer, existing_id As Integer) As DataTable
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand()
         db_command.Connection = db_connection
@@ -119,10 +120,11 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_your_project_product_collection() As DataTable
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand()
         db_command.Connection = db_connection
@@ -162,10 +164,11 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub delete_your_project_product(your_project_product_id As Integer)
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand()
         db_command.Connection = db_connection
@@ -182,6 +185,7 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_all_index_items_your_project_product_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
@@ -270,7 +274,7 @@ Partial Public Class databutler
 
     Public Shared Function get_expired_unused_your_project_product_record() As DataTable
 
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         With db_command
             .Connection = db_connection
@@ -309,6 +313,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return dataset.Tables(0)
+        End Using
     End Function
 
 

@@ -5,7 +5,7 @@ Partial Public Class databutler
 
     'KM - Guarantee Registration
     Public Shared Function get_all_index_items_km_guarantee_registration_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         Dim this_command_with_connection = this_command
         this_command_with_connection.Connection = this_connection
@@ -45,11 +45,12 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_expired_unused_km_guarantee_registration_record() As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
 
@@ -64,10 +65,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub km_guarantee_registration_unlock_all_session_records(target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         Dim this_command_with_connection = this_command
         this_command_with_connection.Connection = this_connection
@@ -89,6 +91,7 @@ Partial Public Class databutler
         'close and dispose the connection
         this_connection.Close()
         this_connection.Dispose()
+        End Using
 
     End Sub
 
@@ -102,7 +105,7 @@ Partial Public Class databutler
         End If
     End Function
     Private Shared Function add_library_image(ByRef this_library_image As library_image) As Integer
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         this_command.Parameters.Add("@original_filename", MySqlDbType.VarChar).Value = this_library_image.original_filename
@@ -157,10 +160,11 @@ Partial Public Class databutler
         End If
 
         Return this_newly_added_id
+        End Using
     End Function
 
     Private Shared Sub update_library_image(ByRef this_library_image As library_image)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
 
         this_command.Connection = this_connection
@@ -201,11 +205,12 @@ Partial Public Class databutler
         'close and dispose the connection
         this_connection.Close()
         this_connection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Sub delete_product_image(product_image_id As Integer)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
 
         Dim this_command As New MySqlCommand() With {.Connection = this_connection}
         this_command.Parameters.Add("@id", MySqlDbType.Int16).Value = product_image_id
@@ -215,11 +220,12 @@ Partial Public Class databutler
         'close and dispose the connection
         this_connection.Close()
         this_connection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_library_image_by_id(image_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         Dim this_command_with_connection = this_command
@@ -235,10 +241,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_library_image_collection() As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         this_command.CommandText = "SELECT * FROM library_images ORDER BY id ASC"
@@ -252,10 +259,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_library_images_by_range(range_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         Dim this_command_with_connection = this_command
@@ -275,10 +283,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_library_images_by_range_csv(range_id_csv As String) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         With this_command
             Dim condition_block As String = String.Empty
@@ -305,10 +314,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_library_images_by_image_id_csv(image_id_csv As String) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         With this_command
             Dim condition_block As String = String.Empty
@@ -332,10 +342,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub delete_library_image(library_image_id As Integer)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
 
         Dim this_command As New MySqlCommand() With {.Connection = this_connection}
         this_command.Parameters.Add("@id", MySqlDbType.Int16).Value = library_image_id
@@ -345,10 +356,11 @@ Partial Public Class databutler
         'close and dispose the connection
         this_connection.Close()
         this_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_library_image_matches_with_pending_image(pending_image_file_name As String, pending_image_file_resolution As String) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         Dim this_command_with_connection = this_command
@@ -374,12 +386,13 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
 
     'LIBRARY PERMISSION
     Public Shared Function get_library_permission_by_id(library_permission_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         Dim this_command_with_connection = this_command
@@ -404,6 +417,7 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_library_permission(ByRef this_library_permission As library_permission) As Integer
@@ -415,7 +429,7 @@ Partial Public Class databutler
         End If
     End Function
     Private Shared Function add_library_permission(ByRef this_library_permission As library_permission) As Integer
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         this_command.Parameters.Add("@active", MySqlDbType.Int16).Value = this_library_permission.active
@@ -451,10 +465,11 @@ Partial Public Class databutler
         End If
 
         Return this_newly_added_id
+        End Using
     End Function
 
     Private Shared Sub update_library_permission(ByRef this_library_permission As library_permission)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         this_command.Parameters.Add("@id", MySqlDbType.Int16).Value = this_library_permission.ID
@@ -475,11 +490,12 @@ Partial Public Class databutler
         'close and dispose the connection
         this_connection.Close()
         this_connection.Dispose()
+        End Using
     End Sub
 
     'NOTE the datastate values relate to the ACTIVE and PUBLIC state fields.
     Public Shared Function get_library_permissions_by_retailer_id(retailer_id As Integer, Optional data_active_state As Integer = 0, Optional data_public_state As Integer = 0) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         Dim this_command_with_connection = this_command
@@ -521,10 +537,11 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_library_permission_by_retailer_and_collection(target_retailer_id As Integer, target_collection_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand
         this_command.Connection = this_connection
         Dim this_command_with_connection = this_command
@@ -550,6 +567,7 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        End Using
     End Function
 
 End Class

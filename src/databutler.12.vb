@@ -55,7 +55,7 @@ Partial Public Class databutler
 
     Public Shared Function get_active_news_fader_images_by_news_id(target_news_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -83,12 +83,13 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_news_fader_images_by_news_id(target_news_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -114,6 +115,7 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
@@ -133,7 +135,7 @@ Partial Public Class databutler
     End Function
 
     Private Shared Function add_news_fader_image(ByRef this_news_fader_image As news_fader_image) As Integer
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -178,11 +180,12 @@ Partial Public Class databutler
         End If
 
         Return new_id
+        End Using
 
     End Function
 
     Private Shared Sub update_news_fader_image(ByRef this_news_fader_image As news_fader_image)
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -210,6 +213,7 @@ Partial Public Class databutler
 
         cnSW.Close()
         cnSW.Dispose()
+        End Using
 
     End Sub
 
@@ -219,7 +223,7 @@ Partial Public Class databutler
     ''' <returns>a datatable containing all active records ordered by display order</returns>
     Public Shared Function get_all_index_items_news_fader_image_collection() As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -247,6 +251,7 @@ Partial Public Class databutler
 
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
@@ -256,7 +261,7 @@ Partial Public Class databutler
     ''' <param name="news_image_id">the id of the target record</param>
     Public Shared Sub delete_news_fader_image(news_image_id As Integer)
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -276,6 +281,7 @@ Partial Public Class databutler
 
         cnSW.Close()
         cnSW.Dispose()
+        End Using
 
     End Sub
 
@@ -287,7 +293,7 @@ Partial Public Class databutler
     ''' <returns>a datatable containing all active records ordered by the order_string param and within list filters</returns>
     Public Shared Function get_all_index_items_news_fader_image_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -344,13 +350,14 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
 
     Public Shared Function get_expired_unused_news_fader_image_record() As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -382,6 +389,7 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
@@ -396,7 +404,7 @@ Partial Public Class databutler
     ''' <returns>a datatable containing the requested record</returns>
     Public Shared Function get_news_product_by_id(news_product_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -439,12 +447,13 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_active_public_news_products_by_news_id(target_news_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -492,13 +501,14 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
 
     Public Shared Function get_news_products_by_news_id(target_news_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -538,13 +548,14 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
 
     Public Shared Function get_news_products_by_product_id(target_product_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -584,6 +595,7 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
@@ -604,7 +616,7 @@ Partial Public Class databutler
     End Function
 
     Private Shared Function add_news_product(ByRef this_news_product As news_product) As Integer
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -646,11 +658,12 @@ Partial Public Class databutler
         End If
 
         Return new_id
+        End Using
 
     End Function
 
     Private Shared Sub update_news_product(ByRef this_news_product As news_product)
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -676,6 +689,7 @@ Partial Public Class databutler
 
         cnSW.Close()
         cnSW.Dispose()
+        End Using
 
     End Sub
 
@@ -685,7 +699,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function news_product_duplicate_count(news_id As Integer, product_id As Integer, existing_id As Integer) As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -709,6 +723,7 @@ Partial Public Class databutler
         cnSW.Dispose()
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
@@ -718,7 +733,7 @@ Partial Public Class databutler
     ''' <returns>a datatable containing all active records ordered by collection, range, finish type and finish name</returns>
     Public Shared Function get_all_index_items_news_product_collection() As DataTable
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -759,6 +774,7 @@ Partial Public Class databutler
 
 
         Return dsSW.Tables(0)
+        End Using
 
     End Function
 
@@ -768,7 +784,7 @@ Partial Public Class databutler
     ''' <param name="news_product_id">the id of the target record</param>
     Public Shared Sub delete_news_product(news_product_id As Integer)
 
-        Dim cnSW As MySqlConnection = OpenDbConnection()
+        Using cnSW As MySqlConnection = OpenDbConnection()
         Dim cmSW As MySqlCommand = New MySqlCommand
         cmSW.Connection = cnSW
 
@@ -787,6 +803,7 @@ Partial Public Class databutler
 
         cnSW.Close()
         cnSW.Dispose()
+        End Using
 
     End Sub
 

@@ -60,7 +60,7 @@ Partial Public Class databutler
         End Try
     End Function
     Public Shared Function get_expired_unused_news_product_record() As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -92,12 +92,13 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 #End Region
 
 #Region "postcode_lookup"
     Public Shared Function get_postcode_lookup_by_id(postcode_lookup_id As Integer) As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -110,9 +111,10 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_postcode_lookup_by_outcode(target_outcode As String) As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -126,9 +128,10 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_all_index_items_postcode_lookup_collection() As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -140,12 +143,13 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 #End Region
 
 #Region "pos_votes"
     Public Shared Function get_pos_vote_by_id(pos_vote_id As Integer) As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -158,9 +162,10 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_pos_vote_by_ip_pos_id(current_ip_address As String, current_pos_id as integer) As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -174,6 +179,7 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function save_pos_vote(ByRef this_pos_vote as pos_vote) As Integer
         If this_pos_vote.ID = 0 Then
@@ -219,7 +225,7 @@ Partial Public Class databutler
         End Try
     End Function
     Private Shared Sub update_pos_vote(ByRef this_pos_vote as pos_vote)
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -237,9 +243,10 @@ Partial Public Class databutler
         End With
         cn.Close()
         cn.Dispose()
+        End Using
     End Sub
     Public Shared Function get_all_index_items_pos_vote_collection() As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -251,12 +258,13 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 #End Region
 
 #Region "products"
     Public Shared Function get_product_by_id(product_id As Integer) As DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -291,6 +299,7 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function save_product(ByRef this_product As product) As Integer
         If this_product.ID = 0 Then
@@ -343,7 +352,7 @@ Partial Public Class databutler
         End Try
     End Function
     Private Shared Sub update_product(ByRef this_product As product)
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -368,9 +377,10 @@ Partial Public Class databutler
         End With
         cn.Close()
         cn.Dispose()
+        End Using
     End Sub
     Public Shared Function product_range_finish_duplicate_count(range_id as integer, finish_id as integer, existing_id as integer) as DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -385,9 +395,10 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_available_products_by_range_id(range_id as integer) as DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -421,9 +432,10 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_available_products_by_range_id_finish_id_csv(range_id as integer, finish_id_csv as string) as DataTable
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -470,6 +482,7 @@ Partial Public Class databutler
         cn.Close()
         cn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 #End Region
 

@@ -20,7 +20,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -70,6 +70,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -89,7 +90,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -130,6 +131,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -140,7 +142,7 @@ Partial Public Class databutler
 
 		Dim dt As DataTable
 
-		Dim db_connection As MySqlConnection = databutler.OpenDbConnection()
+		Using db_connection As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_command As New MySqlCommand()
 		db_command.Connection = db_connection
 
@@ -190,6 +192,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt
+		End Using
 
 	End Function
 
@@ -200,7 +203,7 @@ Partial Public Class databutler
 
 		Dim dt As DataTable
 
-		Dim db_connection As MySqlConnection = databutler.OpenDbConnection()
+		Using db_connection As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_command As New MySqlCommand()
 		db_command.Connection = db_connection
 
@@ -241,6 +244,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt
+		End Using
 
 	End Function
 
@@ -252,7 +256,7 @@ Partial Public Class databutler
 
 		Dim dt As DataTable
 
-		Dim db_connection As MySqlConnection = databutler.OpenDbConnection()
+		Using db_connection As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_command As New MySqlCommand()
 		db_command.Connection = db_connection
 
@@ -302,6 +306,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt
+		End Using
 
 	End Function
 #End Region
@@ -311,7 +316,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		With db_comm
 
@@ -381,6 +386,7 @@ Partial Public Class databutler
 		dt_db_output = ds_output.Tables(0)
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -390,7 +396,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand
 		db_comm.Connection = db_conn
 
@@ -432,6 +438,7 @@ Partial Public Class databutler
 		dt_db_output = ds.Tables(0)
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -443,7 +450,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -470,6 +477,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -499,7 +507,7 @@ Partial Public Class databutler
 #Region "add_product_family(ByRef this_product_family As product_family) As Integer"
 	Private Shared Function add_product_family(ByRef this_product_family As product_family) As Integer
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 
 		'insert into Database
 		With New MySqlCommand
@@ -546,6 +554,7 @@ Partial Public Class databutler
 		End If
 
 		Return return_id
+		End Using
 
 	End Function
 
@@ -554,7 +563,7 @@ Partial Public Class databutler
 #Region "update_product_family(ByRef this_product_family As product_family)"
 	Private Shared Sub update_product_family(ByRef this_product_family As product_family)
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 
 		With New MySqlCommand
 
@@ -583,6 +592,7 @@ Partial Public Class databutler
 
 		db_conn.Close()
 		db_conn.Dispose()
+		End Using
 
 	End Sub
 #End Region
@@ -592,7 +602,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -617,6 +627,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -626,7 +637,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -645,6 +656,7 @@ Partial Public Class databutler
 		dt_db_output = ds_output.Tables(0)
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -654,7 +666,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -673,6 +685,7 @@ Partial Public Class databutler
 		dt_db_output = ds_output.Tables(0)
 
 		Return dt_db_output
+		End Using
 
 	End Function
 
@@ -683,7 +696,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -712,6 +725,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -727,7 +741,7 @@ Partial Public Class databutler
 
 			Dim dt_output As DataTable
 
-			Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+			Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 			Dim db_comm As New MySqlCommand
 			db_comm.Connection = db_conn
 
@@ -761,6 +775,7 @@ Partial Public Class databutler
 			End With
 
 			out_pf_id_csv = dt_output.Rows(0).Item("product_family_id_csv").ToString.Trim
+			End Using
 
 		Else
 			out_pf_id_csv = dummy_string
@@ -776,7 +791,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -811,6 +826,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -824,7 +840,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -853,6 +869,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region
@@ -862,7 +879,7 @@ Partial Public Class databutler
 
 		Dim dt_db_output As DataTable
 
-		Dim db_conn As MySqlConnection = databutler.OpenDbConnection()
+		Using db_conn As MySqlConnection = databutler.OpenDbConnection()
 		Dim db_comm As New MySqlCommand()
 		db_comm.Connection = db_conn
 
@@ -891,6 +908,7 @@ Partial Public Class databutler
 		End With
 
 		Return dt_db_output
+		End Using
 
 	End Function
 #End Region

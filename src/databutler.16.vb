@@ -66,7 +66,7 @@ Partial Public Class databutler
     ''' only used to find the row.
     ''' </summary>
     Private Shared Sub update_product_family_coll(ByRef this_product_family_coll As product_family_coll)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         'UPDATE COMMAND
@@ -93,10 +93,11 @@ Partial Public Class databutler
         'CLEAN UP
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_product_family_colls_by_product_family_id(ByVal product_family_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -123,10 +124,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub delete_product_family_coll(ByVal product_family_coll_id As Integer)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -145,6 +147,7 @@ Partial Public Class databutler
         data_adapter.Fill(data_set)
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_product_family_colls_by_collection_id_csv_dt(ByVal collection_id_csv As String) As DataTable
@@ -156,7 +159,7 @@ Partial Public Class databutler
             Return dt_return_data
         End If
 
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -192,13 +195,14 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return data_set.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
     ''' Returns the family's distinct collection ids as one comma-separated value in a single row.
     ''' </summary>
     Public Shared Function get_product_family_colls_csv_by_product_family_id_dt(ByVal product_family_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -223,6 +227,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_product_family_colls_csv_by_product_family_id_and_permitted_collections_dt(ByVal product_family_id As Integer, ByVal collection_id_csv As String) As DataTable
@@ -234,7 +239,7 @@ Partial Public Class databutler
             Return dt_return_data
         End If
 
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -267,6 +272,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -374,7 +380,7 @@ Partial Public Class databutler
     End Function
 
     Public Shared Function get_expired_unused_product_family_coll_record() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -404,12 +410,13 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 #End Region
 
 #Region "BACKEND_PRODUCT_IMAGES"
     Public Shared Function get_product_image_link(ByVal item_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand = New MySqlCommand()
         db_command.Connection = db_connection
 
@@ -425,6 +432,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub save_product_image_link(ByRef this_product_image_link As product_image)
@@ -440,7 +448,7 @@ Partial Public Class databutler
     End Sub
 
     Private Shared Sub add_product_image_link(ByRef this_product_image_link As product_image)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         'INSERT COMMAND
         Dim db_command As New MySqlCommand()
         db_command.Connection = db_connection
@@ -457,10 +465,11 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Private Shared Sub update_product_image_link(ByRef this_product_image_link As product_image)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         'UPDATE COMMAND
         Dim db_command As New MySqlCommand()
         db_command.Connection = db_connection
@@ -478,10 +487,11 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Sub delete_product_image_link(ByVal item_id As Integer)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim db_command As New MySqlCommand()
         db_command.Connection = db_connection
@@ -491,13 +501,14 @@ Partial Public Class databutler
         db_command.ExecuteNonQuery()
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     ''' <summary>
     ''' Removes every link of the image, whatever product, collection, range or finish it points to.
     ''' </summary>
     Public Shared Sub drop_all_links_by_image_id(ByVal image_id As Integer)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim db_command As New MySqlCommand()
         db_command.Connection = db_connection
@@ -507,10 +518,11 @@ Partial Public Class databutler
         db_command.ExecuteNonQuery()
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Sub update_product_image_collection_id_by_collection_id_range_id(ByVal original_collection_id As Integer, ByVal new_collection_id As Integer, ByVal target_range_id As Integer)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         'UPDATE COMMAND
         Dim db_command As New MySqlCommand()
         db_command.Connection = db_connection
@@ -526,10 +538,11 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_all_index_items_product_images() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand = New MySqlCommand()
         db_command.Connection = db_connection
         db_command.CommandText = "SELECT * FROM product_images order by product_images.product_id ASC"
@@ -541,10 +554,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_links_by_image_id(ByVal image_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand = New MySqlCommand()
         db_command.Connection = db_connection
 
@@ -560,10 +574,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_links_by_product_id(ByVal product_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand = New MySqlCommand()
         db_command.Connection = db_connection
 
@@ -579,6 +594,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -587,7 +603,7 @@ Partial Public Class databutler
     ''' sit together.
     ''' </summary>
     Public Shared Function get_all_image_links_affected_by_discontinued_product_csv(ByVal product_id_csv As String) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand = New MySqlCommand()
         db_command.Connection = db_connection
 
@@ -612,10 +628,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_unique_image_ids_in_use_by_website_dt() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim db_command As MySqlCommand = New MySqlCommand()
         db_command.Connection = db_connection
 
@@ -641,6 +658,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
 #End Region

@@ -51,6 +51,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -72,6 +73,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_nearest_pos_by_date(target_date As Date, redundant_record_status As Integer, project_type As Integer) As DataTable
         Dim this_connection As MySqlConnection
@@ -79,6 +83,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         With this_command
             .Connection = this_connection
@@ -109,6 +114,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_pos_votes_by_yk(ByRef yk_id As Integer, ByRef this_project_of_the_season As project_of_the_season) As DataTable
         Dim this_connection As MySqlConnection
@@ -116,6 +124,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -132,6 +141,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Sub delete_pos(pos_id As Integer)
@@ -140,6 +152,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -154,6 +167,9 @@ Partial Public Class databutler
         this_dataadapter.Fill(this_dataset)
         this_connection.Close()
         this_connection.Dispose()
+        Finally
+            this_connection.Dispose()
+        End Try
     End Sub
     Public Shared Function get_all_non_redundant_pos_by_retailer_id(target_retailer_id As Integer) As DataTable
         Dim this_connection As MySqlConnection
@@ -161,6 +177,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -183,6 +200,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_all_index_items_project_of_the_season_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
         Dim this_connection As MySqlConnection
@@ -190,6 +210,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         With this_command
             .Connection = this_connection
@@ -233,6 +254,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_expired_unused_project_of_the_season_record() As DataTable
         Dim this_connection As MySqlConnection
@@ -240,6 +264,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -262,6 +287,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Sub pos_unlock_all_session_records(target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
         Dim this_connection As MySqlConnection
@@ -269,6 +297,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         With this_command
             .Connection = this_connection
@@ -289,6 +318,9 @@ Partial Public Class databutler
         this_dataadapter.Fill(this_dataset)
         this_connection.Close()
         this_connection.Dispose()
+        Finally
+            this_connection.Dispose()
+        End Try
     End Sub
 
     Public Shared Function get_range_by_id(range_id As Integer) As DataTable
@@ -297,6 +329,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -310,6 +343,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_range_by_id_active_public_state(range_id As Integer, active_state As Integer, public_state As Integer) As DataTable
         Dim this_connection As MySqlConnection
@@ -317,6 +353,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -332,6 +369,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Function save_range(ByRef this_range As range) As Integer
@@ -351,6 +391,7 @@ Partial Public Class databutler
         Dim this_dataset As DataSet
         Dim new_range_id As Integer
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         this_command.Parameters.Add("@active", MySqlDbType.Int16).Value = this_range.active
@@ -396,11 +437,15 @@ Partial Public Class databutler
 
         End If
         Return new_range_id
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Private Shared Sub update_range(ByRef this_range As range)
         Dim this_connection As MySqlConnection
         Dim this_command As MySqlCommand
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         this_command.Parameters.Add("@id", MySqlDbType.Int16).Value = this_range.ID
@@ -430,6 +475,9 @@ Partial Public Class databutler
         this_command = Nothing
         this_connection.Close()
         this_connection.Dispose()
+        Finally
+            this_connection.Dispose()
+        End Try
     End Sub
     Public Shared Function range_name_duplicate_count(range_name As String, existing_id As Integer) As DataTable
         Dim this_connection As MySqlConnection
@@ -437,6 +485,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -452,6 +501,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_ranges_by_collection_id(collection_id As Integer) As DataTable
         Dim this_connection As MySqlConnection
@@ -459,6 +511,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         this_command.Connection = this_connection
         With this_command
@@ -473,6 +526,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
     Public Shared Function get_all_index_items_range_collection(Optional target_active_state As Integer = 0, Optional target_public_state As Integer = 0) As DataTable
         Dim this_connection As MySqlConnection
@@ -480,6 +536,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         With this_command
             .Connection = this_connection
@@ -499,6 +556,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_active_range_sums_by_product_id_csv_dt(product_id_csv As String) As DataTable
@@ -507,6 +567,7 @@ Partial Public Class databutler
         Dim this_dataadapter As MySqlDataAdapter
         Dim this_dataset As DataSet
         this_connection = OpenDbConnection()
+        Try
         this_command = New MySqlCommand
         With this_command
             .Connection = this_connection
@@ -535,6 +596,9 @@ Partial Public Class databutler
         this_connection.Close()
         this_connection.Dispose()
         Return this_dataset.Tables(0)
+        Finally
+            this_connection.Dispose()
+        End Try
     End Function
 
 

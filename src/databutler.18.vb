@@ -12,7 +12,7 @@ Partial Public Class databutler
     ''' too.
     ''' </summary>
     Public Shared Function get_active_public_current_ranges_by_product_id_csv_dt(ByVal product_id_csv As String) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -64,6 +64,7 @@ Partial Public Class databutler
 
         ' A SELECT with no matches still fills Tables(0) as an empty table.
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' GROUP BY SEO_phrase yields one row per phrase. Which range represents a phrase shared by
@@ -71,7 +72,7 @@ Partial Public Class databutler
     ''' not checked for being public.
     ''' </summary>
     Public Shared Function get_distinct_ranges_by_product_id_csv_dt(ByVal product_id_csv As String) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -101,13 +102,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Unlike the _dt variant, finishes are not checked here. The WHERE test on collections drops
     ''' ranges whose LEFT JOIN found no collection.
     ''' </summary>
     Public Shared Function get_active_public_current_ranges_by_product_id_csv(ByVal product_id_csv As String) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -137,13 +139,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' range_code is bound as VarChar. Matches from several collections are ordered by collection
     ''' name, then range name.
     ''' </summary>
     Public Shared Function get_current_active_ranges_by_range_code(ByVal range_code) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -157,12 +160,13 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Returns active ranges with at least one sample_door product, with no public filter.
     ''' </summary>
     Public Shared Function get_current_active_ranges_with_sample_door_products() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -175,13 +179,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Only collections flagged display_on_sydavia_site are included. Rows are ordered by
     ''' collection display_order, then collection full name, then range name.
     ''' </summary>
     Public Shared Function get_active_public_website_ranges_in_collection_order() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -200,11 +205,12 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return dbds.Tables(0)
+        End Using
     End Function
     'delete_range
     Public Shared Sub delete_range(ByVal range_id As Integer)
         'open connection
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         ' Only the ranges row is deleted here. associated_ranges and products are not touched by
         ' this call.
@@ -223,6 +229,7 @@ Partial Public Class databutler
         'close connection
         dbconn.Close()
         dbconn.Dispose()
+        End Using
     End Sub
     ''' <summary>
     ''' Returns one row with one column, children_csv, holding ids like "2,9,15". GROUP_CONCAT gives
@@ -231,7 +238,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_collection_ranges_csv_by_collection_dt(ByVal collection_id As Integer) As DataTable
         'open connection
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
@@ -253,6 +260,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' The result is limited to ids that are in both the collection and range_id_csv. For example,
@@ -261,7 +269,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_collection_ranges_csv_by_collection_and_permitted_collections_dt(ByVal collection_id As Integer, ByVal range_id_csv As String) As DataTable
         'open connection
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
 
@@ -295,13 +303,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' The pairs (0,0) and (1,0) run the same active-only query, and (1,1) adds public_item=1. Any
     ''' other pair, such as (0,1), sets no command text.
     ''' </summary>
     Public Shared Function get_active_current_ranges_by_collection_id(ByVal collection_id As Integer, Optional ByVal data_active_state As Integer = 0, Optional data_public_state As Integer = 0) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -321,9 +330,10 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return dbds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_active_public_ranges_by_collection_id(ByVal collection_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -337,12 +347,13 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' No public filter is applied, so admin screens see private active ranges too.
     ''' </summary>
     Public Shared Function get_active_current_ranges() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -356,6 +367,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists active ranges except exclude_r2_id, unless that same id is include_r1_id. For example,
@@ -363,7 +375,7 @@ Partial Public Class databutler
     ''' everything.
     ''' </summary>
     Public Shared Function get_active_current_ranges_available_for_association(ByVal include_r1_id As Integer, ByVal exclude_r2_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -383,6 +395,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Lists candidates when editing an existing link from range 1. Range 1 itself is left out, as
@@ -390,7 +403,7 @@ Partial Public Class databutler
     ''' so the link being edited still shows its present partner.
     ''' </summary>
     Public Shared Function get_active_current_ranges_available_for_association_with_r1(ByVal current_range_1_id As Integer, ByVal current_range_2_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -422,12 +435,13 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Only ranges that appear in no link at all, on either side, are offered.
     ''' </summary>
     Public Shared Function get_active_current_ranges_available_for_association_no_filter() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -444,9 +458,10 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_all_active_current_ranges_for_association() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -463,13 +478,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Links are searched from both columns. Both the linked range and its collection must be
     ''' active and public.
     ''' </summary>
     Public Shared Function get_active_current_range_associates_by_range_id(ByVal range_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -492,13 +508,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Returns ranges linked, in either direction, to any range containing one of the listed
     ''' products. No active or public test is applied.
     ''' </summary>
     Public Shared Function get_active_current_range_associates_by_product_id_csv(ByVal product_id_csv As String) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -532,9 +549,10 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_active_public_current_range_associates_by_product_id_csv(ByVal product_id_csv As String) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -566,6 +584,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Builds the admin index list. active &gt;= 0 leaves out rows with a negative active value,
@@ -573,7 +592,7 @@ Partial Public Class databutler
     ''' filter_column, filter_value and instructor_id. All filters are joined with AND.
     ''' </summary>
     Public Shared Function get_all_index_items_range_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
             .Connection = dbconn
@@ -626,6 +645,7 @@ Partial Public Class databutler
 
 
         Return dbds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Backtick-quotes each dot-separated part after trimming spaces and outer backticks. Inner
@@ -655,7 +675,7 @@ Partial Public Class databutler
     End Function
     Public Shared Function get_expired_unused_range_record() As DataTable
         'open connection
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
@@ -679,6 +699,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return dbds.Tables(0)
+        End Using
     End Function
 
 End Class

@@ -8,7 +8,7 @@ Partial Public Class databutler
 
     Public Shared Function get_active_unique_document_categories_by_pf_and_document_type(ByVal target_product_family_id As Integer, ByVal target_document_type As Integer) As DataTable
         'get product family document categories
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -37,10 +37,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_active_documents_by_display_order() As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -56,6 +57,7 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_active_documents_by_product_family_csv(ByVal product_family_id_csv As String, target_sydavia_premium As Integer)
@@ -63,7 +65,7 @@ Partial Public Class databutler
         ' An empty or blank list returns a DataTable with no columns, so callers must not read
         ' columns by name without checking. Passing Nothing throws on Trim.
         If (product_family_id_csv.Trim().Length = 0) Then Return dt_result
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -104,10 +106,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_documents_by_range_id(ByVal target_range_id As Integer)
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -130,10 +133,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_active_documents_by_document_type_and_related_range_id(ByVal target_document_type_id As Integer, ByVal related_range_id As Integer)
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -154,6 +158,7 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_active_documents_by_site_name(ByVal target_site_name As String)
@@ -184,7 +189,7 @@ Partial Public Class databutler
 
 
     Public Shared Sub delete_document(ByVal document_id As Integer)
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim document_dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         document_dbcmd.Connection = dbc
         document_dbcmd.Parameters.Add("@id", MySql.Data.MySqlClient.MySqlDbType.Int16).Value = document_id
@@ -192,10 +197,11 @@ Partial Public Class databutler
         document_dbcmd.ExecuteNonQuery()
         dbc.Close()
         dbc.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_all_index_items_document_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         With dbcmd
@@ -259,11 +265,12 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_expired_unused_document_record() As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -281,10 +288,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub document_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -305,10 +313,11 @@ Partial Public Class databutler
         dap.Fill(ds)
         dbc.Close()
         dbc.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_document_category(ByVal document_category_id As Integer) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim cmd As New MySql.Data.MySqlClient.MySqlCommand
         cmd.Connection = dbc
         With cmd
@@ -322,10 +331,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_document_category_collection() As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
@@ -338,11 +348,12 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_document_type(ByVal document_type_id As Integer) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim cmd As New MySql.Data.MySqlClient.MySqlCommand
         cmd.Connection = dbc
         With cmd
@@ -356,10 +367,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_document_type_collection() As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
@@ -372,11 +384,12 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_unique_document_types_by_related_range_id(ByVal related_range_id As Integer) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -402,12 +415,13 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     'KM TRAINING DATES------------------------------------------------------------------------------------------------------
 
     Public Shared Function get_km_training_date(ByVal km_training_date_id As Integer) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim cmd As New MySql.Data.MySqlClient.MySqlCommand
         cmd.Connection = dbc
         With cmd
@@ -421,10 +435,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_km_training_date_collection() As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -439,12 +454,13 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     'KM TRAINING RESERVATION------------------------------------------------------------------------------------------------
 
     Public Shared Function get_km_training_reservation_by_id(ByVal item_id As Integer) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         With dbcmd
@@ -458,6 +474,7 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_km_training_reservation(ByRef this_km_training_reservation As km_training_reservation) As Integer
@@ -474,7 +491,7 @@ Partial Public Class databutler
 
     Private Shared Function add_km_training_reservation(ByRef this_km_training_reservation As km_training_reservation) As Integer
 
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
 
         'insert record
         Dim db_command_insert As New MySql.Data.MySqlClient.MySqlCommand
@@ -532,12 +549,13 @@ Partial Public Class databutler
             new_item_id = CInt(ds.Tables(0).Rows(0).Item("LAST_INSERT_ID()"))
         End If
         Return new_item_id
+        End Using
 
     End Function
 
     Private Shared Sub update_km_training_reservation(ByRef this_km_training_reservation As km_training_reservation)
 
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim db_command_update As New MySql.Data.MySqlClient.MySqlCommand
         db_command_update.Connection = db_connection
         db_command_update.Parameters.Add("@id", MySql.Data.MySqlClient.MySqlDbType.Int16).Value = this_km_training_reservation.ID
@@ -572,11 +590,12 @@ Partial Public Class databutler
         db_command_update = Nothing
         db_connection.Close()
         db_connection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_all_index_items_km_training_reservation_collection() As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySql.Data.MySqlClient.MySqlCommand
         dbcmd.Connection = dbc
         ' As with documents, active >= 0 keeps active and inactive reservations and leaves out
@@ -589,10 +608,11 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_teaser_response_by_id(ByVal item_id As Integer) As DataTable
-        Dim dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using dbc As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim cmd As New MySql.Data.MySqlClient.MySqlCommand
         cmd.Connection = dbc
         With cmd
@@ -606,6 +626,7 @@ Partial Public Class databutler
         dbc.Close()
         dbc.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_teaser_response(ByRef this_teaser_response As teaser_response) As Integer

@@ -72,7 +72,7 @@ Partial Public Class databutler
         End Try
     End Function
     Public Shared Function get_active_public_range_features_by_range_id(ByVal range_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -103,9 +103,10 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Function get_active_public_range_features_by_range_id_feature_id_csv(ByVal range_id As Integer, ByVal feature_id_csv As String) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -149,9 +150,10 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Function get_active_unique_range_features_by_product_id_csv(ByVal product_id_csv As String) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -194,10 +196,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Sub delete_range_feature(ByVal range_feature_id As Integer)
 
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -215,9 +218,10 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
     Public Shared Function get_all_index_items_range_features_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -267,9 +271,10 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Function get_expired_unused_range_feature_record() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -300,11 +305,12 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 #End Region
 #Region "range_literature methods"
     Public Shared Function get_range_literature_item_by_id(ByVal range_literature_item_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -333,6 +339,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Function save_range_literature_item(ByRef this_range_literature_item As range_literature) As Integer
         If this_range_literature_item.ID = 0 Then
@@ -386,7 +393,7 @@ Partial Public Class databutler
     End Function
     Private Shared Sub update_range_literature_item(ByRef this_range_literature_item As range_literature)
 
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -409,9 +416,10 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
     Public Shared Function get_range_literature_items_by_range_id(ByVal range_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -441,10 +449,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Sub delete_range_literature_item(ByVal range_literature_item_id As Integer)
 
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -462,11 +471,12 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Sub delete_range_literature_items_by_literature_id(ByVal target_literature_id As Integer)
 
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -484,10 +494,11 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_all_index_items_range_literature_items_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -534,9 +545,10 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
     Public Shared Function get_expired_unused_range_literature_item_record() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -565,12 +577,13 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 #End Region
 
 #Region "range_product_images"
     Public Shared Function get_range_product_image_by_id(ByVal range_product_image_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = db_connection
@@ -598,6 +611,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
 #End Region

@@ -8,7 +8,7 @@ Partial Public Class databutler
 #Region "range_product_image db functions"
     Public Shared Function get_range_product_image_search_image_owner(ByVal range_id As Integer) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -32,6 +32,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -82,7 +83,7 @@ Partial Public Class databutler
         Dim function_return As Integer
 
         'new record
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         Dim dbcmd_insert As New MySqlCommand
         dbcmd_insert.Connection = dbconn
@@ -123,12 +124,13 @@ Partial Public Class databutler
         End If
 
         Return function_return
+        End Using
 
     End Function
     Private Shared Sub update_range_product_image(ByRef this_range_product_image As range_product_image)
 
         'existing record
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         Dim dbcmd_update As New MySqlCommand
         dbcmd_update.Connection = dbconn
@@ -153,12 +155,13 @@ Partial Public Class databutler
 
         dbconn.Close()
         dbconn.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_range_product_images_by_range_id(ByVal range_id As Integer) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -182,11 +185,12 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Function get_active_range_product_images_by_range_id(ByVal range_id As Integer) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -213,13 +217,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Sub delete_range_product_image(ByVal range_product_image_id As Integer)
 
         'deletes the selected recordt
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
 
@@ -234,12 +239,13 @@ Partial Public Class databutler
         dataadapter.Fill(ds)
         dbconn.Close()
         dbconn.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_range_product_images_by_image_id_csv(ByVal image_id_csv As String) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -275,11 +281,12 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Function get_all_index_items_range_product_images_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
 
@@ -327,12 +334,13 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds_list.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_expired_unused_range_product_image_record() As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
 
@@ -358,6 +366,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -366,7 +375,7 @@ Partial Public Class databutler
 
     Public Shared Function get_range_unit_by_id(ByVal range_image_id As Integer) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -390,6 +399,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -422,7 +432,7 @@ Partial Public Class databutler
         Dim function_return As Integer
 
         'new record
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         Dim dbcmd_insert As New MySqlCommand
         dbcmd_insert.Connection = dbconn
@@ -461,12 +471,13 @@ Partial Public Class databutler
         End If
 
         Return function_return
+        End Using
 
     End Function
     Private Shared Sub update_range_unit(ByRef this_range_unit As range_unit)
 
         'existing record
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
 
         Dim dbcmd_update As New MySqlCommand
         dbcmd_update.Connection = dbconn
@@ -490,12 +501,13 @@ Partial Public Class databutler
 
         dbconn.Close()
         dbconn.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_range_units_by_range_id(ByVal range_id As Integer) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -519,13 +531,14 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Sub delete_range_unit(ByVal range_image_id As Integer)
 
         'deletes the selected recordt
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
 
@@ -540,12 +553,13 @@ Partial Public Class databutler
         dataadapter.Fill(ds)
         dbconn.Close()
         dbconn.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_range_units_by_image_id_csv(ByVal image_id_csv As String) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         dbcmd.Connection = dbconn
         With dbcmd
@@ -580,11 +594,12 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Function get_all_index_items_range_units_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcmd As New MySqlCommand
         With dbcmd
 
@@ -632,6 +647,7 @@ Partial Public Class databutler
         dbconn.Dispose()
 
         Return ds_list.Tables(0)
+        End Using
 
     End Function
 

@@ -2,7 +2,7 @@ Imports MySql.Data.MySqlClient
 Partial Public Class databutler
 
     Public Shared Function get_expired_unused_range_unit_record() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -30,11 +30,12 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
 
     Public Shared Function get_redundant_coll_by_id(ByVal coll_id As Integer) As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -53,10 +54,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_redundant_coll(ByRef this_redundant_coll As redundant_coll) As Integer
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim returned_dataset As DataSet = New DataSet
         Dim da As MySqlDataAdapter = New MySqlDataAdapter
@@ -113,10 +115,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return this_redundant_coll.ID
+        End Using
     End Function
 
     Public Shared Function redundant_collection_name_duplicate_count(ByVal collection_name As String, ByVal existing_id As Integer) As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -136,11 +139,12 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
 
     Public Shared Function get_all_index_items_redundant_coll_collection() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -157,11 +161,12 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_available_library_permission_redundant_collections_by_retailer(ByVal retailer_id As Integer) As DataTable
         'This function returns a list of redundant collections the retailer doesn't already have library permissions for - it is used in the create new library_permission dialogue
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -184,10 +189,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_active_redundant_coll_collections() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -204,10 +210,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_active_redundant_coll_collections_for_website() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -224,10 +231,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_redundant_coll_collection_dt(ByVal order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         With command
@@ -275,10 +283,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_expired_unused_redundant_coll_record() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -296,10 +305,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub redundant_collection_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         With command
@@ -320,11 +330,12 @@ Partial Public Class databutler
         objAdapter.Fill(objDataset)
         connection.Close()
         connection.Dispose()
+        End Using
     End Sub
 
 
     Public Shared Function get_active_redundant_coll_collections_linked_to_redundant_ranges() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -349,10 +360,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_redundant_finish_by_id(ByVal finish_id As Integer) As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -371,10 +383,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_redundant_finish(ByRef this_redundant_finish As redundant_finish) As Integer
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim returned_dataset As DataSet = New DataSet
         Dim da As MySqlDataAdapter = New MySqlDataAdapter
@@ -464,11 +477,12 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return this_redundant_finish.ID
+        End Using
     End Function
 
 
     Public Shared Function get_all_index_items_redundant_finish_collection() As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -485,10 +499,11 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_available_redundant_finishes_including_current_finish(ByVal range_id As Integer, ByVal current_product_finish_id As Integer) As DataTable
-        Dim connection As MySqlConnection = OpenDbConnection()
+        Using connection As MySqlConnection = OpenDbConnection()
 
         Dim command As New MySqlCommand
         command.Connection = connection
@@ -508,6 +523,7 @@ Partial Public Class databutler
         connection.Dispose()
 
         Return objDataset.Tables(0)
+        End Using
     End Function
 
 

@@ -7,7 +7,7 @@ Partial Public Class databutler
 
     Public Shared Function get_available_redundant_finishes_by_range(range_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -43,6 +43,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -51,7 +52,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_current_active_redundant_finishes_by_finish_code(finish_code As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -67,6 +68,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -75,7 +77,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_distinct_redundant_finishes_by_products_id_csv_dt(product_id_csv As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -115,6 +117,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -125,7 +128,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_finish_type_redundant_finishes_csv_by_finish_type_dt(finish_type_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -143,6 +146,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -155,7 +159,7 @@ Partial Public Class databutler
             Return ReturnTable
         End If
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -187,6 +191,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -196,7 +201,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_redundant_finish_type_finishes_csv_by_finish_type_and_permitted_finishes_dt(finish_type_id As Integer, finish_id_csv As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -227,12 +232,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_all_index_items_redundant_finish_collection_dt(order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -283,6 +289,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -332,7 +339,7 @@ Partial Public Class databutler
 
     Public Shared Function get_expired_unused_redundant_finish_record() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -349,6 +356,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -360,7 +368,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Sub redundant_finish_unlock_all_session_records(target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -383,6 +391,7 @@ Partial Public Class databutler
         this_Adaptor.Fill(this_DataSet)
         this_DbConnection.Close()
         this_DbConnection.Dispose()
+        End Using
 
     End Sub
 
@@ -392,7 +401,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_report_redundant_finishes() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -418,6 +427,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -426,7 +436,7 @@ Partial Public Class databutler
 
     Public Shared Function get_redundant_finish_type_by_id(redundant_finish_type_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -442,6 +452,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -452,7 +463,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function save_redundant_finish_type(ByRef this_redundant_finish_type As redundant_finish_type) As Integer
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim DupCount_DataSet As New DataSet
         Dim DupCount_Adaptor As New MySqlDataAdapter
         Dim this_DbCommand As New MySqlCommand
@@ -510,6 +521,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_redundant_finish_type.ID
+        End Using
 
     End Function
 
@@ -519,7 +531,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function redundant_finish_type_name_duplicate_count(redundant_finish_type_name As String, existing_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -536,6 +548,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -544,7 +557,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_redundant_finish_type_collection() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -559,6 +572,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -568,7 +582,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_redundant_finish_types_by_products_in_range(target_range_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -584,6 +598,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -594,7 +609,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_distinct_redundant_finish_types_by_products_id_csv_dt(product_id_csv As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -631,12 +646,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_active_redundant_finish_types() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -651,6 +667,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -660,7 +677,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_dos_active_redundant_finish_types() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -675,6 +692,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -686,7 +704,7 @@ Partial Public Class databutler
             Return ReturnTable
         End If
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -719,6 +737,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -729,7 +748,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_dos_active_redundant_finish_types_in_use_by_ranges(range_id_csv As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         this_DbCommand.Connection = this_DbConnection
         With this_DbCommand
@@ -767,6 +786,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 

@@ -13,7 +13,7 @@ Partial Public Class databutler
 
         ' The connection is closed right after the fill. The returned DataTable is disconnected
         ' and stays usable after the connection is disposed.
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -37,6 +37,7 @@ Partial Public Class databutler
         ' The query always produces a result set, so Tables(0) exists even when it holds no
         ' values.
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -46,7 +47,7 @@ Partial Public Class databutler
 
     Public Shared Function get_redundant_range_redundant_finish_types_csv_by_range_dt(ByVal target_range_id As Integer) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -67,6 +68,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -76,7 +78,7 @@ Partial Public Class databutler
 
     Public Shared Function get_range_redundant_finish_types_csv_by_range_and_permitted_finishes_dt(ByVal target_range_id As Integer, ByVal finish_id_csv As String) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -116,6 +118,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -126,7 +129,7 @@ Partial Public Class databutler
         ' Blank input skips the database and returns a table with no columns and no rows.
         If finish_id_csv.Trim.Length > 0 Then
 
-            Dim myConnection As MySqlConnection = OpenDbConnection()
+            Using myConnection As MySqlConnection = OpenDbConnection()
 
 
             Dim verificationCommand As MySqlCommand = New MySqlCommand
@@ -167,6 +170,7 @@ Partial Public Class databutler
             myConnection.Dispose()
 
             output_dt = this_dataset.Tables(0)
+            End Using
 
         Else
             'Return empty DT if no finish_id is provided
@@ -182,7 +186,7 @@ Partial Public Class databutler
 
     Public Shared Function get_redundant_range_redundant_finish_types_csv_by_range_and_permitted_finishes_dt(ByVal target_range_id As Integer, ByVal finish_id_csv As String) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -219,6 +223,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -228,7 +233,7 @@ Partial Public Class databutler
 
     Public Shared Function get_redundant_finish_types_linked_to_redundant_finishes() As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -252,6 +257,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -263,7 +269,7 @@ Partial Public Class databutler
 
         Dim checked_order As String = checked_order_clause(order_string)
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         With verificationCommand
@@ -324,6 +330,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -352,7 +359,7 @@ Partial Public Class databutler
 
     Public Shared Function get_expired_unused_redundant_finish_type_record() As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         With verificationCommand
@@ -378,12 +385,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Sub redundant_finish_type_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         With verificationCommand
@@ -413,6 +421,7 @@ Partial Public Class databutler
 
         myConnection.Close()
         myConnection.Dispose()
+        End Using
 
     End Sub
 
@@ -524,7 +533,7 @@ Partial Public Class databutler
 
     Public Shared Function get_redundant_library_image_by_id(ByVal image_id As Integer) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim get_image_command As New MySqlCommand
         get_image_command.Connection = myConnection
@@ -542,12 +551,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_image_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_all_index_items_redundant_library_image_collection() As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         With verificationCommand
@@ -565,12 +575,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_redundant_library_images_by_range(ByVal range_id As Integer) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -595,12 +606,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_redundant_library_images_by_range_csv(ByVal range_id_csv As String) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         With verificationCommand
@@ -636,12 +648,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_redundant_library_images_by_image_id_csv(ByVal image_id_csv As String) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -673,12 +686,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Sub delete_redundant_library_image(ByVal library_image_id As Integer)
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim delete_command As New MySqlCommand
         delete_command.Connection = myConnection
@@ -691,12 +705,13 @@ Partial Public Class databutler
 
         myConnection.Close()
         myConnection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_all_unprocessed_redundant_library_images() As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         With verificationCommand
@@ -716,6 +731,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 
@@ -725,7 +741,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Sub update_redunant_image_file_processed_status(ByVal item_id As Integer, ByVal new_status As Integer)
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim update_command As New MySqlCommand
         update_command.Connection = myConnection
@@ -738,6 +754,7 @@ Partial Public Class databutler
 
         myConnection.Close()
         myConnection.Dispose()
+        End Using
 
     End Sub
 
@@ -747,7 +764,7 @@ Partial Public Class databutler
 
     Public Shared Function get_redundant_product_by_id(ByVal product_id As Integer) As DataTable
 
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
 
         Dim verificationCommand As MySqlCommand = New MySqlCommand
         verificationCommand.Connection = myConnection
@@ -790,6 +807,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return this_dataset.Tables(0)
+        End Using
 
     End Function
 

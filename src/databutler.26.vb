@@ -13,7 +13,7 @@ Partial Public Class databutler
     ''' with range, collection, finish and finish-type details.
     ''' </summary>
     Public Shared Function get_all_redundant_products_in_use_by_given_your_kitchen_id(ByVal your_kitchen_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -61,13 +61,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Returns products from the handles collection whose product images are listed among the given
     ''' range's fader images, with one range image filename per product.
     ''' </summary>
     Public Shared Function get_all_handle_redundant_products_featured_in_range_images_by_range_id_dt(ByVal target_range As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
         With dbcomm
@@ -103,13 +104,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Same handles-collection filter as the range version, but matched on a single image id, and
     ''' no image filename column is returned.
     ''' </summary>
     Public Shared Function get_all_handle_redundant_products_featured_in_image_by_image_id_dt(ByVal target_image_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
         With dbcomm
@@ -140,13 +142,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Admin index list of retired products, excluding locked drafts, with optional equality
     ''' filters and an optional ORDER BY string.
     ''' </summary>
     Public Shared Function get_all_index_items_redundant_product_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -222,6 +225,7 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' An empty or whitespace order string is accepted. Otherwise it must be "ORDER BY" followed by
@@ -238,7 +242,7 @@ Partial Public Class databutler
         End If
     End Sub
     Public Shared Function get_expired_unused_redundant_product_record() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -281,12 +285,13 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' No active filter here, so draft rows (active = -1) are returned as well.
     ''' </summary>
     Public Shared Function get_redundant_product_family_coll_by_id(ByVal redundant_product_family_coll_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -310,12 +315,13 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Also unfiltered on active, so drafts linked to the collection are included.
     ''' </summary>
     Public Shared Function get_redundant_product_family_coll_by_collection_id(ByVal collection_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -339,13 +345,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Inserts or updates one family-collection link keyed on its ID. The object is passed ByRef
     ''' but is not changed here.
     ''' </summary>
     Public Shared Function save_redundant_product_family_coll(ByRef this_redundant_product_family_coll As redundant_product_family_coll) As Integer
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim thisDataSet As New DataSet
         Dim dataadapter As New MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -397,9 +404,10 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return this_redundant_product_family_coll.ID
+        End Using
     End Function
     Public Shared Function get_redundant_product_family_colls_by_product_family_id(ByVal product_family_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -424,9 +432,10 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Sub delete_redundant_product_family_coll(ByVal redundant_product_family_coll_id As Integer)
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcomm As New MySqlCommand
         With dbcomm
             .Connection = dbconn
@@ -442,6 +451,7 @@ Partial Public Class databutler
         dataadapter.Fill(thisdataset)
         dbconn.Close()
         dbconn.Dispose()
+        End Using
     End Sub
     Public Shared Function get_redundant_product_family_colls_by_collection_id_csv_dt(ByVal collection_id_csv As String) As DataTable
         Dim empty_datatable As New DataTable
@@ -449,7 +459,7 @@ Partial Public Class databutler
         ' without touching the database. The argument must not be Nothing, since Trim is called on
         ' it.
         If collection_id_csv.Trim.Length Then
-            Dim dbconn As MySqlConnection = OpenDbConnection()
+            Using dbconn As MySqlConnection = OpenDbConnection()
             'set up data adapter
             Dim dataadapter As MySqlDataAdapter
             Dim dbcomm As New MySqlCommand
@@ -487,6 +497,7 @@ Partial Public Class databutler
             dbconn.Close()
             dbconn.Dispose()
             Return thisDataSet.Tables(0)
+            End Using
         Else
             ' This table has no columns, unlike the query result, so callers must check for rows
             ' before reading children or name columns.
@@ -495,7 +506,7 @@ Partial Public Class databutler
 
     End Function
     Public Shared Function get_redundant_product_family_colls_csv_by_product_family_id_dt(ByVal product_family_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -517,13 +528,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_redundant_product_family_colls_csv_by_product_family_id_and_permitted_collections_dt(ByVal product_family_id As Integer, ByVal collection_id_csv As String) As DataTable
         Dim empty_datatable As New DataTable
         ' A blank permitted list returns a column-less empty table instead of querying. The list
         ' must not be Nothing.
         If collection_id_csv.Trim.Length Then
-            Dim dbconn As MySqlConnection = OpenDbConnection()
+            Using dbconn As MySqlConnection = OpenDbConnection()
             'set up data adapter
             Dim dataadapter As MySqlDataAdapter
             Dim dbcomm As New MySqlCommand
@@ -554,6 +566,7 @@ Partial Public Class databutler
             dbconn.Close()
             dbconn.Dispose()
             Return thisDataSet.Tables(0)
+            End Using
         Else
             Return empty_datatable
         End If
@@ -564,7 +577,7 @@ Partial Public Class databutler
     ''' ordering rules as the product list.
     ''' </summary>
     Public Shared Function get_all_index_items_redundant_product_family_colls_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -615,9 +628,10 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_expired_unused_redundant_product_family_coll_record() As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         'set up data adapter
         Dim dataadapter As MySqlDataAdapter
         Dim dbcomm As New MySqlCommand
@@ -642,13 +656,14 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisDataSet.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
     ''' Looks up one product-image row by its own id, with no active filter.
     ''' </summary>
     Public Shared Function get_redundant_product_image(ByVal item_id As Integer) As DataTable
-        Dim dbconn As MySqlConnection = OpenDbConnection()
+        Using dbconn As MySqlConnection = OpenDbConnection()
         Dim dbcomm As New MySqlCommand
         With dbcomm
             .Connection = dbconn
@@ -662,6 +677,7 @@ Partial Public Class databutler
         dbconn.Close()
         dbconn.Dispose()
         Return thisdataset.Tables(0)
+        End Using
     End Function
 
 End Class

@@ -109,7 +109,7 @@ Partial Public Class databutler
     ''' with that name. A count of 0 means the name is unused.
     ''' </summary>
     Public Shared Function retailer_name_duplicate_count(ByVal retailer_name As String, ByVal existing_id As Integer) As DataTable
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         With sql_cmd
@@ -125,13 +125,14 @@ Partial Public Class databutler
         con.Dispose()
         ' Filling the adapter from a single SELECT yields one table, which is returned.
         Return ds.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
     ''' Rows with a negative active value are left out. Ordered by name.
     ''' </summary>
     Public Shared Function get_all_index_items_retailer_collection() As DataTable
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         sql_cmd.CommandText = "SELECT * FROM retailers WHERE active >=0 ORDER BY name ASC"
@@ -142,13 +143,14 @@ Partial Public Class databutler
         con.Close()
         con.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
     ''' Same filter as the name-ordered list, ordered by id.
     ''' </summary>
     Public Shared Function get_all_retailers_order_by_id() As DataTable
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         sql_cmd.CommandText = "SELECT * FROM retailers WHERE active >=0 ORDER BY id ASC"
@@ -159,9 +161,10 @@ Partial Public Class databutler
         con.Close()
         con.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_all_searchable_retailer_collection_by_website_dt(ByVal sydavia_retailer As Integer, ByVal km_retailer As Integer, ByVal oblavik_retailer As Integer, ByVal target_product_family_id As Integer) As DataTable
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         Dim ds As DataSet
@@ -228,13 +231,14 @@ Partial Public Class databutler
             con.Dispose()
         End With
         Return ds.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Without a family filter, a display whose collection is mapped to several product families
     ''' appears once per mapping. It is counted that many times in display_count.
     ''' </summary>
     Public Shared Function get_all_searchable_retailer_collection_by_website_any_product_family_dt(ByVal sydavia_retailer As Integer, ByVal km_retailer As Integer, ByVal oblavik_retailer As Integer) As DataTable
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         Dim ds As DataSet
@@ -286,6 +290,7 @@ Partial Public Class databutler
             con.Dispose()
         End With
         Return ds.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -293,7 +298,7 @@ Partial Public Class databutler
     ''' select those retailers instead.
     ''' </summary>
     Public Shared Function get_all_searchable_retailer_collection_dt(ByVal oblavik_retailer As Integer) As DataTable
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         Dim ds As DataSet
@@ -314,6 +319,7 @@ Partial Public Class databutler
             con.Dispose()
         End With
         Return ds.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -321,7 +327,7 @@ Partial Public Class databutler
     ''' NULL.
     ''' </summary>
     Public Shared Sub update_retailer_location_data(ByVal this_retailer As retailer, ByVal latitude As Decimal, ByVal longitude As Decimal)
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         sql_cmd.Parameters.Add("@id", MySqlDbType.Int16).Value = this_retailer.ID
@@ -331,12 +337,13 @@ Partial Public Class databutler
         sql_cmd.ExecuteNonQuery()
         con.Close()
         con.Dispose()
+        End Using
     End Sub
     ''' <summary>
     ''' Only oblavik_retailer is written. The other brand flags and fields stay as they are.
     ''' </summary>
     Public Shared Sub update_oblavik_retailer_flag(ByVal this_retailer As retailer, ByVal target_value As Integer)
-        Dim con As MySqlConnection = OpenDbConnection()
+        Using con As MySqlConnection = OpenDbConnection()
         Dim sql_cmd As New MySqlCommand
         sql_cmd.Connection = con
         sql_cmd.Parameters.Add("@id", MySqlDbType.Int16).Value = this_retailer.ID
@@ -345,6 +352,7 @@ Partial Public Class databutler
         sql_cmd.ExecuteNonQuery()
         con.Close()
         con.Dispose()
+        End Using
     End Sub
     ''' <summary>
     ''' Only the retailers row is removed by this statement. An id that matches nothing affects no

@@ -61,7 +61,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Sub update_teaser_response(ByRef this_teaser_response As teaser_response)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim update_cmd As New MySqlCommand
         update_cmd.Connection = cn
@@ -82,6 +82,7 @@ Partial Public Class databutler
 
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 
@@ -91,7 +92,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_teaser_response_collection() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -109,6 +110,7 @@ Partial Public Class databutler
         ' Fill still creates Tables(0) when nothing matches, so callers get an empty table rather
         ' than an error.
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -130,7 +132,7 @@ Partial Public Class databutler
 
     Public Shared Function get_asm_mapping(asm_mapping_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -148,6 +150,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -156,7 +159,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_dt_asm_mapping_collection(filter_asm_number As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -180,6 +183,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -188,7 +192,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_asm_mappings_by_county_dt(county_name As String) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -211,6 +215,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -219,7 +224,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_asm_mappings_by_county_asm_number_dt(county_name As String, asm_number As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -243,6 +248,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -252,7 +258,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_associated_range_by_id(associated_range_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -276,6 +282,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -304,7 +311,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Function add_associated_range(ByRef this_associated_range As associated_range) As Integer
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim insert_cmd As New MySqlCommand
         insert_cmd.Connection = cn
@@ -343,6 +350,7 @@ Partial Public Class databutler
         End If
 
         Return new_id
+        End Using
 
     End Function
 
@@ -352,7 +360,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Sub update_associated_range(ByRef this_associated_range As associated_range)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim update_cmd As New MySqlCommand
         update_cmd.Connection = cn
@@ -373,6 +381,7 @@ Partial Public Class databutler
 
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 
@@ -382,7 +391,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_associated_range_collection() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -405,6 +414,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -414,7 +424,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_associated_ranges_by_range_id(target_range_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -438,12 +448,13 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Sub delete_associated_range(target_id)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim delete_cmd As New MySqlCommand
         delete_cmd.Connection = cn
@@ -453,6 +464,7 @@ Partial Public Class databutler
 
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 
@@ -530,7 +542,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_expired_unused_associated_range_record() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         With select_cmd
@@ -556,6 +568,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -597,7 +610,7 @@ Partial Public Class databutler
 
     Public Shared Function get_audit_by_id(audit_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -615,6 +628,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -682,7 +696,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_audit_collection() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -697,6 +711,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -768,7 +783,7 @@ Partial Public Class databutler
 
     Public Shared Function get_carousel_image_by_id(carousel_image_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
 
         Dim select_cmd As New MySqlCommand
         select_cmd.Connection = cn
@@ -791,6 +806,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return select_ds.Tables(0)
+        End Using
 
     End Function
 

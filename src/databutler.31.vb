@@ -140,7 +140,7 @@ Partial Public Class databutler
     ''' lock fields.
     ''' </summary>
     Private Shared Sub update_retailer_display(ByRef this_retailer_display As retailer_display)
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
 
@@ -164,6 +164,7 @@ Partial Public Class databutler
         cmd = Nothing
         dbcon.Close()
         dbcon.Dispose()
+        End Using
     End Sub
 
 
@@ -174,7 +175,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function retailer_display_product_retailer_duplicate_count(retailer_id As Int32, product_id As Int32, existing_id As Int32) As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
 
@@ -193,6 +194,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -203,7 +205,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_retailer_display_collection() As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
 
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
@@ -241,12 +243,13 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
 
     Public Shared Sub delete_retailer_display(ByVal retailer_display_id As Int32)
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
 
@@ -264,6 +267,7 @@ Partial Public Class databutler
 
         dbcon.Close()
         dbcon.Dispose()
+        End Using
     End Sub
 
 
@@ -273,7 +277,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_retailer_displays_by_range_id_csv(range_id_csv As String) As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
 
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
@@ -329,6 +333,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -338,7 +343,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_retailer_displays_by_product_id_csv(product_id_csv As String) As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
 
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
@@ -394,6 +399,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -405,7 +411,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_retailer_display_collection_dt(order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
 
@@ -474,6 +480,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -485,7 +492,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_expired_unused_retailer_display_record() As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
 
@@ -527,6 +534,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -565,7 +573,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_sample_door_request_by_id(item_id As Int32) As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
 
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
@@ -583,6 +591,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 
@@ -604,7 +613,7 @@ Partial Public Class databutler
 
     Private Shared Function add_sample_door_request(ByRef this_sample_door_request As sample_door_request) As Int32
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
 
         Dim cmd As New MySqlCommand
         cmd.Connection = dbcon
@@ -657,6 +666,7 @@ Partial Public Class databutler
         End If
 
         Return return_value
+        End Using
 
     End Function
 
@@ -666,7 +676,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Sub update_sample_door_request(ByRef this_sample_door_request As sample_door_request)
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
 
@@ -698,6 +708,7 @@ Partial Public Class databutler
         cmd = Nothing
         dbcon.Close()
         dbcon.Dispose()
+        End Using
 
     End Sub
 
@@ -707,7 +718,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_sample_door_request_collection() As DataTable
 
-        Dim dbcon As MySqlConnection = OpenDbConnection()
+        Using dbcon As MySqlConnection = OpenDbConnection()
 
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = dbcon
@@ -726,6 +737,7 @@ Partial Public Class databutler
         dbcon.Close()
         dbcon.Dispose()
         Return list_ds.Tables(0)
+        End Using
 
     End Function
 

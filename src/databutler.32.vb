@@ -19,7 +19,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_sample_door_request_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         With cmd
@@ -82,11 +82,12 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Function get_expired_unused_sample_door_request_record() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -106,6 +107,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -115,7 +117,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Sub sample_door_request_unlock_all_session_records(ByVal target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         With cmd
@@ -141,6 +143,7 @@ Partial Public Class databutler
         da.Fill(ds)
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 #End Region
@@ -151,7 +154,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_temp_retailer_by_id(ByVal retailer_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         cmd.Connection = cn
@@ -168,11 +171,12 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Function get_temp_retailer_by_update_token(ByVal update_token As String) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         cmd.Connection = cn
@@ -191,11 +195,12 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Sub add_temp_retailer(ByRef this_temp_retailer As temp_retailer)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         With cmd
             .Connection = cn
@@ -244,11 +249,12 @@ Partial Public Class databutler
         da.Fill(ds)
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
     Public Shared Sub update_temp_retailer(ByRef this_temp_retailer As temp_retailer)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = cn
 
@@ -287,11 +293,12 @@ Partial Public Class databutler
         End With
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
     Public Shared Sub delete_temp_retailer(ByVal retailer_id)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         cmd.Connection = cn
@@ -306,6 +313,7 @@ Partial Public Class databutler
         da.Fill(ds)
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 
@@ -318,7 +326,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_track_email_retailer_by_id(ByVal track_email_retailer_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         cmd.Connection = cn
@@ -335,6 +343,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -356,7 +365,7 @@ Partial Public Class databutler
 
     Private Shared Function add_track_email_retailer(ByRef this_track_email_retailer As track_email_retailer) As Integer
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         With cmd
             .Connection = cn
@@ -402,12 +411,13 @@ Partial Public Class databutler
         End If
 
         Return return_val
+        End Using
 
     End Function
 
     Private Shared Sub update_track_email_retailer(ByRef this_track_email_retailer As track_email_retailer)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = cn
 
@@ -434,6 +444,7 @@ Partial Public Class databutler
         End With
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 
@@ -443,7 +454,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_track_email_retailer_collection() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = cn
         cmd.CommandText = "SELECT * FROM track_email_retailer WHERE active >=0 ORDER BY tracked_timestamp ASC"
@@ -456,6 +467,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -463,7 +475,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_active_track_email_retailer_collections() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = cn
         cmd.CommandText = "SELECT * FROM track_email_retailer WHERE active=1 ORDER BY tracked_timestamp ASC"
@@ -476,6 +488,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -484,7 +497,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_track_email_retailer_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         With cmd
@@ -534,11 +547,12 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     Public Shared Function get_expired_unused_track_email_retailer_record() As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = cn
         With cmd
@@ -558,6 +572,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -566,7 +581,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Sub track_email_retailer_unlock_all_session_records(ByVal target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         With cmd
@@ -589,6 +604,7 @@ Partial Public Class databutler
         da.Fill(ds)
         cn.Close()
         cn.Dispose()
+        End Using
 
     End Sub
 
@@ -597,7 +613,7 @@ Partial Public Class databutler
 #Region "track_retailer_search functions"
     Public Shared Function get_track_retailer_search_by_id(ByVal track_retailer_search_id As Integer) As DataTable
 
-        Dim cn As MySqlConnection = OpenDbConnection()
+        Using cn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
 
         cmd.Connection = cn
@@ -614,6 +630,7 @@ Partial Public Class databutler
         cn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 

@@ -57,7 +57,7 @@ Partial Public Class databutler
         Return new_index
     End Function
     Private Shared Sub update_track_retailer_search(ByRef this_track_retailer_search As track_retailer_search)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -88,9 +88,10 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
     Public Shared Function get_all_index_items_track_retailer_search_collection() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -106,9 +107,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_active_track_retailer_search_collections() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -124,9 +126,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_all_index_items_track_retailer_search_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         With sqlCmd
@@ -170,9 +173,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_expired_unused_track_retailer_search_record() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -191,9 +195,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Sub track_retailer_search_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         With sqlCmd
@@ -214,12 +219,13 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
 
     'track_retailer_view Methods
     Public Shared Function get_track_retailer_view_by_id(ByVal track_retailer_view_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -239,6 +245,7 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function save_track_retailer_view(ByRef this_track_retailer_view As track_retailer_view) As Integer
         Dim this_id As Integer
@@ -303,7 +310,7 @@ Partial Public Class databutler
         Return new_index
     End Function
     Private Shared Sub update_track_retailer_view(ByRef this_track_retailer_view As track_retailer_view)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -336,9 +343,10 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
     Public Shared Function get_all_index_items_track_retailer_view_collection() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -354,9 +362,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_active_track_retailer_view_collections() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -372,9 +381,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_all_index_items_track_retailer_view_collection_dt(ByVal order_string As String, Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         With sqlCmd
@@ -418,9 +428,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_expired_unused_track_retailer_view_record() As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -439,9 +450,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Sub track_retailer_view_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         With sqlCmd
@@ -462,9 +474,10 @@ Partial Public Class databutler
 
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
     Public Shared Function get_active_track_retailer_views_by_retailer_id_dt(ByVal retailer_id As Integer, ByVal search_start_date As Date, ByVal search_end_date As Date) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim sqlCmd As New MySqlCommand
         With sqlCmd
             .Connection = db_connection
@@ -489,9 +502,10 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
     Public Shared Function get_ranked_retailer_views_via_mapping_dt(ByVal search_start_date As Date, ByVal search_end_date As Date, ByVal search_asm As Integer, ByVal search_product_family_id As Integer, ByVal include_sydavia_retailers As Boolean, ByVal include_oblavik_retailers As Boolean, ByVal include_km_retailers As Boolean) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
         Dim sqlCmd As New MySqlCommand
         With sqlCmd
             .Connection = db_connection
@@ -545,11 +559,12 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
 
     'user Methods
     Public Shared Function get_user_by_id(ByVal user_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection()
+        Using db_connection As MySqlConnection = OpenDbConnection()
 
         Dim sqlCmd As New MySqlCommand
         sqlCmd.Connection = db_connection
@@ -568,6 +583,7 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return dbDataSet.Tables(0)
+        End Using
     End Function
 
 End Class

@@ -17,7 +17,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_user_by_email(ByVal email As String, ByVal active_filter As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         With comm_get_data
             .Connection = conn
@@ -61,6 +61,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -69,7 +70,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_user_by_reset_token(ByVal reset_token As String, ByVal active_filter As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         With comm_get_data
             .Connection = conn
@@ -111,6 +112,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -119,7 +121,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_user_by_auto_login_key(ByVal auto_login_key As String, ByVal active_filter As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         With comm_get_data
             .Connection = conn
@@ -161,6 +163,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -190,7 +193,7 @@ Partial Public Class databutler
     ''' be Nothing here, as Trim is called on it.
     ''' </summary>
     Public Shared Sub add_user_with_id(ByRef this_user As user_base)
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim comm_add_data As New MySqlCommand
         comm_add_data.Connection = conn
@@ -254,6 +257,7 @@ Partial Public Class databutler
         comm_add_data = Nothing
         conn.Close()
         conn.Dispose()
+        End Using
 
     End Sub
 
@@ -441,7 +445,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function email_address_duplicate_count(ByVal email_address As String, ByVal existing_id As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         comm_get_data.Connection = conn
 
@@ -460,6 +464,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -469,7 +474,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_generic_users_by_retailer_id(ByVal target_retailer_id As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         comm_get_data.Connection = conn
         With comm_get_data
@@ -490,6 +495,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -498,7 +504,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_users_by_retailer_id(ByVal target_retailer_id As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         comm_get_data.Connection = conn
         With comm_get_data
@@ -519,6 +525,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -528,7 +535,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_asm_users(Optional ByVal target_product_family_id As Integer = 0) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim comm_get_data As New MySqlCommand
         With comm_get_data
@@ -559,6 +566,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -600,7 +608,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_user_collection_dt(ByVal order_string As String, ByVal dt_list_filters As DataTable, ByVal target_user_type As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         With comm_get_data
             .Connection = conn
@@ -652,6 +660,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -661,7 +670,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_expired_unused_user_record() As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim comm_get_data As New MySqlCommand
         comm_get_data.Connection = conn
         With comm_get_data
@@ -685,6 +694,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 

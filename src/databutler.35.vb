@@ -13,7 +13,7 @@ Partial Public Class databutler
 
     Public Shared Sub user_base_unlock_all_session_records(ByVal target_user_id As Integer, Optional ByVal target_lock_timestamp As String = Nothing)
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DbDataAdapter As MySqlDataAdapter
         Dim this_DataSet As DataSet
@@ -39,6 +39,7 @@ Partial Public Class databutler
 
         this_DbConnection.Close()
         this_DbConnection.Dispose()
+        End Using
 
     End Sub
 
@@ -47,7 +48,7 @@ Partial Public Class databutler
 
 #Region "User Type Data"
     Public Shared Function get_all_index_items_user_type_collection_dt(ByVal order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DataSet As New DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -64,12 +65,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
     End Function
 
 
     Public Shared Function get_user_type(ByVal user_type_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DataSet As New DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -92,13 +94,14 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return get_single
+        End Using
 
     End Function
 
 
     Public Shared Function get_user_type_by_name(ByVal type_name As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DataSet As New DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -120,6 +123,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return dt_single_record
+        End Using
 
     End Function
 
@@ -137,7 +141,7 @@ Partial Public Class databutler
     Private Shared Sub add_user_type(ByRef this_user_type As user_type)
 
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -148,12 +152,13 @@ Partial Public Class databutler
         this_DbCommand.ExecuteNonQuery()
         this_DbConnection.Close()
         this_DbConnection.Dispose()
+        End Using
 
     End Sub
 
     Private Shared Sub update_user_type(ByRef this_user_type As user_type)
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -166,13 +171,14 @@ Partial Public Class databutler
 
         this_DbConnection.Close()
         this_DbConnection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Sub delete_user_type(ByVal user_type_id As Integer)
 
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -184,6 +190,7 @@ Partial Public Class databutler
         this_DbCommand.ExecuteNonQuery()
         this_DbConnection.Close()
         this_DbConnection.Dispose()
+        End Using
 
     End Sub
 
@@ -192,7 +199,7 @@ Partial Public Class databutler
 
     Public Shared Function get_all_index_items_user_type_collection() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DataSet As New DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -212,12 +219,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataTable_all_collections
+        End Using
 
     End Function
 
     Public Shared Function get_your_project_by_id(your_project_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DataSet As New DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -240,6 +248,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return dt_single_record
+        End Using
 
     End Function
 
@@ -259,7 +268,7 @@ Partial Public Class databutler
     Private Shared Function add_your_project(ByRef this_your_project As your_project) As Integer
 
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_dataset As DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -316,11 +325,12 @@ Partial Public Class databutler
         End If
 
         Return lngLastInsertedID
+        End Using
 
     End Function
     Private Shared Sub update_your_project(ByRef this_your_project As your_project)
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
 
@@ -355,12 +365,13 @@ Partial Public Class databutler
         this_DbCommand.ExecuteNonQuery()
         this_DbConnection.Close()
         this_DbConnection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_all_index_items_your_project_collection() As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim this_DataSet As New DataSet
         Dim this_MySqlDataAdapter As New MySqlDataAdapter
@@ -379,12 +390,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataTable_all_collections
+        End Using
 
     End Function
 
     Public Shared Function get_all_active_your_projects_by_date_DESC(redundant_record_status As Integer, project_type As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim sSQL As New StringBuilder
         Dim this_DataSet As DataSet
@@ -417,12 +429,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_other_active_your_projects_by_retailer_id(target_retailer_id As Integer, exclude_your_project_id As Integer, redundant_record_status As Integer, target_project_type As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim sSQL As New StringBuilder
         Dim this_DataSet As DataSet
@@ -457,12 +470,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_active_public_your_projects_related_by_products(target_yk_id As Integer, redundant_record_status As Integer, project_type As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim sSQL As New StringBuilder
         Dim this_DataSet As DataSet
@@ -538,13 +552,14 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
 
     Public Shared Function get_all_active_your_projects_not_entered_by_date_ASC(project_type As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -575,12 +590,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_your_projects_by_id_csv(id_csv As String) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -612,12 +628,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_all_active_your_projects_by_date_DESC_dt(redundant_record_status As Integer, project_type As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim sSQL As New StringBuilder
         Dim this_DataSet As DataSet
@@ -657,12 +674,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_your_projects_by_associated_products_in_range(range_id As Integer, redundant_record_status As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim sSQL As New StringBuilder
         Dim this_DataSet As DataSet
@@ -700,12 +718,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_your_projects_by_associated_products_id_csv(product_id_csv As String, redundant_record_status As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         Dim sSQL As New StringBuilder
         Dim this_DataSet As DataSet
@@ -751,12 +770,13 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 
     Public Shared Function get_all_non_redundant_your_projects_by_retailer_id(target_retailer_id As Integer) As DataTable
 
-        Dim this_DbConnection As MySqlConnection = OpenDbConnection()
+        Using this_DbConnection As MySqlConnection = OpenDbConnection()
         Dim this_DbCommand As New MySqlCommand
         With this_DbCommand
             .Connection = this_DbConnection
@@ -779,6 +799,7 @@ Partial Public Class databutler
         this_DbConnection.Dispose()
 
         Return this_DataSet.Tables(0)
+        End Using
 
     End Function
 

@@ -10,6 +10,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
 
         '   Now we look for the item
         db_command = New MySql.Data.MySqlClient.MySqlCommand
@@ -82,6 +83,9 @@ Partial Public Class databutler
 
         ' The single SELECT fills exactly one table, which is returned even when it has no rows.
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
 
@@ -104,6 +108,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
 
         '   Now we look for expired records
         db_command = New MySql.Data.MySqlClient.MySqlCommand
@@ -129,6 +134,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     '   This function will release any record matching the user id and that has a lock_timestamp BEFORE the passed parameter target_timestamp
@@ -138,6 +146,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         With db_command
             .Connection = db_connection
@@ -160,6 +169,9 @@ Partial Public Class databutler
         db_data_adapter.Fill(returned_dataset)
         db_connection.Close()
         db_connection.Dispose()
+        Finally
+            db_connection.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -171,6 +183,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -194,6 +207,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -205,6 +221,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -228,6 +245,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_your_project_fader_images_by_your_project_id(ByVal target_your_project_id As Integer) As DataTable
@@ -236,6 +256,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -259,6 +280,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -283,7 +307,7 @@ Partial Public Class databutler
     ''' Inserts the image and returns the new id, or 0 if the id cannot be read back.
     ''' </summary>
     Private Shared Function add_your_project_fader_image(ByRef this_your_project_fader_image As your_project_fader_image) As Integer
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -331,6 +355,7 @@ Partial Public Class databutler
         End If
 
         Return return_code
+        End Using
     End Function
 
     ''' <summary>
@@ -338,7 +363,7 @@ Partial Public Class databutler
     ''' stored. An ID that matches no row changes nothing and raises no error.
     ''' </summary>
     Private Shared Sub update_your_project_fader_image(ByRef this_your_project_fader_image As your_project_fader_image)
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -362,6 +387,7 @@ Partial Public Class databutler
         End With
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     ''' <summary>
@@ -369,7 +395,7 @@ Partial Public Class databutler
     ''' different projects interleave.
     ''' </summary>
     Public Shared Function get_all_index_items_your_project_fader_image_collection() As DataTable
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -390,10 +416,11 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return returned_dataset.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub delete_your_project_fader_image(ByVal your_project_image_id As Integer)
-        Dim db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
+        Using db_connection As MySql.Data.MySqlClient.MySqlConnection = OpenDbConnection()
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -409,6 +436,7 @@ Partial Public Class databutler
         db_data_adapter.Fill(returned_dataset)
         db_connection.Close()
         db_connection.Dispose()
+        End Using
     End Sub
 
     ''' <summary>
@@ -421,6 +449,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
 
         '   Now we look for the item
         db_command = New MySql.Data.MySqlClient.MySqlCommand
@@ -480,11 +509,14 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     '   For the lock timestamp, anything beyond 1 hour is deemed to have timed out.
     Public Shared Function get_expired_unused_your_project_fader_image_record() As DataTable
-        Dim db_connection = OpenDbConnection()
+        Using db_connection = OpenDbConnection()
         Dim db_command As New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -508,6 +540,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return returned_dataset.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -520,6 +553,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -567,6 +601,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_active_your_project_products_by_your_project_id(ByVal target_your_project_id As Integer) As DataTable
@@ -575,6 +612,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -613,6 +651,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -625,6 +666,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -674,6 +716,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_your_project_products_by_your_project_id(ByVal target_your_project_id As Integer) As DataTable
@@ -682,6 +727,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -721,6 +767,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -732,6 +781,7 @@ Partial Public Class databutler
         Dim db_data_adapter As MySql.Data.MySqlClient.MySqlDataAdapter
 
         db_connection = OpenDbConnection()
+        Try
         db_command = New MySql.Data.MySqlClient.MySqlCommand
         db_command.Connection = db_connection
 
@@ -771,6 +821,9 @@ Partial Public Class databutler
         db_connection.Dispose()
 
         Return returned_dataset.Tables(0)
+        Finally
+            db_connection.Dispose()
+        End Try
     End Function
 
     ''' <summary>

@@ -8,7 +8,7 @@ Partial Public Class databutler
     ''' Returns the new carousel_images id, or 0 if LAST_INSERT_ID() gave no row.
     ''' </summary>
     Private Shared Function add_carousel_image(ByRef this_carousel_image As carousel_image) As Integer
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -56,13 +56,14 @@ Partial Public Class databutler
         End If
 
         Return return_value
+        End Using
     End Function
 
     ''' <summary>
     ''' Overwrites every column of the row with this ID. An ID that matches no row changes nothing.
     ''' </summary>
     Private Shared Sub update_carousel_image(ByRef this_carousel_image As carousel_image)
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -89,10 +90,11 @@ Partial Public Class databutler
         sql_command = Nothing
         conn.Close()
         conn.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_carousel_images(target_page_id As Integer) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -125,10 +127,11 @@ Partial Public Class databutler
         conn.Close()
         conn.Dispose()
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub delete_carousel_image(carousel_image_id As Integer)
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -148,10 +151,11 @@ Partial Public Class databutler
         conn.Close()
         conn.Dispose()
         Return
+        End Using
     End Sub
 
     Public Shared Function get_all_index_items_carousel_images_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         With sql_command
@@ -213,10 +217,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_expired_unused_carousel_image_record() As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -246,6 +251,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -254,7 +260,7 @@ Partial Public Class databutler
 #Region "coll_collection functions"
 
     Public Shared Function get_coll_by_id(coll_id As Integer) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -275,6 +281,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -293,7 +300,7 @@ Partial Public Class databutler
     End Function
 
     Private Shared Function add_coll(ByRef this_coll As coll) As Integer
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
 
@@ -342,13 +349,14 @@ Partial Public Class databutler
         End If
 
         Return return_value
+        End Using
     End Function
 
     ''' <summary>
     ''' Writes all columns for this ID, so fields left empty on this_coll overwrite stored values.
     ''' </summary>
     Private Shared Sub update_coll(ByRef this_coll As coll)
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         With sql_command
@@ -377,10 +385,11 @@ Partial Public Class databutler
 
         conn.Close()
         conn.Dispose()
+        End Using
     End Sub
 
     Public Shared Function collection_name_duplicate_count(collection_name As String, existing_id As Integer) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
 
@@ -402,10 +411,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_coll_collection() As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -423,10 +433,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_collections_by_product_family_id(target_product_family_id As Integer) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -455,10 +466,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_available_library_permission_collections_by_retailer(retailer_id As Integer) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -485,10 +497,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub delete_collection(collection_id As Integer)
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -505,10 +518,11 @@ Partial Public Class databutler
         conn.Close()
         conn.Dispose()
         Return
+        End Using
     End Sub
 
     Public Shared Function get_active_coll_collections() As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -526,10 +540,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_active_public_coll_collections_for_website() As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -546,9 +561,10 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Function get_all_index_items_coll_collection_dt(order_string As String, Optional dt_list_filters As DataTable = Nothing) As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         With sql_command
@@ -603,10 +619,11 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_expired_unused_coll_record() As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -629,9 +646,10 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
     Public Shared Sub collection_unlock_all_session_records(target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         With sql_command
@@ -657,10 +675,11 @@ Partial Public Class databutler
         sql_adapter.Fill(ds)
         conn.Close()
         conn.Dispose()
+        End Using
     End Sub
 
     Public Shared Function get_active_coll_collections_linked_to_redundant_ranges() As DataTable
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
 
         Dim sql_command As New MySqlCommand
         sql_command.Connection = conn
@@ -687,6 +706,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
     End Function
 
     'column names, parameter suffixes and ORDER BY clauses are written into SQL text, so only identifier characters pass

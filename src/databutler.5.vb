@@ -15,6 +15,7 @@ Partial Public Class databutler
     Dim sql As String = ""
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -36,6 +37,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_facebook_post = ds_facebook_post.Tables(0)
     Return dt_facebook_post
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_latest_fb_post_by_type_item_item(ByVal item_type As Integer, ByVal item_id As Integer) As DataTable
     Dim dt_facebook_post As DataTable
@@ -47,6 +51,7 @@ Partial Public Class databutler
     Dim sql As String = ""
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -70,6 +75,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_facebook_post = ds_facebook_post.Tables(0)
     Return dt_facebook_post
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function save_facebook_post(ByRef this_facebook_post As facebook_post) As Integer
     Dim fb_post_id As Integer
@@ -92,6 +100,7 @@ Partial Public Class databutler
     Dim cmd As MySqlCommand
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -142,6 +151,9 @@ Partial Public Class databutler
     End If
 
     Return fb_post_id
+    Finally
+        cn.Dispose()
+    End Try
 
   End Function
   Private Shared Sub update_facebook_post(ByRef this_facebook_post As facebook_post)
@@ -150,6 +162,7 @@ Partial Public Class databutler
     Dim cmd As MySqlCommand
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -183,6 +196,9 @@ Partial Public Class databutler
 
     cn.Close()
     cn.Dispose()
+    Finally
+        cn.Dispose()
+    End Try
 
   End Sub
   Public Shared Function get_facebook_posts_by_item_id(ByVal item_type As Integer, ByVal item_id As Integer) As DataTable
@@ -195,6 +211,7 @@ Partial Public Class databutler
     Dim sql As String = ""
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -219,6 +236,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_facebook_post = ds_facebook_post.Tables(0)
     Return dt_facebook_post
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Sub delete_facebook_post_by_id(ByVal fb_post_id As Integer)
     Dim ds_fb_post As DataSet
@@ -229,6 +249,7 @@ Partial Public Class databutler
     Dim sql As String = ""
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -246,6 +267,9 @@ Partial Public Class databutler
 
     cn.Close()
     cn.Dispose()
+    Finally
+        cn.Dispose()
+    End Try
 
   End Sub
   Public Shared Function get_all_index_items_facebook_post_collection_dt(ByVal order_string As String, ByVal dt_list_filters As DataTable, ByVal target_item_type As Integer) As DataTable
@@ -258,6 +282,7 @@ Partial Public Class databutler
     Dim filter_counter As Integer
 
     cn = OpenDbConnection()
+    Try
     cmd.Connection = cn
 
     sb = New StringBuilder
@@ -306,6 +331,9 @@ Partial Public Class databutler
     this_datatable = ds.Tables(0)
 
     Return this_datatable
+    Finally
+        cn.Dispose()
+    End Try
 
   End Function
   Public Shared Function get_expired_unused_facebook_post_record() As DataTable
@@ -319,6 +347,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -340,6 +369,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_facebook_post = ds_facebook_post.Tables(0)
     Return dt_facebook_post
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_feature_by_id(ByVal feature_id As Integer) As DataTable
     Dim dt_feature As DataTable
@@ -351,6 +383,7 @@ Partial Public Class databutler
     Dim sql As String = ""
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -372,6 +405,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_feature = ds_feature.Tables(0)
     Return dt_feature
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function save_feature(ByRef this_feature As feature) As Integer
     Dim feature_id As Integer
@@ -393,6 +429,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -435,6 +472,9 @@ Partial Public Class databutler
     End If
 
     Return feature_id
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Private Shared Sub update_feature(ByRef this_feature As feature)
     Dim cn As MySqlConnection
@@ -442,6 +482,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -467,6 +508,9 @@ Partial Public Class databutler
 
     cn.Close()
     cn.Dispose()
+    Finally
+        cn.Dispose()
+    End Try
 
   End Sub
   Public Shared Function feature_name_duplicate_count(ByVal feature_name As String, ByVal existing_id As Integer) As DataTable
@@ -478,6 +522,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -502,6 +547,9 @@ Partial Public Class databutler
     dt_duplicate_count = ds_duplicate_count.Tables(0)
 
     Return dt_duplicate_count
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_all_index_items_feature_collection() As DataTable
 
@@ -513,6 +561,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd.Connection = cn
 
     sql = "SELECT * FROM features WHERE active >=0 ORDER BY name ASC"
@@ -528,6 +577,9 @@ Partial Public Class databutler
     dt_features = ds_features.Tables(0)
 
     Return dt_features
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_active_features() As DataTable
     Dim dt_features As DataTable
@@ -538,6 +590,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -551,6 +604,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_features = ds_features.Tables(0)
     Return dt_features
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_active_features_sydavia_website() As DataTable
     Dim dt_features As DataTable
@@ -561,6 +617,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -576,6 +633,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_features = ds_features.Tables(0)
     Return dt_features
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_active_features_oblavik_website() As DataTable
     Dim dt_features As DataTable
@@ -586,6 +646,7 @@ Partial Public Class databutler
     Dim sql As String
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -601,6 +662,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_features = ds_features.Tables(0)
     Return dt_features
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_available_features_including_current_feature(ByVal range_id As Integer, ByVal current_feature_id As Integer) As DataTable
     'the only ranges that have more than one collection of features are SRS spas. Each spa total_length_designation has it's own collection
@@ -615,6 +679,7 @@ Partial Public Class databutler
     Dim sql As String
     Dim sb As StringBuilder
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
     With cmd
@@ -639,6 +704,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_feature = ds_feature.Tables(0)
     Return dt_feature
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function get_available_features_by_range(ByVal range_id As Integer) As DataTable
     'the only ranges that have more than one collection of features are SRS spas. Each spa total_length_designation has it's own collection
@@ -653,6 +721,7 @@ Partial Public Class databutler
     Dim sql As String
     Dim sb As StringBuilder
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
     With cmd
@@ -675,6 +744,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_feature = ds_feature.Tables(0)
     Return dt_feature
+    Finally
+        cn.Dispose()
+    End Try
   End Function
 
   Public Shared Function get_finish_by_id(ByVal finish_id As Integer) As DataTable
@@ -687,6 +759,7 @@ Partial Public Class databutler
     Dim sql As String = ""
 
     cn = OpenDbConnection()
+    Try
     cmd = New MySqlCommand
     cmd.Connection = cn
 
@@ -709,6 +782,9 @@ Partial Public Class databutler
     cn.Dispose()
     dt_finish = ds_finish.Tables(0)
     Return dt_finish
+    Finally
+        cn.Dispose()
+    End Try
   End Function
   Public Shared Function save_finish(ByRef this_finish As finish) As Integer
     Dim finish_id As Integer

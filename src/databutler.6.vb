@@ -8,6 +8,7 @@ Partial Public Class databutler
     Private Shared Function add_finish(ByRef this_finish As Sydavia.finish) As Integer
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -112,6 +113,9 @@ Partial Public Class databutler
             New_insert_id = new_id_ds.Tables(0).Rows(0)("LAST_INSERT_ID()")
         End If
         Return New_insert_id
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -121,6 +125,7 @@ Partial Public Class databutler
     Private Shared Sub update_finish(ByRef this_finish As Sydavia.finish)
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -199,12 +204,16 @@ Partial Public Class databutler
 
         conn.Close()
         conn.Dispose()
+        Finally
+            conn.Dispose()
+        End Try
     End Sub
 
 
     Public Shared Function get_all_index_items_finish_collection(Optional ByVal target_active_state As Integer = 0, Optional ByVal target_public_state As Integer = 0) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -233,12 +242,16 @@ Partial Public Class databutler
 
         ' Tables(0) exists because Fill on a SELECT always creates one table, even with no rows.
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
 
     End Function
 
     Public Shared Function get_available_finishes_including_current_finish(ByVal range_id As Integer, ByVal current_product_finish_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -263,12 +276,16 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
 
     End Function
 
     Public Shared Function get_available_finishes_by_range(ByVal range_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -307,12 +324,16 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
 
     End Function
 
     Public Shared Function get_available_product_finishes_by_range(ByVal range_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -348,11 +369,15 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
 
     End Function
     Public Shared Function get_available_finishes_by_range_and_image(ByVal range_id As Integer, ByVal image_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -395,12 +420,16 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
 
     End Function
     ''' <summary>Return an active, current finish based on an input finish code</summary>
     Public Shared Function get_current_active_finishes_by_finish_code(ByVal finish_code As String) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -421,11 +450,15 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_distinct_finishes_by_products_id_csv_dt(ByVal product_id_csv As String) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
         Dim cmd As New MySqlCommand
 
@@ -471,11 +504,15 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
     Public Shared Sub delete_finish(ByVal finish_id As Integer)
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
@@ -495,6 +532,9 @@ Partial Public Class databutler
 
         conn.Close()
         conn.Dispose()
+        Finally
+            conn.Dispose()
+        End Try
     End Sub
     ''' <summary>Return a full, filtered list of finishes by the csv of their range IDs</summary>
     Public Shared Function get_finishes_and_range_parent_by_range_id_csv_dt(ByVal range_id_csv As String, Optional ByVal target_active_state As Integer = 0, Optional ByVal target_public_state As Integer = 0) As DataTable
@@ -509,6 +549,7 @@ Partial Public Class databutler
 
 
             conn = OpenDbConnection()
+            Try
             Dim cmd As New MySqlCommand
             cmd.Connection = conn
 
@@ -558,6 +599,9 @@ Partial Public Class databutler
 
 
             return_dt = return_ds.Tables(0)
+            Finally
+                conn.Dispose()
+            End Try
 
         Else
 
@@ -569,6 +613,7 @@ Partial Public Class databutler
     Public Shared Function get_active_current_finishes_by_range_id(ByVal range_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -592,12 +637,16 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
     'used to build left hand menu
     Public Shared Function get_range_finishes_csv_by_range_dt(ByVal range_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -622,11 +671,15 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
     'used to build left hand menu
     Public Shared Function get_finish_type_finishes_csv_by_finish_type_dt(ByVal finish_type_id As Integer) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -650,11 +703,15 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
     Public Shared Function get_range_finishes_csv_by_range_and_permitted_finishes_dt(ByVal range_id As Integer, ByVal finish_id_csv As String) As DataTable
         Dim conn As MySqlConnection
         conn = OpenDbConnection()
+        Try
 
 
         Dim cmd As New MySqlCommand
@@ -692,6 +749,9 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return return_ds.Tables(0)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
 End Class

@@ -9,7 +9,7 @@ Partial Public Class databutler
 #Region "Finishes"
 
     Public Shared Function get_finish_type_finishes_csv_by_finish_type_and_permitted_finishes_dt(ByVal finish_type_id As Integer, ByVal finish_id_csv As String) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -41,10 +41,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_active_finishes(Optional ByVal target_active_state As Integer = 0, Optional ByVal target_public_state As Integer = 0) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -90,11 +91,12 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_finishes_by_finish_type_id(ByVal target_finish_type_id As Integer, Optional ByVal target_active_state As Integer = 0 _
                                                      , Optional ByVal target_public_state As Integer = 0) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -142,10 +144,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_finishes_by_finish_type_id(ByVal target_finish_type_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -171,10 +174,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_finishes_by_finish_type_id_order_by_name_code(ByVal target_finish_type_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -195,12 +199,13 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
 
     Public Shared Function get_all_index_items_finish_collection_dt(ByVal order_string As String, _
                                                                     Optional ByVal dt_list_filters As DataTable = Nothing) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         With this_command
             .Connection = this_connection
@@ -262,10 +267,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_expired_unused_finish_record() As DataTable
-        Dim this_Connection As MySqlConnection = OpenDbConnection()
+        Using this_Connection As MySqlConnection = OpenDbConnection()
         Dim this_Command As New MySqlCommand()
         this_Command.Connection = this_Connection
         With this_Command
@@ -286,11 +292,12 @@ Partial Public Class databutler
         this_Connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Sub finish_unlock_all_session_records(ByVal target_user_id As Integer, _
                                                         Optional ByVal target_lock_timestamp As String = Nothing)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         With this_command
             .Connection = this_connection
@@ -314,11 +321,12 @@ Partial Public Class databutler
 
         this_connection.Close()
         this_connection.Dispose()
+        End Using
 
     End Sub
 
     Public Shared Function get_report_finishes() As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -346,6 +354,7 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
 
     End Function
 
@@ -354,7 +363,7 @@ Partial Public Class databutler
 #Region "Finish Types"
 
     Public Shared Function get_finish_type_by_id(ByVal finish_type_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -370,6 +379,7 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_finish_type(ByRef this_finish_type As finish_type) As Integer
@@ -382,7 +392,7 @@ Partial Public Class databutler
     End Function
 
     Private Shared Function add_finish_type(ByRef this_finish_type As finish_type) As Integer
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -422,10 +432,11 @@ Partial Public Class databutler
             return_int = CInt(get_DataSet.Tables(0).Rows(0).Item("LAST_INSERT_ID()"))
         End If
         Return return_int
+        End Using
     End Function
 
     Private Shared Sub update_finish_type(ByRef this_finish_type As finish_type)
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -459,10 +470,11 @@ Partial Public Class databutler
         End With
         this_connection.Close()
         this_connection.Dispose()
+        End Using
     End Sub
 
     Public Shared Function finish_type_name_duplicate_count(ByVal finish_type_name As String, ByVal existing_id As Integer) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -479,10 +491,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_all_index_items_finish_type_collection() As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
 
@@ -497,10 +510,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_finish_types_by_products_in_range(ByVal target_range_id As Integer, ByVal include_seasonal As Boolean) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -540,6 +554,7 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -548,7 +563,7 @@ Partial Public Class databutler
     ''' <param name="product_id_csv">The product identifier CSV.</param>
     ''' <returns>System.Data.DataTable.</returns>
     Public Shared Function get_distinct_finish_types_by_products_id_csv_dt(ByVal product_id_csv As String) As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         With this_command
             .Connection = this_connection
@@ -585,10 +600,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_active_finish_types() As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -604,10 +620,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_dos_active_finish_types(Optional ByVal target_active_state As Integer = 0, Optional ByVal target_public_state As Integer = 0) As System.Data.DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         With this_command
             .Connection = this_connection
@@ -629,10 +646,11 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_dos_active_public_finish_types() As DataTable
-        Dim this_connection As MySqlConnection = OpenDbConnection()
+        Using this_connection As MySqlConnection = OpenDbConnection()
         Dim this_command As New MySqlCommand()
         this_command.Connection = this_connection
         With this_command
@@ -648,6 +666,7 @@ Partial Public Class databutler
         this_connection.Dispose()
 
         Return get_DataSet.Tables(0)
+        End Using
     End Function
 
 #End Region

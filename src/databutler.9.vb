@@ -8,7 +8,7 @@ Partial Public Class databutler
     ''' product. A finish shared by several products appears more than once.
     ''' </summary>
     Public Shared Function get_finishes_by_range_and_image_id(ByVal image_id As Integer, ByVal range_id As Integer) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -29,10 +29,11 @@ Partial Public Class databutler
         ' Fill creates the result table even when nothing matches, so Tables(0) is always present
         ' for these SELECTs, and zero rows means no match.
         Return myData.Tables(0)
+        End Using
     End Function
 
     Public Shared Function get_unique_range_names_matching_range_ids_csv_matching_collection_ids_csv() As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -54,9 +55,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_unique_range_names_matching_range_ids_csv_matching_collection_ids_csv_excluding_supporting() As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -76,9 +78,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_unique_range_names_matching_range_ids_csv_matching_collection_ids_csv_excluding_supporting_by_collection_id_csv(ByVal collection_id_csv As String) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -95,9 +98,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_unique_range_names_matching_range_ids_csv_matching_collection_ids_csv_excluding_supporting_by_collection_id_csv_non_discontinued(ByVal collection_id_csv As String) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -116,9 +120,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_unique_finish_names_matching_finish_ids_csv_matching_range_ids_csv() As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -135,9 +140,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_unique_finish_names_matching_finish_ids_csv_matching_range_ids_csv_excluding_supporting() As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -155,9 +161,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_range_id_csv_by_collection(ByVal supporting_photography_collection_id As Integer) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -177,9 +184,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_range_id_csv_by_collection_non_discontinued(ByVal supporting_photography_collection_id As Integer) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -197,9 +205,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_range_id_csv_by_collection_id_csv(ByVal supporting_photography_collection_id_csv As String) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -216,9 +225,10 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     Public Shared Function get_range_id_csv_by_collection_id_csv_non_discontinued(ByVal supporting_photography_collection_id_csv As String) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -236,6 +246,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
 
     ''' <summary>
@@ -324,7 +335,7 @@ Partial Public Class databutler
     End Function
 
     Public Shared Function get_unique_finish_names_matching_finish_ids_csv_matching_range_ids_csv_excluding_supporting_range_id_csv(ByVal range_id_csv As String) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -343,12 +354,13 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' Returns an empty table when no row has this id.
     ''' </summary>
     Public Shared Function get_km_guarantee_registration_by_id(ByVal item_id As Integer) As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -367,6 +379,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
     ''' <summary>
     ''' An ID of 0 means a new row, and the new id is returned. Any other ID updates that row and
@@ -381,7 +394,7 @@ Partial Public Class databutler
         End If
     End Function
     Private Shared Function add_km_guarantee_registration(ByRef this_km_guarantee_registration As km_guarantee_registration) As Integer
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -442,6 +455,7 @@ Partial Public Class databutler
         If myData.Tables(0).Rows.Count = 1 Then intReturnValue = CInt(myData.Tables(0).Rows(0).Item("LAST_INSERT_ID()"))
 
         Return intReturnValue
+        End Using
     End Function
     ''' <summary>
     ''' Every column is written from the object. Any field left unset on the object overwrites the
@@ -449,7 +463,7 @@ Partial Public Class databutler
     ''' affected row count is ignored.
     ''' </summary>
     Private Shared Sub update_km_guarantee_registration(ByRef this_km_guarantee_registration As km_guarantee_registration)
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim cmd As MySqlCommand = New MySqlCommand
         cmd.Connection = myConnection
         With cmd
@@ -489,9 +503,10 @@ Partial Public Class databutler
         End With
         myConnection.Close()
         myConnection.Dispose()
+        End Using
     End Sub
     Public Shared Function get_all_index_items_km_guarantee_registration_collection() As DataTable
-        Dim myConnection As MySqlConnection = OpenDbConnection()
+        Using myConnection As MySqlConnection = OpenDbConnection()
         Dim myCommand As MySqlCommand = New MySqlCommand
         myCommand.Connection = myConnection
 
@@ -511,6 +526,7 @@ Partial Public Class databutler
         myConnection.Dispose()
 
         Return myData.Tables(0)
+        End Using
     End Function
 
 End Class

@@ -18,7 +18,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_company_event_by_id(company_event_id As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -41,6 +41,7 @@ Partial Public Class databutler
         ' Fill always creates one table for a SELECT, even an empty one, so Tables(0) exists
         ' whenever the query ran.
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -50,7 +51,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_company_event_collection() As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -71,6 +72,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -78,7 +80,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_company_event_registration_by_id(item_id As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -96,6 +98,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -122,7 +125,7 @@ Partial Public Class databutler
 
         ' ExecuteNonQuery is called without opening the connection, so OpenDbConnection must
         ' hand back a connection that is already open.
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
         With cmd
@@ -169,6 +172,7 @@ Partial Public Class databutler
         If ds_new.Tables(0).Rows.Count = 1 Then new_id = CInt(ds_new.Tables(0).Rows(0)("LAST_INSERT_ID()"))
 
         Return new_id
+        End Using
 
     End Function
     ''' <summary>
@@ -177,7 +181,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Sub update_company_event_registration(ByRef this_company_event_registration As company_event_registration)
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
         With cmd
@@ -204,6 +208,7 @@ Partial Public Class databutler
 
         conn.Close()
         conn.Dispose()
+        End Using
 
     End Sub
     ''' <summary>
@@ -211,7 +216,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_company_event_registration_collection() As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
         ' Grouped by event id ascending, with the newest registration first inside each event.
@@ -225,6 +230,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 #End Region
@@ -236,7 +242,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_document_by_id(document_id As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -257,6 +263,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
     ''' <summary>
@@ -283,7 +290,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function import_document(ByRef this_document As document) As Integer
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
         With cmd
@@ -345,6 +352,7 @@ Partial Public Class databutler
 
         ' Callers get back the ID they passed in.
         Return this_document.ID
+        End Using
 
     End Function
 
@@ -354,7 +362,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Function add_document(ByRef this_document As document) As Integer
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
         With cmd
@@ -411,6 +419,7 @@ Partial Public Class databutler
         If ds_new.Tables(0).Rows.Count = 1 Then new_id = CInt(ds_new.Tables(0).Rows(0)("LAST_INSERT_ID()"))
 
         Return new_id
+        End Using
 
     End Function
 
@@ -420,7 +429,7 @@ Partial Public Class databutler
     ''' </summary>
     Private Shared Sub update_document(ByRef this_document As document)
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
         With cmd
@@ -464,6 +473,7 @@ Partial Public Class databutler
 
         conn.Close()
         conn.Dispose()
+        End Using
 
     End Sub
 
@@ -473,7 +483,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_index_items_document_collection() As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -494,6 +504,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -502,7 +513,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_active_document_by_date_DESC() As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -523,6 +534,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -531,7 +543,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_all_active_document_by_title_ASC() As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -552,6 +564,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -561,7 +574,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_active_order_online_documents_by_product_family_and_type(target_product_family_id As Integer, target_document_type As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -585,6 +598,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 
@@ -594,7 +608,7 @@ Partial Public Class databutler
     ''' </summary>
     Public Shared Function get_active_documents_by_pf_type_category(target_product_family_id As Integer, target_document_type As Integer, target_document_category As Integer) As DataTable
 
-        Dim conn As MySqlConnection = OpenDbConnection()
+        Using conn As MySqlConnection = OpenDbConnection()
         Dim cmd As New MySqlCommand
         cmd.Connection = conn
 
@@ -626,6 +640,7 @@ Partial Public Class databutler
         conn.Dispose()
 
         Return ds.Tables(0)
+        End Using
 
     End Function
 

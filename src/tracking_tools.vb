@@ -18,7 +18,7 @@ Public Class tracking_tools
 
         Dim track As Boolean = True
         Try
-            Dim db_con As MySqlConnection = databutler.OpenDbConnection()
+            Using db_con As MySqlConnection = databutler.OpenDbConnection()
             Dim sql_comm As New MySqlCommand
             sql_comm.Connection = db_con
             With sql_comm
@@ -35,6 +35,7 @@ Public Class tracking_tools
             If ds.Tables(0).Rows(0)("ip_match_count") > 0 Then
                 track = False
             End If
+            End Using
 
         Catch ex As Exception
             'Do nothing - we'll just track it instead
