@@ -422,7 +422,7 @@ Public Class range1
 
                 ' The finish type count restarts at each new range, so only the second and later
                 ' finish types within one range are preceded by " with ".
-                If last_finish_type_id = 0 Or (current_finish_type_id <> last_finish_type_id) Then
+                If last_finish_type_id = 0 Or (current_finish_type_id <> last_finish_type_id) Or (row_range_id <> last_range_id) Then
 
                     current_finish_type_count = current_finish_type_count + 1
 
