@@ -36,11 +36,14 @@ Partial Public Class AdminCatalogueTests
         Dim type = NewFinishType(Db.Unique("Painted"))
         Dim image = NewImage(NewProduct(range, NewFinish("Ash", type)))
         Db.Exec("INSERT INTO product_images (image_id, product_id) VALUES (@p0, @p1)", image, NewProduct(range, NewFinish("Birch", type)))
+        Db.Exec("INSERT INTO product_images (image_id, product_id) VALUES (@p0, @p1)", image, NewProduct(NewRange(name & " two", collection), NewFinish("Cedar", type)))
         Dim typeName = CStr(Db.Scalar("SELECT name FROM finish_types WHERE id = @p0", type))
         Dim b As New Browser
         b.Get("/captions.aspx")
         b.Post("btn_generate_caption", New Dictionary(Of String, String) From {{"tb_image_name", CStr(image)}})
         Assert.Contains("<span class='range'>" & name & "</span> in " & typeName & " Ash and Birch", b.Html)
+        ' The next range names its finish type too, though it is the same one.
+        Assert.Contains(" with <span class='range'>" & name & " two</span> in " & typeName & " Cedar", b.Html)
         b.Post("btn_generate_caption", New Dictionary(Of String, String) From {{"tb_image_name", "x"}})
         Assert.Equal("Invalid image ID", b.Text("lbl_caption_result"))
     End Sub

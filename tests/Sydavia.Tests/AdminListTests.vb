@@ -235,5 +235,13 @@ Partial Public Class AdminListTests
         Db.Exec("UPDATE collections SET lock_timestamp = lock_timestamp + INTERVAL 5 SECOND WHERE id = @p0", id)
         b.Get("/admin/collections.aspx")
         Assert.Equal(AdminId, CInt(Value("collections", "lock_user_id", id)))
+        ' A save after a fresh load in another tab released the lock is refused, not failed.
+        Open(b, name & " (Sydavia)")
+        Dim other As New Browser
+        other.Cookies.Add(b.Cookies.GetCookies(New Uri(Browser.BaseUrl)))
+        other.Get("/admin/collections.aspx")
+        Assert.Equal(0, CInt(Value("collections", "lock_user_id", id)))
+        b.Post("btn_edit_collection_save", New Dictionary(Of String, String) From {{"tb_edit_collection_description", "Too late"}})
+        Assert.Contains("the item was taken over by", b.Html)
     End Sub
 End Class

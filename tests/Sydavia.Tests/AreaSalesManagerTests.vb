@@ -137,6 +137,8 @@ Public Class AreaSalesManagerTests
         Assert.Equal("", Db.Value("SELECT auto_login_key FROM user_base WHERE email=@p0", idle.email))
         Assert.Empty(Mail.Since(start, idle.email))
         Dim sent = Assert.Single(Mail.Since(start, asm.email))
+        ' The report names the month that its prospects were added in: the last one.
+        Assert.Contains(", " & Date.Today.AddMonths(-1).ToString("MMMM yyyy", Globalization.CultureInfo.InvariantCulture) & ":", sent)
         Assert.Contains($"<tr><td>{name}</td><td>Old Street<br>AB1 2CD</td><td>Pat {surname}</td><td>Sydavia<br>Kitchen Makers</td></tr>", sent)
         Assert.Contains("https://www.retail-portal.example/ProspectiveRetailers/" & key, sent)
         Assert.Contains(name & "</h2>", Review(key).Html)
