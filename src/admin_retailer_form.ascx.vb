@@ -628,7 +628,7 @@ Public Class admin_retailer_form
         lit_confirm_delete_retailer_name.Text = String.Empty
         Dim obj_retailer_database As New retailer(item_id, False)
         If obj_retailer_database.ID <> 0 Then
-            lit_confirm_delete_retailer_name.Text = String.Format("{0} {1}", obj_retailer_database.account_number, obj_retailer_database.name)
+            lit_confirm_delete_retailer_name.Text = String.Format("{0} {1}", obj_retailer_database.account_number, Server.HtmlEncode(obj_retailer_database.name))
             pnl_confirm_delete_retailer.Visible = True
         End If
     End Sub

@@ -105,7 +105,7 @@ Public Class competition
                     my_yk_1.build_dynamic_title()
 
                     ' # set up label
-                    Me.lbl_project_title_1.Text = my_yk_1.dynamic_title
+                    Me.lbl_project_title_1.Text = Server.HtmlEncode(my_yk_1.dynamic_title)
 
                     ' # set up vote button
                     Me.btn_vote_for_kitchen_1.CommandArgument = my_yk_1.ID
@@ -140,7 +140,7 @@ Public Class competition
                     my_yk_2.build_dynamic_title()
 
                     ' # set up label
-                    Me.lbl_project_title_2.Text = my_yk_2.dynamic_title
+                    Me.lbl_project_title_2.Text = Server.HtmlEncode(my_yk_2.dynamic_title)
 
                     ' # set up vote button
                     Me.btn_vote_for_kitchen_2.CommandArgument = my_yk_2.ID
@@ -172,7 +172,7 @@ Public Class competition
                     my_yk_3.build_dynamic_title()
 
                     ' # set up label
-                    Me.lbl_project_title_3.Text = my_yk_3.dynamic_title
+                    Me.lbl_project_title_3.Text = Server.HtmlEncode(my_yk_3.dynamic_title)
 
                     ' # set up vote button
                     Me.btn_vote_for_kitchen_3.CommandArgument = my_yk_3.ID

@@ -34,10 +34,10 @@ Public Class delete_retailer
             Dim retailer As retailer = e.Item.DataItem
             DirectCast(e.Item.FindControl("lit_id"), Literal).Text = retailer.ID
             DirectCast(e.Item.FindControl("lit_sydavia_id"), Literal).Text = retailer.sydavia_id
-            DirectCast(e.Item.FindControl("lit_name"), Literal).Text = retailer.name
-            DirectCast(e.Item.FindControl("lit_trading_name"), Literal).Text = retailer.trading_name
+            DirectCast(e.Item.FindControl("lit_name"), Literal).Text = Server.HtmlEncode(retailer.name)
+            DirectCast(e.Item.FindControl("lit_trading_name"), Literal).Text = Server.HtmlEncode(retailer.trading_name)
             DirectCast(e.Item.FindControl("lit_account_number"), Literal).Text = retailer.account_number
-            DirectCast(e.Item.FindControl("lit_postcode"), Literal).Text = retailer.postcode
+            DirectCast(e.Item.FindControl("lit_postcode"), Literal).Text = Server.HtmlEncode(retailer.postcode)
             'add retailer id to the delete button command argument
             DirectCast(e.Item.FindControl("btn_delete_retailer"), Button).CommandArgument = retailer.ID
         End If
@@ -69,10 +69,10 @@ Public Class delete_retailer
             'populate popup controls
             lit_id.Text = working_retailer.ID
             lit_sydavia_id.Text = working_retailer.sydavia_id
-            lit_name.Text = working_retailer.name
-            lit_trading_name.Text = working_retailer.trading_name
+            lit_name.Text = Server.HtmlEncode(working_retailer.name)
+            lit_trading_name.Text = Server.HtmlEncode(working_retailer.trading_name)
             lit_account_number.Text = working_retailer.account_number
-            lit_postcode.Text = working_retailer.postcode
+            lit_postcode.Text = Server.HtmlEncode(working_retailer.postcode)
 
             'initialise variables
             Dim retailer_display_count As Integer = 0

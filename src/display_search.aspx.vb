@@ -410,7 +410,7 @@ Public Class display_search
         ' path is Nothing and the next lines throw.
         Dim path As VirtualPathData = RouteTable.Routes.GetVirtualPath(Nothing, "RetailerRoute", route_parameters)
 
-        hyp_retailer.Text = r_name
+        hyp_retailer.Text = Server.HtmlEncode(r_name)
         hyp_retailer.NavigateUrl = path.VirtualPath
 
         Dim hyp_go_to_retailer As System.Web.UI.WebControls.HyperLink = e.Item.FindControl("hyp_go_to_retailer")
@@ -441,23 +441,23 @@ Public Class display_search
         Dim r_address As String = String.Empty
 
         If drv("address_1").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_1").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_1").ToString.Trim) & "<br>"
         End If
 
         If drv("address_2").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_2").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_2").ToString.Trim) & "<br>"
         End If
 
         If drv("address_3").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_3").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_3").ToString.Trim) & "<br>"
         End If
 
         If drv("address_4").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_4").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_4").ToString.Trim) & "<br>"
         End If
 
         If drv("postcode").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("postcode").ToString.Trim
+            r_address = r_address & Server.HtmlEncode(drv("postcode").ToString.Trim)
         End If
 
         ' If r_address ends with "<br>" then remove it
@@ -490,7 +490,7 @@ Public Class display_search
         Dim route_parameters As New RouteValueDictionary(New With {.retailer_name = gt.route_safe(r_name), .retailer_id = drv("id")})
         Dim path As VirtualPathData = RouteTable.Routes.GetVirtualPath(Nothing, "RetailerRoute", route_parameters)
 
-        hyp_retailer.Text = r_name
+        hyp_retailer.Text = Server.HtmlEncode(r_name)
         hyp_retailer.NavigateUrl = path.VirtualPath
 
         Dim hyp_go_to_retailer As System.Web.UI.WebControls.HyperLink = e.Item.FindControl("hyp_go_to_retailer")
@@ -510,23 +510,23 @@ Public Class display_search
         Dim r_address As String = String.Empty
 
         If drv("address_1").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_1").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_1").ToString.Trim) & "<br>"
         End If
 
         If drv("address_2").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_2").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_2").ToString.Trim) & "<br>"
         End If
 
         If drv("address_3").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_3").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_3").ToString.Trim) & "<br>"
         End If
 
         If drv("address_4").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("address_4").ToString.Trim & "<br>"
+            r_address = r_address & Server.HtmlEncode(drv("address_4").ToString.Trim) & "<br>"
         End If
 
         If drv("postcode").ToString.Trim.Length <> 0 Then
-            r_address = r_address & drv("postcode").ToString.Trim
+            r_address = r_address & Server.HtmlEncode(drv("postcode").ToString.Trim)
         End If
 
         ' If r_address ends with "<br>" then remove it

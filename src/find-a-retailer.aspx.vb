@@ -298,7 +298,7 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
 
         path = RouteTable.Routes.GetVirtualPath(requestContext:=Nothing, name:="RetailerRoute", values:=route_values)
 
-        hyp_retailer.Text = trading_name_or_name
+        hyp_retailer.Text = Server.HtmlEncode(trading_name_or_name)
         hyp_retailer.NavigateUrl = path.VirtualPath
 
         CType(e.Item.FindControl("hyp_go_to_retailer"), HyperLink).NavigateUrl = path.VirtualPath
@@ -323,23 +323,23 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
         Dim full_address As String = String.Empty
 
         If drv("address_1").ToString.Trim.Length Then
-            full_address &= drv("address_1").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_1").ToString.Trim) & "<br>"
         End If
 
         If drv("address_2").ToString.Trim.Length Then
-            full_address &= drv("address_2").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_2").ToString.Trim) & "<br>"
         End If
 
         If drv("address_3").ToString.Trim.Length Then
-            full_address &= drv("address_3").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_3").ToString.Trim) & "<br>"
         End If
 
         If drv("address_4").ToString.Trim.Length Then
-            full_address &= drv("address_4").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_4").ToString.Trim) & "<br>"
         End If
 
         If drv("postcode").ToString.Trim.Length Then
-            full_address &= drv("postcode").ToString.Trim
+            full_address &= Server.HtmlEncode(drv("postcode").ToString.Trim)
         End If
 
         ' Every non-empty address part gets a trailing <br> except the postcode. When the postcode
@@ -391,7 +391,7 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
 
         path = RouteTable.Routes.GetVirtualPath(requestContext:=Nothing, name:="RetailerRoute", values:=route_values)
 
-        hyp_retailer.Text = trading_name_or_name
+        hyp_retailer.Text = Server.HtmlEncode(trading_name_or_name)
         hyp_retailer.NavigateUrl = path.VirtualPath
 
         CType(e.Item.FindControl("hyp_go_to_retailer"), HyperLink).NavigateUrl = path.VirtualPath
@@ -405,23 +405,23 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
         Dim full_address As String = String.Empty
 
         If drv("address_1").ToString.Trim.Length Then
-            full_address &= drv("address_1").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_1").ToString.Trim) & "<br>"
         End If
 
         If drv("address_2").ToString.Trim.Length Then
-            full_address &= drv("address_2").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_2").ToString.Trim) & "<br>"
         End If
 
         If drv("address_3").ToString.Trim.Length Then
-            full_address &= drv("address_3").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_3").ToString.Trim) & "<br>"
         End If
 
         If drv("address_4").ToString.Trim.Length Then
-            full_address &= drv("address_4").ToString.Trim & "<br>"
+            full_address &= Server.HtmlEncode(drv("address_4").ToString.Trim) & "<br>"
         End If
 
         If drv("postcode").ToString.Trim.Length Then
-            full_address &= drv("postcode").ToString.Trim
+            full_address &= Server.HtmlEncode(drv("postcode").ToString.Trim)
         End If
 
         If Right(full_address, 4) = "<br>" Then

@@ -232,7 +232,7 @@ Public Class kitchen_search
         ' below throws.
         Dim yp_vpd As System.Web.Routing.VirtualPathData = System.Web.Routing.RouteTable.Routes.GetVirtualPath(Nothing, "YourKitchensProjectRoute", yp_route_value_dict)
         Dim hyp_your_kitchen_title As Web.UI.WebControls.HyperLink = CType(e.Item.FindControl("hyp_your_kitchen_title"), Web.UI.WebControls.HyperLink)
-        hyp_your_kitchen_title.Text = yp.dynamic_title
+        hyp_your_kitchen_title.Text = Server.HtmlEncode(yp.dynamic_title)
         hyp_your_kitchen_title.NavigateUrl = yp_vpd.VirtualPath
         Dim hyp_go_to_your_kitchen As Web.UI.WebControls.HyperLink = CType(e.Item.FindControl("hyp_go_to_your_kitchen"), Web.UI.WebControls.HyperLink)
         hyp_go_to_your_kitchen.NavigateUrl = yp_vpd.VirtualPath

@@ -723,7 +723,7 @@ Public Class list_v2
                 Exit For
             End If
         Next
-        lit_save_add_item_name.Text = saved_item_title
+        lit_save_add_item_name.Text = Server.HtmlEncode(saved_item_title)
         show_panel("save_add")
     End Sub
     Private Sub external_edit_save_event(ByVal sender As Object, ByVal e As EventArgs)
@@ -745,7 +745,7 @@ Public Class list_v2
                 Exit For
             End If
         Next
-        lit_save_edit_item_name.Text = saved_item_title
+        lit_save_edit_item_name.Text = Server.HtmlEncode(saved_item_title)
         show_panel("save_edit")
     End Sub
     Private Sub external_no_changes_saved(ByVal sender As Object, ByVal e As EventArgs)
@@ -767,7 +767,7 @@ Public Class list_v2
                 Exit For
             End If
         Next
-        lit_no_changes.Text = saved_item_title
+        lit_no_changes.Text = Server.HtmlEncode(saved_item_title)
         show_panel("no_changes")
     End Sub
     Private Sub external_edit_save_denied_event(ByVal sender As Object, ByVal e As EventArgs)
@@ -775,7 +775,7 @@ Public Class list_v2
         'save was denied due to locked record
         Dim locked_user_and_time As String = sender.ToString
         Me.pnl_edit.Controls.Clear()
-        lit_save_denied_user_and_time.Text = locked_user_and_time
+        lit_save_denied_user_and_time.Text = Server.HtmlEncode(locked_user_and_time)
         show_panel("save_denied")
 
     End Sub
@@ -784,7 +784,7 @@ Public Class list_v2
         'delete was denied due to locked record
         Dim locked_user_and_time As String = sender.ToString
         Me.pnl_edit.Controls.Clear()
-        lit_delete_denied_user_and_time.Text = locked_user_and_time
+        lit_delete_denied_user_and_time.Text = Server.HtmlEncode(locked_user_and_time)
         show_panel("delete_denied")
     End Sub
     Private Sub external_add_cancel_event(ByVal sender As Object, ByVal e As EventArgs)
@@ -819,7 +819,7 @@ Public Class list_v2
                 Exit For
             End If
         Next
-        lit_cancel_edit_item_name.Text = cancel_item_title
+        lit_cancel_edit_item_name.Text = Server.HtmlEncode(cancel_item_title)
         Me.current_save_mode = 0
         Me.current_edit_id = 0
         Me.current_locked_timestamp = ""
@@ -838,7 +838,7 @@ Public Class list_v2
         Create_ViewState()
         construct_list_content()
         delete_cookie()
-        lit_delete_edit_item_name.Text = delete_item_title
+        lit_delete_edit_item_name.Text = Server.HtmlEncode(delete_item_title)
         show_panel("delete")
     End Sub
     ''' <summary>
@@ -1063,7 +1063,7 @@ Public Class list_v2
                 show_panel("edit")
             ElseIf CType(lock_result(0).ToString, Integer) = 2 Then
                 Dim current_item_locked_by_user_object As New user_base(CType(lock_result(2).ToString, Integer), False)
-                lbl_other_admin_user_name.Text = current_item_locked_by_user_object.screen_name
+                lbl_other_admin_user_name.Text = Server.HtmlEncode(current_item_locked_by_user_object.screen_name)
                 lbl_other_user_lock_time.Text = "on " & CType(lock_result(1).ToString, DateTime).ToString("dd/MM/yyyy") & " at " & CType(lock_result(1).ToString, DateTime).ToString("HH:mm:ss")
                 show_panel("in_use_other")
             End If

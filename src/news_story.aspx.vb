@@ -164,7 +164,7 @@ Public Class news_story
             If current_news_object.retailer_id <> 0 Then
                 Dim related_retailer As New retailer(current_news_object.retailer_id, False)
                 hyp_retailer_information.Text = "Click here"
-                lbl_retailer_information.Text = String.Format(" for more information about {0}.", related_retailer.screen_name)
+                lbl_retailer_information.Text = String.Format(" for more information about {0}.", Server.HtmlEncode(related_retailer.screen_name))
                 ' RetailerRoute must declare retailer_name and retailer_id parameters.
                 Dim my_route_values_retailer As New RouteValueDictionary(New With {.retailer_name = my_class_tools.route_safe(related_retailer.screen_name), .retailer_id = related_retailer.ID})
                 Dim vpd_retailer As VirtualPathData = RouteTable.Routes.GetVirtualPath(Nothing, "RetailerRoute", my_route_values_retailer)

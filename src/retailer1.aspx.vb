@@ -263,7 +263,7 @@ Public Class retailer1
                 ph_other_kitchens.Visible = False
             Else
                 ph_other_kitchens.Visible = True
-                lbl_other_kitchens_company_name.Text = current_retailer.screen_name
+                lbl_other_kitchens_company_name.Text = Server.HtmlEncode(current_retailer.screen_name)
 
                 rpt_slider_slides.DataSource = other_your_projects
                 rpt_slider_slides.DataBind()
@@ -358,26 +358,26 @@ Public Class retailer1
         current_retailer_email_address = current_retailer.email.Trim
 
         ' Instantiate variables
-        lbl_retailer_name.Text = current_retailer.screen_name
-        lbl_contact_details_retailer_name.Text = current_retailer.screen_name
-        lbl_retailer_title_city.Text = current_retailer.address_3.Trim
+        lbl_retailer_name.Text = Server.HtmlEncode(current_retailer.screen_name)
+        lbl_contact_details_retailer_name.Text = Server.HtmlEncode(current_retailer.screen_name)
+        lbl_retailer_title_city.Text = Server.HtmlEncode(current_retailer.address_3.Trim)
 
         ' Build address
         Dim full_address As String = String.Empty
         If current_retailer.address_1.Trim.Length <> 0 Then
-            full_address = full_address & current_retailer.address_1.Trim & "<br>"
+            full_address = full_address & Server.HtmlEncode(current_retailer.address_1.Trim) & "<br>"
         End If
         If current_retailer.address_2.Trim.Length <> 0 Then
-            full_address = full_address & current_retailer.address_2.Trim & "<br>"
+            full_address = full_address & Server.HtmlEncode(current_retailer.address_2.Trim) & "<br>"
         End If
         If current_retailer.address_3.Trim.Length <> 0 Then
-            full_address = full_address & current_retailer.address_3.Trim & "<br>"
+            full_address = full_address & Server.HtmlEncode(current_retailer.address_3.Trim) & "<br>"
         End If
         If current_retailer.address_4.Trim.Length <> 0 Then
-            full_address = full_address & current_retailer.address_4.Trim & "<br>"
+            full_address = full_address & Server.HtmlEncode(current_retailer.address_4.Trim) & "<br>"
         End If
         If current_retailer.postcode.Trim.Length <> 0 Then
-            full_address = full_address & current_retailer.postcode.Trim
+            full_address = full_address & Server.HtmlEncode(current_retailer.postcode.Trim)
         End If
 
         ' Removes the trailing break left when the postcode is blank. Example: address_1 "1 High

@@ -26,7 +26,7 @@ Public Class set_oblavik_retailers
 
                 For Each r As retailer In retailers
                     r.update_oblavik_retailer_flag(1)
-                    sb_feedback.Append("<br>Retailer updated: " & CStr(r.account_number) & "," & r.postcode)
+                    sb_feedback.Append("<br>Retailer updated: " & CStr(r.account_number) & "," & Server.HtmlEncode(r.postcode))
                     int_total += 1
                 Next
 

@@ -109,7 +109,7 @@ Public Class set_retailer_location
 
         If success Then
             ' The selected item's text must be read here, before the selection is cleared below.
-            lbl_feedback.Text = "The location details for " & lst_retailers.SelectedItem.ToString & " have been updated."
+            lbl_feedback.Text = "The location details for " & Server.HtmlEncode(lst_retailers.SelectedItem.ToString) & " have been updated."
         Else
             lbl_feedback.Text = "Location details could not be updated."
         End If

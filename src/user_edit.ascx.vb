@@ -422,7 +422,7 @@ Public Class user_edit
         Dim var_user_base As New user_base(item_id, False)
 
         If var_user_base.ID <> 0 Then
-            lbl_delete_confirmation_user_name.Text = var_user_base.screen_name
+            lbl_delete_confirmation_user_name.Text = Server.HtmlEncode(var_user_base.screen_name)
             pnl_confirm_delete_user.Visible = True
         End If
     End Sub

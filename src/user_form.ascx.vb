@@ -96,13 +96,13 @@ Public Class admin_retailer_user_form
             ' The automatic login account gets no delete button, and its command argument is set
             ' to 0.
             If (r_user.generic_user = 1) Then
-                lbl_retailer_user_full_name.Text = String.Format("{0}", r_user.first_name)
+                lbl_retailer_user_full_name.Text = String.Format("{0}", Server.HtmlEncode(r_user.first_name))
                 lbl_retailer_user_email.Text = "&mdash;"
                 btn_delete_retailer_user.CommandArgument = 0
                 btn_delete_retailer_user.Visible = False
                 lbl_auto_login_account.Visible = True
             Else
-                lbl_retailer_user_full_name.Text = String.Format("{0} {1}", r_user.first_name, r_user.surname)
+                lbl_retailer_user_full_name.Text = String.Format("{0} {1}", Server.HtmlEncode(r_user.first_name), Server.HtmlEncode(r_user.surname))
                 lbl_retailer_user_email.Text = String.Format("{0}", r_user.email)
                 btn_delete_retailer_user.CommandArgument = r_user.ID
                 btn_delete_retailer_user.Visible = True
@@ -119,7 +119,7 @@ Public Class admin_retailer_user_form
         ' rebound.
         If (r_user.ID <> 0) Then
             lb_confirm_delete_retailer_user.CommandArgument = r_user.ID
-            lbl_confirm_delete_full_name.Text = String.Format("{0} {1}", r_user.first_name, r_user.surname)
+            lbl_confirm_delete_full_name.Text = String.Format("{0} {1}", Server.HtmlEncode(r_user.first_name), Server.HtmlEncode(r_user.surname))
             lbl_confirm_delete_email.Text = r_user.email
             pnl_confirm_delete_popup.Visible = True
         Else

@@ -187,7 +187,7 @@ Public Class yourkitchen
 
             'Set link to retailer
             hyp_retailer_information.Text = "Click here"
-            lbl_retailer_information.Text = String.Format("for more information about {0}.", selected_your_kitchen.retailer_name)
+            lbl_retailer_information.Text = String.Format("for more information about {0}.", Server.HtmlEncode(selected_your_kitchen.retailer_name))
 
             ' The anonymous type's property names become the route values, so they must match the
             ' parameters of RetailerRoute.
@@ -206,7 +206,7 @@ Public Class yourkitchen
                 lbl_display_search_text.Text = "to find a display near you."
             End Try
 
-            lbl_your_kitchen_title.Text = current_your_kitchen_SEO_title
+            lbl_your_kitchen_title.Text = Server.HtmlEncode(current_your_kitchen_SEO_title)
 
             'Populate related items
             Dim relateddisplays_your_project_products As your_project_product_collection = New your_project_product_collection
@@ -295,7 +295,7 @@ Public Class yourkitchen
                 ph_other_kitchens.Visible = False
             Else
                 ph_other_kitchens.Visible = True
-                lbl_other_kitchens_company_name.Text = selected_your_kitchen.retailer_name
+                lbl_other_kitchens_company_name.Text = Server.HtmlEncode(selected_your_kitchen.retailer_name)
                 ' DataBind raises rpt_slider_slides_ItemDataBound once per kitchen.
                 rpt_slider_slides.DataSource = other_your_kitchens
                 rpt_slider_slides.DataBind()
