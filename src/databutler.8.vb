@@ -49,9 +49,12 @@ Partial Public Class databutler
             ds = New DataSet
             data_adapter = New MySqlDataAdapter
             data_adapter.SelectCommand = cmd
-            data_adapter.Fill(ds)
-            cso.Close()
-            cso.Dispose()
+            Try
+                data_adapter.Fill(ds)
+            Finally
+                cso.Close()
+                cso.Dispose()
+            End Try
             dt_results = ds.Tables(0)
         End If
 
@@ -95,9 +98,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
 
     End Function
@@ -115,9 +121,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
     End Sub
 
     Public Shared Function get_range_finish_types_csv_by_range_dt(target_range_id As Integer) As DataTable
@@ -131,9 +140,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -149,9 +161,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -179,9 +194,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -217,9 +235,12 @@ Partial Public Class databutler
             ds = New DataSet
             data_adapter = New MySqlDataAdapter
             data_adapter.SelectCommand = cmd
-            data_adapter.Fill(ds)
-            cso.Close()
-            cso.Dispose()
+            Try
+                data_adapter.Fill(ds)
+            Finally
+                cso.Close()
+                cso.Dispose()
+            End Try
             dt_results = ds.Tables(0)
         End If
 
@@ -249,9 +270,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -272,9 +296,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -316,9 +343,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -335,9 +365,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -362,9 +395,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
     End Sub
 
     '###############################################################################################################################################################
@@ -379,9 +415,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -395,9 +434,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -411,9 +453,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -427,9 +472,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -443,9 +491,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -468,9 +519,12 @@ Partial Public Class databutler
             ds = New DataSet
             data_adapter = New MySqlDataAdapter
             data_adapter.SelectCommand = cmd
-            data_adapter.Fill(ds)
-            cso.Close()
-            cso.Dispose()
+            Try
+                data_adapter.Fill(ds)
+            Finally
+                cso.Close()
+                cso.Dispose()
+            End Try
         End With
 
 
@@ -493,9 +547,12 @@ Partial Public Class databutler
             ds = New DataSet
             data_adapter = New MySqlDataAdapter
             data_adapter.SelectCommand = cmd
-            data_adapter.Fill(ds)
-            cso.Close()
-            cso.Dispose()
+            Try
+                data_adapter.Fill(ds)
+            Finally
+                cso.Close()
+                cso.Dispose()
+            End Try
         End With
 
         Return ds.Tables(0)
@@ -512,9 +569,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
     Public Shared Function get_redundant_image_ranges_and_finishes_csvs(image_id As Integer) As DataTable
@@ -528,9 +588,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -599,9 +662,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
@@ -616,9 +682,12 @@ Partial Public Class databutler
         ds = New DataSet
         data_adapter = New MySqlDataAdapter
         data_adapter.SelectCommand = cmd
-        data_adapter.Fill(ds)
-        cso.Close()
-        cso.Dispose()
+        Try
+            data_adapter.Fill(ds)
+        Finally
+            cso.Close()
+            cso.Dispose()
+        End Try
         Return ds.Tables(0)
     End Function
 
