@@ -108,7 +108,7 @@ Partial Public Class databutler
         With myCommand
             ' Collection 13 is excluded here in addition to the three used by the other range name
             ' queries.
-            .CommandText = "SELECT id, range_name, GROUP_CONCAT(DISTINCT id) As complete_range_ids, GROUP_CONCAT(DISTINCT collection_id) As complete_collection_ids FROM ranges WHERE (collection_id <> 9 AND collection_id <> 11 AND collection_id <> 12 AND collection_id <> 13) AND " & construct_multi_collection_id_sql_statement(collection_id_csv) & " group by range_name order by range_name asc"
+            .CommandText = "SELECT id, range_name, GROUP_CONCAT(DISTINCT id) As complete_range_ids, GROUP_CONCAT(DISTINCT collection_id) As complete_collection_ids FROM ranges WHERE ranges.active=1 AND (collection_id <> 9 AND collection_id <> 11 AND collection_id <> 12 AND collection_id <> 13) AND " & construct_multi_collection_id_sql_statement(collection_id_csv) & " group by range_name order by range_name asc"
         End With
 
         Dim myData As DataSet = New DataSet
