@@ -223,7 +223,13 @@ Public Class delete_retailer
                         error_report = error_report & "<p>Retailer record failed to delete: " & ex.Message.ToString & "</p>"
                     End Try
                 End If
+            Else
+                errors = True
+                error_report = error_report & "<p>Retailer record not found.</p>"
             End If
+        Else
+            errors = True
+            error_report = error_report & "<p>Retailer id is not valid.</p>"
         End If
 
         ' The list is rebound whether or not the delete succeeded, so a removed retailer drops out

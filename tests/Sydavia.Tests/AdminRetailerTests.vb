@@ -214,6 +214,13 @@ Public Class AdminRetailerTests
         Assert.Contains("Retailer " & id & " has been deleted.", b.Html)
         Assert.DoesNotContain(name, b.Html)
         Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM retailers WHERE id = @p0", id)) + Rows("user_base", id) + Rows("retailer_displays", id))
+        ' A retailer removed elsewhere while the confirmation was open is reported as not deleted.
+        Dim gone = Db.Unique("Gone shop"), goneId = NewRetailer(gone, Account())
+        b.Get("/delete_retailer.aspx")
+        b.Post(Regex.Match(b.Html, "<td>" & gone & "</td>.*?name=""([^""]*btn_delete_retailer)""", RegexOptions.Singleline).Groups(1).Value)
+        Db.Exec("DELETE FROM retailers WHERE id = @p0", goneId)
+        b.Post("btn_confirm_delete")
+        Assert.Contains("Retailer " & goneId & " was not deleted.", b.Html)
     End Sub
 
     ' ---- A2 area sales manager ----
