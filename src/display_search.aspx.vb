@@ -550,7 +550,7 @@ Public Class display_search
 
         Dim theta As Double = lon1 - lon2
         dist = Math.Sin(deg2rad(lat1)) * Math.Sin(deg2rad(lat2)) + Math.Cos(deg2rad(lat1)) * Math.Cos(deg2rad(lat2)) * Math.Cos(deg2rad(theta))
-        dist = Math.Acos(dist)
+        dist = Math.Acos(Math.Max(-1.0, Math.Min(1.0, dist)))
         dist = rad2deg(dist)
         dist = dist * 60D * 1.1515
 
