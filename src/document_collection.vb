@@ -199,9 +199,9 @@ Public Class document_collection
                                          "ID",
                                          "active",
                                          "readable_document_active",
-                                        "publish_date",
-                                        "headline",
-                                        "story"
+                                        "title",
+                                        "pdf_original_filename",
+                                        "document_type"
                                          }
         dt_list = ct.set_columns_order(dt_list, arr_column_order)
         Return dt_list
