@@ -740,7 +740,7 @@ Public Class documents
     ''' <summary>
     ''' Opens the clicked document in the edit form. Stored flags are converted to numbers, and any
     ''' nonzero value ticks its checkbox. An order_online value of 2 or 3 therefore shows as checked
-    ''' and is saved back as 1 by the edit save.
+    ''' and is kept by the edit save while the box stays checked.
     ''' </summary>
     Protected Sub btn_edit_document_Click(sender As Object, e As EventArgs)
         '==============================================================================================================
@@ -1454,7 +1454,14 @@ Public Class documents
                                         ddoc.Save()
 
                                         'save the file
-                                        Try : hpf.SaveAs(String.Format("{0}{1}.pdf", ppdf_filepath, doc_id)) : Catch ex As Exception : End Try
+                                        Try
+                                            hpf.SaveAs(String.Format("{0}{1}.pdf", ppdf_filepath, doc_id))
+                                        Catch ex As Exception
+                                            ddoc.Delete()
+                                            Try : File.Delete(String.Format("{0}{1}.jpg", Server.MapPath("/uploads/documents/preview_image/"), doc_id)) : Catch ex2 As Exception : End Try
+                                            lbl_feedback.Text = "The document file could not be saved. The document has not been published."
+                                            Exit Sub
+                                        End Try
 
                                     Case ".jpg"
 
@@ -1466,9 +1473,9 @@ Public Class documents
                                         End If
 
                                         'Save all the files
-                                        Dim temp_image_name As String = Path.GetFileName(hpf.FileName.Trim)
+                                        Dim temp_image_name As String = String.Format("{0}.tmp.jpg", Guid.NewGuid().ToString("N"))
 
-                                        ' The JPG is first written under its uploaded name, then a
+                                        ' The JPG is first written under a temporary name, then a
                                         ' resized copy is written as {id}.jpg and the temporary
                                         ' file is removed. Failures while saving or deleting are
                                         ' ignored, so the record stays even without a preview.
@@ -1525,6 +1532,9 @@ Public Class documents
                         setup_page()
 
                         Exit Sub
+                    Else
+                        'no PDF was selected, so no record can be created
+                        lbl_feedback.Text = "You must select a document PDF file. A preview JPG image file is optional."
                     End If
                 End If
             End If
@@ -1708,7 +1718,9 @@ Public Class documents
             mydocument.oblavik = Convert.ToInt16(cb_oblavik_edit.Checked)
 
             'Order online checkbox
-            mydocument.order_online = Convert.ToInt16(cb_order_online_edit.Checked)
+            If Not (cb_order_online_edit.Checked AndAlso mydocument.order_online > 0) Then
+                mydocument.order_online = Convert.ToInt16(cb_order_online_edit.Checked)
+            End If
 
             'Document Type
             mydocument.document_type = lst_document_type_edit.SelectedValue.ToString.Trim

@@ -49,6 +49,10 @@ Partial Public Class AdminContentTests
         b.Post("btn_upload", form)
         Assert.Contains("You must select a document file, an accompanying image file is optional.", b.Html)
         Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM documents WHERE title = @p0", title))
+        ' A preview picture alone is not a document either.
+        b.Post("btn_upload", form, {("fu_1", "cover.jpg", Picture(50, 70))})
+        Assert.Equal("You must select a document PDF file. A preview JPG image file is optional.", b.Text("lbl_feedback"))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM documents WHERE title = @p0", title))
         b.Post("btn_upload", form, {("fu_1", "spring.pdf", Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "%%EOF")), ("fu_1", "cover.jpg", Picture(500, 700))})
         Assert.Equal("Your document has been published.", b.Text("lbl_feedback"))
         Dim id = CLng(Db.Scalar("SELECT id FROM documents WHERE title = @p0", title))
@@ -65,6 +69,11 @@ Partial Public Class AdminContentTests
         b.Post("btn_edit_save")
         Assert.Equal("Your document information has been updated.", b.Text("lbl_feedback"))
         Assert.StartsWith($"{title.ToLower.Replace(" ", "-")}.pdf|20|-2|-2|2|1|2024-02-01|", stored())
+        ' An order-online type of 2 stays while its box stays ticked.
+        Db.Exec("UPDATE documents SET order_online = 2 WHERE id = @p0", id)
+        b.Post(RowButton(b, title, "btn_edit_document"))
+        b.Post("btn_edit_save")
+        Assert.Equal(2, CInt(Db.Scalar("SELECT order_online FROM documents WHERE id = @p0", id)))
     End Sub
 
     ' ---- B27 home carousels ----
