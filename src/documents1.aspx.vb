@@ -154,22 +154,22 @@ Public Class documents1
 
                 ' Optional lines are skipped and required lines are always appended, e.g. "1 High
                 ' St", "", "", "Town", "", "AB1 2CD" gives "1 High St<br>Town<br>AB1 2CD".
-                address = address & tb_address_1.Text.Trim
+                address = address & HttpUtility.HtmlEncode(tb_address_1.Text.Trim)
                 If tb_address_2.Text.Trim.Length Then
-                    address = address & "<br>" & tb_address_2.Text.Trim
+                    address = address & "<br>" & HttpUtility.HtmlEncode(tb_address_2.Text.Trim)
                 End If
 
                 If tb_address_3.Text.Trim.Length Then
-                    address = address & "<br>" & tb_address_3.Text.Trim
+                    address = address & "<br>" & HttpUtility.HtmlEncode(tb_address_3.Text.Trim)
                 End If
 
-                address = address & "<br>" & tb_city_town.Text.Trim
+                address = address & "<br>" & HttpUtility.HtmlEncode(tb_city_town.Text.Trim)
 
                 If tb_county.Text.Trim.Length Then
-                    address = address & "<br>" & tb_county.Text.Trim
+                    address = address & "<br>" & HttpUtility.HtmlEncode(tb_county.Text.Trim)
                 End If
 
-                address = address & "<br>" & tb_postcode.Text.Trim
+                address = address & "<br>" & HttpUtility.HtmlEncode(tb_postcode.Text.Trim)
 
 
                 ' The order of these values must match the placeholders in the e-mail template.
