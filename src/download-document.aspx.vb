@@ -62,9 +62,11 @@ Public Class download_document
 
                     If Not pdf_file Is Nothing Then
 
+                        Response.Clear()
                         Response.ContentType = "application/pdf"
                         Response.AddHeader("content-length", pdf_file.Length.ToString)
                         Response.BinaryWrite(pdf_file)
+                        Response.End()
 
                     End If
 
