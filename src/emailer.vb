@@ -17,7 +17,7 @@ Public Class emailer
     Public Function send_email(ByVal test_mode As Integer) As Boolean
         Try
 
-            Dim ico As New MailMessage
+            Using ico As New MailMessage
             ico.From = New MailAddress(HttpContext.Current.Application("send_from_email_address"))
 
             If test_mode = 1 Then
@@ -48,7 +48,7 @@ Public Class emailer
                 ico.Attachments.Add(New Attachment(attach_file_path))
             End If
 
-            Dim ic_smtp As New SmtpClient(HttpContext.Current.Application("smtp_server"))
+            Using ic_smtp As New SmtpClient(HttpContext.Current.Application("smtp_server"))
 
             If Len(HttpContext.Current.Application("smtp_password")) <> 0 Then
                 ic_smtp.Credentials = New NetworkCredential(HttpContext.Current.Application("send_from_email_address").ToString, HttpContext.Current.Application("smtp_password").ToString)
@@ -60,6 +60,8 @@ Public Class emailer
 
             ic_smtp.Send(ico)
             Return True
+            End Using
+            End Using
 
         Catch ex As Exception
             Return False
