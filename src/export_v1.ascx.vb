@@ -193,6 +193,7 @@ Public Class export_v1
                 Response.End()
 
             Catch ex As Exception
+                Throw
             End Try
 
 
