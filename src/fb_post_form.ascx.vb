@@ -257,12 +257,10 @@ Public Class admin_your_project_fb_post_form
                 Dim fb_page_access_token_api_url As String = String.Format("{2}/{0}?fields=access_token&access_token={1}", facebook_page_id, str_a_t, ConfigurationManager.AppSettings("facebook:GraphUrl"))
 
                 'get page access token
-                Dim webClient As New System.Net.WebClient
-                Dim resultStream As Stream = webClient.OpenRead(fb_page_access_token_api_url)
-                Dim reader As New StreamReader(resultStream)
-                Dim fb_page_token_data As String = reader.ReadToEnd
-                resultStream.Close()
-                reader.Close()
+                Dim fb_page_token_data As String
+                Using webClient As New System.Net.WebClient, resultStream As Stream = webClient.OpenRead(fb_page_access_token_api_url), reader As New StreamReader(resultStream)
+                    fb_page_token_data = reader.ReadToEnd
+                End Using
                 fb_page_token_strings = fb_page_token_data
 
                 'convert string to stream
@@ -301,7 +299,7 @@ Public Class admin_your_project_fb_post_form
 
                 ' GetResponse throws a WebException for error statuses, so those are handled in
                 ' the Catch. The Else branch only sees other non-200 responses.
-                Dim post_response As System.Net.HttpWebResponse = request.GetResponse()
+                Using post_response As System.Net.HttpWebResponse = request.GetResponse()
                 If post_response.StatusCode = System.Net.HttpStatusCode.OK Then
                     Dim post_responseStream As StreamReader = New StreamReader(post_response.GetResponseStream())
                     Dim post_responseString As String = post_responseStream.ReadToEnd()
@@ -310,7 +308,7 @@ Public Class admin_your_project_fb_post_form
                     str_error_message = "An error has occurred whilst making post to Facebook."
                 End If
 
-                post_response.Close()
+                End Using
 
             Catch ex As Exception
                 form_error = True
