@@ -81,22 +81,21 @@ Public Class home
 
             'slider_captions
             Dim image_caption_string As String = String.Empty
-            ' The caption is used as a format string with no arguments. '{{' becomes '{', a lone
-            ' brace throws FormatException, and Nothing throws ArgumentNullException.
-            image_caption_string = String.Format(the_carousel_image.caption)
+            ' The caption is written as a quoted, escaped script string literal. Nothing gives "".
+            image_caption_string = New JavaScriptSerializer().Serialize(If(the_carousel_image.caption, String.Empty))
             If slider_captions_array.Trim.Length <> 0 Then
                 slider_captions_array = slider_captions_array + ","
             End If
-            slider_captions_array = slider_captions_array + """" + image_caption_string + """"
+            slider_captions_array = slider_captions_array + image_caption_string
 
             'slider_hrefs_array
             Dim image_link_string As String = String.Empty
-            ' The link goes through the same format-string handling as the caption.
-            image_link_string = String.Format(the_carousel_image.link)
+            ' The link goes through the same string literal handling as the caption.
+            image_link_string = New JavaScriptSerializer().Serialize(If(the_carousel_image.link, String.Empty))
             If slider_hrefs_array.Trim.Length <> 0 Then
                 slider_hrefs_array = slider_hrefs_array + ","
             End If
-            slider_hrefs_array = slider_hrefs_array + """" + image_link_string + """"
+            slider_hrefs_array = slider_hrefs_array + image_link_string
 
         Next
 

@@ -49,6 +49,8 @@ Public Class PublicCatalogueTests
         Dim file = CStr(Random.Shared.Next(100000000, 999999999)), caption = Db.Unique("Caption"), otherPage = CStr(Random.Shared.Next(100000000, 999999999))
         Db.Exec("INSERT INTO carousel_images (page_id, image_filename, caption, link, image_position, active) VALUES (1, @p0, @p1, '/OurKitchens', 30, 1)", file, caption)
         Db.Exec("INSERT INTO carousel_images (page_id, image_filename, caption, link, image_position, active) VALUES (2, @p0, 'Oblavik', '', 30, 1)", otherPage)
+        Dim quoted = "The ""Alto"" " & Db.Unique("kitchen")
+        Db.Exec("INSERT INTO carousel_images (page_id, image_filename, caption, link, image_position, active) VALUES (1, @p0, @p1, '/OurKitchens', 30, 1)", CStr(Random.Shared.Next(100000000, 999999999)), quoted)
         ' Dated after every kitchen and story already there, so these are the latest.
         Dim latest = CDate(Db.Scalar("SELECT GREATEST(NOW(), COALESCE((SELECT MAX(project_date) FROM your_projects), NOW()), COALESCE((SELECT MAX(publish_date) FROM news), NOW()))")).AddDays(1)
         Dim shop = Db.Unique("Home Shop")
@@ -69,6 +71,8 @@ Public Class PublicCatalogueTests
         Assert.Equal(HttpStatusCode.OK, b.Status)
         Assert.Matches("slider_1 = new slider\(""slider_1"",""https://images.example/uploads/web/"",\[[^\]]*""" & file & ".jpg""[^\]]*\],\[[^\]]*'50% 30%'[^\]]*\],""title"",\[[^\]]*""" & caption & """[^\]]*\],\[[^\]]*""/OurKitchens""[^\]]*\]\);", html)
         Assert.DoesNotContain(otherPage, html)
+        ' A caption with quotes stays one script string.
+        Assert.Contains("""" & quoted.Replace("""", "\""") & """", html)
         Assert.Contains("<div id=""slider_1""", html)
         Assert.Contains("<p id=""title""></p>", html)
         For i = 1 To 3
