@@ -206,7 +206,7 @@ Public Class image_manager
             If (lst_image_types.SelectedValue.ToString = "range_units" Or lst_image_types.SelectedValue.ToString = "retailer_images") Then
 
                 'config path
-                Dim sFolderPath As String = Server.MapPath("/images/") & lst_image_types.SelectedValue.ToString & "/"
+                Dim sFolderPath As String = Server.MapPath("~/images/") & lst_image_types.SelectedValue.ToString & "/"
 
                 'create folder if it doesnt exist
                 If Not Directory.Exists(sFolderPath) Then
@@ -478,7 +478,7 @@ Public Class image_manager
         Dim sFileName As String = btn.CommandArgument.ToString.Trim
 
         'delete file
-        File.Delete(Server.MapPath("/images/range_units/" & sFileName))
+        File.Delete(Server.MapPath("~/images/range_units/" & sFileName))
 
         'refresh folders
         populate_existing_range_units_files()
@@ -524,7 +524,7 @@ Public Class image_manager
         Dim sFileName As String = btn.CommandArgument.ToString.Trim
 
         'delete file
-        File.Delete(Server.MapPath("/images/retailer_images/" & sFileName))
+        File.Delete(Server.MapPath("~/images/retailer_images/" & sFileName))
 
         'refresh folders
         populate_existing_retailer_image_files()
