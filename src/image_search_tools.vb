@@ -8,11 +8,11 @@ Public Class image_search_tools
     Private _product_id_csv As String
     Public Property product_id_csv() As String
         Get
-            ' Each loader leaves "id," for every row. Reading drops one trailing comma and stores
-            ' the shorter value back, so ids 4 and 9 give "4,9". Nothing or "" comes back
+            ' Each loader leaves "id," for every row. Reading drops one trailing comma from the
+            ' returned value only, so ids 4 and 9 give "4,9". Nothing or "" comes back
             ' unchanged.
             If Right(_product_id_csv, 1) = "," Then
-                _product_id_csv = Left(_product_id_csv, Len(_product_id_csv) - 1)
+                Return Left(_product_id_csv, Len(_product_id_csv) - 1)
             End If
             Return _product_id_csv
         End Get
@@ -38,8 +38,8 @@ Public Class image_search_tools
         products_dt = databutler.get_all_product_ids()
 
         For Each dr As DataRow In products_dt.Rows
-            ' This writes the field, not the property, so the trailing comma stays until the next
-            ' read.
+            ' This writes the field, not the property, so the trailing comma stays in the stored
+            ' value.
             _product_id_csv &= dr("id") & ","
         Next
 
