@@ -68,9 +68,12 @@ Public Class import_documents
         mySqlCmd.CommandText = sql.ToString
         ds = New DataSet
         mySqlDataAdapter.SelectCommand = mySqlCmd
-        mySqlDataAdapter.Fill(ds)
-        mySqlConn.Close()
-        mySqlConn.Dispose()
+        Try
+            mySqlDataAdapter.Fill(ds)
+        Finally
+            mySqlConn.Close()
+            mySqlConn.Dispose()
+        End Try
 
         dt = ds.Tables(0)
 
