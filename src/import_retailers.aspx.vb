@@ -100,6 +100,7 @@ Public Class import_retailers
             Dim sr As New StreamReader(current_source_file_path)
             Dim count As Integer = 0
 
+            Try
             Do While sr.Peek <> -1
 
                 line = sr.ReadLine.ToString
@@ -114,6 +115,8 @@ Public Class import_retailers
 
                     Dim col_count As Integer = 0
                     For Each itm As String In items
+
+                        If col_count >= new_dt_source_data.Columns.Count Then Exit For
 
                         itm = itm.ToString.Trim
 
@@ -144,7 +147,9 @@ Public Class import_retailers
             dt_source_data = new_dt_source_data
             new_dt_source_data = Nothing
 
+            Finally
             sr.Close()
+            End Try
 
         End If
 
