@@ -30,7 +30,7 @@ Public Class inbound_retailer_data
     ''' quoted field do not split it. The quotes stay in the value: a,"b, c",d gives a | "b, c" | d.
     ''' </summary>
     Dim regex_csv_parser As Regex = New Regex(",(?=(?:[^""]*""[^""]*"")*(?![^""]*""))")
-    Dim regex_email_parser As Regex = New Regex("\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*")
+    Dim regex_email_parser As Regex = New Regex("^\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*$")
     Dim dt_retailer_structure As New DataTable
 
     ''' <summary>
@@ -79,7 +79,7 @@ Public Class inbound_retailer_data
                 Dim row_csv As String = String.Empty
                 Dim row_counter As Integer = 0
 
-                Dim csv_file_stream_reader As StreamReader = New StreamReader(target_csv_path & target_csv_filename)
+                Using csv_file_stream_reader As StreamReader = New StreamReader(target_csv_path & target_csv_filename)
 
                 'Loop through each row, doing one row at a time
                 While csv_file_stream_reader.Peek <> -1
@@ -286,7 +286,7 @@ Public Class inbound_retailer_data
                             dt_new_row.Item("error_message") = "Account number is missing. Numeric value required."
                             dt_validation_error_table.Rows.Add(dt_new_row)
 
-                        ElseIf IsNumeric(account_number_value) = False Then
+                        ElseIf IsNumeric(account_number_value) = False OrElse CDbl(account_number_value) < Integer.MinValue OrElse CDbl(account_number_value) > Integer.MaxValue Then
                             error_processing_occured = True
                             log.AppendLine("Error on row " & row_counter & ". Account number is not a number. Numeric value required.")
 
@@ -371,7 +371,9 @@ Public Class inbound_retailer_data
                         email.construct_email_body_auto_update_retailer_validation_error(context.Server.MapPath("/email_templates/retailer_update_error.html"), dt_row_data, dt_validation_error_table)
                         email.recipients = "retailer-alerts@mailhost.example"
                         Try
-                            email.send_email(0)
+                            If Not email.send_email(0) Then
+                                context.Response.Write("<p>Validation errors on row " & row_counter & " could not be emailed.</p>")
+                            End If
                         Catch ex As Exception
                             'not possible to send email
                         End Try
@@ -561,6 +563,7 @@ Public Class inbound_retailer_data
                 End While
 
                 csv_file_stream_reader.Close()
+                End Using
 
             Else
                 continue_processing = False
@@ -569,7 +572,8 @@ Public Class inbound_retailer_data
         End If
 
         ' continue_processing only reflects the file type and file exists checks. Rows that failed
-        ' validation still end with this completion message and are reported only by email.
+        ' validation still end with this completion message and are reported by email, or in the
+        ' response when that email cannot be sent.
         If continue_processing = True Then
             context.Response.Write("PROCESS COMPLETE - view debug log/emails for details")
         Else
