@@ -171,6 +171,7 @@ Public Class kitchen_search
                         ' Matches are summed over all ranges, so a finish type or feature found in
                         ' two ranges counts twice.
                         your_projects_dt.Rows(c).Item("match_count") += match_count
+                        If your_projects_dt.Rows(c).Item("match_names_csv").ToString.Trim.Length <> 0 And match_names_csv.Trim.Length <> 0 Then your_projects_dt.Rows(c).Item("match_names_csv") &= ","
                         your_projects_dt.Rows(c).Item("match_names_csv") &= match_names_csv
                     End If
                 Next

@@ -133,6 +133,10 @@ Public Class PublicKitchensNewsTests
         Dim best = NewKitchen(retailer, 1, Now.AddDays(-10), NewProduct(NewRange(rangeA, f1, f2), ft, Db.Unique("White")))
         Dim second = NewKitchen(retailer, 1, Now, NewProduct(NewRange(rangeB, f1), ft, Db.Unique("Grey")))
         NewKitchen(retailer, 1, Now, NewProduct(NewRange(rangeC), NewFinishType(Db.Unique("Satin")), Db.Unique("Blue")))
+        ' A kitchen whose products come from two matching ranges lists each range's matches apart.
+        Dim satin = NewFinishType(Db.Unique("Satin"))
+        NewKitchen(retailer, 1, Now.AddDays(-20), NewProduct(NewRange(Db.Unique("Eda"), f1), satin, Db.Unique("Red")), NewProduct(NewRange(Db.Unique("Fay"), f2), satin, Db.Unique("Tan")))
+        Dim names = Function(f As Long) CStr(Db.Scalar("SELECT name FROM features WHERE id = @p0", f))
 
         Dim b As New Browser
         b.Get("/YourKitchens/Search")
@@ -142,6 +146,8 @@ Public Class PublicKitchensNewsTests
         Assert.DoesNotContain($">{rangeC} for ", b.Html)
         Assert.Contains($"/images/your_projects/{best}/thumbnail/{FirstImage("your_project_fader_images", "your_project_id", best)}.jpg""", b.Html)
         Assert.Contains($"/{second}"">{rangeB} for ", b.Html)
+        Assert.DoesNotContain(names(f1) & names(f2), b.Html)
+        Assert.DoesNotContain(names(f2) & names(f1), b.Html)
 
         b.Post("lb_search_again")
         b.Post("btn_kitchen_search", New Dictionary(Of String, String) From {{$"finish_type_cb_{ft}", Nothing}, {$"feature_cb_{f1}", Nothing}, {$"feature_cb_{f2}", Nothing}})
