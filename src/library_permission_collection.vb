@@ -133,7 +133,7 @@ Public Class library_permission_collection
         End If
 
         'Now we should have a list with only one of each applicable ID in it
-        For Each cid As Integer In these_collection_ids
+        For Each cid As Integer In New HashSet(Of Integer)(these_collection_ids)
             ' Every new default permission is created active and unlocked.
             Dim new_lp As New library_permission
             With new_lp
