@@ -215,13 +215,13 @@ Public Class location_tools
             req.Timeout = 10000
             req.Method = "GET"
 
-            Dim response As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
+            Using response As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
 
             If response.StatusCode = HttpStatusCode.OK Then
                 Dim responseStream As New StreamReader(response.GetResponseStream())
                 responseString = responseStream.ReadToEnd()
             End If
-            response.Close()
+            End Using
         Catch ex As Exception
             responseString = "An error occurred: " & ex.Message.ToString
         End Try
