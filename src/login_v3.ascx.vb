@@ -70,7 +70,7 @@ Public Class login_v3
 
         'stop the browser caching the page so the login and logout buttons update properly
         Response.Cache.SetCacheability(HttpCacheability.NoCache)
-        Dim myUrl = HttpContext.Current.Request.Url.AbsoluteUri.ToString()
+        Dim myUrl = HttpContext.Current.Request.Url.AbsolutePath.ToString()
 
         get_requested_view_mode()
 
@@ -314,7 +314,7 @@ Public Class login_v3
                 Dim security As New security_tools
                 ' The stored salt is prefixed to the typed password and hashed, then compared with
                 ' the stored hash.
-                Dim entered_salt_and_password As String = security.get_hash(currentUser.salt & tb_password.Text)
+                Dim entered_salt_and_password As String = security.get_hash(currentUser.salt & tb_password.Text.Trim)
                 If entered_salt_and_password = currentUser.password Then
                     'the email and password matches . Login successful.
 
@@ -437,6 +437,8 @@ Public Class login_v3
                 Dim reset_token As String = Guid.NewGuid.ToString()
                 Dim reset_request_timestamp As String = Now.ToString("yyyy-MM-dd HH:mm:ss")
                 validation_link = "https://www.sydavia.example/" & logout_url & "?vm=3&rt=" & reset_token
+                Dim previous_reset_token = currentUser.reset_token
+                Dim previous_reset_request_timestamp = currentUser.reset_request_timestamp
 
                 With currentUser
                     ' Setting a token also blocks sign-in until the reset is completed.
@@ -453,7 +455,12 @@ Public Class login_v3
                 reset_password_email.construct_email_body_password_reset(Server.MapPath("/email_templates/password_reset.html"), arr_details)
                 reset_password_email.recipients = currentUser.email
                 Try
-                    reset_password_email.send_email(0)
+                    If Not reset_password_email.send_email(0) Then
+                        'the email could not be sent, so put back the previous reset details
+                        currentUser.reset_token = previous_reset_token
+                        currentUser.reset_request_timestamp = previous_reset_request_timestamp
+                        currentUser.Save()
+                    End If
 
                 Catch ex As Exception
 
