@@ -377,7 +377,7 @@ Public Class news_product
         ' id > 0 means we got a row back
         populate_object(target_record)
         'we have a record
-        If Me.ID <> 0 Then
+        If target_record.Rows.Count = 1 AndAlso Me.ID <> 0 Then
             'is anyone editing ?
             If Me.lock_user_id = 0 Then
                 'no-one editing, return a message and lock it
