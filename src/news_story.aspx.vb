@@ -192,6 +192,7 @@ Public Class news_story
                 Dim associated_ranges As New range_collection
                 associated_ranges.get_active_public_current_ranges_by_product_id_csv(csv_product_ids)
                 If associated_ranges.Count <> 0 Then
+                    bl_associated_ranges.Items.Clear()
                     For Each ar As range In associated_ranges
                         Dim my_range_route_values As New RouteValueDictionary(New With {.collection_name = my_class_tools.route_safe(ar.collection_name), .range_name = my_class_tools.route_safe(ar.range_name), .range_id = ar.ID})
                         ' RangeRoute must declare collection_name, range_name and range_id

@@ -222,6 +222,9 @@ Public Class PublicKitchensNewsTests
         Assert.Matches($"<a[^>]*href=""/OurKitchens/[^/""]+/{rangeName.Replace(" ", "-")}/{range}"">{rangeName}</a>", b.Html)
         Assert.Contains($"/Retailers/{shop.Replace(" ", "-")}/{retailer}", b.Html)
         Assert.DoesNotContain("No related items.", b.Html)
+        ' A postback of the story still lists its range once.
+        b.Post(Nothing)
+        Assert.Equal(1, Regex.Matches(Regex.Match(b.Html, "bl_associated_ranges"">.*?</ul>", RegexOptions.Singleline).Value, "<li>").Count)
 
         b.Get($"/News/Draft/{hidden}")
         Assert.Contains("No related items.", b.Html)
