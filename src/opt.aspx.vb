@@ -14,7 +14,7 @@ Public Class _default4
 
             ' With an empty UID or any other v nothing is recorded and hf_rid stays empty, which
             ' later makes the button do nothing.
-            If ((uid.Trim.Length <> 0) And ((v = 1) Or (v = 2))) Then
+            If ((uid IsNot Nothing AndAlso uid.Trim.Length <> 0) AndAlso ((v = "1") OrElse (v = "2"))) Then
                 Dim o_external_sydavia_contact As New external_sydavia_contact
                 o_external_sydavia_contact.get_external_sydavia_contact_by_UID(uid)
 
