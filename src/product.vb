@@ -566,8 +566,8 @@ Public Class product
                 Me.lock_user_id = edit_user_id
                 Me.Save()
                 lock_success = 1 'worked!
-                resultMessage = ""
-                existing_lock_user_id = 0
+                resultMessage = Me.lock_timestamp
+                existing_lock_user_id = Me.lock_user_id
             Else
                 'another user is trying to edit
                 If Me.lock_user_id = edit_user_id Then
