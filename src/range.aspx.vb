@@ -433,7 +433,7 @@ Public Class rangeBACKUP
                 End If
 
                 'populpate finish_type(s)
-                If int_previous_finish_type_id = 0 Or int_current_finish_type_id <> int_previous_finish_type_id Then
+                If int_previous_finish_type_id = 0 Or int_current_range_id <> int_previous_range_id Or int_current_finish_type_id <> int_previous_finish_type_id Then
                     ' The count is reset to 0 on each new range, so " with " separates finish
                     ' types only inside one range.
                     int_finish_type_non_empty_count += 1
