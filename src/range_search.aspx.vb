@@ -177,7 +177,7 @@ Public Class range_search
         all_active_public_ranges_dt = all_active_public_ranges.get_active_public_site_ranges_dt
 
         'Alter the DataTable here (add columns, etc.)...
-        all_active_public_ranges_dt.Columns.Add("match_count")
+        all_active_public_ranges_dt.Columns.Add("match_count", GetType(Integer))
         all_active_public_ranges_dt.Columns.Add("match_names_csv")
 
         ' The loop runs backwards because rows are removed by index inside it; going forwards
