@@ -443,8 +443,10 @@ Public Class redundant_coll
                     locked_timestamp = String.Empty
                     locked_user_id = 0
                 End If
-                locked_timestamp = Me.lock_timestamp
-                locked_user_id = Me.lock_user_id
+                If success = 2 Then
+                    locked_timestamp = Me.lock_timestamp
+                    locked_user_id = Me.lock_user_id
+                End If
             End If
         Else
             'no record found: reset values
