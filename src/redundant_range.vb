@@ -446,9 +446,9 @@ Public Class redundant_range
                     existing_lock_timestamp = ""
                     existing_lock_user_id = 0
                 End If
-                existing_lock_timestamp = Me.lock_timestamp
-                existing_lock_user_id = Me.lock_user_id
             End If
+            existing_lock_timestamp = Me.lock_timestamp
+            existing_lock_user_id = Me.lock_user_id
         Else
             'invalid record id, continue with zero values
             request_lock_result = 0
