@@ -488,14 +488,17 @@ Public Class retailer_update_details
         ' Retailer folder.
         emailer_tool.construct_email_body_retailer_update_details_confirm(Server.MapPath("/email_templates/sydavia_update_details_confirm.html"), accept_decline_array, details_changed)
         emailer_tool.recipients = "updates@retailer-portal.example"
-        ' A send failure is ignored. The pending data and the review status are already saved, and
-        ' the confirmation panel is shown either way.
+        ' On a send failure the pending data and the review status are already saved. The form
+        ' stays shown under the new token so the retailer can submit again.
         Try
-            emailer_tool.send_email(0)
+            If Not emailer_tool.send_email(0) Then
+                current_update_token = retailer_details_update_token
+                Exit Sub
+            End If
         Catch ex As Exception
 
         End Try
-        ' The form is hidden and the confirmation shown even when the email was not sent.
+        ' The form is hidden and the confirmation shown once the email was sent.
         pnl_update_details_form.Visible = False
         pnl_update_details_confirmation.Visible = True
     End Sub
