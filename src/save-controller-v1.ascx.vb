@@ -73,6 +73,10 @@ Public Class save_controller_v1
 
             change_detected = True
 
+        ElseIf IsNothing(ds_original) And IsNothing(ds_new) Then
+
+            change_detected = False
+
         ElseIf ds_original.Tables.Count <> ds_new.Tables.Count Then
 
             change_detected = True
