@@ -175,7 +175,7 @@ Public Class search_tools
 		Dim my_region_info As New RegionInfo(New CultureInfo("en-GB", False).LCID)
 		Dim country_names As New List(Of String)
 		For Each my_culture_info In CultureInfo.GetCultures(CultureTypes.SpecificCultures)
-			my_region_info = New RegionInfo(New CultureInfo(my_culture_info.Name, False).LCID)
+			my_region_info = New RegionInfo(my_culture_info.Name)
 			If country_names.Contains(my_region_info.DisplayName.ToString) = False Then
 				country_names.Add(my_region_info.DisplayName.ToString)
 			End If
@@ -238,8 +238,10 @@ Public Class search_tools
 					End If
 
 					Try
-						lat_long_city_county.Add(google_response_xml.SelectSingleNode("/GeocodeResponse/result/address_component[type = 'postal_town']/long_name").InnerText)
-						lat_long_city_county.Add(google_response_xml.SelectSingleNode("/GeocodeResponse/result/address_component[type = 'administrative_area_level_2']/long_name").InnerText)
+						Dim town_name As String = google_response_xml.SelectSingleNode("/GeocodeResponse/result/address_component[type = 'postal_town']/long_name").InnerText
+						Dim county_name As String = google_response_xml.SelectSingleNode("/GeocodeResponse/result/address_component[type = 'administrative_area_level_2']/long_name").InnerText
+						lat_long_city_county.Add(town_name)
+						lat_long_city_county.Add(county_name)
 					Catch ex As Exception
 						lat_long_city_county.Add(google_response_xml.SelectSingleNode("/GeocodeResponse/result/address_component[type = 'locality']/long_name").InnerText)
 						lat_long_city_county.Add(google_response_xml.SelectSingleNode("/GeocodeResponse/result/address_component[type = 'administrative_area_level_1']/long_name").InnerText)
