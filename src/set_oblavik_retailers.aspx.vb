@@ -50,6 +50,7 @@ Public Class set_oblavik_retailers
                                             .ConnectionString
 
         Dim conn_db As New MySqlConnection(conn_string)
+        Try
         conn_db.Open()
         Dim cmd_db As New MySqlCommand
         cmd_db.Connection = conn_db
@@ -67,9 +68,11 @@ Public Class set_oblavik_retailers
         ds_temp = New DataSet
         da_temp.Fill(ds_temp)
 
+        Finally
         'close db connection
         conn_db.Close()
         conn_db.Dispose()
+        End Try
 
         Return ds_temp.Tables(0)
 
