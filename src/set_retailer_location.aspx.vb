@@ -101,7 +101,7 @@ Public Class set_retailer_location
                         lng = node.SelectSingleNode("lng").InnerText
                     Next
 
-                    r.update_location_data(CDec(lat), CDec(lng))
+                    r.update_location_data(XmlConvert.ToDecimal(lat), XmlConvert.ToDecimal(lng))
                     success = True
                 End If
             End If
