@@ -81,7 +81,7 @@ Public Class sydavia_event_registration
                     ' A zero ID is taken to mean no event exists for this number.
                     If current_company_event.ID <> 0 Then
                         'we have a valid event - now lets see where we are with registration.
-                        If DateDiff(DateInterval.Day, Now(), CType(current_company_event.registration_opening_date, Date)) > 0 Then
+                        If DateDiff(DateInterval.Day, Today(), CType(current_company_event.registration_opening_date, Date)) > 0 Then
                             'event not open for registration yet, show opening date
                             current_view_mode = 2
                         ElseIf DateDiff(DateInterval.Day, Now(), CType(current_company_event.registration_closing_date, Date)) < 0 Then

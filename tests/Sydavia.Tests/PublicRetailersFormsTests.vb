@@ -180,6 +180,9 @@ Public Class PublicRetailersFormsTests
         b.Get($"/Registration/{AddEvent(Db.Unique("Future day"), 2, 5)}")
         Assert.Contains("Registration opens on", b.Html)
         Assert.DoesNotContain("tb_register_company_name", b.Html)
+        ' Registration opening tomorrow is not open yet at any time of today.
+        b.Get($"/Registration/{AddEvent(Db.Unique("Next day"), 1, 5)}")
+        Assert.Contains("Registration opens on", b.Html)
         b.Get($"/Registration/{AddEvent(Db.Unique("Past day"), -5, -1)}")
         Assert.Contains("Registration for this event is now closed.", b.Html)
         Assert.DoesNotContain("tb_register_company_name", b.Html)
