@@ -248,9 +248,8 @@ Public Class temp_retailer
     ''' <summary>
     ''' Rebuilds the snapshot from the current property values into a new DataSet named
     ''' "TempRetailer" with one table, "temp_retailers", and replaces any earlier snapshot. Later
-    ''' property changes are not reflected until this runs again. update_token must not be Nothing
-    ''' here, so call this after populate_object or after setting the token; an empty string is
-    ''' fine.
+    ''' property changes are not reflected until this runs again. An update_token that is Nothing
+    ''' is stored as DBNull, as is an empty string.
     ''' </summary>
     Public Sub refresh_audit_dataset()
         audit_dataset = New DataSet("TempRetailer")
@@ -281,10 +280,10 @@ Public Class temp_retailer
 
         Dim dr_temp_retailer As DataRow = dt_temp_retailer.NewRow
         dr_temp_retailer.Item("retailer_id") = retailer_id
-        ' This reads as (Length = 0) = False, that is, the token is not blank. A blank or
-        ' whitespace-only token is stored as DBNull. This reverses populate_object mapping DBNull
-        ' to String.Empty, so a token that was NULL on load is NULL again in the snapshot.
-        If update_token.Trim.Length = 0 = False Then
+        ' A token that is Nothing, blank or whitespace-only is stored as DBNull. This reverses
+        ' populate_object mapping DBNull to String.Empty, so a token that was NULL on load is NULL
+        ' again in the snapshot.
+        If Not String.IsNullOrWhiteSpace(update_token) Then
             dr_temp_retailer.Item("update_token") = update_token
         Else
             dr_temp_retailer.Item("update_token") = DBNull.Value
