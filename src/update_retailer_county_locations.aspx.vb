@@ -16,6 +16,7 @@ Public Class update_retailer_county_locations
         Me.lit_feedback.Text = String.Empty
 
         Dim int_total As Integer = 0
+        Dim sb_failures As New System.Text.StringBuilder
         Dim r_collection = New retailer_collection
         r_collection.get_all_index_items()
 
@@ -54,12 +55,12 @@ Public Class update_retailer_county_locations
                     End With
                 End If
             Catch ex As Exception
-
+                sb_failures.AppendFormat("<br />Postcode '{0}' ({1}): {2}", Server.HtmlEncode(r.postcode), Server.HtmlEncode(r.country), Server.HtmlEncode(ex.Message))
             End Try
         Next
 
 
-        Me.lit_feedback.Text = String.Format("{0} of {1} retailers locations updated at {2}", int_total, r_collection.Count, Now.ToString)
+        Me.lit_feedback.Text = String.Format("{0} of {1} retailers locations updated at {2}", int_total, r_collection.Count, Now.ToString) & sb_failures.ToString
 
     End Sub
 
