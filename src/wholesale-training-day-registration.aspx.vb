@@ -191,6 +191,8 @@ Partial Public Class _default2
             Next
             If chosen_kmt_date_id.Trim.Length = 0 Then
                 validation_failure = True
+            ElseIf (New km_training_date(CInt(chosen_kmt_date_id))).fully_booked = 1 Then
+                validation_failure = True
             End If
         End If
 
@@ -198,7 +200,7 @@ Partial Public Class _default2
         If Not validation_failure Then
 
             ' The date is reloaded by ID and its date value is copied onto the reservation. The
-            ' fully booked flag is not checked again here.
+            ' fully booked flag was checked again during validation above.
             Dim chosen_date As New km_training_date(CInt(chosen_kmt_date_id))
 
             Dim kmt_reservation As New km_training_reservation

@@ -231,6 +231,12 @@ Public Class PublicRetailersFormsTests
             Assert.Contains("Please enter the retailer name", b.Html)
             Assert.Equal(0L, CLng(Db.Scalar("SELECT COUNT(*) FROM km_training_reservations WHERE retailer_name = @p0", refused)))
         Next
+        ' A date booked out after the form was opened takes no booking.
+        Dim late = Db.Unique("Late")
+        b.Get("/wholesale-training-day-registration.aspx")
+        Db.Exec("UPDATE km_training_dates SET fully_booked = 1 WHERE id = @p0", date_id)
+        b.Post("btn_submit", TrainingForm(late, date_id))
+        Assert.Equal(0L, CLng(Db.Scalar("SELECT COUNT(*) FROM km_training_reservations WHERE retailer_name = @p0", late)))
     End Sub
 
 End Class
