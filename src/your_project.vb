@@ -346,7 +346,7 @@ Public Class your_project
         ElseIf Not IsDBNull(dr("retailer_trading_name")) And dr("retailer_trading_name").ToString.Trim.Length <> 0 Then
             retailer_name = dr("retailer_trading_name")
         Else
-            retailer_name = dr("retailer_name")
+            retailer_name = dr("retailer_name").ToString
         End If
 
         If IsDBNull(dr("retailer_location")) Then
@@ -574,7 +574,7 @@ Public Class your_project
             End If
 
         Else
-            my_dynamic_title = my_readable_project_type
+            my_dynamic_title = ""
 
         End If
 
@@ -593,7 +593,7 @@ Public Class your_project
 
         ' Only the first character is upper-cased. The rest, including the lower-cased type word,
         ' stays as built.
-        my_dynamic_title = UCase(Left(my_dynamic_title, 1)) & Right(my_dynamic_title, my_dynamic_title.Length - 1)
+        my_dynamic_title = UCase(Left(my_dynamic_title, 1)) & Mid(my_dynamic_title, 2)
 
         dynamic_SEO_title = my_dynamic_title
         range_id_csv = my_range_id_csv

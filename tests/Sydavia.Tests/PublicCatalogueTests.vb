@@ -80,7 +80,7 @@ Public Class PublicCatalogueTests
             Assert.Contains($"location.href='/News/{headlines(i).Replace(" ", "-")}/{stories(i)}'", html)
             Assert.Contains(headlines(i), html)
         Next
-        Assert.Contains($"Kitchen kitchen in {shop} Town", html)
+        Assert.Contains($"Kitchen in {shop} Town", html)
         Assert.DoesNotContain($"/YourKitchen/{kitchens(0)}'", html)
         Assert.DoesNotContain(headlines(0), html)
         Assert.DoesNotContain(hidden, html)

@@ -64,7 +64,7 @@ Public Class PublicKitchensNewsTests
         Assert.Equal(HttpStatusCode.OK, b.Status)
         Assert.Contains($"background-image:url(/images/your_projects/{shown}/thumbnail/{FirstImage("your_project_fader_images", "your_project_id", shown)}.jpg)", b.Html)
         Assert.Contains($"location.href='/YourKitchens/{shop.Replace(" ", "-")}/YourKitchen/{shown}'", WebUtility.HtmlDecode(b.Html))
-        Assert.Contains($"Kitchen kitchen in {shop} Town", b.Html)
+        Assert.Contains($"Kitchen in {shop} Town", b.Html)
         Assert.DoesNotContain($"/YourKitchen/{hidden}'", WebUtility.HtmlDecode(b.Html))
     End Sub
 
