@@ -70,7 +70,7 @@ Public Class your_project_collection
                 ElseIf Not IsDBNull(dr("retailer_trading_name")) And dr("retailer_trading_name").ToString.Trim.Length <> 0 Then
                     .retailer_name = dr("retailer_trading_name")
                 Else
-                    .retailer_name = dr("retailer_name")
+                    .retailer_name = dr("retailer_name").ToString
                 End If
 
                 If IsDBNull(dr("retailer_location")) Then
