@@ -260,7 +260,7 @@ Public Class admin_your_project_product_form
             ' populate_ranges_list and populate_retailer_display_products_list read their filter
             ' ids from the session.
             Session("project_product_collection_" & item_id) = lst_retailer_display_collections.SelectedValue
-            Session("project_product_range_" & item_id) = lst_retailer_display_ranges.SelectedValue
+            Session("project_product_range_" & item_id) = 0
             Session("project_product_product_" & item_id) = lst_retailer_display_products.SelectedValue
 
             lst_retailer_display_ranges.ClearSelection()
