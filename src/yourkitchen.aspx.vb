@@ -488,7 +488,7 @@ Public Class yourkitchen
                 ' Rows are sorted by range name, then finish type name. Example rows (Range A,
                 ' Gloss, "White,Grey,"), (Range A, Matt, "Blue,"), (Range B, Gloss, "Red,") give
                 ' "Range A in Gloss White and Grey with Matt Blue with Range B in Gloss Red".
-                If previous_finish_type_id = 0 Or current_finish_type_id <> previous_finish_type_id Then
+                If previous_finish_type_id = 0 Or current_finish_type_id <> previous_finish_type_id Or current_range_id <> previous_range_id Then
 
                     counter = counter + 1
                     If counter > 1 Then
