@@ -203,8 +203,8 @@ Public Class display_search
 
                 ' If several results come back, the location of the last one is kept.
                 For Each node As XmlNode In location_nodes
-                    lat = CDec(node.SelectSingleNode("lat").InnerText.Trim)
-                    lng = CDec(node.SelectSingleNode("lng").InnerText.Trim)
+                    lat = XmlConvert.ToDecimal(node.SelectSingleNode("lat").InnerText.Trim)
+                    lng = XmlConvert.ToDecimal(node.SelectSingleNode("lng").InnerText.Trim)
                 Next
 
                 ' lat and lng stay Nothing when the response has no location nodes, and that case

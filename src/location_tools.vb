@@ -184,10 +184,10 @@ Public Class location_tools
                         ' When Google returns several results, each pass overwrites the last, so
                         ' the last location wins.
                         For Each node As XmlNode In locationNodes
-                            ' The text is converted implicitly to Decimal. A non-numeric value
-                            ' throws and lands in the inner Catch.
-                            latitude = node.SelectSingleNode("lat").InnerText.Trim
-                            longitude = node.SelectSingleNode("lng").InnerText.Trim
+                            ' The text is read as an XML decimal, whatever the server culture. A
+                            ' non-numeric value throws and lands in the inner Catch.
+                            latitude = XmlConvert.ToDecimal(node.SelectSingleNode("lat").InnerText.Trim)
+                            longitude = XmlConvert.ToDecimal(node.SelectSingleNode("lng").InnerText.Trim)
                         Next
                         If Not IsNothing(latitude) And Not IsNothing(longitude) Then
                             lat_lng.Add(latitude.Value)

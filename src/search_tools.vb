@@ -58,8 +58,8 @@ Public Class search_tools
 							Dim target_lng As Nullable(Of Decimal) = Nothing
 							' With several results the last location read is kept.
 							For Each node As XmlNode In google_location_nodes
-								target_lat = node.SelectSingleNode("lat").InnerText.Trim
-								target_lng = node.SelectSingleNode("lng").InnerText.Trim
+								target_lat = XmlConvert.ToDecimal(node.SelectSingleNode("lat").InnerText.Trim)
+								target_lng = XmlConvert.ToDecimal(node.SelectSingleNode("lng").InnerText.Trim)
 							Next
 
 							If Not IsNothing(target_lat) And Not IsNothing(target_lng) Then
@@ -113,8 +113,8 @@ Public Class search_tools
 								Dim target_lat As Nullable(Of Decimal) = Nothing
 								Dim target_lng As Nullable(Of Decimal) = Nothing
 								For Each node As XmlNode In google_location_nodes
-									target_lat = node.SelectSingleNode("lat").InnerText.Trim
-									target_lng = node.SelectSingleNode("lng").InnerText.Trim
+									target_lat = XmlConvert.ToDecimal(node.SelectSingleNode("lat").InnerText.Trim)
+									target_lng = XmlConvert.ToDecimal(node.SelectSingleNode("lng").InnerText.Trim)
 								Next
 
 								If Not IsNothing(target_lat) And Not IsNothing(target_lng) Then
@@ -227,8 +227,8 @@ Public Class search_tools
 					Dim target_lat As Nullable(Of Decimal) = Nothing
 					Dim target_lng As Nullable(Of Decimal) = Nothing
 					For Each node As XmlNode In google_location_nodes
-						target_lat = node.SelectSingleNode("lat").InnerText.Trim
-						target_lng = node.SelectSingleNode("lng").InnerText.Trim
+						target_lat = XmlConvert.ToDecimal(node.SelectSingleNode("lat").InnerText.Trim)
+						target_lng = XmlConvert.ToDecimal(node.SelectSingleNode("lng").InnerText.Trim)
 					Next
 
 					If Not IsNothing(target_lat) And Not IsNothing(target_lng) Then
