@@ -448,7 +448,7 @@ Public Class find_a_retailer : Inherits System.Web.UI.Page
 
         'Check out https://en.wikipedia.org/wiki/Law_of_cosines
         'check out https://en.wikipedia.org/wiki/Haversine_formula for the OTHER formula
-        dist = Math.Acos(dist)
+        dist = Math.Acos(Math.Max(-1.0, Math.Min(1.0, dist)))
         dist = rad2deg(dist)
         ' Degrees of arc become nautical miles (60 per degree) and then statute miles (1.1515 per
         ' nautical mile), so points one degree of latitude apart on the same meridian come out at
