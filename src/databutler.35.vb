@@ -497,12 +497,12 @@ Partial Public Class databutler
             'redundant_record_status = "0=Active,1=Inctive"
             Select Case redundant_record_status
                 Case 0 'show only redundant_record=0
-                    sSQL.Append("your_projects.redundant_record = 0 ")
+                    sSQL.Append("your_projects.redundant_record = 0 AND ")
                 Case 1 'Only show redundant_record=1
-                    sSQL.Append("your_projects.redundant_record = 1 ")
+                    sSQL.Append("your_projects.redundant_record = 1 AND ")
             End Select
 
-            sSQL.Append(vbTab & vbTab & " AND your_projects.active=1 AND your_projects.project_type=@target_project_type AND your_project_products.your_project_id <> @target_yk_id ")
+            sSQL.Append(vbTab & vbTab & "your_projects.active=1 AND your_projects.project_type=@target_project_type AND your_project_products.your_project_id <> @target_yk_id ")
             sSQL.Append(vbTab & ")  ")
             sSQL.Append(vbTab & "AND ")
             sSQL.Append(vbTab & "( ")
