@@ -521,8 +521,8 @@ Public Class user_edit
             End If
 
             If Not form_error Then
-                ' The pattern is unanchored, so it passes when any part of the text matches it.
-                If Not Regex.Match(tb_edit_user_email_address.Text.Trim, "\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*").Success Then
+                ' The pattern is anchored, so the whole text must match it.
+                If Not Regex.Match(tb_edit_user_email_address.Text.Trim, "^\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*$").Success Then
                     form_error = True
                 End If
             End If
