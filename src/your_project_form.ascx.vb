@@ -348,7 +348,7 @@ Public Class admin_your_project_form
                             .lock_timestamp = ""
                             .lock_user_id = 0
                         Else
-                            .lock_timestamp = CDate(live_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss")
+                            .lock_timestamp = If(IsDate(live_item.lock_timestamp), CDate(live_item.lock_timestamp).ToString("yyyy-MM-dd HH:mm:ss"), live_item.lock_timestamp)
                             .lock_user_id = live_item.lock_user_id
                         End If
                     End With
