@@ -258,7 +258,7 @@ Public Class admin_news_product_form
             ' Session is written before clearing and repopulating, because the populate methods
             ' read their keys from session.
             Session("news_product_collection_" & item_id) = lst_retailer_display_collections.SelectedValue
-            Session("news_product_range_" & item_id) = lst_retailer_display_ranges.SelectedValue
+            Session("news_product_range_" & item_id) = 0
             Session("news_product_product_" & item_id) = lst_retailer_display_products.SelectedValue
 
             lst_retailer_display_ranges.ClearSelection()
