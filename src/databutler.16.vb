@@ -665,7 +665,7 @@ Partial Public Class databutler
 
 #Region "PROJECT_OF_THE_SEASON"
     Public Shared Function get_project_of_the_season_by_id(ByVal project_of_the_season_id As Integer) As DataTable
-        Dim db_connection As MySqlConnection = OpenDbConnection
+        Using db_connection As MySqlConnection = OpenDbConnection
         Dim db_command As MySqlCommand
 
         db_command = New MySqlCommand()
@@ -694,6 +694,7 @@ Partial Public Class databutler
         db_connection.Close()
         db_connection.Dispose()
         Return data_set.Tables(0)
+        End Using
     End Function
 
     Public Shared Function save_project_of_the_season(ByRef this_project_of_the_season As project_of_the_season) As Integer

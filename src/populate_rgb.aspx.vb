@@ -92,6 +92,7 @@ Public Class populate_rgb
                                             .ConnectionString
 
         Dim conn_db As New MySqlConnection(conn_string)
+        Try
         conn_db.Open()
         Dim cmd_db As New MySqlCommand
         cmd_db.Connection = conn_db
@@ -109,9 +110,11 @@ Public Class populate_rgb
         ds_temp = New DataSet
         da_temp.Fill(ds_temp)
 
+        Finally
         'close db connection
         conn_db.Close()
         conn_db.Dispose()
+        End Try
 
         Return ds_temp.Tables(0)
 
@@ -129,6 +132,7 @@ Public Class populate_rgb
                                             .ConnectionString
 
         Dim conn_db As New MySqlConnection(conn_string)
+        Try
         conn_db.Open()
         Dim cmd_db As New MySqlCommand
         cmd_db.Connection = conn_db
@@ -146,9 +150,11 @@ Public Class populate_rgb
         ds_temp = New DataSet
         da_temp.Fill(ds_temp)
 
+        Finally
         'close db connection
         conn_db.Close()
         conn_db.Dispose()
+        End Try
 
         Return ds_temp.Tables(0)
 
