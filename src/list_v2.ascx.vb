@@ -12,6 +12,7 @@ Public Class list_v2
     ''' force Create_ViewState to rebuild the cached list instead of reusing it.
     ''' </summary>
     Dim apply_new_filter As Boolean
+    Private Shared ReadOnly edit_lock_sync As New Object
     Public Property list_title As String
         Get
             If Me.ViewState("list_title") Is Nothing Then
@@ -1028,7 +1029,11 @@ Public Class list_v2
             Me.current_locked_timestamp = CStr(lock_timestamp)
             ' Element 0 of the result holds the status. For status 2, element 1 holds the lock
             ' time and element 2 the user id whose screen name appears on the in-use panel.
-            Dim lock_result As String() = CType(list_item_content_class.request_edit_record_lock(Session(Application("user_session_id")), target_id, lock_timestamp), String())
+            ' One request at a time checks and takes a lock, so two users cannot both find a record free.
+            Dim lock_result As String()
+            SyncLock edit_lock_sync
+                lock_result = CType(list_item_content_class.request_edit_record_lock(Session(Application("user_session_id")), target_id, lock_timestamp), String())
+            End SyncLock
             'work out what to do after call
             lbl_other_admin_user_name.Text = String.Empty
             If CType(lock_result(0).ToString, Integer) = 0 Then
