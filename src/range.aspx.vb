@@ -1,739 +1,805 @@
-Imports System.Collections.Generic
-Imports System.Text
+Option Explicit On
+Imports System.Linq
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
+Imports System.Web
 Imports System.Web.Routing
+Imports System.Collections.Generic
 
-
-Public Class rangeBACKUP
+Public Class range1
     Inherits System.Web.UI.Page
 
-#Region "Properties"
+    Dim my_class_tools As New class_tools
+
     ''' <summary>
-    ''' Range id kept in ViewState so postbacks can rebuild the tabs without reading route data
-    ''' again; 0 means not yet set.
+    ''' Backed by ViewState so the value survives postbacks. It reads 0 until it is set.
     ''' </summary>
     Public Property current_range_id() As Integer
         Get
-            If ViewState.Item("current_range_id") Is Nothing Then
+            If (ViewState.Item("current_range_id") Is Nothing) Then
                 Return 0
             Else
-                Return CInt(ViewState.Item("current_range_id"))
+                ' DirectCast requires the stored value to be an Integer.
+                Return DirectCast(ViewState.Item("current_range_id"), Integer)
             End If
         End Get
-        Set(ByVal val As Integer)
-            ViewState.Item("current_range_id") = val
+
+        Set(ByVal value As Integer)
+            ViewState.Item("current_range_id") = value
         End Set
     End Property
+
     Public Property current_collection_name() As String
         Get
-            If ViewState.Item("current_collection_name") Is Nothing Then
+            If (ViewState.Item("current_collection_name") Is Nothing) Then
                 Return 0
             Else
-                Return CStr(ViewState.Item("current_collection_name"))
+                Return DirectCast(ViewState.Item("current_collection_name"), String)
             End If
         End Get
-        Set(ByVal val As String)
-            ViewState.Item("current_collection_name") = val
+
+        Set(ByVal value As String)
+            ViewState.Item("current_collection_name") = value
         End Set
     End Property
+
     Public Property current_range_name() As String
         Get
-            If ViewState.Item("current_range_name") Is Nothing Then
+            If (ViewState.Item("current_range_name") Is Nothing) Then
                 Return 0
             Else
-                Return CStr(ViewState.Item("current_range_name"))
+                Return DirectCast(ViewState.Item("current_range_name"), String)
             End If
         End Get
-        Set(ByVal val As String)
-            ViewState.Item("current_range_name") = val
+
+        Set(ByVal value As String)
+            ViewState.Item("current_range_name") = value
         End Set
     End Property
+
     Public Property current_range_name_with_code() As String
         Get
-            If ViewState.Item("current_range_name_with_code") Is Nothing Then
+            If (ViewState.Item("current_range_name_with_code") Is Nothing) Then
                 Return 0
             Else
-                Return CStr(ViewState.Item("current_range_name_with_code"))
+                Return DirectCast(ViewState.Item("current_range_name_with_code"), String)
             End If
         End Get
-        Set(ByVal val As String)
-            ViewState.Item("current_range_name_with_code") = val
+
+        Set(ByVal value As String)
+            ViewState.Item("current_range_name_with_code") = value
         End Set
     End Property
 
-    ''' <summary>
-    ''' Selected info tab. It holds "Description", "Doors", "Handles" or a numeric finish type ID,
-    ''' matching the Value of an item in bl_info_tabs.
-    ''' </summary>
-    Public Property range_info_tab_mode() As String
+
+    Public Property page_title() As String
         Get
-            If ViewState.Item("range_info_tab_mode") Is Nothing Then
-                ' Defaults to the description tab when nothing has been stored yet.
-                Return CStr("Description")
+            If (ViewState.Item("page_title") Is Nothing) Then
+                Return String.Empty
             Else
-                Return CStr(ViewState.Item("range_info_tab_mode"))
+                Return DirectCast(ViewState.Item("page_title"), String)
             End If
         End Get
-        Set(ByVal val As String)
-            ViewState.Item("range_info_tab_mode") = val
+
+        Set(ByVal value As String)
+            ViewState.Item("page_title") = value
         End Set
     End Property
 
 
-#End Region
+    Public Property page_description() As String
+        Get
+            If (ViewState.Item("page_description") Is Nothing) Then
+                Return String.Empty
 
-#Region "Pageload"
+            Else
+                Return DirectCast(ViewState.Item("page_description"), String)
+            End If
+        End Get
+
+        Set(ByVal value As String)
+            ViewState.Item("page_description") = value
+        End Set
+    End Property
+
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim oEventsController As New events_controller
-        oEventsController.set_nav_selection("our_collections", e)
-        Dim oGEneralTools = New general_tools
-        'This boolean value indicated wether the page can be loaded.
-        'If anything fails along the way, the page load cancels
-        Dim blnLoad As Boolean = True
+
+        Dim my_events As New events_controller
+        my_events.set_nav_selection("our_collections", e)
+
+        Dim my_general_tools As New general_tools
+
+        Dim valid As Boolean = True
+
         If Not IsPostBack Then
-            ' InStr gives 0 when the text is absent, so any match position counts as true. If the
-            ' referrer matches none of these, hyp_back keeps whatever the markup gives it.
+
+
+            ' Order matters: "/OurKitchens/" must be tested before "/OurKitchens", which also
+            ' matches it. A referrer matching none of these leaves hyp_back and its text at their
+            ' markup defaults.
             If Not IsNothing(Request.UrlReferrer) Then
-                ' Only range search gets a fixed URL; every other known referrer goes back through
-                ' browser history.
-                If InStr(Request.UrlReferrer.ToString, "RangeSearch") Then
+                If InStr(Request.UrlReferrer.ToString, "RangeSearch") <> 0 Then
+
+                    ' Range search gets a fixed URL. The other matches go back through browser
+                    ' history.
                     hyp_back.NavigateUrl = "~/RangeSearch"
                     lbl_back_link_text.Text = " to range search"
-                ElseIf InStr(Request.UrlReferrer.ToString, "Retailer") Then
+
+                Else If InStr(Request.UrlReferrer.ToString, "Retailer") <> 0 Then
+
+
                     hyp_back.NavigateUrl = "javascript:history.back()"
                     lbl_back_link_text.Text = " to retailer"
-                ElseIf InStr(Request.UrlReferrer.ToString, "/OurKitchens/") Then
+
+
+                Else If InStr(Request.UrlReferrer.ToString, "/OurKitchens/") <> 0 Then
+
                     hyp_back.NavigateUrl = "javascript:history.back()"
                     lbl_back_link_text.Text = ""
-                ElseIf InStr(Request.UrlReferrer.ToString, "/OurKitchens") Then
+                    
+                Else If InStr(Request.UrlReferrer.ToString, "/OurKitchens") <> 0 Then
+
+
                     hyp_back.NavigateUrl = "javascript:history.back()"
                     lbl_back_link_text.Text = " to our kitchens"
-                ElseIf InStr(Request.UrlReferrer.ToString, "YourKitchens") Then
+
+                Else If InStr(Request.UrlReferrer.ToString, "YourKitchens") <> 0 Then
+
+
                     hyp_back.NavigateUrl = "javascript:history.back()"
                     lbl_back_link_text.Text = " to your kitchen"
 
                 End If
+
+
             Else
-                'No references, no back link!
+
+                ' With no referrer the back link is hidden.
                 hyp_back.Visible = False
                 lbl_back_link_text.Text = String.Empty
+
             End If
 
-            'Retrieve the intial arguments from the route data
 
-
-            'Test whether arguments have bee populated
             If IsNumeric(Page.RouteData.Values("range_id")) Then
-                ' A missing or non-numeric range_id cancels the load and sends the visitor to the
-                ' site root below.
-                current_range_id = CInt(Page.RouteData.Values("range_id"))
+                current_range_id = Page.RouteData.Values("range_id")
             Else
-                blnLoad = False
-
+                valid = False
             End If
 
 
-            'Stop the load if anything fails
-            If blnLoad = True Then
-                'Instantiate appropriate thing
-                Dim oCurrentRange As New range(current_range_id, 1, 1)
-                'If the current_ID isnt populated the thing doesnt exists and we should redirect
-                If oCurrentRange.ID = 0 Then
-                    ' An ID of 0 means no range was found for the requested id, which also
-                    ' redirects.
-                    blnLoad = False
-                Else
-                    'populate variables
-                    current_collection_name = oCurrentRange.collection_name
-                    current_range_name = oCurrentRange.range_name
-                    current_range_name_with_code = oCurrentRange.range_name & " (" & oCurrentRange.range_code & ")"
+            If valid Then
 
-                    'Setup page
-                    If oCurrentRange.collection_id = 15 Then
-                        ' Collection 15 is shown as a logo image with the collection name as
-                        ' alternate text. Every other collection is shown as a text label.
-                        lbl_collection_name.Text = String.Empty
-                        lbl_collection_name.Visible = False
+                Dim this_range As New range(current_range_id, 1, 1)
+
+                ' An ID of 0 is treated as no such range.
+                If this_range.ID = 0 Then
+                    valid = False
+                Else
+
+                    page_title = this_range.page_title
+                    page_description = this_range.page_description
+
+                    current_collection_name = this_range.collection_name
+                    current_range_name = this_range.range_name
+                    ' For example, "Hampton (HMP)".
+                    current_range_name_with_code = this_range.range_name & " (" & this_range.range_code & ")"
+
+                    ' Only collection 15 shows this logo. Its alt text is the collection name.
+                    If this_range.collection_id = 15 Then
                         img_simply_sydavia_logo.AlternateText = current_collection_name
                         img_simply_sydavia_logo.Visible = True
                     Else
-                        lbl_collection_name.Text = current_collection_name
-                        lbl_collection_name.Visible = True
                         img_simply_sydavia_logo.Visible = False
                         img_simply_sydavia_logo.AlternateText = String.Empty
                     End If
+
                     lbl_range_name.Text = current_range_name
-
-
                     lb_display_search.Text = "Click here"
+                    ' For example, "to find a display of Hampton near you." This text follows the
+                    ' "Click here" link button.
                     lbl_display_search_text.Text = String.Format("to find a display of {0} near you.", current_range_name)
 
 
-                    Dim oRangeAssociateCollection As New range_collection
-                    oRangeAssociateCollection.get_active_current_range_associates_by_range_id(current_range_id)
-                    rpt_slider_slides.DataSource = oRangeAssociateCollection
+                    Dim current_range_associates_collection As New range_collection
+                    current_range_associates_collection.get_active_current_range_associates_by_range_id(current_range_id)
+                    ' Each bound range gets its caption, thumbnail and click target in
+                    ' rpt_slider_slides_ItemDataBound.
+                    rpt_slider_slides.DataSource = current_range_associates_collection
                     rpt_slider_slides.DataBind()
 
-                    'Populate info tabs since it takes longer to sort than fetch them
-                    Dim iInsertIndexForInfoTabs As Integer = 0
-                    'Insert Description
-                    Dim oDescListItem As New ListItem
-                    oDescListItem.Text = "Description"
-                    oDescListItem.Value = "Description"
-                    ' Tabs go in at a running index, so they always appear in the order
-                    ' Description, finish types, Doors, Handles.
-                    bl_info_tabs.Items.Insert(iInsertIndexForInfoTabs, oDescListItem)
-                    iInsertIndexForInfoTabs += 1
-                    Dim oFinishTypeCollection As New finish_type_collection
-                    oFinishTypeCollection.get_finish_types_by_products_in_range(current_range_id, False)
-                    For Each oFinishType As finish_type In oFinishTypeCollection
-                        Dim nextLI As New ListItem
-                        nextLI.Text = oFinishType.name
-                        ' Finish type tabs carry the numeric ID as Value, which
-                        ' populate_range_info_tabs handles in Case Else. It cannot collide with
-                        ' the fixed text values.
-                        nextLI.Value = CStr(oFinishType.ID)
-                        bl_info_tabs.Items.Insert(iInsertIndexForInfoTabs, nextLI)
-                        iInsertIndexForInfoTabs += 1
-                    Next
 
-                    Dim oRangeProductImageCollection As New range_product_image_collection
-                    oRangeProductImageCollection.get_active_range_product_images_by_range_id(current_range_id)
-                    ' The Doors tab is added only when the range has active product images. The
-                    ' Doors case runs the same query to fill its repeater.
-                    If oRangeProductImageCollection.Count <> 0 Then
-                        Dim oDoorsListItem As New ListItem
-                        oDoorsListItem.Text = "Doors"
-                        oDoorsListItem.Value = "Doors"
-                        bl_info_tabs.Items.Insert(iInsertIndexForInfoTabs, oDoorsListItem)
-                        iInsertIndexForInfoTabs += 1
-                    End If
+                    Dim document_type_collection As New document_type_collection
+                    document_type_collection.get_unique_document_types_by_related_range_id(current_range_id)
+                    rpt_related_literature_document_types.DataSource = document_type_collection
+                    rpt_related_literature_document_types.DataBind()
 
-
-                    'Get all range product images which have at least ONE product in the range using the corresponding handle image
-                    Dim ohandlePEopleCollection As New product_collection
-                    Dim dt_handle_products As DataTable = ohandlePEopleCollection.get_all_handle_products_featured_in_range_images_by_range_id_dt(current_range_id)
-                    ' The Handles tab is added only when handle products exist for the range.
-                    If dt_handle_products.Rows.Count <> 0 Then
-                        Dim oHandlesListItem As New ListItem
-                        oHandlesListItem.Text = "Handles"
-                        oHandlesListItem.Value = "Handles"
-                        ' Handles is always the last tab, so the index is not advanced.
-                        bl_info_tabs.Items.Insert(iInsertIndexForInfoTabs, oHandlesListItem)
-                    End If
-
-
-                    'Set the default view
-                    range_info_tab_mode = "Description"
 
                     populate_image_slider()
 
                 End If
+
             End If
+
         End If
 
-
-        ' On postbacks blnLoad is never cleared, so the tabs are rebuilt from the range id held in
-        ' ViewState. A redirect can only come from the first load.
-        If blnLoad = True Then
-
-            Dim oCurrentRange As New range(current_range_id, False)
-            populate_range_info_tabs(oCurrentRange)
-
+        ' Runs on every request, including postbacks. On postback, valid stays True and
+        ' current_range_id comes from ViewState, so the range details are rebuilt each time. Only
+        ' a first load with a bad or unknown id redirects to the site root.
+        If valid Then
+            Dim current_range As New range(current_range_id, False)
+            populate_full_range_info(current_range)
         Else
-            'If any stage of the load failed, dump the user back at the default landing page area.
-
             Response.Redirect("~/")
         End If
-    End Sub
-#End Region
 
-
-    ''' <summary>
-    ''' Each slide is captioned with its range name, and clicking it goes to that range's page,
-    ''' built from the "RangeRoute" route.
-    ''' </summary>
-    Private Sub rpt_slider_slides_ItemDataBound(sender As Object, e As RepeaterItemEventArgs) Handles rpt_slider_slides.ItemDataBound
-        Dim oRange As range = e.Item.DataItem
-        Dim lbl_slide_caption As Label = e.Item.FindControl("lbl_slide_caption")
-        lbl_slide_caption.Text = oRange.range_name
-
-        'Find the item image
-        Dim oRangeProductImage As New range_product_image
-
-        oRangeProductImage.get_range_product_image_search_image_owner(oRange.ID)
-
-        Dim div_slide_image_container As HtmlGenericControl = DirectCast(e.Item.FindControl("div_slide_image_container"), HtmlGenericControl)
-        ' The background image is the thumbnail found for the slide's range owner.
-        div_slide_image_container.Style.Add("background-image", "url('https://images.example/uploads/thumbnails/" & oRangeProductImage.image_filename & ".jpg')")
-        Dim oGeneralTools = New general_tools
-        Dim oRoutedataParameters As New RouteValueDictionary(New With {.collection_name = oGeneralTools.route_safe(oRange.collection_name), .range_name = oGeneralTools.route_safe(oRange.range_name), .range_id = oRange.ID})
-        Dim oRouteInfo As VirtualPathData = RouteTable.Routes.GetVirtualPath(Nothing, "RangeRoute", oRoutedataParameters)
-        div_slide_image_container.Attributes.Add("OnClick", "location.href='" & oRouteInfo.VirtualPath & "'")
 
     End Sub
 
-#Region "Populate Image Slider"
-    ''' <summary>
-    ''' Builds one client-side call that hands the slider the image files, positions, captions and
-    ''' placeholders for this range's fader images.
-    ''' </summary>
+    Private Sub rpt_slider_slides_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rpt_slider_slides.ItemDataBound
+        Dim slider_range As range = e.Item.DataItem
+
+        'The label
+        Dim lbl As Label = e.Item.FindControl("lbl_slide_caption")
+        lbl.Text = slider_range.range_name
+
+        'Get the image to go in the onclick event
+        Dim range_product_image As New range_product_image
+        ' One lookup per slide, keyed by the associated range's ID. Its filename is used both for
+        ' the thumbnail background and in the click target.
+        range_product_image.get_range_product_image_search_image_owner(slider_range.ID)
+
+        'The div
+        Dim div_slide_image_container As HtmlGenericControl = e.Item.FindControl("div_slide_image_container")
+        ' The thumbnail is set as a CSS background of the slide div, not as an img element.
+        div_slide_image_container.Style.Add("background-image", "url('https://images.kitchen-maker.example/uploads/thumbnails/" & range_product_image.image_filename & ".jpg')")
+
+        'Create the onclick event
+        Dim my_general_tools As New general_tools
+
+        Dim newRVD As New RouteValueDictionary(New With {
+            .collection_name = my_general_tools.route_safe(slider_range.collection_name),
+            .range_name = my_general_tools.route_safe(slider_range.range_name),
+            .range_id = slider_range.ID
+        })
+        ' "RangeRoute" must accept collection_name, range_name and range_id. If GetVirtualPath
+        ' returns Nothing, reading VirtualPath on the next line throws.
+        Dim vpd As VirtualPathData = System.Web.Routing.RouteTable.Routes.GetVirtualPath(Nothing, "RangeRoute", newRVD)
+
+        div_slide_image_container.Attributes.Add("OnClick", "location.href='" & vpd.VirtualPath & "'")
+
+    End Sub
+
     Sub populate_image_slider()
 
-        'we are dynamically setting up a script line to call the client script to set up the slider
-        'we will create a single larger string to pass to the array
-        Dim strSliderName As String = "slider_1"
-        Dim strBasePath As String = "https://images.example/uploads/web/"
-        Dim strPlaceholderImage As String = "label"
-        Dim oRangeFaderImageCollection As New range_fader_image_collection
+        Dim slider_name As String = "slider_1"
+        Dim image_path As String = "https://images.kitchen-maker.example/uploads/web/"
+        Dim action_type As String = "label"
 
-        oRangeFaderImageCollection.get_range_fader_images_by_range_id(current_range_id)
+        Dim range_fader_image_collection As New range_fader_image_collection
+        range_fader_image_collection.get_range_fader_images_by_range_id(current_range_id)
 
-        Dim sb As New StringBuilder
-        Dim strImagesCSV As String = ""
-        Dim strImagePositionsCSV As String = ""
-        Dim strNavigateUrlCSV As String = ""
-        Dim strPlaceholderImageCSV As String = ""
-        'Populate  the csvs
+        Dim sb As New Text.StringBuilder
+        Dim images As String = ""
+        Dim positions As String = ""
+        Dim tooltips As String = ""
+        Dim permalinks As String = ""
 
-        For Each oRangeFaderImage As range_fader_image In oRangeFaderImageCollection
 
-            'Images - populate the images 
-            If strImagesCSV.Trim.Length <> 0 Then
-                strImagesCSV &= ","
+        For Each range_fader_image As range_fader_image In range_fader_image_collection
+            'Appended to image src to get image
+            If images.Trim.Length <> 0 Then
+                images = images & ","
             End If
-            ' Images, positions, captions and placeholders each get exactly one entry per fader
-            ' image. This keeps the four arrays aligned by index.
-            strImagesCSV &= """" & oRangeFaderImage.image_filename & ".jpg" & """"
+            images = images & Chr(34) & range_fader_image.image_filename & ".jpg" & Chr(34)
 
-            'Image positions - populate the image positions and build a CSV
-            Dim strPosition As String = String.Empty
-            ' An image_position of 30 gives "50% 30%": centred horizontally, 30% down vertically.
-            strPosition = String.Format("50% {0}%", oRangeFaderImage.image_position)
-            If strImagePositionsCSV.Trim.Length <> 0 Then
-                strImagePositionsCSV &= ","
+            'Image position
+            Dim this_position As String = String.Empty
+            ' The horizontal position is always centred. For example, an image_position of 30
+            ' gives "50% 30%".
+            this_position = String.Format("50% {0}%", range_fader_image.image_position)
+
+            If positions.Trim.Length <> 0 Then
+                positions = positions & ","
             End If
-            strImagePositionsCSV &= "'" & strPosition & "'"
+            positions = positions & "'" & this_position & "'"
 
-            'Add slide title
-            Dim oProductCollection As New product_collection
+            '-----------------------------------------------------------------------------
+            'Tooltip - finish name and finish type name, separated by commas
+            '-----------------------------------------------------------------------------
+            Dim this_product_collection As New product_collection
+            ' The image filename is also the image id, so it must convert to an Integer. CInt
+            ' throws for a non-numeric filename.
+            this_product_collection.get_all_caption_products_in_use_by_given_image_id(CInt(range_fader_image.image_filename))
 
-            ' These products give the caption text for this fader image.
-            oProductCollection.get_all_caption_products_in_use_by_given_image_id(oRangeFaderImage.image_filename)
+            'Group them by finish type within this range within this image
 
+            Dim dt_range_finishtype_list As New DataTable
+            dt_range_finishtype_list.Columns.Add("range_id")
+            dt_range_finishtype_list.Columns.Add("range_name")
+            dt_range_finishtype_list.Columns.Add("finish_type_id")
+            dt_range_finishtype_list.Columns.Add("finish_type_name")
+            dt_range_finishtype_list.Columns.Add("finish_id_csv")
+            dt_range_finishtype_list.Columns.Add("finish_name_csv")
 
-            'As we can have multiple finish types, we need to split and build multiple line items in the final output
-            Dim dt_product_finish_types As New DataTable
-            ' Columns are added without a type, so they hold strings.
-            dt_product_finish_types.Columns.Add("range_id")
-            dt_product_finish_types.Columns.Add("range_name")
-            dt_product_finish_types.Columns.Add("finish_type_id")
-            dt_product_finish_types.Columns.Add("finish_type_name")
-            dt_product_finish_types.Columns.Add("finish_id_csv")
-            dt_product_finish_types.Columns.Add("finish_name_csv")
-
-            'Start building out data
-
-            For Each oProduct As product In oProductCollection
-                'First pass, pupulated finish types for distinct
-                If dt_product_finish_types.Select("range_id = " & oProduct.range_id & " AND finish_type_id = " & oProduct.finish_type_id).Count = 0 Then
-                    'If the finishTYPE doesnt exist then add it
-                    Dim row_product_finish_type As DataRow = dt_product_finish_types.NewRow
-                    ' The first pass makes one row per distinct range and finish type pair, with
-                    ' empty finish lists.
-                    row_product_finish_type("range_id") = oProduct.range_id
-                    row_product_finish_type("range_name") = oProduct.range_name
-                    row_product_finish_type("finish_type_id") = oProduct.finish_type_id
-                    row_product_finish_type("finish_type_name") = oProduct.finish_type_name
-                    row_product_finish_type("finish_id_csv") = ""
-                    row_product_finish_type("finish_name_csv") = ""
-
-                    dt_product_finish_types.Rows.Add(row_product_finish_type)
+            For Each product As product In this_product_collection
+                'If we haven't added the range/finish type combo to the dt, then add it
+                If dt_range_finishtype_list.Select("range_id = " & product.range_id & " AND finish_type_id = " & product.finish_type_id).Count = 0 Then
+                    Dim dr As DataRow = dt_range_finishtype_list.NewRow
+                    dr.Item("range_id") = product.range_id
+                    dr.Item("range_name") = product.range_name
+                    dr.Item("finish_type_id") = product.finish_type_id
+                    dr.Item("finish_type_name") = product.finish_type_name
+                    dr.Item("finish_id_csv") = ""
+                    dr.Item("finish_name_csv") = ""
+                    dt_range_finishtype_list.Rows.Add(dr)
                 End If
             Next
 
-            'Now we have all finishTYPES, lets examine all the products again and populate where necessary. 
-            'We have to loop throuogh twice as we may get additional Rows and the loop will error and we may miss some data ifwe do it all in one go, so
-            For Each oProduct As product In oProductCollection
-                ' The second pass appends every matching product's finish id and name, each
-                ' followed by a comma, in collection order. Three products give "Red,Blue,Green,".
-                For Each row_product_finish_type As DataRow In dt_product_finish_types.Rows
-                    If row_product_finish_type("range_id") = oProduct.range_id And row_product_finish_type("finish_type_id") = oProduct.finish_type_id Then
-                        'Add finish and finish_id to CSVs
-                        row_product_finish_type("finish_id_csv") &= CStr(oProduct.finish_id) & ","
-                        row_product_finish_type("finish_name_csv") &= oProduct.finish_name & ","
+            ' Second pass over the same products appends each finish id and name with a trailing
+            ' comma, e.g. "Ivory,Sage,". The trailing comma is trimmed when the tooltip text is
+            ' built.
+            For Each product As product In this_product_collection
+                For Each row As DataRow In dt_range_finishtype_list.Rows
+                    If row.Item("range_id") = product.range_id And row.Item("finish_type_id") = product.finish_type_id Then
+                        row.Item("finish_id_csv") &= product.finish_id & ","
+                        row.Item("finish_name_csv") &= product.finish_name & ","
                     End If
                 Next
             Next
 
+            ' Sorts by range name, then finish type name. ToTable(True) keeps only rows that are
+            ' distinct across every column.
+            Dim dv As New DataView(dt_range_finishtype_list)
+            dv.Sort = "range_name ASC, finish_type_name ASC"
+            dt_range_finishtype_list = dv.ToTable
+            dt_range_finishtype_list = dt_range_finishtype_list.DefaultView.ToTable(True)
 
-            'Now do reordering of the datatable with njew views so rows are appended in the right place
-            'ordering the datatable
-            Dim myDV As New DataView(dt_product_finish_types)
-            ' Sorting by range name and then finish type name fixes the order of the caption
-            ' parts.
-            myDV.Sort = "range_name ASC, finish_type_name ASC"
-            dt_product_finish_types = myDV.ToTable()
+            'OK so we have the unique list, now shuffle the datatable so that current range comes first
+            Dim dt_shuffled As DataTable = dt_range_finishtype_list.Clone
 
-            ' Rows identical in every column collapse to one.
-            dt_product_finish_types = dt_product_finish_types.DefaultView.ToTable(True)
-
-            ' Rows for the current range are copied first and all other ranges after them, so the
-            ' caption always starts with this range.
-            Dim dt_product_finish_types_ordered As DataTable = dt_product_finish_types.Clone
-            For Each row_range_product_storage_location As DataRow In dt_product_finish_types.Rows
-                If row_range_product_storage_location("range_id") = current_range_id Then
-                    Dim arow As DataRow = dt_product_finish_types_ordered.NewRow
-                    arow("range_id") = row_range_product_storage_location("range_id")
-                    arow("range_name") = row_range_product_storage_location("range_name")
-                    arow("finish_type_id") = row_range_product_storage_location("finish_type_id")
-                    arow("finish_type_name") = row_range_product_storage_location("finish_type_name")
-                    arow("finish_id_csv") = row_range_product_storage_location("finish_id_csv")
-                    arow("finish_name_csv") = row_range_product_storage_location("finish_name_csv")
-                    dt_product_finish_types_ordered.Rows.Add(arow)
+            'Add the current range to the shuffled datatable
+            For Each row As DataRow In dt_range_finishtype_list.Rows
+                If row.Item("range_id") = current_range_id Then
+                    Dim dr As DataRow = dt_shuffled.NewRow
+                    dr.Item("range_id") = row.Item("range_id")
+                    dr.Item("range_name") = row.Item("range_name")
+                    dr.Item("finish_type_id") = row.Item("finish_type_id")
+                    dr.Item("finish_type_name") = row.Item("finish_type_name")
+                    dr.Item("finish_id_csv") = row.Item("finish_id_csv")
+                    dr.Item("finish_name_csv") = row.Item("finish_name_csv")
+                    dt_shuffled.Rows.Add(dr)
                 End If
             Next
-            For Each row_range_product_storage_location As DataRow In dt_product_finish_types.Rows
-                If row_range_product_storage_location("range_id") <> current_range_id Then
-                    Dim arow As DataRow = dt_product_finish_types_ordered.NewRow
-                    arow("range_id") = row_range_product_storage_location("range_id")
-                    arow("range_name") = row_range_product_storage_location("range_name")
-                    arow("finish_type_id") = row_range_product_storage_location("finish_type_id")
-                    arow("finish_type_name") = row_range_product_storage_location("finish_type_name")
-                    arow("finish_id_csv") = row_range_product_storage_location("finish_id_csv")
-                    arow("finish_name_csv") = row_range_product_storage_location("finish_name_csv")
-                    dt_product_finish_types_ordered.Rows.Add(arow)
-                End If
-            Next
-            ' From here the table is in caption order: current range first, then the rest sorted.
-            dt_product_finish_types = dt_product_finish_types_ordered.Copy
 
-            Dim sb_image_label As New StringBuilder
-            Dim int_previous_range_id As Integer = 0
-            Dim int_previous_finish_type_id As Integer = 0
-            Dim int_current_range_id As Integer = 0
-            Dim int_current_finish_type_id As Integer = 0
-            Dim int_finish_type_non_empty_count As Integer = 0
-            ' Caption example: rows (A, Painted, "Red,Blue,Green,") then (B, Wood, "Oak,") give "A
-            ' in Painted Red, Blue and Green with B in Wood Oak".
-            For Each product_finish_type_row As DataRow In dt_product_finish_types.Rows
-                int_current_range_id = product_finish_type_row("range_id")
-                int_current_finish_type_id = product_finish_type_row("finish_type_id")
-
-                'stoculate range in
-                If int_previous_range_id = 0 Or int_current_range_id <> int_previous_range_id Then
-                    ' " with " separates range blocks, but never before the first one.
-                    If sb_image_label.ToString.Count <> 0 Then
-                        sb_image_label.Append(" with ")
-                    End If
-                    sb_image_label.Append(product_finish_type_row("range_name") & " in ")
-                    int_finish_type_non_empty_count = 0
+            'Then add the rest of the ranges to the shuffled datatable
+            For Each row As DataRow In dt_range_finishtype_list.Rows
+                If row.Item("range_id") <> current_range_id Then
+                    Dim dr As DataRow = dt_shuffled.NewRow
+                    dr.Item("range_id") = row.Item("range_id")
+                    dr.Item("range_name") = row.Item("range_name")
+                    dr.Item("finish_type_id") = row.Item("finish_type_id")
+                    dr.Item("finish_type_name") = row.Item("finish_type_name")
+                    dr.Item("finish_id_csv") = row.Item("finish_id_csv")
+                    dr.Item("finish_name_csv") = row.Item("finish_name_csv")
+                    dt_shuffled.Rows.Add(dr)
                 End If
 
-                'populpate finish_type(s)
-                If int_previous_finish_type_id = 0 Or int_current_range_id <> int_previous_range_id Or int_current_finish_type_id <> int_previous_finish_type_id Then
-                    ' The count is reset to 0 on each new range, so " with " separates finish
-                    ' types only inside one range.
-                    int_finish_type_non_empty_count += 1
-                    If int_finish_type_non_empty_count > 1 Then
-                        sb_image_label.Append(" with ")
-                    End If
-                    ' A blank finish type name adds nothing, and the finish names follow straight
-                    ' after "in".
-                    If product_finish_type_row("finish_type_name").ToString.Trim.Length <> 0 Then
-                        sb_image_label.Append(product_finish_type_row("finish_type_name"))
-                    End If
-                End If
-
-
-                'Populate  finish_names - need to reverse any final comma and replave the last comma if necessary with one comma and the word 'and' and single space
-                Dim strNewCSV As String = product_finish_type_row("finish_name_csv").ToString.TrimEnd(","c)
-                ' "Red,Blue,Green," becomes "Red,Blue,Green", then "Red,Blue and Green", then
-                ' "Red, Blue and Green". A single name has no comma and is left as it is.
-                Dim i As Integer = strNewCSV.LastIndexOf(",")
-                If i >= 0 Then
-                    strNewCSV = strNewCSV.Substring(0, i) & " and " & strNewCSV.Substring(i + 1)
-                End If
-                strNewCSV = Replace(strNewCSV, ",", ", ")
-                sb_image_label.Append(" " & strNewCSV)
-
-                int_previous_finish_type_id = int_current_finish_type_id
-                int_previous_range_id = int_current_range_id
             Next
 
+            Dim content As New Text.StringBuilder
+            Dim last_range_id As Integer = 0
+            Dim last_finish_type_id As Integer = 0
+            Dim row_range_id As Integer = 0
+            Dim current_finish_type_id As Integer = 0
+            Dim current_finish_type_count As Integer = 0
 
-            'Add the label to the CSV list
-            If strNavigateUrlCSV.Trim.Length <> 0 Then
-                strNavigateUrlCSV &= ","
+            For Each row As DataRow In dt_shuffled.Rows
+
+                row_range_id = row.Item("range_id")
+                current_finish_type_id = row.Item("finish_type_id")
+
+                ' A last_range_id of 0 marks the first row, so each range after the first is
+                ' joined with " with ". For example, rows Hampton/Painted "Ivory,Sage,",
+                ' Hampton/Wood "Oak,", Ashford/Painted "Grey," give "Hampton in Painted Ivory and
+                ' Sage with Wood Oak with Ashford in Painted Grey".
+                If last_range_id = 0 Or (row_range_id <> last_range_id) Then
+
+                    'Start a new range
+                    If content.ToString.Count <> 0 Then
+                        ' content.ToString.Count counts characters, so it is non-zero after the
+                        ' first range has been written.
+                        content.Append(" with ")
+                    End If
+
+                    content.Append(row.Item("range_name") & " in ")
+
+                    'Reset finish type count
+                    current_finish_type_count = 0
+
+                End If
+
+                ' The finish type count restarts at each new range, so only the second and later
+                ' finish types within one range are preceded by " with ".
+                If last_finish_type_id = 0 Or (current_finish_type_id <> last_finish_type_id) Or (row_range_id <> last_range_id) Then
+
+                    current_finish_type_count = current_finish_type_count + 1
+
+                    If current_finish_type_count > 1 Then
+                        content.Append(" with ")
+                    End If
+
+                    If row.Item("finish_type_name").ToString.Trim.Length <> 0 Then
+                        content.Append(row.Item("finish_type_name"))
+                    End If
+
+                End If
+
+                'Add list of finishes
+                Dim this_finish_name_list As String = row.Item("finish_name_csv").ToString.TrimEnd(",")
+                Dim pos As Integer = this_finish_name_list.LastIndexOf(",")
+                If pos >= 0 Then
+                    this_finish_name_list = this_finish_name_list.Substring(0, pos) & " and " & this_finish_name_list.Substring(pos + 1)
+                End If
+
+                this_finish_name_list = Replace(this_finish_name_list, ",", ", ")
+                content.Append(" " & this_finish_name_list)
+
+                'End the current finish type for this range
+                last_finish_type_id = current_finish_type_id
+                last_range_id = row_range_id
+
+            Next
+
+            ' Each image gets exactly one entry in images, positions, tooltips and permalinks, so
+            ' the four JavaScript arrays stay index-aligned. An image with no caption products
+            ' still adds an empty "" tooltip.
+            If tooltips.Trim.Length <> 0 Then
+                tooltips = tooltips & ","
             End If
-            ' This array holds the caption text built above, one entry per image.
-            strNavigateUrlCSV &= """" & sb_image_label.ToString & """"
+            tooltips = tooltips & Chr(34) & content.ToString & Chr(34)
 
-            'Add the placeholder Image to the CSV
-            Dim strPH_Image As String = String.Empty
-            strPH_Image = ""
 
-            If strPlaceholderImageCSV.Trim.Length <> 0 Then
-                strPlaceholderImageCSV &= ","
+            'Range permalink
+            Dim permalink As String = String.Empty
+
+            permalink = ""
+
+            If permalinks.Trim.Length <> 0 Then
+                permalinks = permalinks & ","
             End If
-            ' Every placeholder entry is empty, but one is still added per image to keep the
-            ' arrays the same length.
-            strPlaceholderImageCSV &= """" & strPH_Image & """"
+            permalinks = permalinks & Chr(34) & permalink & Chr(34)
+
         Next
 
-
-        'Declare the Script
-        Dim strSliderScript As String
-
-        ' The slider name is used both as the script variable and as the first argument.
-        strSliderScript = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", strSliderName, strSliderName, strBasePath, strImagesCSV, strImagePositionsCSV, strPlaceholderImage, strNavigateUrlCSV, strPlaceholderImageCSV)
-
-        ' The True argument wraps the script in script tags. The key "slider_script" registers it
-        ' once per page type.
-        ScriptManager.RegisterStartupScript(Page, Page.GetType(), "slider_script", strSliderScript, True)
-
-
-
+        Dim js_init As String = String.Format("{0} = new slider(""{1}"",""{2}"",[{3}],[{4}],""{5}"",[{6}],[{7}]);", New Object() {slider_name, slider_name, image_path, images, positions, action_type, tooltips, permalinks})
+        ' Registered through ScriptManager with addTags True, under the single key
+        ' "slider_script". This only runs on the first load, because populate_image_slider is
+        ' called only inside the Not IsPostBack branch.
+        ScriptManager.RegisterStartupScript(Page, Page.GetType(), "slider_script", js_init, True)
 
     End Sub
-#End Region
 
-#Region "Populate Range Info Boxes"
     ''' <summary>
-    ''' Shows only the panel for range_info_tab_mode and marks its tab active. After a tab click it
-    ''' runs twice in one request: first from Page_Load with the old mode, then from the click with
-    ''' the new one.
+    ''' Every panel starts hidden and is shown only when its data is non-empty, so a range with no
+    ''' doors, handles or finishes shows no empty sections. Collections are fetched by the
+    ''' current_range_id property. The current_range argument supplies only the description and the
+    ''' two flag images.
     ''' </summary>
-    Sub populate_range_info_tabs(current_range As range)
+    Sub populate_full_range_info(ByVal current_range As range)
 
-
-        ' All panels are hidden first, so the second call in a request is not left with two panels
-        ' showing.
-        pnl_range_info_description.Visible = False
-        pnl_range_info_finish_type.Visible = False
+        'So this all hangs off the range, don't want to go through brochure to get to specific range, as range can be stand-alone
+        pnl_range_info_finish_types.Visible = False
+        pnl_seasonal_finishes.Visible = False
         pnl_range_info_doors.Visible = False
         pnl_range_info_handles.Visible = False
 
-        'Set the selected class onto the desired bl item
-        For Each liItem As ListItem In bl_info_tabs.Items
-            ' Any item that does not match has its class cleared, so at most one tab carries
-            ' "active".
-            If liItem.Value = range_info_tab_mode Then
-                liItem.Attributes.Item("Class") = "active"
-            Else
-                liItem.Attributes.Item("Class") = ""
+        Dim my_tools As New class_tools
+        lit_range_description.Text = my_tools.format_as_paragraphs(current_range.range_description)
+
+        img_bespoke_painted.Visible = False
+        img_tailored_fit.Visible = False
+
+        'Left side
+
+
+        If current_range.bespoke_painted = 1 Then
+            img_bespoke_painted.Visible = True
+        End If
+
+        If current_range.tailored_fit = 1 Then
+            img_tailored_fit.Visible = True
+        End If
+
+        'Fill features
+        bl_features.Items.Clear()
+
+        Dim range_feature_collection As New range_feature_collection
+        range_feature_collection.get_active_public_range_features_by_range_id(current_range_id)
+        bl_features.DataSource = range_feature_collection
+        bl_features.DataBind()
+
+        'Show doors links
+        Dim range_product_image_collection As New range_product_image_collection
+        range_product_image_collection.get_active_range_product_images_by_range_id(current_range_id)
+
+        If range_product_image_collection.Count <> 0 Then
+            rpt_doors.DataSource = range_product_image_collection
+            rpt_doors.DataBind()
+            pnl_range_info_doors.Visible = True
+        End If
+
+
+        'Handles
+        Dim product_collection As New product_collection
+        Dim dt_handles As DataTable = product_collection.get_all_handle_products_featured_in_range_images_by_range_id_dt(current_range_id)
+
+        If dt_handles.Rows.Count <> 0 Then
+            rpt_handles.DataSource = dt_handles
+            rpt_handles.DataBind()
+            pnl_range_info_handles.Visible = True
+        End If
+
+        'Fill finish types
+
+        Dim seasonal_product_collection As New product_collection
+        seasonal_product_collection.get_available_products_by_range_id_seasonal(current_range_id)
+
+        If seasonal_product_collection.Count <> 0 Then
+            rpt_seasonal_finishes.DataSource = seasonal_product_collection
+            rpt_seasonal_finishes.DataBind()
+        End If
+
+        Dim finish_type_collection As New finish_type_collection
+        finish_type_collection.get_finish_types_by_products_in_range(current_range_id, False)
+
+        If finish_type_collection.Count <> 0 Then
+
+            rpt_finish_types.DataSource = finish_type_collection
+            rpt_finish_types.DataBind()
+
+
+        End If
+
+        ' The finish types panel appears if either list has items. The seasonal sub-panel appears
+        ' only when there are seasonal products.
+        If finish_type_collection.Count <> 0 Or seasonal_product_collection.Count <> 0 Then
+            pnl_range_info_finish_types.Visible = True
+            If seasonal_product_collection.Count <> 0 Then
+                pnl_seasonal_finishes.Visible = True
             End If
-
-        Next
-
-        Dim oClassTools As New class_tools
-
-
-        'Initiate different info tabs depending on the tab active
-        Select Case range_info_tab_mode
-            Case "Description"
-                lit_range_description.Text = oClassTools.format_as_paragraphs(current_range.range_description)
-
-                img_bespoke_painted.Visible = False
-                img_tailored_fit.Visible = False
-                ' The badges show only when the flag is exactly 1.
-                If current_range.bespoke_painted = 1 Then
-                    img_bespoke_painted.Visible = True
-                End If
-                If current_range.tailored_fit = 1 Then
-                    img_tailored_fit.Visible = True
-                End If
-
-
-                bl_features.Items.Clear()
-                Dim oRangeFeatureCollection As New range_feature_collection
-                oRangeFeatureCollection.get_active_public_range_features_by_range_id(current_range_id)
-
-                bl_features.DataSource = oRangeFeatureCollection
-                bl_features.DataBind()
-
-
-                pnl_range_info_description.Visible = True
-            Case "Doors"
-
-                'Get all range product images
-                Dim oRangeProductImageCollection As New range_product_image_collection
-                oRangeProductImageCollection.get_active_range_product_images_by_range_id(current_range_id)
-                rpt_doors.DataSource = oRangeProductImageCollection
-                rpt_doors.DataBind()
-
-                pnl_range_info_doors.Visible = True
-            Case "Handles"
-
-                'Get all range product images which have at least ONE product in the range using the corresponding handle image
-                Dim oKitchenHandleCollection As New product_collection
-                Dim dt_handles As DataTable = oKitchenHandleCollection.get_all_handle_products_featured_in_range_images_by_range_id_dt(current_range_id)
-                rpt_handles.DataSource = dt_handles
-                rpt_handles.DataBind()
-
-
-                pnl_range_info_handles.Visible = True
-            Case Else
-
-                ' Any value other than the three named tabs is treated as a finish type. A
-                ' non-numeric value shows this panel with nothing bound.
-                pnl_range_info_finish_type.Visible = True
-                'Instantiate an object with the cun9rent active tab value as the ID (its a finish type)
-                'Check tis is numeric to prevent errors as all other conditions are covered
-                If IsNumeric(range_info_tab_mode) Then
-                    ' range_info_tab_mode holds the finish type ID here, as set from the tab's
-                    ' Value.
-                    Dim oFinishType As New finish_type(range_info_tab_mode, False)
-                    lit_finish_type_description.Text = oClassTools.format_as_paragraphs(oFinishType.description)
-
-                    'List all products of that finish type
-                    Dim oProductCollection As New product_collection
-                    oProductCollection.get_available_products_by_range_id_finish_type_id_stock_first(current_range_id, range_info_tab_mode, False)
-                    rpt_finish_type_products.DataSource = oProductCollection
-                    rpt_finish_type_products.DataBind()
-                End If
-
-        End Select
-
-
-    End Sub
-
-
-    Private Sub rpt_finish_type_products_ItemDataBound(sender As Object, e As RepeaterItemEventArgs) Handles rpt_finish_type_products.ItemDataBound
-        ' When the source has no items, only the header and footer bind, so the empty message can
-        ' only go in the footer.
-        If DirectCast(rpt_finish_type_products.DataSource, IEnumerable).Cast(Of Object)().Count() = 0 Then
-            If (e.Item.ItemType = ListItemType.Footer) Then
-                'Show the empty list message
-                Dim lbl_product_displays_empty As Label = e.Item.FindControl("lbl_product_displays_empty")
-                lbl_product_displays_empty.Visible = True
-            End If
-        ElseIf (e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem) Then
-            Dim oProduct As product = e.Item.DataItem
-            'Populate the finish name
-
-            Dim lbl_product_name As Label = e.Item.FindControl("lbl_product_name")
-
-            Dim strLabelText As String = ""
-            If oProduct.finish_type_name.Trim.Length <> 0 Then
-                strLabelText = oProduct.finish_type_name & " "
-            End If
-            strLabelText &= oProduct.finish_name
-
-            lbl_product_name.Text = strLabelText
-
-            'Populate the finish image div
-            Dim div_finish As HtmlGenericControl = DirectCast(e.Item.FindControl("div_finish"), HtmlGenericControl)
-            'Add different item if we are to show an image or an RGB code
-            Dim strFinishFieldValue As String = String.Empty
-            ' A finish image takes priority, and the RGB value is used as the background only when
-            ' no image filename is set.
-            If oProduct.finish_image_filename.Trim.Length <> 0 Then
-                'finish sample image file
-                strFinishFieldValue = "url(/uploads/finishes/" & oProduct.finish_image_filename.Trim & ")"
-            Else
-                'finish sample RGB
-                strFinishFieldValue = oProduct.finish_rgb
-            End If
-
-
-            div_finish.Attributes.Add("style", "background:" & strFinishFieldValue)
-
-
-            Dim div_stocked_finish As HtmlGenericControl = DirectCast(e.Item.FindControl("div_stocked_finish"), HtmlGenericControl)
-            If oProduct.stock = 1 Then
-                div_stocked_finish.Visible = True
-            Else
-                div_stocked_finish.Visible = False
-
-            End If
-
-            Dim div_new_finish As HtmlGenericControl = DirectCast(e.Item.FindControl("div_new_finish"), HtmlGenericControl)
-            If oProduct.new_finish = 1 Then
-                div_new_finish.Visible = True
-            Else
-                div_new_finish.Visible = False
-            End If
-
         End If
 
     End Sub
 
+    ''' <summary>
+    ''' Each finish type item binds its own nested product repeater, so there is one product query
+    ''' per finish type.
+    ''' </summary>
+    Private Sub rpt_finish_types_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rpt_finish_types.ItemDataBound
+        'Rpt_Range_Finish_Type - Item
+
+        If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
+            Dim this_finish_type As finish_type = e.Item.DataItem
+            Dim lit_finish_type_name As Literal = e.Item.FindControl("lit_finish_type_name")
+            lit_finish_type_name.Text = this_finish_type.name
+            Dim lit_finish_type_description As Literal = e.Item.FindControl("lit_finish_type_description")
+            lit_finish_type_description.Text = my_class_tools.format_as_paragraphs(this_finish_type.description)
+
+            Dim in_stock_product_collection As New product_collection()
+            in_stock_product_collection.get_available_products_by_range_id_finish_type_id_stock_first(current_range_id, this_finish_type.ID, False)
+
+            Dim rpt_finish_type_products As Repeater = e.Item.FindControl("rpt_finish_type_products")
+            rpt_finish_type_products.DataSource = in_stock_product_collection
+            rpt_finish_type_products.DataBind()
 
 
-    Private Sub rpt_doors_ItemDataBound(sender As Object, e As RepeaterItemEventArgs) Handles rpt_doors.ItemDataBound
-        ' Same pattern as the finish list: with no images, only the footer shows the empty
-        ' message.
-        If DirectCast(rpt_doors.DataSource, IEnumerable).Cast(Of Object)().Count() = 0 Then
-            If (e.Item.ItemType = ListItemType.Footer) Then
-                'Show the empty list message
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Has no Handles clause, so it runs only where it is attached as the nested
+    ''' rpt_finish_type_products ItemDataBound handler. sender is late-bound, and its DataSource
+    ''' must be an IEnumerable.
+    ''' </summary>
+    Protected Sub rpt_finish_type_products_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs)
+        If CType(sender.DataSource, IEnumerable).Cast(Of Object).Count <> 0 Then
+            If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
+                Dim this_product As product = e.Item.DataItem
+
+                Dim lbl_finish_name As Label = e.Item.FindControl("lbl_finish_name")
+                Dim finish_name As String = ""
+                ' The finish type name is prefixed only when non-blank, e.g. "Painted Ivory".
+                ' Otherwise just "Ivory" is used.
+                If this_product.finish_type_name.Trim.Length <> 0 Then
+                    finish_name = this_product.finish_type_name & " "
+                End If
+                finish_name = finish_name & this_product.finish_name
+                lbl_finish_name.Text = finish_name
+
+                Dim img_finish_image As Image = e.Item.FindControl("img_finish_image")
+                ' With no filename the image is hidden rather than rendered with an empty URL.
+                If this_product.finish_image_filename.Trim.Length <> 0 Then
+                    img_finish_image.ImageUrl = "~/uploads/finishes/" & this_product.finish_image_filename.Trim
+                    img_finish_image.AlternateText = finish_name
+                Else
+                    img_finish_image.Visible = False
+                End If
+
+                Dim div_finish As HtmlGenericControl = e.Item.FindControl("div_finish")
+
+                ' finish_rgb is written directly as a CSS background-color value. A blank value
+                ' leaves the div unstyled.
+                If this_product.finish_rgb.Trim.Length <> 0 Then
+                    div_finish.Attributes.Add("style", "background-color:" & this_product.finish_rgb.Trim)
+                End If
+
+                Dim div_stocked_finish As HtmlGenericControl = e.Item.FindControl("div_stocked_finish")
+                ' Only stock = 1 shows the stocked marker. Any other value hides it. new_finish
+                ' follows the same rule below.
+                If this_product.stock = 1 Then
+                    div_stocked_finish.Visible = True
+                Else
+                    div_stocked_finish.Visible = False
+                End If
+
+                Dim div_new_finish As HtmlGenericControl = e.Item.FindControl("div_new_finish")
+                If this_product.new_finish = 1 Then
+                    div_new_finish.Visible = True
+                Else
+                    div_new_finish.Visible = False
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub rpt_seasonal_finishes_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rpt_seasonal_finishes.ItemDataBound
+        If CType(sender.DataSource, IEnumerable).Cast(Of Object).Count <> 0 Then
+            If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
+                Dim this_product As product = e.Item.DataItem
+
+                Dim lbl_finish_name As Label = e.Item.FindControl("lbl_finish_name")
+                Dim finish_name As String = ""
+                If this_product.finish_type_name.Trim.Length <> 0 Then
+                    finish_name = this_product.finish_type_name & " "
+                End If
+                finish_name = finish_name & this_product.finish_name
+                lbl_finish_name.Text = finish_name
+
+                Dim img_finish_image As Image = e.Item.FindControl("img_finish_image")
+                If this_product.finish_image_filename.Trim.Length <> 0 Then
+                    img_finish_image.ImageUrl = "~/uploads/finishes/" & this_product.finish_image_filename.Trim
+                    img_finish_image.AlternateText = finish_name
+                Else
+                    img_finish_image.Visible = False
+                End If
+
+                Dim div_finish As HtmlGenericControl = e.Item.FindControl("div_finish")
+
+                If this_product.finish_rgb.Trim.Length <> 0 Then
+                    div_finish.Attributes.Add("style", "background-color:" & this_product.finish_rgb.Trim)
+                End If
+
+                Dim div_stocked_finish As HtmlGenericControl = e.Item.FindControl("div_stocked_finish")
+                If this_product.stock = 1 Then
+                    div_stocked_finish.Visible = True
+                Else
+                    div_stocked_finish.Visible = False
+                End If
+
+                Dim div_new_finish As HtmlGenericControl = e.Item.FindControl("div_new_finish")
+                If this_product.new_finish = 1 Then
+                    div_new_finish.Visible = True
+                Else
+                    div_new_finish.Visible = False
+                End If
+
+            End If
+        End If
+    End Sub
+
+    Private Sub rpt_doors_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rpt_doors.ItemDataBound
+
+        ' The footer's empty label is shown only when the door source has no items.
+        If CType(rpt_doors.DataSource, IEnumerable).Cast(Of Object).Count = 0 Then
+            If e.Item.ItemType = ListItemType.Footer Then
                 Dim lbl_doors_empty As Label = e.Item.FindControl("lbl_doors_empty")
                 lbl_doors_empty.Visible = True
             End If
-        ElseIf (e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem) Then
-            Dim orange_product_image As range_product_image = e.Item.DataItem
-            'Populate the finish name
-            Dim lbl_door_name As Label = e.Item.FindControl("lbl_door_name")
-            lbl_door_name.Text = orange_product_image.name
 
-            'Populate the finish image div
-            Dim img_door As HtmlImage = DirectCast(e.Item.FindControl("img_door"), HtmlImage)
+        Else
+            If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
 
-            Dim strImage As String = String.Empty
-            ' A door with a blank filename keeps the Src given in the markup.
-            If orange_product_image.image_filename.Trim.Length <> 0 Then
-                strImage = "https://images.example/uploads/thumbnails/" & orange_product_image.image_filename.Trim & ".jpg"
-                img_door.Src = strImage
+                Dim this_range_product_image As range_product_image = e.Item.DataItem
+
+                Dim lbl_door_name As Label = e.Item.FindControl("lbl_door_name")
+                lbl_door_name.Text = this_range_product_image.name
+
+                Dim img_door As HtmlImage = e.Item.FindControl("img_door")
+                Dim door_src As String = String.Empty
+                If this_range_product_image.image_filename.Trim.Length <> 0 Then
+                    door_src = "https://images.kitchen-maker.example/uploads/thumbnails/" & this_range_product_image.image_filename.Trim & ".jpg"
+                    img_door.Src = door_src
+                End If
+
+
             End If
         End If
+
     End Sub
 
-    Private Sub rpt_handles_ItemDataBound(sender As Object, e As RepeaterItemEventArgs) Handles rpt_handles.ItemDataBound
+    Private Sub rpt_handles_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rpt_handles.ItemDataBound
+
         If e.Item.ItemType = ListItemType.Item OrElse e.Item.ItemType = ListItemType.AlternatingItem Then
-            ' A DataTable source binds each row as a DataRowView.
-            Dim oProduct As DataRowView = TryCast(e.Item.DataItem, DataRowView)
 
-            'Populate the finish name
-            Dim lbl_product_name As Label = DirectCast(e.Item.FindControl("lbl_product_name"), Label)
-            lbl_product_name.Text = String.Format("{0} ({1})", oProduct("parent_range_name").ToString.Trim, oProduct("parent_range_code"))
+            ' rpt_handles is bound to a DataTable, so each item is a DataRowView.
+            Dim row_view As DataRowView = TryCast(e.Item.DataItem, DataRowView)
 
-            'Populate the finish image div
-            Dim div_handle As HtmlGenericControl = DirectCast(e.Item.FindControl("div_handle"), HtmlGenericControl)
-            Dim strImage As String = String.Empty
-            strImage = "url(https://images.example/uploads/thumbnails/" & oProduct("range_handle_image_filename").ToString.Trim & ".jpg)"
-            div_handle.Attributes.Add("style", "background:" & strImage)
+
+            Dim lbl_product_name As Label = e.Item.FindControl("lbl_product_name")
+            ' For example, "Hampton (HMP)". Only the name is trimmed.
+            lbl_product_name.Text = String.Format("{0} ({1})", row_view("parent_range_name").ToString.Trim, row_view("parent_range_code"))
+
+            Dim img_handle_image As Image = e.Item.FindControl("img_handle_image")
+            img_handle_image.ImageUrl = "https://images.kitchen-maker.example/uploads/thumbnails/" & row_view("range_handle_image_filename").ToString.Trim & ".jpg"
+            img_handle_image.AlternateText = row_view("parent_range_description").ToString.Trim
+
         End If
+
     End Sub
 
-#End Region
+    Private Sub rpt_related_literature_document_types_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rpt_related_literature_document_types.ItemDataBound
 
+        If e.Item.ItemType = System.Web.UI.WebControls.ListItemType.Item Or e.Item.ItemType = System.Web.UI.WebControls.ListItemType.AlternatingItem Then
 
-#Region "Clicks"
-    ''' <summary>
-    ''' The index refers to the tab items restored from ViewState, which are only inserted on the
-    ''' first load.
-    ''' </summary>
-    Private Sub bl_info_tabs_Click(sender As Object, e As BulletedListEventArgs) Handles bl_info_tabs.Click
-        Dim selectedIndex As Integer = e.Index
-        Dim li As ListItem = bl_info_tabs.Items(selectedIndex)
+            Dim this_document_type As document_type = e.Item.DataItem
 
-        ' The mode must be stored before repopulating, because populate_range_info_tabs reads it.
-        range_info_tab_mode = li.Value
+            Dim this_document_collection As New document_collection
+            this_document_collection.get_active_documents_by_document_type_and_related_range_id(this_document_type.ID, current_range_id)
 
-        Dim oCurrentRange As New range(current_range_id, False)
-        populate_range_info_tabs(oCurrentRange)
+            ' A document type with no active documents for this range hides its whole item,
+            ' heading included.
+            If this_document_collection.Count = 0 Then
+
+                e.Item.Visible = False
+
+            Else
+
+                Dim lit_related_literature_document_type_name As Literal = e.Item.FindControl("lit_related_literature_document_type_name")
+                lit_related_literature_document_type_name.Text = this_document_type.name
+
+                Dim bl_literature As BulletedList = e.Item.FindControl("bl_literature")
+                bl_literature.Items.Clear()
+
+                For Each this_document As document In this_document_collection
+
+                    Dim li As New ListItem
+                    li.Text = this_document.title
+                    ' Drops the last four characters of the original filename, so "brochure.pdf"
+                    ' becomes "brochure". A filename shorter than four characters makes Left
+                    ' throw.
+                    li.Value = "javascript:window.open('/Literature/Download/" & this_document.ID & "/" & Left(this_document.pdf_original_filename, Len(this_document.pdf_original_filename) - 4) & "');"
+                    bl_literature.Items.Add(li)
+
+                Next
+
+            End If
+
+        End If
+
     End Sub
 
-    Private Sub lb_display_search_Click(sender As Object, e As EventArgs) Handles lb_display_search.Click
-        Dim strSearchCriteria As String = CStr(current_range_id)
-        ' The display search page gets the range id through this session key, not the query
-        ' string.
-        Session.Item("fad_search_term") = strSearchCriteria
+    Private Sub lb_display_search_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lb_display_search.Click
+
+        ' The range id is handed to the display search page through the session as a string.
+        ' Response.Redirect then ends this response.
+        Dim this_range_id As String = current_range_id
+
+        Session("fad_search_term") = this_range_id
+
         Response.Redirect("~/DisplaySearch")
 
     End Sub
-#End Region
 
 End Class

@@ -2,8 +2,8 @@ Option Strict On
 Option Explicit On
 
 
-Partial Public Class range1
-    
+Partial Public Class rangeBACKUP
+
     '''<summary>
     '''up_retailer_info control.
     '''</summary>
@@ -12,16 +12,16 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents up_retailer_info As Global.System.Web.UI.UpdatePanel
-    
+
     '''<summary>
-    '''lbl_range_name control.
+    '''lbl_collection_name control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents lbl_range_name As Global.System.Web.UI.WebControls.Label
-    
+    Protected WithEvents lbl_collection_name As Global.System.Web.UI.WebControls.Label
+
     '''<summary>
     '''img_simply_sydavia_logo control.
     '''</summary>
@@ -30,7 +30,25 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents img_simply_sydavia_logo As Global.System.Web.UI.WebControls.Image
-    
+
+    '''<summary>
+    '''lbl_range_name control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbl_range_name As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''bl_info_tabs control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_info_tabs As Global.System.Web.UI.WebControls.BulletedList
+
     '''<summary>
     '''pnl_range_info_description control.
     '''</summary>
@@ -39,7 +57,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents pnl_range_info_description As Global.System.Web.UI.WebControls.Panel
-    
+
     '''<summary>
     '''lit_range_description control.
     '''</summary>
@@ -48,7 +66,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents lit_range_description As Global.System.Web.UI.WebControls.Literal
-    
+
     '''<summary>
     '''bl_features control.
     '''</summary>
@@ -57,7 +75,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents bl_features As Global.System.Web.UI.WebControls.BulletedList
-    
+
     '''<summary>
     '''img_bespoke_painted control.
     '''</summary>
@@ -66,7 +84,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents img_bespoke_painted As Global.System.Web.UI.WebControls.Image
-    
+
     '''<summary>
     '''img_tailored_fit control.
     '''</summary>
@@ -75,43 +93,34 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents img_tailored_fit As Global.System.Web.UI.WebControls.Image
-    
+
     '''<summary>
-    '''pnl_range_info_finish_types control.
+    '''pnl_range_info_finish_type control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents pnl_range_info_finish_types As Global.System.Web.UI.WebControls.Panel
-    
+    Protected WithEvents pnl_range_info_finish_type As Global.System.Web.UI.WebControls.Panel
+
     '''<summary>
-    '''pnl_seasonal_finishes control.
+    '''lit_finish_type_description control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents pnl_seasonal_finishes As Global.System.Web.UI.WebControls.Panel
-    
+    Protected WithEvents lit_finish_type_description As Global.System.Web.UI.WebControls.Literal
+
     '''<summary>
-    '''rpt_seasonal_finishes control.
+    '''rpt_finish_type_products control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents rpt_seasonal_finishes As Global.System.Web.UI.WebControls.Repeater
-    
-    '''<summary>
-    '''rpt_finish_types control.
-    '''</summary>
-    '''<remarks>
-    '''Auto-generated field.
-    '''To modify move field declaration from designer file to code-behind file.
-    '''</remarks>
-    Protected WithEvents rpt_finish_types As Global.System.Web.UI.WebControls.Repeater
-    
+    Protected WithEvents rpt_finish_type_products As Global.System.Web.UI.WebControls.Repeater
+
     '''<summary>
     '''pnl_range_info_doors control.
     '''</summary>
@@ -120,7 +129,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents pnl_range_info_doors As Global.System.Web.UI.WebControls.Panel
-    
+
     '''<summary>
     '''rpt_doors control.
     '''</summary>
@@ -129,7 +138,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents rpt_doors As Global.System.Web.UI.WebControls.Repeater
-    
+
     '''<summary>
     '''pnl_range_info_handles control.
     '''</summary>
@@ -138,7 +147,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents pnl_range_info_handles As Global.System.Web.UI.WebControls.Panel
-    
+
     '''<summary>
     '''rpt_handles control.
     '''</summary>
@@ -147,7 +156,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents rpt_handles As Global.System.Web.UI.WebControls.Repeater
-    
+
     '''<summary>
     '''lb_display_search control.
     '''</summary>
@@ -156,7 +165,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents lb_display_search As Global.System.Web.UI.WebControls.LinkButton
-    
+
     '''<summary>
     '''lbl_display_search_text control.
     '''</summary>
@@ -165,16 +174,43 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents lbl_display_search_text As Global.System.Web.UI.WebControls.Label
-    
+
     '''<summary>
-    '''rpt_related_literature_document_types control.
+    '''ph_literature control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents rpt_related_literature_document_types As Global.System.Web.UI.WebControls.Repeater
-    
+    Protected WithEvents ph_literature As Global.System.Web.UI.WebControls.PlaceHolder
+
+    '''<summary>
+    '''bl_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_literature As Global.System.Web.UI.WebControls.BulletedList
+
+    '''<summary>
+    '''ph_technical_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ph_technical_literature As Global.System.Web.UI.WebControls.PlaceHolder
+
+    '''<summary>
+    '''bl_technical_literature control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bl_technical_literature As Global.System.Web.UI.WebControls.BulletedList
+
     '''<summary>
     '''rpt_slider_slides control.
     '''</summary>
@@ -183,7 +219,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents rpt_slider_slides As Global.System.Web.UI.WebControls.Repeater
-    
+
     '''<summary>
     '''hyp_back control.
     '''</summary>
@@ -192,7 +228,7 @@ Partial Public Class range1
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents hyp_back As Global.System.Web.UI.WebControls.HyperLink
-    
+
     '''<summary>
     '''lbl_back_link_text control.
     '''</summary>
