@@ -14,7 +14,7 @@ Module ContactsDb
     Const SelectList = "SELECT [Key],UID,Title,FirstName,Surname,OptIn,OptInDate,email FROM Vw12ContactDetails"
     Const ByKey = " WHERE Vw12ContactDetails.[Key]=@recordKey"
 
-    ' Every statement the site sends to this server (db-tables.md §5); no other is run.
+    ' Every statement the site sends to this server; no other is run.
     ReadOnly Statements As String() = {
         SelectList & " WHERE [Key] = @contact_id",
         SelectList & " WHERE Vw12ContactDetails.UID = @target_UID",

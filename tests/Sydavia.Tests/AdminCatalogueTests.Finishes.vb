@@ -1,7 +1,7 @@
-''' <summary>The finish types and finishes pages (B18, B19) and their rules.</summary>
+''' <summary>The finish types and finishes pages and their rules.</summary>
 Partial Public Class AdminCatalogueTests
 
-    ' ---- B18 finish types ----
+    ' ---- finish types ----
 
     <Fact>
     Public Sub Adding_a_finish_type_saves_it()
@@ -62,7 +62,7 @@ Partial Public Class AdminCatalogueTests
         Assert.Equal(name, CStr(Db.Scalar("SELECT name FROM finish_types WHERE id = @p0", id)))
     End Sub
 
-    ' ---- B19 finishes ----
+    ' ---- finishes ----
 
     <Fact>
     Public Sub Adding_a_finish_saves_its_name_code_type_and_colour()

@@ -1,7 +1,7 @@
-''' <summary>The associated ranges page (B20) and the caption builder (B34).</summary>
+''' <summary>The associated ranges page and the caption builder.</summary>
 Partial Public Class AdminCatalogueTests
 
-    ' ---- B20 associated ranges ----
+    ' ---- associated ranges ----
 
     <Fact>
     Public Sub Two_ranges_are_paired_edited_and_unpaired()
@@ -24,7 +24,7 @@ Partial Public Class AdminCatalogueTests
         Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM associated_ranges WHERE range_1_id = @p0", firstId))
     End Sub
 
-    ' ---- B34 captions ----
+    ' ---- captions ----
 
     ''' <summary>Ranges of captioned collections, each with its finish types and their finishes.</summary>
     <Fact>

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The back-office catalogue, signed in as a master admin of the tests' own: here the ranges page
-''' with its tabs (B11-B17) and the required-list rule; finish types and finishes, associated ranges
+''' with its tabs and the required-list rule; finish types and finishes, associated ranges
 ''' and captions are in the other AdminCatalogueTests files. Every row a test reads is its own.
 ''' </summary>
 Public Class AdminCatalogueTests
@@ -63,7 +63,7 @@ Public Class AdminCatalogueTests
         Return id
     End Function
 
-    ' ---- B11 ranges ----
+    ' ---- ranges ----
 
     <Fact>
     Public Sub Adding_a_range_saves_it_in_its_collection()
@@ -128,7 +128,7 @@ Public Class AdminCatalogueTests
         Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM redundant_library_images WHERE id = @p0", image))
     End Sub
 
-    ' ---- B12 products ----
+    ' ---- products ----
 
     ''' <summary>A range with a product, opened on the tab.</summary>
     Private Shared Function RangeOnTab(tabIndex As Integer, ByRef rangeId As Long, ByRef productId As Long) As Browser
@@ -226,7 +226,7 @@ Public Class AdminCatalogueTests
         Assert.Equal(1, Db.Count("SELECT COUNT(*) FROM products WHERE range_id = @p0", range))
     End Sub
 
-    ' ---- B13-B17 the range's other tabs: add one and remove one ----
+    ' ---- the range's other tabs: add one and remove one ----
 
     <Fact>
     Public Sub A_feature_is_added_to_a_range_and_removed()

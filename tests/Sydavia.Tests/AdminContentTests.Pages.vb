@@ -1,7 +1,7 @@
 ''' <summary>News, the literature library, the home carousels, the image manager and KM registrations.</summary>
 Partial Public Class AdminContentTests
 
-    ' ---- B25 news ----
+    ' ---- news ----
 
     <Fact>
     Public Sub A_story_is_added_with_its_publish_date_then_gets_its_pictures_and_products()
@@ -33,7 +33,7 @@ Partial Public Class AdminContentTests
         Assert.Equal(product, CLng(Db.Scalar("SELECT product_id FROM news_products WHERE news_id = @p0", id)))
     End Sub
 
-    ' ---- B26 literature library ----
+    ' ---- literature library ----
 
     <Fact>
     Public Sub A_pdf_is_published_with_its_preview_classified_and_ordered_but_not_without_a_file()
@@ -76,7 +76,7 @@ Partial Public Class AdminContentTests
         Assert.Equal(2, CInt(Db.Scalar("SELECT order_online FROM documents WHERE id = @p0", id)))
     End Sub
 
-    ' ---- B27 home carousels ----
+    ' ---- home carousels ----
 
     <Theory>
     <InlineData("sydavia", 1)>
@@ -104,7 +104,7 @@ Partial Public Class AdminContentTests
 
     Private Shared ReadOnly ImageRequests As String = "/tmp/sydavia-stubs/images.txt"
 
-    ' ---- B28 image manager ----
+    ' ---- image manager ----
 
     <Fact>
     Public Sub A_batch_is_uploaded_into_a_new_folder_and_files_and_folders_are_deleted()
@@ -129,7 +129,7 @@ Partial Public Class AdminContentTests
         Assert.Equal(HttpStatusCode.NotFound, New HttpClient().GetAsync(Browser.BaseUrl & $"/images/range_units/{file}").Result.StatusCode)
     End Sub
 
-    ' ---- B29 KM guarantee registrations ----
+    ' ---- KM guarantee registrations ----
 
     <Fact>
     Public Sub Registrations_are_listed_opened_read_only_and_exported()

@@ -63,7 +63,7 @@ Partial Public Class AdminContentTests
         Return Db.Exec("INSERT INTO your_projects (project_type, retailer_id, brief, project_date, active) VALUES (@p0, @p1, 'Sunny brief', '2023-04-03', 1)", type, retailerId)
     End Function
 
-    ' ---- B21 your kitchens: projects and their products ----
+    ' ---- your kitchens: projects and their products ----
 
     <Fact>
     Public Sub Adding_a_project_for_a_retailer_then_editing_it_saves_both_times()
@@ -107,7 +107,7 @@ Partial Public Class AdminContentTests
         Assert.Equal(oak, CLng(Db.Scalar("SELECT product_id FROM your_project_products WHERE your_project_id = @p0", project)))
     End Sub
 
-    ' ---- B22 the project's slideshow ----
+    ' ---- the project's slideshow ----
 
     <Fact>
     Public Sub An_imported_folder_becomes_the_slideshow_in_resized_pictures_which_can_be_reordered_and_removed()
@@ -134,7 +134,7 @@ Partial Public Class AdminContentTests
         Assert.Contains(porch & "_porch.jpg", Values(b, "lst_images"))
     End Sub
 
-    ' ---- B23 posting to Facebook ----
+    ' ---- posting to Facebook ----
 
     ''' <summary>The project's Facebook tab with one slideshow picture; returns the picture's id.</summary>
     Private Shared Function FacebookTab(ByRef b As Browser) As (Project As Long, Image As Long)
@@ -185,7 +185,7 @@ Partial Public Class AdminContentTests
         Assert.Equal("/admin/your_kitchens.aspx", b.Url.AbsolutePath)
     End Sub
 
-    ' ---- B24 project of the season ----
+    ' ---- project of the season ----
 
     <Fact>
     Public Sub A_season_takes_three_distinct_entries_of_its_type()

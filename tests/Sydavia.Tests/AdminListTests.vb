@@ -37,7 +37,7 @@ Partial Public Class AdminListTests
         Return b.Fields()(b.Fields().Keys.First(Function(k) k.EndsWith("$" & id))).Trim
     End Function
 
-    ' ---- B9 users ----
+    ' ---- users ----
 
     <Fact>
     Public Sub Users_list_filters_by_user_type()
@@ -105,7 +105,7 @@ Partial Public Class AdminListTests
         Assert.Equal(surname, CStr(Value("user_base", "surname", id)))
     End Sub
 
-    ' ---- B10 collections, B30 audit browser ----
+    ' ---- collections, audit browser ----
 
     <Fact>
     Public Sub Adding_a_collection_saves_it_with_its_family_and_an_audit_row()
@@ -175,7 +175,7 @@ Partial Public Class AdminListTests
         Assert.DoesNotContain(name, b.Html)
     End Sub
 
-    ' ---- B31 export ----
+    ' ---- export ----
 
     <Fact>
     Public Sub Export_writes_the_list_as_csv()

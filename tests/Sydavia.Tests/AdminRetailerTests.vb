@@ -55,7 +55,7 @@ Public Class AdminRetailerTests
         Return CStr(Db.Scalar("SELECT CONCAT_WS('|', " & columns & ") FROM retailers WHERE id = @p0", id))
     End Function
 
-    ' ---- B3 retailer records ----
+    ' ---- retailer records ----
 
     <Fact>
     Public Sub Adding_a_UK_retailer_validates_its_postcode_and_fills_its_location()
@@ -104,7 +104,7 @@ Public Class AdminRetailerTests
         Assert.Equal("France|48.8625000|2.3363000|Paris|Ile-de-France", Row(id, "country, latitude, longitude, location_city, location"))
     End Sub
 
-    ' ---- B4 the details e-mail ----
+    ' ---- the details e-mail ----
 
     <Fact>
     Public Sub The_details_email_carries_both_links_and_marks_the_retailer_awaiting_response()
@@ -124,7 +124,7 @@ Public Class AdminRetailerTests
         Assert.Contains(name, mails(0))
     End Sub
 
-    ' ---- B6 displays ----
+    ' ---- displays ----
 
     <Fact>
     Public Sub A_display_is_chosen_by_collection_range_and_product_and_removed()
@@ -153,7 +153,7 @@ Public Class AdminRetailerTests
         Remove(b, "btn_delete_retailer_display", "No displays recorded.", "retailer_displays", id)
     End Sub
 
-    ' ---- B7 retailer users ----
+    ' ---- retailer users ----
 
     <Fact>
     Public Sub The_retailers_users_are_listed_and_one_is_removed_after_confirmation()
@@ -174,7 +174,7 @@ Public Class AdminRetailerTests
         Assert.Equal(1, CInt(Db.Scalar("SELECT COUNT(*) FROM user_base WHERE id = @p0", generic)))
     End Sub
 
-    ' ---- B8 library permissions ----
+    ' ---- library permissions ----
 
     <Fact>
     Public Sub Library_permissions_are_granted_and_removed_and_the_missing_auto_login_account_created()
@@ -193,7 +193,7 @@ Public Class AdminRetailerTests
         Remove(b, "btn_delete_library_permission", "No library permissions.", "library_permissions", id)
     End Sub
 
-    ' ---- B32 delete_retailer ----
+    ' ---- delete_retailer ----
 
     <Fact>
     Public Sub Delete_retailer_removes_the_retailer_with_its_users_and_displays_and_needs_a_sign_in()
@@ -223,7 +223,7 @@ Public Class AdminRetailerTests
         Assert.Contains("Retailer " & goneId & " was not deleted.", b.Html)
     End Sub
 
-    ' ---- A2 area sales manager ----
+    ' ---- area sales manager ----
 
     <Fact>
     Public Sub An_area_sales_manager_sees_only_the_retailers_of_their_counties()

@@ -1,4 +1,4 @@
-''' <summary>Area sales managers: the prospective-retailer review (A1) and the monthly and quarterly jobs (M1-M3).</summary>
+''' <summary>Area sales managers: the prospective-retailer review and the monthly and quarterly jobs.</summary>
 Public Class AreaSalesManagerTests
     Private Shared ReadOnly ThisMonth As New Date(Today.Year, Today.Month, 1)
     Private Shared ReadOnly LastMonth As Date = ThisMonth.AddMonths(-1)

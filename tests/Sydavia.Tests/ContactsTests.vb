@@ -1,5 +1,5 @@
 ''' <summary>
-''' The opt-in link (P21) and the GDPR tool (B35) over the external contacts, which the stand-in
+''' The opt-in link and the GDPR tool over the external contacts, which the stand-in
 ''' stubs/ContactsDb keeps in the MariaDB table external_sydavia.Vw12ContactDetails.
 ''' </summary>
 Public Class ContactsTests

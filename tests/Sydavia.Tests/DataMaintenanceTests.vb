@@ -1,4 +1,4 @@
-''' <summary>The one-button data-maintenance pages (site-map §4 D1-D11), each on rows the test writes.</summary>
+''' <summary>The one-button data-maintenance pages, each on rows the test writes.</summary>
 Public Class DataMaintenanceTests
 
     Private Shared ReadOnly Rnd As New Random

@@ -1,4 +1,4 @@
-''' <summary>The inbound retailer CSV (job M4): each row creates or updates a retailer by its id, or mails why not.</summary>
+''' <summary>The inbound retailer CSV: each row creates or updates a retailer by its id, or mails why not.</summary>
 Public Class InboundRetailerDataTests
     Private Shared ReadOnly Complete As String = "PROCESS COMPLETE - view debug log/emails for details"
 

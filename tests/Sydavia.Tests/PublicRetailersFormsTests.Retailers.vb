@@ -1,5 +1,5 @@
 ''' <summary>
-''' The retailer finder, a retailer's page and the display search (jobs P5-P7). Places are those the
+''' The retailer finder, a retailer's page and the display search. Places are those the
 ''' geocoding stand-in knows (stubs/WebServices/places.txt). The retailers and collections a test
 ''' writes are made inactive when it ends, so that later runs near the same places start clean.
 ''' </summary>

@@ -1,4 +1,4 @@
-''' <summary>The public literature page and the request forms (jobs P13, P14, P16-P20).</summary>
+''' <summary>The public literature page and the request forms.</summary>
 Public Class PublicRetailersFormsTests
 
     ''' <summary>The site's web root (src), found from the test's build folder.</summary>

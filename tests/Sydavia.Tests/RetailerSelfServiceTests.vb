@@ -1,4 +1,4 @@
-''' <summary>Retailer self-service links and head-office review (jobs R1, R2, B5).</summary>
+''' <summary>Retailer self-service links and head-office review.</summary>
 Public Class RetailerSelfServiceTests
 
     ''' <summary>A retailer of the tests' own; prospective is a date or Nothing.</summary>
