@@ -1025,8 +1025,8 @@ Public Class list_v2
             Dim lock_timestamp As String = lock_datetime.ToString("yyyy-MM-dd HH:mm:ss")
             ' The cookie is written before the lock is requested. This lets a later fresh load
             ' release the lock even if the page is left without saving or cancelling.
-            add_cookie(CStr(lock_timestamp), CType(Session(Application("user_session_id")), Integer), target_id)
-            Me.current_locked_timestamp = CStr(lock_timestamp)
+            add_cookie(lock_timestamp, CType(Session(Application("user_session_id")), Integer), target_id)
+            Me.current_locked_timestamp = lock_timestamp
             ' Element 0 of the result holds the status. For status 2, element 1 holds the lock
             ' time and element 2 the user id whose screen name appears on the in-use panel.
             ' One request at a time checks and takes a lock, so two users cannot both find a record free.
@@ -1036,7 +1036,7 @@ Public Class list_v2
             End SyncLock
             'work out what to do after call
             lbl_other_admin_user_name.Text = String.Empty
-            If CType(lock_result(0).ToString, Integer) = 0 Then
+            If CType(lock_result(0), Integer) = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found Then
                 '0 indicates lock failed due to different user or user changes box
                 '1 indicates lock succeeded
                 '2 indicates lock failed because already current user
@@ -1063,13 +1063,13 @@ Public Class list_v2
                 Next
             End If
             construct_list_content()
-            If CType(lock_result(0).ToString, Integer) = 1 Then
+            If CType(lock_result(0), Integer) = cREQUEST_EDIT_RECORD_LOCK_RESULT.success Then
                 create_controls()
                 show_panel("edit")
-            ElseIf CType(lock_result(0).ToString, Integer) = 2 Then
-                Dim current_item_locked_by_user_object As New user_base(CType(lock_result(2).ToString, Integer), False)
+            ElseIf CType(lock_result(0), Integer) = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked Then
+                Dim current_item_locked_by_user_object As New user_base(CType(lock_result(2), Integer), False)
                 lbl_other_admin_user_name.Text = Server.HtmlEncode(current_item_locked_by_user_object.screen_name)
-                lbl_other_user_lock_time.Text = "on " & CType(lock_result(1).ToString, DateTime).ToString("dd/MM/yyyy") & " at " & CType(lock_result(1).ToString, DateTime).ToString("HH:mm:ss")
+                lbl_other_user_lock_time.Text = "on " & CType(lock_result(1), DateTime).ToString("dd/MM/yyyy") & " at " & CType(lock_result(1), DateTime).ToString("HH:mm:ss")
                 show_panel("in_use_other")
             End If
 
