@@ -20,7 +20,7 @@ Public Class admin
             ' The session key itself is read from application state.
             Dim user As New user_base(Session(Context.Application("user_session_id")), False)
 
-            If user.user_type = 1 Then
+            If user.user_type = user_base.user_types.super_user Then
                 ph_full_admin_links.Visible = True
             End If
 

@@ -170,7 +170,7 @@ Public Class admin_library_permission_form
         If user_base_collection.Count = 0 Then
             Dim current_retailer As New retailer(Me.item_id, False)
             Dim new_guid As String = Guid.NewGuid.ToString
-            Dim new_user As New user_base With {.active = 1, .first_name = String.Format("{0} {1}", current_retailer.account_number, current_retailer.screen_name), .surname = "Auto log-in account", .email = "-", .user_type = 3, .retailer_id = current_retailer.ID, .generic_user = 1, .reset_token = String.Empty, .reset_request_timestamp = String.Empty}
+            Dim new_user As New user_base With {.active = 1, .first_name = String.Format("{0} {1}", current_retailer.account_number, current_retailer.screen_name), .surname = "Auto log-in account", .email = "-", .user_type = user_base.user_types.generic_user, .retailer_id = current_retailer.ID, .generic_user = 1, .reset_token = String.Empty, .reset_request_timestamp = String.Empty}
             Dim security_tools As New security_tools
             Dim new_password_salt As String = security_tools.GenerateRandomSalt
             Dim hash As String = security_tools.get_hash(new_password_salt & current_retailer.account_number) '--password is the *salt + account number*.   Presumably this is how it wiill thereafter be shared with the retailer.

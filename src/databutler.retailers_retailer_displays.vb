@@ -24,7 +24,7 @@ Partial Public Class databutler
             sb_sql.Append("WHERE r.active>=0 ")
 
             'asm filter
-            If HttpContext.Current.Session(HttpContext.Current.Application("user_type")) = 4 And HttpContext.Current.Session(HttpContext.Current.Application("user_asm_number")) > 0 Then
+            If HttpContext.Current.Session(HttpContext.Current.Application("user_type")) = general_tools.user_types.company_admin And HttpContext.Current.Session(HttpContext.Current.Application("user_asm_number")) > 0 Then
                 .Parameters.Add("@user_asm_number", MySqlDbType.Int16).Value = CInt(HttpContext.Current.Session(HttpContext.Current.Application("user_asm_number")))
                 sb_sql.Append("AND r.location IN (SELECT asm_mapping.county FROM asm_mapping WHERE asm_mapping.asm_number=@user_asm_number) ")
             End If
