@@ -264,7 +264,7 @@ Public Class associated_range
         Else
             ' A new placeholder gets active -1 and both range ids 0, apart from the 1 and 0 of the
             ' status options.
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.range_1_id = 0
             Me.range_2_id = 0
             Me.lock_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")

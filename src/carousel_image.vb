@@ -226,7 +226,7 @@ Public Class carousel_image
         Else
             'there are no existing expired but unused records.  
             'create a new blank record for use.
-            Me.active = -1 'this should prevent any instance of this record from appearing in any User-facing output.
+            Me.active = cSNC_ACTIVE_STATES.inactive 'this should prevent any instance of this record from appearing in any User-facing output.
             Me.image_filename = 0
             Me.caption = String.Empty
             Me.link = String.Empty

@@ -332,8 +332,8 @@ Public Class coll
             Save()
             this_id = Me.ID
         Else
-            Me.active = -1
-            Me.public_item = 0
+            Me.active = cSNC_ACTIVE_STATES.inactive
+            Me.public_item = cSNC_PUBLIC_STATES.not_public_item
             Me.collection_name = ""
             Me.collection_full_name = ""
             Me.description = ""

@@ -774,7 +774,7 @@ Public Class document
             temp_record_id = Me.ID
         Else
             '--- no expired record. Create new dummy data object and save to database
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             title = ""
             product_family_id = 0
             collection_id = 0

@@ -269,7 +269,7 @@ Public Class facebook_post
             final_id = Me.ID
         Else
             'no repurposable records found - create a new, temp record and return that instead
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.item_type = 0
             Me.item_id = 0
             Me.name = ""

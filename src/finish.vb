@@ -505,8 +505,8 @@ Public Class finish
             target_id = Me.ID
         Else
             'No expired unused records available so create one
-            Me.active = -1
-            Me.public_item = 0
+            Me.active = cSNC_ACTIVE_STATES.inactive
+            Me.public_item = cSNC_PUBLIC_STATES.not_public_item
             Me.finish_name = ""
             Me.finish_code = ""
             Me.finish_type_id = 0

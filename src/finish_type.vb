@@ -306,10 +306,10 @@ Public Class finish_type
         Else
             ' there are no existing records, need to create one
 
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             ' active is set to -1 just above. Only 1 reads as Active, so list screens show this
             ' placeholder as Inactive.
-            public_item = 0
+            public_item = cSNC_PUBLIC_STATES.not_public_item
             name = ""
             description = ""
             SEO_phrase = ""

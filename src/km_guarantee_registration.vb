@@ -440,7 +440,7 @@ Public Class km_guarantee_registration
         Else 'We are gonna have to create a new temp record
 
             'Fill it with dummy values
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             ' active is set to -1 just above, and the index list shows every value other than 1 as
             ' "Inactive".
             first_name = String.Empty

@@ -226,7 +226,7 @@ Public Class library_permission
         Else
             ' The placeholder uses active -1 with zero retailer and collection ids. The index list
             ' shows any active value other than 1 as Inactive.
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.retailer_id = 0
             Me.collection_id = 0
 

@@ -300,7 +300,7 @@ Public Class news
             new_edit_record_id = Me.ID
         Else
             Me.redundant_record = 0
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.display_on_sydavia_site = 0
             Me.display_on_oblavik_site = 0
             Me.headline = ""

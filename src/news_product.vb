@@ -354,7 +354,7 @@ Public Class news_product
             new_temp_record_id = Me.ID
 
         Else
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.news_id = 0
             Me.product_id = 0
             Me.lock_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")

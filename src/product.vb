@@ -522,8 +522,8 @@ Public Class product
             output_id = Me.ID
         Else
             'add a new, temp product from scratch
-            Me.active = -1
-            Me.public_item = 0
+            Me.active = cSNC_ACTIVE_STATES.inactive
+            Me.public_item = cSNC_PUBLIC_STATES.not_public_item
             Me.range_id = 0
             Me.finish_id = 0
             Me.stock = 0

@@ -433,7 +433,7 @@ Public Class product_family_coll
             ' A reused record keeps its loaded fields; only the lock is renewed for this user.
             done = ID
         Else
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             product_family_id = 0
             collection_id = 0
 

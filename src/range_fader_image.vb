@@ -228,7 +228,7 @@ Public Class range_fader_image
             get_temp_record_id = ID
         Else
             'No expired records available for padding; create a new one
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             ' Placeholder values. active is -1, which is neither 0 nor 1, so the list view
             ' shows the record as "Inactive".
             range_id = 0

@@ -387,7 +387,7 @@ Public Class range_literature
         Else
 
             ' SET ACTIVE '
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             ' With active at -1 and zero keys, the placeholder shows as Inactive in index lists
             ' until real values are saved.
             Me.range_id = 0

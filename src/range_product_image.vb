@@ -396,7 +396,7 @@ Public Class range_product_image
         Else
 
             ' SET ACTIVE '
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
 
             ' The placeholder has active -1, zero keys and an empty name, so index lists show it
             ' as Inactive until the edit form saves it.

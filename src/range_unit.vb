@@ -247,7 +247,7 @@ Public Class range_unit
             return_record_id = Me.ID
         Else
             'no record found - we create a new one
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.range_id = 0
             Me.range_name = String.Empty
             Me.image_filename = 0

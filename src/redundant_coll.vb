@@ -358,10 +358,10 @@ Public Class redundant_coll
             return_record_id = Me.ID
         Else
             'no record found - we create a new one
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             ' Strings are set to empty rather than left Nothing, and every integer is set
             ' explicitly. populate_object reads these columns without DBNull checks.
-            Me.public_item = 0
+            Me.public_item = cSNC_PUBLIC_STATES.not_public_item
             Me.live = 0
             Me.redundant_timestamp = ""
             Me.redundant_status = 0

@@ -502,8 +502,8 @@ Public Class redundant_finish
 			Me.Save()
 			return_record_id = Me.ID
 		Else
-			Me.active = -1
-			Me.public_item = 0
+			Me.active = cSNC_ACTIVE_STATES.inactive
+			Me.public_item = cSNC_PUBLIC_STATES.not_public_item
 			Me.live = 0
 			Me.redundant_timestamp = ""
 			Me.redundant_status = 0

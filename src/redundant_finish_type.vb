@@ -462,8 +462,8 @@ Public Class redundant_finish_type
             new_id = ID
         Else
             'create and save new record
-            active = -1
-            public_item = 0
+            active = cSNC_ACTIVE_STATES.inactive
+            public_item = cSNC_PUBLIC_STATES.not_public_item
             live = 0
             redundant_timestamp = ""
             redundant_status = 0

@@ -527,8 +527,8 @@ Public Class redundant_product
             return_value = ID
         Else
             'set defaults
-            active = -1
-            public_item = 0
+            active = cSNC_ACTIVE_STATES.inactive
+            public_item = cSNC_PUBLIC_STATES.not_public_item
             redundant_status = 0
             redundant_timestamp = ""
             live = 0

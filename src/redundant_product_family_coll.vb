@@ -268,7 +268,7 @@ Public Class redundant_product_family_coll
         Else
             'All records were in use or contaiin non expired data
             'So lets make a new one
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.live = 0
             Me.redundant_timestamp = ""
             Me.redundant_status = 0

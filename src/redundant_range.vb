@@ -369,10 +369,10 @@ Public Class redundant_range
         Else
 
             'no temp records available, so create a new one and save it to get the id
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             ' Placeholder values only. The new id comes from save_redundant_range, because ID is
             ' still 0 at this point.
-            Me.public_item = 0
+            Me.public_item = cSNC_PUBLIC_STATES.not_public_item
             Me.live = 0
             Me.redundant_timestamp = ""
             Me.redundant_status = 0

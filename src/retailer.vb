@@ -868,7 +868,7 @@ Public Class retailer
             Me.sydavia_id = 0
             ' New drafts are saved with active set to -1 and every text field empty, so the draft
             ' is always in the same known state whatever this instance held before.
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.name = ""
             Me.trading_name = ""
             Me.account_number = 0

@@ -388,7 +388,7 @@ Public Class retailer_display
             Save()
             showrecID = ID
         Else
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             sydavia_display_id = 0
             retailer_id = 0
             product_id = 0

@@ -296,7 +296,7 @@ Public Class sample_door_request
 		Else
 			' if no usable record was found we will create a brand new one for the current session
 			' need to populate the object with the default values
-			Me.active = -1
+			Me.active = cSNC_ACTIVE_STATES.inactive
 
 			Me.company_name = String.Empty
 

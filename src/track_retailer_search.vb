@@ -196,7 +196,7 @@ Public Class track_retailer_search
             return_value = ID
         Else
             'create new record
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             ' Blank placeholder. Together with active = -1 it is listed as "Inactive", since only
             ' 1 reads as "Active".
             search_term = String.Empty

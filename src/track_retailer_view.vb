@@ -214,7 +214,7 @@ Public Class track_retailer_view
             return_value = ID
         Else
             'create new record
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             ' On Integer properties Nothing stores 0. With active = -1 the placeholder lists as
             ' "Inactive".
             retailer_id = Nothing

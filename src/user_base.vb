@@ -537,7 +537,7 @@ Public Class user_base
             Me.user_type = 0
             Me.retailer_id = 0
             ' -1 is neither 1 nor 0. List views therefore show the placeholder as "Inactive".
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.first_name = ""
             Me.surname = ""
             Me.email = ""

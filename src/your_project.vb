@@ -654,7 +654,7 @@ Public Class your_project
         Else
 
             Me.redundant_record = 0
-            Me.active = -1
+            Me.active = cSNC_ACTIVE_STATES.inactive
             Me.project_type = 0
             Me.retailer_id = 0
             Me.brief = ""

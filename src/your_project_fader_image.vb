@@ -245,7 +245,7 @@ Public Class your_project_fader_image
             response = ID
         Else
             ' temp record not available for use.  Create a new record
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             your_project_id = 0
             original_filename = String.Empty
             display_order = 0

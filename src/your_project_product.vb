@@ -347,7 +347,7 @@ Public Class your_project_product
             response = ID
         Else
             ' temp record not available for use.  Create a new record
-            active = -1
+            active = cSNC_ACTIVE_STATES.inactive
             your_project_id = 0
             product_id = 0
             ' The same format is read back by IsDate and CDate.
