@@ -299,7 +299,7 @@ Public Class associated_range
                 Me.lock_user_id = edit_user_id
                 Me.Save()
                 'RETURN RESULT CODES
-                result_code = 1     'successfully locked for user
+                result_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success     'successfully locked for user
                 result_code_timestamp = ""      'initial lock, leave lock timestamp empty
                 result_code_user_id = 0         'initial lock, leave lock user_id empty
             Else
@@ -314,14 +314,14 @@ Public Class associated_range
                         Me.lock_user_id = edit_user_id
                         Me.Save()
                         'RETURN RESULT CODES
-                        result_code = 1         'successfully locked for user
+                        result_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success         'successfully locked for user
                         result_code_timestamp = "" 'initial lock, leave lock timestamp empty
                         result_code_user_id = 0       'initial lock, leave lock user_id empty
                     Else
                         'OUCH, LOCKED BY CURRENT, CURRENT IS TIMED IN AND STILL IN CONTROL
                         'e.g. ANOTHER USER LOCKED TO POSITION 1 ON THIS PAGE,
                         'RETURN RESULT CODES
-                        result_code = 2     'locked down by timeout unexpired current user
+                        result_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked     'locked down by timeout unexpired current user
                     End If
                 Else
                     'USER ALREADY LOCKED THIS RECORD, PASS BACK RESULT ALLOW
@@ -329,7 +329,7 @@ Public Class associated_range
                     Me.lock_user_id = edit_user_id
                     Me.Save()
                     'RETURN RESULT CODES
-                    result_code = 1         'successfully locked for user
+                    result_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success         'successfully locked for user
                     result_code_timestamp = "" 'initial lock, leave lock timestamp empty
                     result_code_user_id = 0       'initial lock, leave lock user_id empty
                 End If
@@ -339,7 +339,7 @@ Public Class associated_range
             End If
         Else
             'NO RECORD AVAILABLE, BLOCK LOCK REQUEST
-            result_code = 0
+            result_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             result_code_timestamp = ""
             result_code_user_id = 0
         End If

@@ -258,7 +258,7 @@ Public Class carousel_image
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                return_lock_status = 1
+                return_lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 other_lock_timestamp = String.Empty
                 other_lock_user_id = 0
             Else
@@ -276,13 +276,13 @@ Public Class carousel_image
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        return_lock_status = 1
+                        return_lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         other_lock_timestamp = String.Empty
                         other_lock_user_id = 0
                     Else
                         'the other user has an active lock on this record, 
                         'so return the negative response and return the other user's details.
-                        return_lock_status = 2
+                        return_lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'the lock is held by this user, 
@@ -290,7 +290,7 @@ Public Class carousel_image
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    return_lock_status = 1
+                    return_lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     other_lock_timestamp = String.Empty
                     other_lock_user_id = 0
                 End If
@@ -302,7 +302,7 @@ Public Class carousel_image
             End If
         Else
             'this record does not exist, so just return no values.
-            return_lock_status = 0
+            return_lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             other_lock_timestamp = String.Empty
             other_lock_user_id = 0
         End If

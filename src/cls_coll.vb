@@ -383,7 +383,7 @@ Public Class coll
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                result_status = 1
+                result_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 result_lock_timestamp = ""
                 ' Nothing assigned to an Integer is 0, so lock_user_id_string becomes "0".
                 result_lock_user_id = Nothing
@@ -401,18 +401,18 @@ Public Class coll
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        result_status = 1
+                        result_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         result_lock_timestamp = ""
                         result_lock_user_id = Nothing
                     Else
-                        result_status = 2
+                        result_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     ' Comes from same user, allow user to proceed
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    result_status = 1
+                    result_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     result_lock_timestamp = ""
                     result_lock_user_id = Nothing
                 End If
@@ -423,7 +423,7 @@ Public Class coll
                 result_lock_user_id = Me.lock_user_id
             End If
         Else
-            result_status = 0
+            result_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             result_lock_timestamp = ""
             result_lock_user_id = Nothing
         End If

@@ -826,7 +826,7 @@ Public Class document
                 lock_timestamp = my_lock_timestamp
                 lock_user_id = edit_user_id
                 Save()
-                return_status = 1
+                return_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 current_lock_timestamp = ""
                 current_lock_user_id = 0
             Else
@@ -842,11 +842,11 @@ Public Class document
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id
                         Save()
-                        return_status = 1
+                        return_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         current_lock_timestamp = ""
                         current_lock_user_id = 0
                     Else
-                        return_status = 2
+                        return_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     '--- same edit_user_id id as ours, update lock timestamp and let current user have lock
@@ -854,7 +854,7 @@ Public Class document
                     lock_timestamp = my_lock_timestamp
                     lock_user_id = edit_user_id
                     Save()
-                    return_status = 1
+                    return_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     current_lock_timestamp = ""
                     current_lock_user_id = 0
                 End If
@@ -868,7 +868,7 @@ Public Class document
 
         Else
             '--- no respective record. return status 0
-            return_status = 0
+            return_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             current_lock_timestamp = ""
             current_lock_user_id = 0
         End If

@@ -310,7 +310,7 @@ Public Class facebook_post
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                lock_granted = 1
+                lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 updated_lock_timestamp = ""
                 updated_lock_user_id = 0
             Else
@@ -322,19 +322,19 @@ Public Class facebook_post
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        lock_granted = 1
+                        lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         updated_lock_timestamp = ""
                         updated_lock_user_id = 0
                     Else
                         ' there's a genuine conflict - current user will have to wait until existing user's locks reset
-                        lock_granted = 2
+                        lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'locked to this user
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    lock_granted = 1
+                    lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     updated_lock_timestamp = ""
                     updated_lock_user_id = 0
                 End If
@@ -346,7 +346,7 @@ Public Class facebook_post
             End If
         Else
             ' Missing record, so nothing is locked and nothing is saved.
-            lock_granted = 0
+            lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             updated_lock_timestamp = String.Empty
             updated_lock_user_id = 0
         End If

@@ -545,7 +545,7 @@ Public Class finish
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Call Me.Save()
-                lock_is_mine = 1
+                lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 current_lock_timestamp = ""
                 current_lock_user_id = 0
             Else
@@ -559,18 +559,18 @@ Public Class finish
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Call Me.Save()
-                        lock_is_mine = 1
+                        lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         current_lock_timestamp = ""
                         current_lock_user_id = 0
                     Else
-                        lock_is_mine = 2
+                        lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'Same user, our record - so quietly allow the edit with no alerts
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Call Me.Save()
-                    lock_is_mine = 1
+                    lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     current_lock_timestamp = ""
                     current_lock_user_id = 0
                 End If
@@ -580,7 +580,7 @@ Public Class finish
             End If
         Else
             'Target record not found
-            lock_is_mine = 0
+            lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             current_lock_timestamp = ""
             current_lock_user_id = 0
         End If

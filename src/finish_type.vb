@@ -356,7 +356,7 @@ Public Class finish_type
                 lock_user_id = edit_user_id
 
                 Save()
-                lock_result = 1
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 
                 current_lock_timestamp = ""
                 current_lock_user_id = 0
@@ -389,13 +389,13 @@ Public Class finish_type
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id
                         Save()
-                        lock_result = 1
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 
                         current_lock_timestamp = ""
                         current_lock_user_id = 0
                     Else
                         'let them know there's a lock in place
-                        lock_result = 2
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
 
 
@@ -407,7 +407,7 @@ Public Class finish_type
                     ' my_lock_timestamp, not from Now.
                     Save()
 
-                    lock_result = 1
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 
                     current_lock_timestamp = ""
                     current_lock_user_id = 0
@@ -421,7 +421,7 @@ Public Class finish_type
             End If
         Else
             'No record
-            lock_result = 0
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
 
             current_lock_timestamp = ""
             current_lock_user_id = 0

@@ -504,7 +504,7 @@ Public Class km_guarantee_registration
                 Me.lock_user_id = edit_user_id
                 Save()
                 'Yes so affirm lock
-                lock_success = 1
+                lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 existing_lock_timestamp = ""
                 existing_lock_user_id = 0
 
@@ -526,12 +526,12 @@ Public Class km_guarantee_registration
                         Me.lock_user_id = edit_user_id
                         Save()
                         'Yes so affirm lock
-                        lock_success = 1
+                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         existing_lock_timestamp = ""
                         existing_lock_user_id = 0
                     Else
                         'No so provide current locked user ID's details
-                        lock_success = 2
+                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
 
                 Else 'Requesting the same lock to allow extension (probably postback or expire_old_lock event)
@@ -543,7 +543,7 @@ Public Class km_guarantee_registration
                     ' keeps posting back never loses the lock.
                     Save()
                     'Yes so affirm lock
-                    lock_success = 1
+                    lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     existing_lock_timestamp = ""
                     existing_lock_user_id = 0
 
@@ -559,7 +559,7 @@ Public Class km_guarantee_registration
 
         Else
             'Item does not exist in database so cannot lock
-            lock_success = 0
+            lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             existing_lock_timestamp = ""
             existing_lock_user_id = 0
         End If

@@ -262,7 +262,7 @@ Public Class library_permission
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                return_code = 1
+                return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp = ""
                 lock_user_id = 0
             Else
@@ -278,19 +278,19 @@ Public Class library_permission
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        return_code = 1
+                        return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp = ""
                         lock_user_id = 0
                     Else
                         'In this case the record is currently locked by another user
-                        return_code = 2
+                        return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'In this case it IS locked to the session user and we just refresh the timeout and allow them
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    return_code = 1
+                    return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp = ""
                     lock_user_id = 0
                 End If
@@ -301,7 +301,7 @@ Public Class library_permission
                 lock_user_id = Me.lock_user_id
             End If
         Else
-            return_code = 0
+            return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp = ""
             lock_user_id = 0
         End If

@@ -337,7 +337,7 @@ Public Class news
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                lock_obtained = 1
+                lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp = ""
                 lock_user_id = 0
             Else
@@ -350,11 +350,11 @@ Public Class news
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        lock_obtained = 1
+                        lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp = ""
                         lock_user_id = 0
                     Else
-                        lock_obtained = 2
+                        lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     ' The same user asking again refreshes the timestamp, which keeps the lock
@@ -362,7 +362,7 @@ Public Class news
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    lock_obtained = 1
+                    lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp = ""
                     lock_user_id = 0
                 End If
@@ -374,7 +374,7 @@ Public Class news
 
             End If
         Else
-            lock_obtained = 0
+            lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp = ""
             lock_user_id = 0
         End If

@@ -384,7 +384,7 @@ Public Class news_product
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                request_status = 1
+                request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 result_lock_timestamp = ""
                 result_lock_user_id = 0
             Else
@@ -405,12 +405,12 @@ Public Class news_product
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        request_status = 1
+                        request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         result_lock_timestamp = ""
                         result_lock_user_id = 0
                     Else
                         'there IS someone and we are NOT the one, so say sorry
-                        request_status = 2
+                        request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'we are editing, so return a message and lock it
@@ -418,7 +418,7 @@ Public Class news_product
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    request_status = 1
+                    request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     result_lock_timestamp = ""
                     result_lock_user_id = 0
                 End If
@@ -429,7 +429,7 @@ Public Class news_product
                 result_lock_user_id = Me.lock_user_id
             End If
         Else
-            request_status = 0
+            request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             result_lock_timestamp = ""
             result_lock_user_id = 0
         End If

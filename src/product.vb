@@ -565,7 +565,7 @@ Public Class product
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                lock_success = 1 'worked!
+                lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
                 resultMessage = Me.lock_timestamp
                 existing_lock_user_id = Me.lock_user_id
             Else
@@ -578,7 +578,7 @@ Public Class product
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    lock_success = 1 'worked!
+                    lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
                     resultMessage = ""
                     existing_lock_user_id = 0
                 Else
@@ -596,18 +596,18 @@ Public Class product
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        lock_success = 1 'worked!
+                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
                         resultMessage = ""
                         existing_lock_user_id = 0
                     Else
-                        lock_success = 2
+                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 End If
                 resultMessage = Me.lock_timestamp
                 existing_lock_user_id = Me.lock_user_id
             End If
         Else
-            lock_success = 0 'no such product id / record
+            lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found 'no such product id / record
             resultMessage = ""
             existing_lock_user_id = 0
         End If

@@ -496,7 +496,7 @@ Public Class product_family_coll
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                lock_status = 1
+                lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp = ""
                 lock_user_id = 0
 
@@ -517,18 +517,18 @@ Public Class product_family_coll
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        lock_status = 1
+                        lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp = ""
                         lock_user_id = 0
                     Else
-                        lock_status = 2
+                        lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                     'Deal with case 2
                 Else
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    lock_status = 1
+                    lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp = ""
                     lock_user_id = 0
                 End If
@@ -542,7 +542,7 @@ Public Class product_family_coll
 
         Else
             'Send back a failure due to missing record
-            lock_status = 0
+            lock_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp = ""
             lock_user_id = 0
         End If

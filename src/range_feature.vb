@@ -270,7 +270,7 @@ Public Class range_feature
                 lock_timestamp = my_lock_timestamp
                 lock_user_id = edit_user_id
                 Save()                     '  write the lock out to the database
-                request_lock_return_code = 1       '   "success: lock obtained"
+                request_lock_return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success       '   "success: lock obtained"
                 lock_user_timestamp = ""
                 lock_user_user_id = 0
             Else
@@ -284,18 +284,18 @@ Public Class range_feature
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id
                         Save()
-                        request_lock_return_code = 1       '  lock obtained on the stale lock
+                        request_lock_return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success       '  lock obtained on the stale lock
                         lock_user_timestamp = ""
                         lock_user_user_id = 0
                     Else
-                        request_lock_return_code = 2       ' lock attempt failed
+                        request_lock_return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked       ' lock attempt failed
                     End If
                 Else
                     '   case 3: record editing was locked by edit_user_id. refresh the lock timestamp
                     lock_timestamp = my_lock_timestamp
                     lock_user_id = edit_user_id
                     Save()
-                    request_lock_return_code = 1       '  lock obtained on refresh
+                    request_lock_return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success       '  lock obtained on refresh
                     lock_user_timestamp = ""
                     lock_user_user_id = 0
                 End If
@@ -307,7 +307,7 @@ Public Class range_feature
             End If
         Else
             '   case 4: target record not found
-            request_lock_return_code = 0
+            request_lock_return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_user_timestamp = ""
             lock_user_user_id = 0
         End If

@@ -447,7 +447,7 @@ Public Class range_literature
                 ' UPDATE RECORD '
                 Me.Save()
 
-                success = 1
+                success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 return_lock_timestamp = String.Empty
                 return_lock_user_id = 0
 
@@ -480,7 +480,7 @@ Public Class range_literature
                         ' UPDATE RECORD '
                         Me.Save()
 
-                        success = 1
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         return_lock_timestamp = String.Empty
                         return_lock_user_id = 0
 
@@ -489,7 +489,7 @@ Public Class range_literature
 
                         ' CONDITIONS NOT MET '
                         ' ABORT '
-                        success = 2
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 
                     End If
 
@@ -505,7 +505,7 @@ Public Class range_literature
                     ' UPDATE RECORD '
                     Me.Save()
 
-                    success = 1
+                    success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     return_lock_timestamp = String.Empty
                     return_lock_user_id = 0
 
@@ -523,7 +523,7 @@ Public Class range_literature
         Else
 
             ' NO RECORD '
-            success = 0
+            success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             return_lock_timestamp = String.Empty
             return_lock_user_id = 0
 

@@ -457,7 +457,7 @@ Public Class range_product_image
                 ' UPDATE RECORD '
                 Me.Save()
 
-                success = 1
+                success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 return_lock_timestamp = String.Empty
                 return_lock_user_id = 0
 
@@ -488,7 +488,7 @@ Public Class range_product_image
                         ' UPDATE RECORD '
                         Me.Save()
 
-                        success = 1
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         return_lock_timestamp = String.Empty
                         return_lock_user_id = 0
 
@@ -497,7 +497,7 @@ Public Class range_product_image
 
                         ' CONDITIONS NOT MET '
                         ' ABORT '
-                        success = 2
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 
                     End If
 
@@ -512,7 +512,7 @@ Public Class range_product_image
                     ' UPDATE RECORD '
                     Me.Save()
 
-                    success = 1
+                    success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     return_lock_timestamp = String.Empty
                     return_lock_user_id = 0
 
@@ -530,7 +530,7 @@ Public Class range_product_image
         Else
 
             ' NO RECORD '
-            success = 0
+            success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             return_lock_timestamp = String.Empty
             return_lock_user_id = 0
 

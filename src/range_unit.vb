@@ -285,7 +285,7 @@ Public Class range_unit
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                success = 1
+                success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 locked_timestamp = String.Empty
                 locked_user_id = 0
             Else
@@ -303,12 +303,12 @@ Public Class range_unit
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        success = 1
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         locked_timestamp = String.Empty
                         locked_user_id = 0
                     Else
                         'timeout period has not expired yet: do not allow take-over
-                        success = 2
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'we already own the lock - just ensure that lock timestamp is up-to-date
@@ -317,7 +317,7 @@ Public Class range_unit
                     ' must wait out before taking over.
                     Me.lock_user_id = edit_user_id
                     Save()
-                    success = 1
+                    success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     locked_timestamp = String.Empty
                     locked_user_id = 0
                 End If
@@ -328,7 +328,7 @@ Public Class range_unit
             End If
         Else
             'no record found: reset values
-            success = 0
+            success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             locked_timestamp = String.Empty
             locked_user_id = 0
         End If

@@ -407,7 +407,7 @@ Public Class redundant_coll
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                success = 1
+                success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 locked_timestamp = String.Empty
                 locked_user_id = 0
             Else
@@ -425,12 +425,12 @@ Public Class redundant_coll
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        success = 1
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         locked_timestamp = String.Empty
                         locked_user_id = 0
                     Else
                         'timeout period has not expired yet: do not allow take-over
-                        success = 2
+                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'we already own the lock - just ensure that lock timestamp is up-to-date
@@ -439,7 +439,7 @@ Public Class redundant_coll
                     ' must wait out.
                     Me.lock_user_id = edit_user_id
                     Save()
-                    success = 1
+                    success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     locked_timestamp = String.Empty
                     locked_user_id = 0
                 End If
@@ -450,7 +450,7 @@ Public Class redundant_coll
             End If
         Else
             'no record found: reset values
-            success = 0
+            success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             locked_timestamp = String.Empty
             locked_user_id = 0
         End If

@@ -546,7 +546,7 @@ Public Class redundant_finish
 				Me.lock_timestamp = my_lock_timestamp
 				Me.lock_user_id = edit_user_id
 				Me.Save()
-				request_response_id = 1
+				request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 				saved_record_lock_timestamp = ""
 				saved_record_lock_user_id = 0
 			Else
@@ -562,17 +562,17 @@ Public Class redundant_finish
 						Me.lock_timestamp = my_lock_timestamp
 						Me.lock_user_id = edit_user_id
 						Me.Save()
-						request_response_id = 1
+						request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 						saved_record_lock_timestamp = ""
 						saved_record_lock_user_id = 0
 					Else
-						request_response_id = 2
+						request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 					End If
 				Else
 					Me.lock_timestamp = my_lock_timestamp
 					Me.lock_user_id = edit_user_id
 					Me.Save()
-					request_response_id = 1
+					request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 					saved_record_lock_timestamp = ""
 					saved_record_lock_user_id = 0
 				End If
@@ -583,7 +583,7 @@ Public Class redundant_finish
 				saved_record_lock_user_id = Me.lock_user_id
 			End If
 		Else
-			request_response_id = 0
+			request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
 			saved_record_lock_timestamp = ""
 			saved_record_lock_user_id = 0
 		End If

@@ -571,7 +571,7 @@ Public Class redundant_product
                 lock_timestamp = my_lock_timestamp
                 lock_user_id = edit_user_id
                 Save()
-                return_code = 1
+                return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 return_lock_timestamp = ""
                 return_lock_user_id = 0
             Else
@@ -588,11 +588,11 @@ Public Class redundant_product
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id
                         Save()
-                        return_code = 1
+                        return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         return_lock_timestamp = ""
                         return_lock_user_id = 0
                     Else
-                        return_code = 2
+                        return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'safety code - if original lock user has clicked, allow
@@ -603,7 +603,7 @@ Public Class redundant_product
                     lock_timestamp = my_lock_timestamp
                     lock_user_id = edit_user_id
                     Save()
-                    return_code = 1
+                    return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     return_lock_timestamp = ""
                     return_lock_user_id = 0
                 End If
@@ -612,7 +612,7 @@ Public Class redundant_product
                 return_lock_user_id = lock_user_id
             End If
         Else
-            return_code = 0
+            return_code = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             return_lock_timestamp = ""
             return_lock_user_id = 0
         End If

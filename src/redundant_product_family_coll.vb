@@ -309,7 +309,7 @@ Public Class redundant_product_family_coll
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                lock_request_status = 1
+                lock_request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 existing_lock_timestamp = ""
                 existing_lock_user_id = 0
             Else
@@ -328,12 +328,12 @@ Public Class redundant_product_family_coll
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        lock_request_status = 1
+                        lock_request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         existing_lock_timestamp = ""
                         existing_lock_user_id = 0
                     Else
                         'record is being edited by someone else, so report back who
-                        lock_request_status = 2
+                        lock_request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 
                     End If
                 Else
@@ -341,7 +341,7 @@ Public Class redundant_product_family_coll
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    lock_request_status = 1
+                    lock_request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     existing_lock_timestamp = ""
                     existing_lock_user_id = 0
                 End If
@@ -354,7 +354,7 @@ Public Class redundant_product_family_coll
             End If
         Else
             'We asked for a lock on a non existent record
-            lock_request_status = 0
+            lock_request_status = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             existing_lock_timestamp = ""
             existing_lock_user_id = 0
         End If

@@ -413,7 +413,7 @@ Public Class redundant_range
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                request_lock_result = 1
+                request_lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 existing_lock_timestamp = ""
                 existing_lock_user_id = 0
             Else
@@ -430,11 +430,11 @@ Public Class redundant_range
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        request_lock_result = 1
+                        request_lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         existing_lock_timestamp = ""
                         existing_lock_user_id = 0
                     Else
-                        request_lock_result = 2
+                        request_lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     ' The requester already holds the lock, so saving again moves its timestamp to
@@ -442,7 +442,7 @@ Public Class redundant_range
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    request_lock_result = 1
+                    request_lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     existing_lock_timestamp = ""
                     existing_lock_user_id = 0
                 End If
@@ -451,7 +451,7 @@ Public Class redundant_range
             existing_lock_user_id = Me.lock_user_id
         Else
             'invalid record id, continue with zero values
-            request_lock_result = 0
+            request_lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             existing_lock_timestamp = ""
             existing_lock_user_id = 0
         End If

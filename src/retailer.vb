@@ -942,7 +942,7 @@ Public Class retailer
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save
-                my_lock_outcome = 1
+                my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 my_existing_lock_timestamp = ""
                 my_existing_lock_user_id = 0
             Else
@@ -962,19 +962,19 @@ Public Class retailer
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save
-                        my_lock_outcome = 1
+                        my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         my_existing_lock_timestamp = ""
                         my_existing_lock_user_id = 0
                     Else
                         'Somehow, someone else has snaffled the record in the meantime.
-                        my_lock_outcome = 2
+                        my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'The same user's session must've sent the request twice, probably due to double clicking the entry point hyperlink. Just let it slide and send them on their way to the record lock finalization script.
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save
-                    my_lock_outcome = 1
+                    my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     my_existing_lock_timestamp = ""
                     my_existing_lock_user_id = 0
                 End If
@@ -983,7 +983,7 @@ Public Class retailer
             End If
         Else
             'The item doesn't exist in the database. Inform the requesting session that the operation has failed. This shouldn't happen since a UI button has to be clicked on in the WebForm in order to start the process, but could possibly happen if the user session is replaying, say, a cached copy of the page or something...
-            my_lock_outcome = 0
+            my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             my_existing_lock_timestamp = ""
             my_existing_lock_user_id = 0
         End If

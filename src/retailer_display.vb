@@ -423,7 +423,7 @@ Public Class retailer_display
                 lock_timestamp = my_lock_timestamp
                 lock_user_id = edit_user_id
                 Save()
-                result_code_param = 1
+                result_code_param = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lockTimestamp = ""
                 lockUserID = 0
             Else
@@ -436,17 +436,17 @@ Public Class retailer_display
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id
                         Save()
-                        result_code_param = 1
+                        result_code_param = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lockTimestamp = ""
                         lockUserID = 0
                     Else
-                        result_code_param = 2
+                        result_code_param = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     lock_timestamp = my_lock_timestamp
                     lock_user_id = edit_user_id
                     Save()
-                    result_code_param = 1
+                    result_code_param = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lockTimestamp = ""
                     lockUserID = 0
                 End If
@@ -458,7 +458,7 @@ Public Class retailer_display
                 lockUserID = lock_user_id
             End If
         Else
-            result_code_param = 0
+            result_code_param = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lockTimestamp = ""
             lockUserID = 0
         End If

@@ -344,7 +344,7 @@ Public Class sample_door_request
 				Me.lock_timestamp = my_lock_timestamp
 				Me.lock_user_id = edit_user_id
 				Me.Save()
-				my_lock_outcome = 1
+				my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 				return_lock_timestamp = String.Empty
 				return_lock_user_id = Nothing
 			Else
@@ -358,17 +358,17 @@ Public Class sample_door_request
 						Me.lock_timestamp = my_lock_timestamp
 						Me.lock_user_id = edit_user_id
 						Me.Save()
-						my_lock_outcome = 1
+						my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 						return_lock_timestamp = String.Empty
 						return_lock_user_id = Nothing
 					Else
-						my_lock_outcome = 2
+						my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 					End If
 				Else
 					Me.lock_timestamp = my_lock_timestamp
 					Me.lock_user_id = edit_user_id
 					Me.Save()
-					my_lock_outcome = 1
+					my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 					return_lock_timestamp = String.Empty
 					return_lock_user_id = Nothing
 				End If
@@ -381,7 +381,7 @@ Public Class sample_door_request
 
 			End If
 		Else
-			my_lock_outcome = 0
+			my_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
 			return_lock_timestamp = String.Empty
 			return_lock_user_id = Nothing
 

@@ -228,7 +228,7 @@ Public Class track_retailer_search
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                access_granted = 1
+                access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp = ""
                 lock_user_id = 0
             Else
@@ -245,19 +245,19 @@ Public Class track_retailer_search
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        access_granted = 1
+                        access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp = ""
                         lock_user_id = 0
                     Else
                         'other user has not exceeded lock period by AUTO_LOGOUT_INTERVAL, deny lock to requesting user and inform them
-                        access_granted = 2
+                        access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'requesting user already has the record locked, renew the lock for the requesting user
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    access_granted = 1
+                    access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp = ""
                     lock_user_id = 0
                 End If
@@ -269,7 +269,7 @@ Public Class track_retailer_search
             End If
         Else
             'no record exists
-            access_granted = 0
+            access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp = ""
             lock_user_id = 0
         End If

@@ -593,7 +593,7 @@ Public Class user_base
                 Me.lock_user_id = edit_user_id
                 Me.Save()
 
-                ret_lock_outcome = 1 '1=lock achieved
+                ret_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success '1=lock achieved
                 ret_lock_timestamp = ""
                 ret_lock_user_id = 0
 
@@ -616,13 +616,13 @@ Public Class user_base
                         Me.lock_user_id = edit_user_id
                         Me.Save()
 
-                        ret_lock_outcome = 1 '1=lock achieved
+                        ret_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success '1=lock achieved
                         ret_lock_timestamp = ""
                         ret_lock_user_id = 0
                     Else
 
                         'lock is active and assigned to a different user
-                        ret_lock_outcome = 2 '2=locked by different user
+                        ret_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked '2=locked by different user
                     End If
 
                 Else
@@ -634,7 +634,7 @@ Public Class user_base
 
                     Me.Save()
 
-                    ret_lock_outcome = 1 '1=lock achieved
+                    ret_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.success '1=lock achieved
                     ret_lock_timestamp = ""
                     ret_lock_user_id = 0
 
@@ -650,7 +650,7 @@ Public Class user_base
 
         Else
             'add failure - no request should be made in this case - data has been deleted or other error
-            ret_lock_outcome = 0
+            ret_lock_outcome = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
 
             ret_lock_timestamp = ""
             ret_lock_user_id = 0

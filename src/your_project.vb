@@ -700,7 +700,7 @@ Public Class your_project
 
                 Save()
 
-                flag_action_value = 1
+                flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 my_lock_timestamp_out = ""
                 my_lock_user_id = 0
 
@@ -722,13 +722,13 @@ Public Class your_project
 
                         Save()
 
-                        flag_action_value = 1
+                        flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         my_lock_timestamp_out = ""
                         my_lock_user_id = 0
 
                     Else
                         'Aye not yet... answer no.
-                        flag_action_value = 2
+                        flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 
                     End If
 
@@ -740,7 +740,7 @@ Public Class your_project
 
                     Save()
 
-                    flag_action_value = 1
+                    flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     my_lock_timestamp_out = ""
                     my_lock_user_id = 0
                 End If
@@ -757,7 +757,7 @@ Public Class your_project
         Else
             'Does not exist... odd = it is being deleted or something
 
-            flag_action_value = 0
+            flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             my_lock_timestamp_out = ""
             my_lock_user_id = 0
 

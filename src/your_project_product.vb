@@ -377,7 +377,7 @@ Public Class your_project_product
                 lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                response = 1
+                response = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp_var = String.Empty
                 lock_user_id_var = 0
             Else
@@ -392,19 +392,19 @@ Public Class your_project_product
                         lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        response = 1
+                        response = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp_var = String.Empty
                         lock_user_id_var = 0
                     Else
 
-                        response = 2
+                        response = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     ' record exists and is locked by the same user who is requesting it to be locked
                     lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    response = 1
+                    response = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp_var = String.Empty
                     lock_user_id_var = 0
                 End If
@@ -416,7 +416,7 @@ Public Class your_project_product
             End If
 
         Else
-            response = 0
+            response = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp_var = String.Empty
             lock_user_id_var = 0
         End If
