@@ -298,7 +298,7 @@ Public Class facebook_post
         'check to see whether lock has expired using global lock timestamp
         Dim updated_lock_user_id As Integer = 0
         Dim updated_lock_timestamp As String = String.Empty
-        Dim lock_granted As Integer = 0
+        Dim lock_result As Integer = 0
         Dim i_dt As DataTable = databutler.get_facebook_post_by_id(target_record_id)
         Call populate_object(i_dt)
         ' An unlocked record, with lock_user_id 0, is taken whatever its stored timestamp says.
@@ -310,7 +310,7 @@ Public Class facebook_post
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 updated_lock_timestamp = ""
                 updated_lock_user_id = 0
             Else
@@ -322,19 +322,19 @@ Public Class facebook_post
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         updated_lock_timestamp = ""
                         updated_lock_user_id = 0
                     Else
                         ' there's a genuine conflict - current user will have to wait until existing user's locks reset
-                        lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'locked to this user
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     updated_lock_timestamp = ""
                     updated_lock_user_id = 0
                 End If
@@ -346,12 +346,12 @@ Public Class facebook_post
             End If
         Else
             ' Missing record, so nothing is locked and nothing is saved.
-            lock_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             updated_lock_timestamp = String.Empty
             updated_lock_user_id = 0
         End If
         Dim final_list(2) As String
-        final_list(0) = lock_granted.ToString
+        final_list(0) = lock_result.ToString
         final_list(1) = updated_lock_timestamp
         final_list(2) = updated_lock_user_id.ToString
         Return final_list

@@ -535,7 +535,7 @@ Public Class finish
     Public Function request_edit_record_lock(ByVal edit_user_id As Integer, ByVal target_record_id As Integer, ByVal my_lock_timestamp As String) As String()
         Dim current_lock_user_id As Integer = 0
         Dim current_lock_timestamp As String = String.Empty
-        Dim lock_is_mine As Integer = 0
+        Dim lock_result As Integer = 0
         Dim dt_single_record As DataTable = databutler.get_finish_by_id(target_record_id)
         Call populate_object(dt_single_record)
         If Me.ID <> 0 Then
@@ -545,7 +545,7 @@ Public Class finish
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Call Me.Save()
-                lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 current_lock_timestamp = ""
                 current_lock_user_id = 0
             Else
@@ -559,18 +559,18 @@ Public Class finish
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Call Me.Save()
-                        lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         current_lock_timestamp = ""
                         current_lock_user_id = 0
                     Else
-                        lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'Same user, our record - so quietly allow the edit with no alerts
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Call Me.Save()
-                    lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     current_lock_timestamp = ""
                     current_lock_user_id = 0
                 End If
@@ -580,11 +580,11 @@ Public Class finish
             End If
         Else
             'Target record not found
-            lock_is_mine = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             current_lock_timestamp = ""
             current_lock_user_id = 0
         End If
-        Return {lock_is_mine.ToString, current_lock_timestamp, current_lock_user_id.ToString}
+        Return {lock_result.ToString, current_lock_timestamp, current_lock_user_id.ToString}
     End Function
     ''' <summary>
     ''' Passing no timestamp leaves target_lock_timestamp as Nothing for the data layer to

@@ -480,7 +480,7 @@ Public Class km_guarantee_registration
 
         ' Result code returned as element 0: 0 when the record is not found, 1 when the lock is
         ' granted or renewed, and 2 when another user holds a lock that has not yet expired.
-        Dim lock_success As Integer = 0
+        Dim lock_result As Integer = 0
         Dim existing_lock_timestamp As String = String.Empty
         Dim existing_lock_user_id As Integer = 0
 
@@ -504,7 +504,7 @@ Public Class km_guarantee_registration
                 Me.lock_user_id = edit_user_id
                 Save()
                 'Yes so affirm lock
-                lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 existing_lock_timestamp = ""
                 existing_lock_user_id = 0
 
@@ -526,12 +526,12 @@ Public Class km_guarantee_registration
                         Me.lock_user_id = edit_user_id
                         Save()
                         'Yes so affirm lock
-                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         existing_lock_timestamp = ""
                         existing_lock_user_id = 0
                     Else
                         'No so provide current locked user ID's details
-                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
 
                 Else 'Requesting the same lock to allow extension (probably postback or expire_old_lock event)
@@ -543,7 +543,7 @@ Public Class km_guarantee_registration
                     ' keeps posting back never loses the lock.
                     Save()
                     'Yes so affirm lock
-                    lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     existing_lock_timestamp = ""
                     existing_lock_user_id = 0
 
@@ -559,7 +559,7 @@ Public Class km_guarantee_registration
 
         Else
             'Item does not exist in database so cannot lock
-            lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             existing_lock_timestamp = ""
             existing_lock_user_id = 0
         End If
@@ -567,7 +567,7 @@ Public Class km_guarantee_registration
         ' Elements are the result code, the lock timestamp and the lock user ID, all as strings.
         ' The last two are "" and "0" only when the record was not found.
         Dim return_values(2) As String
-        return_values(0) = lock_success.ToString
+        return_values(0) = lock_result.ToString
         return_values(1) = existing_lock_timestamp
         return_values(2) = existing_lock_user_id.ToString
 

@@ -326,7 +326,7 @@ Public Class news
     Public Function request_edit_record_lock(edit_user_id As Integer, target_record_id As Integer, my_lock_timestamp As String) As String()
         Dim lock_user_id As Integer = 0
         Dim lock_timestamp As String = String.Empty
-        Dim lock_obtained As Integer = 0
+        Dim lock_result As Integer = 0
 
         Dim dt_requested_new As DataTable = databutler.get_news_by_id(target_record_id)
         populate_object(dt_requested_new)
@@ -337,7 +337,7 @@ Public Class news
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp = ""
                 lock_user_id = 0
             Else
@@ -350,11 +350,11 @@ Public Class news
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp = ""
                         lock_user_id = 0
                     Else
-                        lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     ' The same user asking again refreshes the timestamp, which keeps the lock
@@ -362,24 +362,24 @@ Public Class news
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp = ""
                     lock_user_id = 0
                 End If
                 ' Every branch for an already-locked record reaches here and replaces the blanks
                 ' set above. The caller gets back its own id and timestamp after taking or
-                ' refreshing the lock, or the holder's when lock_obtained is 2.
+                ' refreshing the lock, or the holder's when lock_result is 2.
                 lock_timestamp = Me.lock_timestamp
                 lock_user_id = Me.lock_user_id
 
             End If
         Else
-            lock_obtained = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp = ""
             lock_user_id = 0
         End If
 
-        Return New String() {lock_obtained.ToString, lock_timestamp, lock_user_id.ToString}
+        Return New String() {lock_result.ToString, lock_timestamp, lock_user_id.ToString}
     End Function
 
     Public Sub unlock_all_session_records(target_user_id As Integer, Optional target_lock_timestamp As String = Nothing)

@@ -549,7 +549,7 @@ Public Class product
     Public Function request_edit_record_lock(ByVal edit_user_id As Integer, ByVal target_record_id As Integer, ByVal my_lock_timestamp As String) As String()
         Dim resultMessage As String = String.Empty
         Dim existing_lock_user_id As Integer = 0 'this is the default for a product
-        Dim lock_success As Integer = 0
+        Dim lock_result As Integer = 0
 
         'get the product record id that the client is trying to edit
         Dim dt_single_record As System.Data.DataTable = databutler.get_product_by_id(target_record_id)
@@ -565,7 +565,7 @@ Public Class product
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Me.Save()
-                lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
                 resultMessage = Me.lock_timestamp
                 existing_lock_user_id = Me.lock_user_id
             Else
@@ -578,7 +578,7 @@ Public Class product
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Me.Save()
-                    lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
                     resultMessage = ""
                     existing_lock_user_id = 0
                 Else
@@ -596,23 +596,23 @@ Public Class product
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Me.Save()
-                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success 'worked!
                         resultMessage = ""
                         existing_lock_user_id = 0
                     Else
-                        lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 End If
                 resultMessage = Me.lock_timestamp
                 existing_lock_user_id = Me.lock_user_id
             End If
         Else
-            lock_success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found 'no such product id / record
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found 'no such product id / record
             resultMessage = ""
             existing_lock_user_id = 0
         End If
 
-        Return {lock_success.ToString, resultMessage, existing_lock_user_id.ToString}
+        Return {lock_result.ToString, resultMessage, existing_lock_user_id.ToString}
     End Function
 
 End Class

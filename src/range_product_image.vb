@@ -429,7 +429,7 @@ Public Class range_product_image
     Public Function request_edit_record_lock(edit_user_id As Integer, target_record_id As Integer, my_lock_timestamp As String) As String()
 
         ' INITIALISE RETURN VALUES '
-        Dim success As Integer = 0
+        Dim lock_result As Integer = 0
         Dim return_lock_timestamp As String = String.Empty
         Dim return_lock_user_id As Integer = 0
 
@@ -457,7 +457,7 @@ Public Class range_product_image
                 ' UPDATE RECORD '
                 Me.Save()
 
-                success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 return_lock_timestamp = String.Empty
                 return_lock_user_id = 0
 
@@ -488,7 +488,7 @@ Public Class range_product_image
                         ' UPDATE RECORD '
                         Me.Save()
 
-                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         return_lock_timestamp = String.Empty
                         return_lock_user_id = 0
 
@@ -497,7 +497,7 @@ Public Class range_product_image
 
                         ' CONDITIONS NOT MET '
                         ' ABORT '
-                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 
                     End If
 
@@ -512,7 +512,7 @@ Public Class range_product_image
                     ' UPDATE RECORD '
                     Me.Save()
 
-                    success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     return_lock_timestamp = String.Empty
                     return_lock_user_id = 0
 
@@ -530,14 +530,14 @@ Public Class range_product_image
         Else
 
             ' NO RECORD '
-            success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             return_lock_timestamp = String.Empty
             return_lock_user_id = 0
 
         End If
 
         ' RESULT '
-        Return {success.ToString, return_lock_timestamp, return_lock_user_id.ToString}
+        Return {lock_result.ToString, return_lock_timestamp, return_lock_user_id.ToString}
 
     End Function
 

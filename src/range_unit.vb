@@ -273,7 +273,7 @@ Public Class range_unit
         '...unless no record is found in which case it returns zero with empty record_lock_timestamp and record_lock_user_id
         Dim locked_user_id As Integer = 0
         Dim locked_timestamp As String = String.Empty
-        Dim success As Integer = 0
+        Dim lock_result As Integer = 0
         Dim dt_single_record As DataTable = databutler.get_range_unit_by_id(target_record_id)
         populate_object(dt_single_record)
         ' populate_object only sets ID when exactly one row comes back, so this test detects a
@@ -285,7 +285,7 @@ Public Class range_unit
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 locked_timestamp = String.Empty
                 locked_user_id = 0
             Else
@@ -303,12 +303,12 @@ Public Class range_unit
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         locked_timestamp = String.Empty
                         locked_user_id = 0
                     Else
                         'timeout period has not expired yet: do not allow take-over
-                        success = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'we already own the lock - just ensure that lock timestamp is up-to-date
@@ -317,21 +317,21 @@ Public Class range_unit
                     ' must wait out before taking over.
                     Me.lock_user_id = edit_user_id
                     Save()
-                    success = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     locked_timestamp = String.Empty
                     locked_user_id = 0
                 End If
-                If success = 2 Then
+                If lock_result = 2 Then
                     locked_timestamp = Me.lock_timestamp
                     locked_user_id = Me.lock_user_id
                 End If
             End If
         Else
             'no record found: reset values
-            success = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             locked_timestamp = String.Empty
             locked_user_id = 0
         End If
-        Return {success.ToString, locked_timestamp, locked_user_id.ToString}
+        Return {lock_result.ToString, locked_timestamp, locked_user_id.ToString}
     End Function
 End Class

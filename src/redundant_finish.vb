@@ -534,7 +534,7 @@ Public Class redundant_finish
 	Public Function request_edit_record_lock(ByVal edit_user_id As Integer, ByVal target_record_id As Integer, ByVal my_lock_timestamp As String) As String()
 		Dim saved_record_lock_user_id As Integer = Nothing
 		Dim saved_record_lock_timestamp As String = String.Empty
-		Dim request_response_id As Integer = Nothing
+		Dim lock_result As Integer = Nothing
 
 		Dim dt As DataTable = databutler.get_redundant_finish_by_id(target_record_id)
 		Me.populate_object(dt)
@@ -546,7 +546,7 @@ Public Class redundant_finish
 				Me.lock_timestamp = my_lock_timestamp
 				Me.lock_user_id = edit_user_id
 				Me.Save()
-				request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+				lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 				saved_record_lock_timestamp = ""
 				saved_record_lock_user_id = 0
 			Else
@@ -562,17 +562,17 @@ Public Class redundant_finish
 						Me.lock_timestamp = my_lock_timestamp
 						Me.lock_user_id = edit_user_id
 						Me.Save()
-						request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+						lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 						saved_record_lock_timestamp = ""
 						saved_record_lock_user_id = 0
 					Else
-						request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+						lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 					End If
 				Else
 					Me.lock_timestamp = my_lock_timestamp
 					Me.lock_user_id = edit_user_id
 					Me.Save()
-					request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+					lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
 					saved_record_lock_timestamp = ""
 					saved_record_lock_user_id = 0
 				End If
@@ -583,7 +583,7 @@ Public Class redundant_finish
 				saved_record_lock_user_id = Me.lock_user_id
 			End If
 		Else
-			request_response_id = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+			lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
 			saved_record_lock_timestamp = ""
 			saved_record_lock_user_id = 0
 		End If
@@ -592,7 +592,7 @@ Public Class redundant_finish
 		' The code is 0 when no record was loaded, 1 when the lock was granted or refreshed, and 2
 		' when another user holds a lock that has not expired.
 		Dim return_array(2) As String
-		return_array(0) = request_response_id.ToString()
+		return_array(0) = lock_result.ToString()
 		return_array(1) = saved_record_lock_timestamp
 		return_array(2) = saved_record_lock_user_id.ToString()
 

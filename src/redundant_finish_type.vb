@@ -493,7 +493,7 @@ Public Class redundant_finish_type
         ' timestamp and element 2 is the owner id.
         Dim lock_owner_id As Integer = 0
         Dim current_lock_timestamp As String = String.Empty
-        Dim success_flag As Integer = 0
+        Dim lock_result As Integer = 0
         Dim my_lock_result(2) As String
 
         Dim dt_record As DataTable = databutler.get_redundant_finish_type_by_id(target_record_id)
@@ -507,7 +507,7 @@ Public Class redundant_finish_type
                 lock_timestamp = my_lock_timestamp
                 lock_user_id = edit_user_id
                 Save()
-                success_flag = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 ' Taking an unlocked record reports an empty timestamp and owner 0 alongside flag
                 ' 1.
                 current_lock_timestamp = ""
@@ -525,12 +525,12 @@ Public Class redundant_finish_type
                         lock_timestamp = my_lock_timestamp
                         lock_user_id = edit_user_id
                         Save()
-                        success_flag = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         current_lock_timestamp = ""
                         lock_owner_id = 0
                     Else
                         'lock obtained by someone else within timeout interval, we have a null record to return
-                        success_flag = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'lock has already been obtained by the current user
@@ -539,7 +539,7 @@ Public Class redundant_finish_type
                     ' Re-saving with the caller's new timestamp restarts the timeout window for
                     ' the same owner.
                     Save()
-                    success_flag = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     current_lock_timestamp = ""
                     lock_owner_id = 0
                 End If
@@ -550,11 +550,11 @@ Public Class redundant_finish_type
                 lock_owner_id = Me.lock_user_id
             End If
         Else
-            success_flag = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             current_lock_timestamp = ""
             lock_owner_id = 0
         End If
-        my_lock_result(0) = success_flag.ToString
+        my_lock_result(0) = lock_result.ToString
         my_lock_result(1) = current_lock_timestamp
         my_lock_result(2) = lock_owner_id.ToString
         request_edit_record_lock = my_lock_result

@@ -222,7 +222,7 @@ Public Class track_email_retailer
         ' own values.
         Dim lock_user_id As Integer = 0
         Dim lock_timestamp As String = String.Empty
-        Dim access_granted As Integer = 0
+        Dim lock_result As Integer = 0
 
         dt_single_record = databutler.get_track_email_retailer_by_id(target_record_id)
         populate_object(dt_single_record)
@@ -234,7 +234,7 @@ Public Class track_email_retailer
                 Me.lock_timestamp = my_lock_timestamp
                 Me.lock_user_id = edit_user_id
                 Save()
-                access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 lock_timestamp = ""
                 lock_user_id = 0
             Else
@@ -251,19 +251,19 @@ Public Class track_email_retailer
                         Me.lock_timestamp = my_lock_timestamp
                         Me.lock_user_id = edit_user_id
                         Save()
-                        access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         lock_timestamp = ""
                         lock_user_id = 0
                     Else
                         'other user has not exceeded lock period by AUTO_LOGOUT_INTERVAL, deny lock to requesting user and inform them
-                        access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
                     End If
                 Else
                     'requesting user already has the record locked, renew the lock for the requesting user
                     Me.lock_timestamp = my_lock_timestamp
                     Me.lock_user_id = edit_user_id
                     Save()
-                    access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     lock_timestamp = ""
                     lock_user_id = 0
                 End If
@@ -276,14 +276,14 @@ Public Class track_email_retailer
             End If
         Else
             'no record exists
-            access_granted = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             lock_timestamp = ""
             lock_user_id = 0
         End If
 
         ' A bound of 2 declares three elements: status, lock timestamp and lock user ID.
         Dim return_array(2) As String
-        return_array(0) = access_granted.ToString
+        return_array(0) = lock_result.ToString
         return_array(1) = lock_timestamp
         return_array(2) = lock_user_id.ToString
 

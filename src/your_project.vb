@@ -685,7 +685,7 @@ Public Class your_project
 
         Dim my_lock_user_id As Integer = 0
         Dim my_lock_timestamp_out As String = String.Empty
-        Dim flag_action_value As Integer = 0
+        Dim lock_result As Integer = 0
 
         Dim dt As DataTable = databutler.get_your_project_by_id(target_record_id)
         populate_object(dt)
@@ -700,7 +700,7 @@ Public Class your_project
 
                 Save()
 
-                flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                 my_lock_timestamp_out = ""
                 my_lock_user_id = 0
 
@@ -722,13 +722,13 @@ Public Class your_project
 
                         Save()
 
-                        flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                         my_lock_timestamp_out = ""
                         my_lock_user_id = 0
 
                     Else
                         'Aye not yet... answer no.
-                        flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
+                        lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.locked
 
                     End If
 
@@ -740,7 +740,7 @@ Public Class your_project
 
                     Save()
 
-                    flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
+                    lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.success
                     my_lock_timestamp_out = ""
                     my_lock_user_id = 0
                 End If
@@ -757,7 +757,7 @@ Public Class your_project
         Else
             'Does not exist... odd = it is being deleted or something
 
-            flag_action_value = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
+            lock_result = cREQUEST_EDIT_RECORD_LOCK_RESULT.not_found
             my_lock_timestamp_out = ""
             my_lock_user_id = 0
 
@@ -766,7 +766,7 @@ Public Class your_project
         Dim return_array() As String
 
         ReDim return_array(2)
-        return_array(0) = flag_action_value.ToString
+        return_array(0) = lock_result.ToString
         return_array(1) = my_lock_timestamp_out
         return_array(2) = my_lock_user_id.ToString
 
