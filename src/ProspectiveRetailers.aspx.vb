@@ -217,7 +217,7 @@ Public Class prospective_retailers
         Dim applicable_removable_line_id As String = String.Empty
 
         'Sydavia
-        If row_retailer.sydavia_retailer = 2 Then
+        If row_retailer.sydavia_retailer = retailer.shop_types.prospective Then
             btn_remove_sydavia.CommandArgument = row_retailer.ID
             ph_remove_button_sydavia.Visible = True
             applicable_removable_line_id = "sydavia"
@@ -227,7 +227,7 @@ Public Class prospective_retailers
         End If
 
         'KM
-        If row_retailer.km_retailer = 2 Then
+        If row_retailer.km_retailer = retailer.shop_types.prospective Then
             btn_remove_km.CommandArgument = row_retailer.ID
             ph_remove_button_km.Visible = True
             applicable_removable_line_id = "km"
@@ -237,7 +237,7 @@ Public Class prospective_retailers
         End If
 
         'OBLAVIK
-        If row_retailer.oblavik_retailer = 2 Then
+        If row_retailer.oblavik_retailer = retailer.shop_types.prospective Then
             btn_remove_oblavik.CommandArgument = row_retailer.ID
             ph_remove_button_oblavik.Visible = True
             applicable_removable_line_id = "oblavik"
@@ -283,7 +283,7 @@ Public Class prospective_retailers
             'extend selected line
             If Not current_prospective_retailer.ID = 0 Then
 
-                If current_prospective_retailer.sydavia_retailer = 2 Or current_prospective_retailer.km_retailer = 2 Or current_prospective_retailer.oblavik_retailer = 2 Then
+                If current_prospective_retailer.sydavia_retailer = retailer.shop_types.prospective Or current_prospective_retailer.km_retailer = retailer.shop_types.prospective Or current_prospective_retailer.oblavik_retailer = retailer.shop_types.prospective Then
 
                     current_prospective_retailer.prospective_date = new_prospective_date
 
@@ -317,7 +317,7 @@ Public Class prospective_retailers
             'extend *all* lines
             If Not current_prospective_retailer.ID = 0 Then
 
-                If current_prospective_retailer.sydavia_retailer = 2 Or current_prospective_retailer.km_retailer = 2 Or current_prospective_retailer.oblavik_retailer = 2 Then
+                If current_prospective_retailer.sydavia_retailer = retailer.shop_types.prospective Or current_prospective_retailer.km_retailer = retailer.shop_types.prospective Or current_prospective_retailer.oblavik_retailer = retailer.shop_types.prospective Then
 
                     current_prospective_retailer.prospective_date = new_prospective_date
 
@@ -349,7 +349,7 @@ Public Class prospective_retailers
         'remove prospective retailer from sydavia products line
         If Not current_prospective_retailer.ID = 0 Then
 
-            If current_prospective_retailer.sydavia_retailer = 2 Then
+            If current_prospective_retailer.sydavia_retailer = retailer.shop_types.prospective Then
                 current_prospective_retailer.sydavia_retailer = 0
 
                 current_prospective_retailer.Save()
@@ -380,7 +380,7 @@ Public Class prospective_retailers
         'remove prospective retailer from km products line
         If Not current_prospective_retailer.ID = 0 Then
 
-            If current_prospective_retailer.km_retailer = 2 Then
+            If current_prospective_retailer.km_retailer = retailer.shop_types.prospective Then
                 current_prospective_retailer.km_retailer = 0
 
                 current_prospective_retailer.Save()
@@ -412,7 +412,7 @@ Public Class prospective_retailers
         'remove prospective retailer from oblavik products line
         If Not current_prospective_retailer.ID = 0 Then
 
-            If current_prospective_retailer.oblavik_retailer = 2 Then
+            If current_prospective_retailer.oblavik_retailer = retailer.shop_types.prospective Then
                 current_prospective_retailer.oblavik_retailer = 0
 
                 current_prospective_retailer.Save()

@@ -44,13 +44,13 @@ Public Class admin_accept_details_update
                     If retailer.ID <> 0 Then
 
                         ' update status
-                        retailer.update_details_status = 4 ' accepted
+                        retailer.update_details_status = Sydavia.retailer.update_details_statuses.ret_suggested_updates_accepted
                         ' Timestamps are stored as text in 24-hour server local time.
                         retailer.update_details_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
 
                         ' update details
                         retailer.last_update_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
-                        retailer.last_update_type = 2
+                        retailer.last_update_type = Sydavia.retailer.last_update_types.Retailer
                         ' Each field is overwritten from the pending copy, blanks included, so a
                         ' field cleared in the update is cleared here too.
                         retailer.name = temp.name

@@ -41,7 +41,7 @@ Public Class admin_decline_details_update
                     If retailer.ID <> 0 Then
 
                         ' update status
-                        retailer.update_details_status = 5 ' declined
+                        retailer.update_details_status = Sydavia.retailer.update_details_statuses.ret_suggested_updates_declined
                         retailer.update_details_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
 
                         ' Unlike acceptance, no field is copied from the pending record before

@@ -489,13 +489,13 @@ Public Class emailer
 
             ' Product Family
             Dim product_family As String = String.Empty
-            If retailer_row.sydavia_retailer = 2 Then
+            If retailer_row.sydavia_retailer = retailer.shop_types.prospective Then
                 product_family = product_family & "Sydavia<br>"
             End If
-            If retailer_row.km_retailer = 2 Then
+            If retailer_row.km_retailer = retailer.shop_types.prospective Then
                 product_family = product_family & "Kitchen Makers<br>"
             End If
-            If retailer_row.oblavik_retailer = 2 Then
+            If retailer_row.oblavik_retailer = retailer.shop_types.prospective Then
                 product_family = product_family & "OBLAVIK<br>"
             End If
             product_family = product_family.Trim

@@ -238,7 +238,7 @@ Public Class import_retailers
                         .cross_system_key = ""
                         .creation_date = creation_now
                         .last_update_timestamp = creation_now
-                        .last_update_type = 1
+                        .last_update_type = retailer.last_update_types.Admin
                         .lock_timestamp = ""
                         .lock_user_id = 0
                     End With

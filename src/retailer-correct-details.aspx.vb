@@ -40,7 +40,7 @@ Public Class retailer_correct_details
                     If retailer.ID <> 0 Then
 
                         ' update status
-                        retailer.update_details_status = 2
+                        retailer.update_details_status = Sydavia.retailer.update_details_statuses.ret_response_no_update
                         retailer.update_details_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
 
                         ' Save and delete both happen before the e-mail, so a failed send does not

@@ -377,7 +377,7 @@ Public Class retailer_update_details
         ' This uses local server time on a 24-hour clock, in a year-month-day layout that sorts
         ' correctly as text.
         original_retailer.update_details_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
-        original_retailer.update_details_status = 3 'designate the type of update
+        original_retailer.update_details_status = retailer.update_details_statuses.ret_suggested_updates_awaiting_acceptance 'designate the type of update
         original_retailer.Save()
 
         'email our confirmation
