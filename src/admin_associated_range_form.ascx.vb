@@ -338,7 +338,7 @@ Public Class admin_associated_range_form
 
         ' The message text is read from the lists after the delete, so it shows the ranges as they
         ' were displayed.
-        Dim range_1_list_display = $"{CType(lst_ranges_1.SelectedItem.ToString, String)} {CType(lst_ranges_2.SelectedItem.ToString, String)}"
+        Dim range_1_list_display = $"{lst_ranges_1.SelectedItem.ToString} {lst_ranges_2.SelectedItem.ToString}"
         events.edit_delete_click(range_1_list_display, e)
     End Sub
 

@@ -254,7 +254,7 @@ Public Class admin_retailer_display_form
         _events.prepare_audit(Nothing, e)
         If Not (form_error) Then
             ' Any nonzero count of existing displays for this retailer and product blocks the add.
-            Dim _conflicting_retailer_displays As Integer = _retailer_display.retailer_display_product_retailer_duplicate_count(CInt(item_id), CInt(lst_retailer_display_products.SelectedValue), CInt(_retailer_display.ID))
+            Dim _conflicting_retailer_displays As Integer = _retailer_display.retailer_display_product_retailer_duplicate_count(CInt(item_id), CInt(lst_retailer_display_products.SelectedValue), _retailer_display.ID)
             If _conflicting_retailer_displays <> 0 Then
                 ' If there are conflicting retailer displays…
                 form_error = True

@@ -501,7 +501,7 @@ Public Class admin_retailer_form
         If form_error = False Then
             ' The server-side postcode check runs only when the postcode or the country changed,
             ' the postcode is not blank, and the part of the country value before "_" is "UK".
-            If (obj_retailer_database.postcode <> tb_edit_retailer_postcode.Text.Trim Or obj_retailer_database.country <> lst_edit_retailer_country.SelectedItem.Text.ToString) And tb_edit_retailer_postcode.Text.Trim.Length <> 0 And lst_edit_retailer_country.SelectedValue.Split("_")(0).ToString = "UK" Then
+            If (obj_retailer_database.postcode <> tb_edit_retailer_postcode.Text.Trim Or obj_retailer_database.country <> lst_edit_retailer_country.SelectedItem.Text) And tb_edit_retailer_postcode.Text.Trim.Length <> 0 And lst_edit_retailer_country.SelectedValue.Split("_")(0) = "UK" Then
                 If Not location_tools.postcodes_io_validate_postcode(tb_edit_retailer_postcode.Text.Trim) Then
                     form_error = True
                     ' The extra validator added to Page.Validators in group "form_group" carries
@@ -543,7 +543,7 @@ Public Class admin_retailer_form
                     ' A country value of "0" is saved as an empty country; otherwise the item text
                     ' is stored.
                     If lst_edit_retailer_country.SelectedItem.Value <> "0" Then
-                        .country = lst_edit_retailer_country.SelectedItem.Text.ToString
+                        .country = lst_edit_retailer_country.SelectedItem.Text
                     Else
                         .country = ""
                     End If
@@ -915,7 +915,7 @@ Public Class admin_retailer_form
                         .address_3 = tb_edit_retailer_address_3.Text.Trim
                         .address_4 = tb_edit_retailer_address_4.Text.Trim
                         If lst_edit_retailer_country.SelectedItem.Value <> "0" Then
-                            .country = lst_edit_retailer_country.SelectedItem.Text.ToString
+                            .country = lst_edit_retailer_country.SelectedItem.Text
                         Else
                             .country = ""
                         End If
@@ -1052,7 +1052,7 @@ Public Class admin_retailer_form
                 'the postcode has changed and there is some value there
                 'and the country has changed and there is some value there
 
-                If obj_retailer_database.postcode <> tb_edit_retailer_postcode.Text.Trim Or obj_retailer_database.country <> lst_edit_retailer_country.SelectedItem.Text.ToString Then
+                If obj_retailer_database.postcode <> tb_edit_retailer_postcode.Text.Trim Or obj_retailer_database.country <> lst_edit_retailer_country.SelectedItem.Text Then
                     obj_retailer_database.longitude = Nothing
                     obj_retailer_database.latitude = Nothing
                     obj_retailer_database.location = String.Empty
@@ -1141,7 +1141,7 @@ Public Class admin_retailer_form
             obj_retailer_database.address_4 = tb_edit_retailer_address_4.Text.Trim
             obj_retailer_database.postcode = tb_edit_retailer_postcode.Text.Trim
             If lst_edit_retailer_country.SelectedItem.Value <> "0" Then
-                obj_retailer_database.country = lst_edit_retailer_country.SelectedItem.Text.ToString
+                obj_retailer_database.country = lst_edit_retailer_country.SelectedItem.Text
             Else
                 obj_retailer_database.country = ""
             End If

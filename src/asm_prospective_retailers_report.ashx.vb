@@ -11,7 +11,7 @@ Public Class asm_prospective_retailers_report
 
         context.Response.ContentType = "text/plain"
 
-        Dim search_month As String = MonthName(Month(DateAdd(DateInterval.Month, -1, Date.Now)), False).ToString()
+        Dim search_month As String = MonthName(Month(DateAdd(DateInterval.Month, -1, Date.Now)), False)
         Dim search_year As String = Year(DateAdd(DateInterval.Month, -1, Date.Now)).ToString
         Dim current_date = DateAdd(DateInterval.Month, -1, Date.Now)
         Dim search_start_date = String.Format("{0}-{1}-01", Year(current_date), Month(current_date).ToString("00"))

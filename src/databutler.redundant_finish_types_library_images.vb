@@ -524,8 +524,8 @@ Partial Public Class databutler
             save_redundant_library_image = CInt(this_image_dataset.Tables(0).Rows(0).Item("LAST_INSERT_ID()"))
         End If
 
-        If CInt(this_redundant_library_image.ID) <> 0 Then
-            save_redundant_library_image = CInt(this_redundant_library_image.ID)
+        If this_redundant_library_image.ID <> 0 Then
+            save_redundant_library_image = this_redundant_library_image.ID
         End If
 
 

@@ -20,7 +20,7 @@ Partial Public Class databutler
         Dim cmd As New MySqlCommand
         With cmd
             .Connection = cn
-            .Parameters.Add("@id", MySqlDbType.Int16).Value = CInt(this_redundant_product_image.ID)
+            .Parameters.Add("@id", MySqlDbType.Int16).Value = this_redundant_product_image.ID
             .Parameters.Add("@redundant_status", MySqlDbType.Int16).Value = CInt(this_redundant_product_image.redundant_status)
             ' IsDate accepts anything CDate can parse. A value that is not a date, or is empty, is
             ' stored as NULL rather than raising an error. Parsed values are sent as "yyyy-MM-dd
@@ -172,7 +172,7 @@ Partial Public Class databutler
         Dim cmd As New MySqlCommand
         With cmd
             .Connection = cn
-            .Parameters.Add("@id", MySqlDbType.Int16).Value = CInt(this_redundant_range.ID)
+            .Parameters.Add("@id", MySqlDbType.Int16).Value = this_redundant_range.ID
             .Parameters.Add("@active", MySqlDbType.Int16).Value = CInt(this_redundant_range.active)
             .Parameters.Add("@public_item", MySqlDbType.Int16).Value = CInt(this_redundant_range.public_item)
             .Parameters.Add("@live", MySqlDbType.Int16).Value = CInt(this_redundant_range.live)

@@ -71,7 +71,7 @@ Public Class rangeBACKUP
         Get
             If ViewState.Item("range_info_tab_mode") Is Nothing Then
                 ' Defaults to the description tab when nothing has been stored yet.
-                Return CStr("Description")
+                Return "Description"
             Else
                 Return CStr(ViewState.Item("range_info_tab_mode"))
             End If

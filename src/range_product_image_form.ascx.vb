@@ -384,7 +384,7 @@ Public Class admin_range_product_image_form
         ' Check form
         ctrl_data = item_id
         If Not Page.IsValid Then form_error = true
-        Dim rpi As New range_product_image(CInt(0), True)
+        Dim rpi As New range_product_image(0, True)
 
         ' add a dummy event for the initial state of the item to track against
         Dim ctrl_events As New events_controller

@@ -250,7 +250,7 @@ Public Class retailer1
 
             ' This is only ever set to True here and defaults to False. It must be set before
             ' populate_general_information, which reads it.
-            If current_retailer.email.Trim.Trim.Length <> 0 Then
+            If current_retailer.email.Trim.Length <> 0 Then
                 retailer_has_email = True
             End If
 
