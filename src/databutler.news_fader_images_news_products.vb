@@ -66,9 +66,9 @@ Partial Public Class databutler
             sbSQL.Append("SELECT ")
             sbSQL.Append("news_fader_images.* ")
             sbSQL.Append("FROM news_fader_images ")
-            ' this returns every image of the news item whatever its active value, -1 drafts
-            ' included, in the same order as get_news_fader_images_by_news_id.
-            sbSQL.Append("WHERE news_fader_images.news_id = @target_news_id ORDER BY display_order ASC")
+            ' Only active images, so -1 drafts stay out, in the same order as
+            ' get_news_fader_images_by_news_id.
+            sbSQL.Append("WHERE news_fader_images.news_id = @target_news_id AND news_fader_images.active = 1 ORDER BY display_order ASC")
 
             .CommandText = sbSQL.ToString
         End With
