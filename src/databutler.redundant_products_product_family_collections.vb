@@ -270,7 +270,7 @@ Partial Public Class databutler
             sqlquery.Append("redundant_finish_types.name as finish_type_name ")
             sqlquery.Append("FROM redundant_products ")
             sqlquery.Append("LEFT JOIN redundant_ranges ON redundant_products.range_id=redundant_ranges.id ")
-            sqlquery.Append("LEFT JOIN redundant_collections ON redundant_collections.id = (select redundant_ranges.collection_id from ranges where ranges.id=redundant_products.range_id) ")
+            sqlquery.Append("LEFT JOIN redundant_collections ON redundant_collections.id = (select redundant_ranges.collection_id from redundant_ranges where redundant_ranges.id=redundant_products.range_id) ")
             sqlquery.Append("LEFT JOIN redundant_finishes ON redundant_products.finish_id=redundant_finishes.id ")
             sqlquery.Append("LEFT JOIN redundant_finish_types ON finish_type_id=redundant_finish_types.id ")
             ' Only drafts (active = -1) whose lock is older than the cutoff qualify, and LIMIT 1
