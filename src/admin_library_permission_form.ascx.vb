@@ -173,7 +173,7 @@ Public Class admin_library_permission_form
             Dim new_user As New user_base With {.active = 1, .first_name = String.Format("{0} {1}", current_retailer.account_number, current_retailer.screen_name), .surname = "Auto log-in account", .email = "-", .user_type = user_base.user_types.generic_user, .retailer_id = current_retailer.ID, .generic_user = 1, .reset_token = String.Empty, .reset_request_timestamp = String.Empty}
             Dim security_tools As New security_tools
             Dim new_password_salt As String = security_tools.GenerateRandomSalt
-            Dim hash As String = security_tools.get_hash(new_password_salt & current_retailer.account_number) '--password is the *salt + account number*.   Presumably this is how it wiill thereafter be shared with the retailer.
+            Dim hash As String = security_tools.get_hash(new_password_salt & new_guid) '--password is the *salt + a new guid*, so it can't be guessed from the account number.
             new_user.salt = new_password_salt
             new_user.password = hash
             new_user.reset_token = ""

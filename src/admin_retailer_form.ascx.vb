@@ -1240,8 +1240,8 @@ Public Class admin_retailer_form
                         .reset_request_timestamp = String.Empty}
                     Dim obj_security_tools As New security_tools
                     Dim str_salt As String = obj_security_tools.GenerateRandomSalt()
-                    ' The hash input is the salt followed by the account number.
-                    Dim str_hash As String = obj_security_tools.get_hash(str_salt & obj_retailer_database_2.account_number)
+                    ' The hash input is the salt followed by a new guid, not the guessable account number.
+                    Dim str_hash As String = obj_security_tools.get_hash(str_salt & guid)
                     With obj_user_base
                         .salt = str_salt
                         .password = str_hash

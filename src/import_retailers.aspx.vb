@@ -300,7 +300,7 @@ Public Class import_retailers
 
                             Dim sec As New security_tools
                             Dim salt As String = sec.GenerateRandomSalt
-                            Dim password_hash As String = sec.get_hash(salt & CStr(rtl_added.account_number))
+                            Dim password_hash As String = sec.get_hash(salt & token)
 
                             ' Add the salt and password hash and save
                             .salt = salt

@@ -38,7 +38,7 @@ Public Class update_auto_login_account_formatting
 
                         'hash and salt record
                         Dim salt = sec_tool.GenerateRandomSalt
-                        Dim hash = sec_tool.get_hash(salt & CType(r.account_number, String))
+                        Dim hash = sec_tool.get_hash(salt & Guid.NewGuid.ToString)
                         .salt = salt
                         .password = hash
 

@@ -72,6 +72,7 @@ Public Class AdminRetailerTests
         Assert.Equal("UK|53.7960000|-1.5479000|Leeds|West Yorkshire|1", Row(id, "country, latitude, longitude, location_city, location, last_update_type"))
         ' The add also creates the retailer's auto log-in account.
         Assert.Equal(acct & " " & name, CStr(Db.Scalar("SELECT first_name FROM user_base WHERE retailer_id = @p0 AND generic_user = 1 AND user_type = 3", id)))
+        Assert.False(Db.AutoLoginPasswordIs(id, CStr(acct)))
         ' An area sales manager of West Yorkshire has it in the list.
         Dim asm = New Random().Next(1000, 30000)
         Db.Exec("INSERT INTO asm_mapping (asm_number, county) VALUES (@p0, 'West Yorkshire')", asm)
@@ -187,6 +188,7 @@ Public Class AdminRetailerTests
         b.Post("btn_create_generic_user")
         Assert.Contains("This retailer has an auto log-in account.", b.Html)
         Assert.Equal(acct & " " & name, CStr(Db.Scalar("SELECT first_name FROM user_base WHERE retailer_id = @p0 AND generic_user = 1 AND user_type = 3 AND surname = 'Auto log-in account'", id)))
+        Assert.False(Db.AutoLoginPasswordIs(id, CStr(acct)))
         Pick(b, "btn_edit_library_permission_add", "lst_collections", coll.ToString)
         Assert.Contains(">" & label & "</span>", b.Html)
         Assert.Equal(coll, CLng(Db.Scalar("SELECT collection_id FROM library_permissions WHERE retailer_id = @p0", id)))

@@ -91,6 +91,7 @@ Public Class DataMaintenanceTests
             Assert.Equal({CStr(sydaviaId), CStr(id), "OK", "OK", "OK", "OK"}, Rows(b, "gv_import_report").Single)
             Assert.Equal("|Bristol|1|1", Db.Value("SELECT CONCAT_WS('|', address_2, address_3, sydavia_retailer, oblavik_retailer) FROM retailers WHERE id=@p0", id))
             Assert.Equal($"{acct} {name}|Auto log-in account|3", Db.Value("SELECT CONCAT_WS('|', first_name, surname, user_type) FROM user_base WHERE retailer_id=@p0 AND generic_user=1", id))
+            Assert.False(Db.AutoLoginPasswordIs(CLng(id), CStr(acct)))
 
             ' The same file again: the sydavia_id exists, so nothing is added.
             b.Get("/web_tools/import_retailers.aspx")
@@ -163,7 +164,7 @@ Public Class DataMaintenanceTests
     End Sub
 
     <Fact>
-    Public Sub Auto_login_accounts_are_renamed_and_rehashed_from_the_account_number()
+    Public Sub Auto_login_accounts_are_renamed_and_given_a_new_password()
         Dim name = Db.Unique("Auto login"), acct = Account()
         Dim r = Retailer(name, acct, "", "UK", 1, 0, 0)
         Dim insert = "INSERT INTO user_base (user_type, retailer_id, first_name, surname, email, password, salt, generic_user, active) VALUES (1, @p0, 'Old', 'Name', 'old@example.test', 'old hash', 'old salt', @p1, 1)"
@@ -172,10 +173,9 @@ Public Class DataMaintenanceTests
         Dim b = Press("/update_auto_login_account_formatting.aspx", "btn_update_accounts")
         Assert.Matches("^Auto-login account formatting complete\. \d+ user accounts updated\.$", b.Text("lbl_feedback"))
         Assert.Equal($"{acct} {name}|Auto log-in account|-|3", Db.Value("SELECT CONCAT_WS('|', first_name, surname, email, user_type) FROM user_base WHERE id=@p0", auto))
-        Dim salt = CStr(Db.Scalar("SELECT salt FROM user_base WHERE id=@p0", auto))
-        Assert.NotEqual("old salt", salt)
-        Dim hash = Convert.ToBase64String(Security.Cryptography.SHA512.HashData(Encoding.UTF8.GetBytes(salt & acct)))
-        Assert.Equal(hash, Db.Value("SELECT password FROM user_base WHERE id=@p0", auto))
+        Assert.Equal(0, Db.Count("SELECT COUNT(*) FROM user_base WHERE id=@p0 AND (salt='old salt' OR password='old hash')", auto))
+        ' The new password is not the account number, which others know.
+        Assert.False(Db.AutoLoginPasswordIs(r, CStr(acct)))
         Assert.Equal("Old|old hash", Db.Value("SELECT CONCAT_WS('|', first_name, password) FROM user_base WHERE id=@p0", person))
     End Sub
 
