@@ -204,7 +204,7 @@ Public Class PublicKitchensNewsTests
             Db.Exec("INSERT INTO news_fader_images (news_id, image_position, display_order, active) VALUES (@p0, 40, @p1, 1)", story, i)
         Next
         Dim first = FirstImage("news_fader_images", "news_id", story)
-        ' A draft image, as an add refused by its form leaves it (active -1, display order 0), is not shown.
+        ' A draft image (active -1, display order 0, as get_temp_record_id writes it) is not shown.
         Db.Exec("INSERT INTO news_fader_images (news_id, image_position, display_order, active) VALUES (@p0, 40, 0, -1)", story)
 
         Dim b As New Browser
