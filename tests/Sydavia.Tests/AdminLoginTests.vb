@@ -1,12 +1,10 @@
-Imports System.Security.Cryptography
-
 Public Class AdminLoginTests
 
-    ''' <summary>A user of its own (password "Secret123!"), stored the way login_v3 hashes: Base64(SHA-512(salt &amp; password)).</summary>
+    ''' <summary>A user of its own (password "Secret123!"), stored the way login_v3 hashes.</summary>
     Private Shared Function NewUser(user_type As Integer, Optional reset_token As String = "") As String
         Dim email = Db.Unique("login").Replace(" ", "_") & "@test.local"
         Dim salt = Guid.NewGuid.ToString("N")
-        Dim hash = Convert.ToBase64String(SHA512.HashData(Encoding.UTF8.GetBytes(salt & "Secret123!")))
+        Dim hash = Db.PasswordHash(salt, "Secret123!")
         Db.Exec("INSERT INTO user_base (user_type, active, first_name, surname, email, password, salt, reset_token) VALUES (@p0, 1, 'Tess', 'User', @p1, @p2, @p3, @p4)", user_type, email, hash, salt, reset_token)
         Return email
     End Function

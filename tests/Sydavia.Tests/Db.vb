@@ -48,10 +48,15 @@ Public Module Db
         Return (Exec("INSERT INTO user_base (user_type, asm_number, active, first_name, surname, email, password, salt) SELECT @p0, @p1, 1, 'Staff', @p2, @p3, password, salt FROM user_base WHERE id = 1", type, asm, Unique("Admin"), email), email)
     End Function
 
-    ''' <summary>Whether the password of the retailer's auto log-in account is this text, salted and hashed as the site does.</summary>
+    ''' <summary>A password as the site stores it, the way login_v3 checks it: Base64(SHA-512(salt &amp; password)).</summary>
+    Public Function PasswordHash(salt As String, password As String) As String
+        Return Convert.ToBase64String(Security.Cryptography.SHA512.HashData(Encoding.UTF8.GetBytes(salt & password)))
+    End Function
+
+    ''' <summary>Whether the password of the retailer's auto log-in account is this text.</summary>
     Public Function AutoLoginPasswordIs(retailerId As Long, password As String) As Boolean
         Dim saltAndHash = Value("SELECT CONCAT_WS('|', salt, password) FROM user_base WHERE retailer_id = @p0 AND generic_user = 1", retailerId).Split("|"c)
-        Return Convert.ToBase64String(Security.Cryptography.SHA512.HashData(Encoding.UTF8.GetBytes(saltAndHash(0) & password))) = saltAndHash(1)
+        Return PasswordHash(saltAndHash(0), password) = saltAndHash(1)
     End Function
 
     ''' <summary>A name no other test row has.</summary>
