@@ -566,8 +566,9 @@ Public Class admin_retailer_form
                     .km_retailer = lst_edit_retailer_km_retailer.SelectedValue
                     .sydavia_retailer = lst_edit_retailer_sydavia_retailer.SelectedValue
 
-                    ' A blank coordinate is stored as Nothing. Non-blank text is converted to
-                    ' Decimal using the current culture.
+                    ' A blank coordinate is stored as Nothing. Non-blank text, which the form's
+                    ' validators require to be a number, is converted to Decimal using the current
+                    ' culture.
                     If tb_edit_retailer_longitude.Text.Trim.Length = 0 Then
                         .longitude = Nothing
                     Else
@@ -781,13 +782,13 @@ Public Class admin_retailer_form
 
         'now the retailer update fields
         obj_retailer_database.update_details_timestamp = Now.ToString("yyyy-MM-dd HH:mm:ss")
-        ' The status is set to awaiting response even when no email is sent because the stored
-        ' address is blank.
+        ' The status is set to awaiting response even when no email is sent because the recipient
+        ' box is blank.
         obj_retailer_database.update_details_status = retailer.update_details_statuses.awaiting_ret_response
         obj_retailer_database.Save()
 
         'check for email address
-        If obj_retailer_database.email.Trim.Length <> 0 Then
+        If tb_update_details_email_recipient.Text.Trim.Length <> 0 Then
 
 
             'now send email to Retailer
@@ -891,12 +892,12 @@ Public Class admin_retailer_form
                 can_save = True
             End If
 
-            form_error = False
+            ' Coordinates that are no numbers cannot be stored, so the form is then left unsaved.
+            form_error = (tb_edit_retailer_longitude.Text.Trim.Length <> 0 And Not IsNumeric(tb_edit_retailer_longitude.Text.Trim)) Or (tb_edit_retailer_latitude.Text.Trim.Length <> 0 And Not IsNumeric(tb_edit_retailer_latitude.Text.Trim))
 
             'save to database
             Dim obj_retailer_database As retailer = New retailer(item_id, True)
 
-            ' form_error is reset to False just above.
             If form_error = False Then
                 If can_save Then
                     With obj_retailer_database

@@ -30,7 +30,9 @@
                     <asp:ListItem Value="FR_1" Text="France" />
                 </asp:ListBox></p>
             <p>Longitude <asp:TextBox ID="tb_edit_retailer_longitude" runat="server" />
-                Latitude <asp:TextBox ID="tb_edit_retailer_latitude" runat="server" /></p>
+                <asp:CompareValidator ID="val_type_longitude" runat="server" ControlToValidate="tb_edit_retailer_longitude" Operator="DataTypeCheck" Type="Double" ErrorMessage="Please enter the longitude as a number" Text="*" ValidationGroup="form_group" />
+                Latitude <asp:TextBox ID="tb_edit_retailer_latitude" runat="server" />
+                <asp:CompareValidator ID="val_type_latitude" runat="server" ControlToValidate="tb_edit_retailer_latitude" Operator="DataTypeCheck" Type="Double" ErrorMessage="Please enter the latitude as a number" Text="*" ValidationGroup="form_group" /></p>
             <p>County <asp:TextBox ID="tb_edit_retailer_location" runat="server" />
                 Town <asp:TextBox ID="tb_edit_retailer_location_city" runat="server" /></p>
             <p>Web address <asp:TextBox ID="tb_edit_retailer_web_address" runat="server" /></p>

@@ -86,6 +86,13 @@ Public Class AdminRetailerTests
         Dim me_ = Browser.SignedInStaff()
         Dim b = Opened(name & " (" & acct & ")", me_.Browser)
         Assert.Equal(me_.Id, CLng(Db.Scalar("SELECT lock_user_id FROM retailers WHERE id = @p0", id)))
+        ' A longitude that is no number is refused on Save, and a switch to another tab keeps the stored one.
+        Save(b, New Dictionary(Of String, String) From {{"tb_edit_retailer_longitude", "west"}})
+        Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
+        b.Tab(1)
+        Assert.Equal(Net.HttpStatusCode.OK, b.Status)
+        Assert.Equal("-1.0819000", Row(id, "longitude"))
+        b.Tab(0)
         Save(b, New Dictionary(Of String, String) From {{"tb_edit_retailer_postcode", "ZZ9 9ZZ"}, {"tb_edit_retailer_telephone", "01904 000000"}})
         Assert.Contains("Postcode is invalid", b.Html)
         Assert.Contains("div_error_popup"").style.visibility = 'visible'", b.Html)
@@ -114,6 +121,8 @@ Public Class AdminRetailerTests
         Dim b = Opened(name & " (" & acct & ")")
         b.Post("btn_launch_email_update_send")
         Assert.Equal("shop@example.test", b.Fields().First(Function(f) f.Key.EndsWith("tb_update_details_email_recipient")).Value)
+        ' The recipient typed in the popup is mailed even when the stored address has since been blanked.
+        Db.Exec("UPDATE retailers SET email = '' WHERE id = @p0", id)
         b.Post("btn_update_details_email_send", New Dictionary(Of String, String) From {{"tb_update_details_email_recipient", email}})
         Assert.Contains("Update email sent", b.Text("lbl_update_request_status"))
         Assert.Equal(1, CInt(Db.Scalar("SELECT update_details_status FROM retailers WHERE id = @p0", id)))
